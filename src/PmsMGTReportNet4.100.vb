@@ -6,7 +6,7 @@ Partial Public Class PmsMGTReportNet4
         On Error Resume Next
         Dim i As Object
 
-        Dim asmList As String = NumericIdList(asmn)
+        Dim asmList As String = NumericIdListOrNothing(asmn)
         ' Rejected ids or dates end the report before the connection is opened or the form is
         ' touched.
         If asmList Is Nothing OrElse Not IsDateText(p_Dt1) OrElse Not IsDateText(p_Dt2) Then Exit Sub
@@ -717,7 +717,7 @@ Partial Public Class PmsMGTReportNet4
     ''' numbers, so " 12, 007" becomes "12,7". Nothing, DBNull, empty text, an empty part such
     ''' as "3,,4", or any non-numeric part returns Nothing.
     ''' </summary>
-    Private Function NumericIdList(ByVal ids As Object) As String
+    Private Function NumericIdListOrNothing(ByVal ids As Object) As String
         If ids Is Nothing OrElse IsDBNull(ids) Then Return Nothing
         Dim parts As New System.Collections.Generic.List(Of String)
         For Each part As String In CStr(ids).Split(","c)

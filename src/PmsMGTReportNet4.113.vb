@@ -113,7 +113,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' P_TPROD1 is a comma-separated list of state numbers. States are processed, and
             ' shown, in state name order.
-            p_sql1 = "SELECT * FROM STATE WHERE STATE.STATENO IN (" & SqlInList(P_TPROD1) & ") ORDER BY STATENAME"
+            p_sql1 = "SELECT * FROM STATE WHERE STATE.STATENO IN (" & SqlQuotedInList(P_TPROD1) & ") ORDER BY STATENAME"
             Adorstemp4 = Nothing
             Adorstemp4 = New ADODB.Recordset
             Adorstemp4.Open(p_sql1, conn, ADODB.CursorTypeEnum.adOpenStatic)
@@ -590,7 +590,7 @@ Partial Public Class PmsMGTReportNet4
     ''' Builds the body of an SQL IN list from a comma-separated value. Items are split before
     ''' quotes are looked at, so a value must not contain a comma.
     ''' </summary>
-    Private Function SqlInList(ByVal values As Object) As String
+    Private Function SqlQuotedInList(ByVal values As Object) As String
         Dim items() As String = Convert.ToString(values).Split(","c)
         Dim number As Double
         For i As Integer = 0 To items.Length - 1

@@ -230,7 +230,7 @@ Partial Public Class PmsMGTReportNet4
 
             SK_TargetHQRReportMonthwise(myform, constring, cdt1_S, cdt2_S,
                                      cdt1, cdt2, noofmonth, hqrstring,
-                                     monthcounter, monthvalue, monthstring, hqr, LoginOperator, RptMenuPath, RptLegend, 0)
+                                     monthcounter, False, monthstring, hqr, LoginOperator, RptMenuPath, RptLegend, 0)
             ' retval11 is not created here. The new stack depth goes under "1" and the record
             ' array under "2"; ListDictionary.Add rejects a key already present.
             retval11.Add("1", DispStack)

@@ -1,3 +1,4 @@
+Imports MSHierarchicalFlexGridLib.AlignmentSettings
 Partial Public Class PmsMGTReportNet4
 
 

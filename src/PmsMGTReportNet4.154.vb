@@ -9,8 +9,8 @@ Imports Microsoft.VisualBasic.Compatibility.VB6
 
 Partial Public Class PmsMGTReportNet4
 
-    Function ProductLedgerByInvoiceHead_MAIN(ByVal myform, ByVal constring As String, ByVal UseReportDateUniv, ByVal cddt1 As Date, ByVal cddt2 As Date _
-                            , ByVal DispStack, ByVal DispRecord _
+    Function ProductLedgerByInvoiceHead_MAIN(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date _
+                            , ByVal DispStack As Object, ByVal DispRecord As Object _
                             , ByVal LoginOperator As String, _
                             Optional ByVal RptMenuPath As String = "", _
                             Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)

@@ -1,7 +1,8 @@
+Imports MSHierarchicalFlexGridLib.AlignmentSettings
 Imports VB = Microsoft.VisualBasic
 Imports ADODB
 Imports System.Data.SqlClient
-Imports PmsMGTReportNet4v2.SK_ModGlobal
+Imports ADODB.CursorTypeEnum
 
 Partial Public Class PmsMGTReportNet4
 

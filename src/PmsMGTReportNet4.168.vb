@@ -4,12 +4,12 @@ Imports System.Collections.Specialized
 Partial Public Class PmsMGTReportNet4
 
 
-    Function SalesAnalysisRsmProduct_Main(ByVal myform, _
+    Function SalesAnalysisRsmProduct_Main(ByVal myform As Object, _
                                        ByVal constring As String, _
-                                       ByVal UseReportDateUniv, _
+                                       ByVal UseReportDateUniv As Object, _
                                        ByVal cddt1 As Date, _
                                        ByVal cddt2 As Date, _
-                                       ByVal DispStack, _
+                                       ByVal DispStack As Object, _
                                        ByVal DispRecord(,) As Object, _
                                        ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 

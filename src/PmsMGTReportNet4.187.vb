@@ -10,13 +10,13 @@ Partial Public Class PmsMGTReportNet4
     ''' is assigned.
     ''' </summary>
     Function Sk_FillGridForSaleVsTarget_210318(ByVal P_Tgt As MSHierarchicalFlexGridLib.MSHFlexGrid,
-                                     ByVal n, ByVal P_TGTQ, ByVal P_TGTA, ByVal P_PRYQ, ByVal P_PRYA, ByVal P_CDTQ,
-                                     ByVal P_CDTA, ByVal P_OPINVQ, ByVal P_OPINVA, ByVal P_CURINVQ, ByVal P_CURINVA,
-                                     ByVal P_CTGTQ, ByVal P_CTGTA, ByVal P_CPRYQ, ByVal P_CPRYA, ByVal P_CCDTQ,
-                                     ByVal P_CCDTA, ByVal P_COPINVQ, ByVal P_COPINVA, ByVal P_CCURINVQ, ByVal P_CCURINVA,
-                                     ByVal P_Rt1, ByVal P_CRt, ByVal P_PRYAFORSEC, ByVal P_CDTAFORSEC, ByVal P_CPRYAFORSEC,
-                                     ByVal P_CCDTAFORSEC, ByVal P_MRt, ByVal P_OPINVAFORSEC, ByVal P_CURINVAFORSEC,
-                                     ByVal P_COPINVAFORSEC, ByVal P_CCURINVAFORSEC)
+                                     ByVal n As Object, ByVal P_TGTQ As Object, ByVal P_TGTA As Object, ByVal P_PRYQ As Object, ByVal P_PRYA As Object, ByVal P_CDTQ As Object,
+                                     ByVal P_CDTA As Object, ByVal P_OPINVQ As Object, ByVal P_OPINVA As Object, ByVal P_CURINVQ As Object, ByVal P_CURINVA As Object,
+                                     ByVal P_CTGTQ As Object, ByVal P_CTGTA As Object, ByVal P_CPRYQ As Object, ByVal P_CPRYA As Object, ByVal P_CCDTQ As Object,
+                                     ByVal P_CCDTA As Object, ByVal P_COPINVQ As Object, ByVal P_COPINVA As Object, ByVal P_CCURINVQ As Object, ByVal P_CCURINVA As Object,
+                                     ByVal P_Rt1 As Object, ByVal P_CRt As Object, ByVal P_PRYAFORSEC As Object, ByVal P_CDTAFORSEC As Object, ByVal P_CPRYAFORSEC As Object,
+                                     ByVal P_CCDTAFORSEC As Object, ByVal P_MRt As Object, ByVal P_OPINVAFORSEC As Object, ByVal P_CURINVAFORSEC As Object,
+                                     ByVal P_COPINVAFORSEC As Object, ByVal P_CCURINVAFORSEC As Object)
 
 
         '-- BALANCE AMT. IN QTY.

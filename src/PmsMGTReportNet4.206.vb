@@ -5,7 +5,7 @@ Imports System.Math
 
 Partial Public Class PmsMGTReportNet4
 
-    Sub MsrReport_g(ByVal myform, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE, ByVal msrn, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Sub MsrReport_g(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Object, ByVal msrn As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
         On Error Resume Next
 
@@ -37,7 +37,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.FixedCols = 2
         If rs.RecordCount > 0 Then rs.MoveFirst()
 
-        myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, Bold)
+        myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Text = "Bill Wise MSR Wise Sale Report"
         myform.Label3.Text = "Bill Wise MSR Wise Sale Report  From " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy")
         lhead(1) = "INV. NO."

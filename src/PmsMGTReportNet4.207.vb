@@ -2,7 +2,7 @@ Imports ADODB
 Partial Public Class PmsMGTReportNet4
 
     Public Function AsmReport_Main(ByVal myform As Object, constring As String, UseReportDateUniv As Object, _
-                             ByVal cddt1 As Date, ByVal cddt2 As Date, DispStack, DispRecord, _
+                             ByVal cddt1 As Date, ByVal cddt2 As Date, DispStack As Object, DispRecord As Object, _
                              ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional letterformat As Integer = 0)
 
         ' Under On Error Resume Next, a failing statement is skipped and the next line runs, so a

@@ -262,7 +262,7 @@ Partial Public Class PmsMGTReportNet4
             ' Each step jumps past the d1..d2 span that ReturnDate gives for the current date. If
             ' d1 and d2 are thirty days apart inclusive, DateDiff returns 29, so the date moves 30
             ' days forward.
-            RptMonthYear = RptMonthYear.AddDays(DateDiff("d", d1, d2, 1, 1) + 1)
+            RptMonthYear = RptMonthYear.AddDays(DateDiff("d", d1, d2, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1)
         End While
         cnt11 = cnt11 + 1
 
@@ -276,7 +276,7 @@ Partial Public Class PmsMGTReportNet4
             ary(ColIndex) = UCase(Format(TmonthYear, "MMM yyyy"))
             ReturnDate(TmonthYear, d1, d2)
 
-            TmonthYear = TmonthYear.AddDays(DateDiff("d", d1, d2, 1, 1) + 1)
+            TmonthYear = TmonthYear.AddDays(DateDiff("d", d1, d2, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1)
 
             ColIndex = ColIndex + 1
         End While
@@ -732,7 +732,7 @@ Partial Public Class PmsMGTReportNet4
             Dim d1a As Date = Nothing
             Dim d2a As Date = Nothing
             ReturnDate(ReportFromDate, d1a, d2a)
-            ReportFromDate = ReportFromDate.AddDays(DateDiff("d", d1, d2, 1, 1) + 1)
+            ReportFromDate = ReportFromDate.AddDays(DateDiff("d", d1, d2, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1)
         End While
 
         'Total column

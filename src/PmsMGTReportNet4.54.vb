@@ -1,3 +1,4 @@
+Imports MSHierarchicalFlexGridLib.AlignmentSettings
 Partial Public Class PmsMGTReportNet4
 
     Public Sub SK_SaleVsSampleReport_g(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TPROD1 As Object, ByVal h_cdt1 As Date, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)

@@ -27,6 +27,7 @@ Partial Public Class PmsMGTReportNet4
         mSql = "Select PRODUCT.PNAME,Sum(inventorydetail.quantity) As Qty, Sum(inventorydetail.quantity * inventorydetail.rate) As Amount From Product Inner JOin(inventorydetail INNER JOIN inventory On inventorydetail.inventoryno = inventory.inventoryno) On inventorydetail.Pno = Product.Pno1 GROUP BY product.pname"
         Dim T_InvoiceDate1, T_InvoiceDate2, T_AcctNo, invoqty, TNO1 As Object
         Dim T_CLSOUT As Object
+        Dim pistr1, pistr1of1, pistrdiff, pistrlen, pistrlen1, cd, rsAmount, rsqty, T_PROD, ProcessNo, mergemode, invoqty1, tmp As Object
 
         Dim rs5 As New ADODB.Recordset
         Dim rs1 As New ADODB.Recordset

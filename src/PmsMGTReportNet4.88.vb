@@ -5,9 +5,9 @@ Imports ADODB
 Imports VB = Microsoft.VisualBasic
 Partial Public Class PmsMGTReportNet4
 
-    Public Function SK_MSRShareReport_Main(ByVal myform, ByVal constring As String, _
-                              ByVal UseReportDateUniv, ByVal cddt1 As Date, ByVal cddt2 As Date, _
-                              ByVal DispStack As Integer, ByVal DispRecord, ByVal LoginOperator As String, _
+    Public Function SK_MSRShareReport_Main(ByVal myform As Object, ByVal constring As String, _
+                              ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, _
+                              ByVal DispStack As Integer, ByVal DispRecord As Object, ByVal LoginOperator As String, _
                               Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", _
                               Optional ByVal letterformat As Integer = 0)
 

@@ -1,7 +1,7 @@
 Imports ADODB
 Imports ADODB.CursorTypeEnum
 Imports ADODB.LockTypeEnum
-Imports System.Data.OleDb
+Imports OleDb
 
 Module SK_ModGlobal
     Public SK_FrmDateDialog As New SK_FrmDateDialog
@@ -11,6 +11,11 @@ Module SK_ModGlobal
     Public dclick(20) As Short
     Public newclick(40) As Short
     Dim startmth, endmth As Date
+
+    ' The imported enum members bring Enum.Format in; Format here is Visual Basic's.
+    Private Function Format(ByVal Expression As Object, Optional ByVal Style As String = "") As String
+        Return Strings.Format(Expression, Style)
+    End Function
 
     ''' <summary>
     ''' Lets through digits, the decimal point, Backspace and Enter. Any other key is replaced by a
