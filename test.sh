@@ -4,5 +4,4 @@ set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build PmsMGTReportNet4.sln -v q -clp:ErrorsOnly -nologo
 export LANG=en_GB.UTF-8 MONO_IOMAP=all
-runner="$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe"
-xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" tests/bin/Debug/net48/Tests.dll -noshadow "$@"
+xvfb-run -a -s "-screen 0 1280x1024x24" mono tests/bin/Debug/net48/xunit.console.exe tests/bin/Debug/net48/Tests.dll -noshadow "$@"

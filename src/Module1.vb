@@ -2,7 +2,7 @@
 ''' Values shared by the report entries: the dates the date dialog sets, the company connection
 ''' and the host's operator.
 ''' </summary>
-Module Module1
+Public Module Module1
     Public cdt1, cdt2 As Date
     Public h_cdt1 As Date
     Public ADOStrcnn As String

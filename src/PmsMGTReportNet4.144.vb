@@ -134,7 +134,7 @@ Partial Public Class PmsMGTReportNet4
                                             gDbTrans, "", False, "", "", "", _
                                             False, Nothing, "", False, _
                                             "", "", "", False, Nothing, _
-                                            "", False, 0, 0, 0, 0, 0, 0, 0, False, PrintTitle, "", "", False)
+                                            "", 0, 0, 0, 0, 0, 0, 0, False, PrintTitle, "", "", False)
         ' When the picker is rejected, nothing else runs.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
 

@@ -3,7 +3,7 @@ Imports ADODB.CursorTypeEnum
 Imports ADODB.LockTypeEnum
 Imports OleDb
 
-Module SK_ModGlobal
+Public Module SK_ModGlobal
     Public SK_FrmDateDialog As New SK_FrmDateDialog
     Public DataDate As Date
     Public DispRecord(100, 20) As Object

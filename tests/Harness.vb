@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports ReportHost
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -31,12 +30,14 @@ Public Module Harness
         End Using
     End Sub
 
-    ''' <summary>Runs Access SQL on the database through the ADODB the reports use.</summary>
+    ''' <summary>Runs Access SQL on the database, as the user log is written.</summary>
     Public Sub Exec(ByVal constring As String, ByVal ParamArray sql() As String)
-        Dim con As New ADODB.Connection
-        con.Open(constring)
+        Dim con As New OleDb.OleDbConnection
+        con.ConnectionString = constring
+        con.Open()
         For Each s As String In sql
-            con.Execute(s)
+            Dim cmd As New OleDb.OleDbCommand(s, con)
+            cmd.ExecuteNonQuery()
         Next
         con.Close()
     End Sub

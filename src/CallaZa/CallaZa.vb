@@ -6,7 +6,7 @@ Imports Microsoft.VisualBasic.Compatibility
 Namespace Global.CallaZa
 Partial Public Class CallaZa
 
-        Public retval11 As System.Collections.Specialized.ListDictionary
+        Public retval11 As New System.Collections.Specialized.ListDictionary
 
         ''' <summary>
         ''' Returns retval11, with the stack depth under "1" and the record array under "2", or
