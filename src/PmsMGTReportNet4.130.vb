@@ -117,9 +117,9 @@ Partial Public Class PmsMGTReportNet4
         myform.Text = "HQtr Wise Product Sale Report"
         With myform
 
-            ' ReDim makes indices 0 to p_p, and each column loop below runs over every slot. For
-            ' example, p_p = 2 gives three district column pairs.
-            ReDim mdistrict(CInt(p_p))
+            ' One slot per ticked district (indices 0 to p_p - 1); each column loop below runs over
+            ' them.
+            ReDim mdistrict(CInt(p_p) - 1)
             ReDim mdistrictcd(CInt(p_p))
             ReDim fdramt(CInt(p_p))
             ReDim bestcount(CInt(p_p))

@@ -56,7 +56,7 @@ Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = 
             pvarstate = "Select * From State Where StatenO IN (" & P_TPROD1 & ") ORDER BY STATENAME"
             strState = New ADODB.Recordset
             strState.Open(pvarstate, cn1, ADODB.CursorTypeEnum.adOpenStatic)
-            ReDim pnoarray(0 To p_d)
+            ReDim pnoarray(0 To p_d - 1)
             ReDim quantity(0 To p_d)
             ReDim amount(0 To p_d)
             cntr = 0
@@ -170,10 +170,10 @@ Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = 
                         End If
                         d1 = d1 + 2
                     Next pvarstate
-                    If IsDBNull(Not CBool(Format(Val(pr1), "########0.00"))) Then
+                    If Not IsDBNull(Format(Val(pr1), "########0.00")) Then
                         .MSHFlexGrid1.set_TextMatrix(d2, d1, Format(Val(pr1), "########0.00"))
                     End If
-                    If IsDBNull(Not CBool(Format(Val(am1), "########0.00"))) Then
+                    If Not IsDBNull(Format(Val(am1), "########0.00")) Then
                         .MSHFlexGrid1.set_TextMatrix(d2, d1 + 1, Format(Val(am1), "########0.00"))
                     End If
                     cnt = cnt + 1

@@ -32,8 +32,8 @@ Partial Public Class PmsMGTReportNet4
         Dim rs_PacName As New ADODB.Recordset
         Dim rs_PacQty As New ADODB.Recordset
         Dim rs_PacQty1 As New ADODB.Recordset
-        ' x1, x2 and x3 are indexed 0 to p_d, and the per-state loops visit every slot. So p_d
-        ' must equal the number of chosen states minus one.
+        ' x1 is indexed 0 to p_d - 1, one slot per chosen state (p_d is their count), and the
+        ' per-state loops visit every slot.
         If p_d < 0 Then
             p_d = 0
         End If
@@ -75,7 +75,7 @@ Partial Public Class PmsMGTReportNet4
         Dim rs_destination As New ADODB.Recordset
         SK_OpenWithParams(rs_destination, cnn, P1, stateValues.ToArray())
 
-        ReDim x1(p_d)
+        ReDim x1(p_d - 1)
         ReDim x2(p_d)
         ReDim x3(p_d)
         Dim ctr1 As String

@@ -99,7 +99,7 @@ Partial Public Class PmsMGTReportNet4
         Dim Rs3 As New ADODB.Recordset
         Rs3.Open(v_StrSql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-        ReDim v_Match(p_d)
+        ReDim v_Match(p_d - 1)
         ReDim ArrStateName(p_d)
         ReDim ArrStateQty(p_d)
 

@@ -44,7 +44,7 @@ Partial Public Class PmsMGTReportNet4
 
         ReDim Cds(CDbl(d) - 1)
         ReDim Vds(CDbl(d) - 1)
-        ReDim Ads(p_d)
+        ReDim Ads(p_d - 1)
         ReDim Cds(p_d)
         ReDim Vds(p_d)
 

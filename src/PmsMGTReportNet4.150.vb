@@ -204,8 +204,8 @@ Partial Public Class PmsMGTReportNet4
             For WNO = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(WNO, 1) = 1 Then
                     plevv4 = CStr(5)
+                    Exit For
                 End If
-                Exit For
             Next
 
             ' When plevv4 is 0, every HQtr row is taken; otherwise only ticked rows are taken.
@@ -349,8 +349,8 @@ Partial Public Class PmsMGTReportNet4
                 For WNO = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid4.Rows - 1
                     If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(WNO, 1) = 1 Then
                         plevv4 = CStr(5)
+                        Exit For
                     End If
-                    Exit For
                 Next
 
                 ' PROD is a comma list of numeric category numbers from column 3 of the level-4

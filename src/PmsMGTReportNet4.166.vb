@@ -87,14 +87,14 @@ Partial Public Class PmsMGTReportNet4
         End If
         Dim i1, slno As Integer
         i1 = 0
-        For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+        For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds 1 for a ticked row. The column 3 values of ticked rows are joined
             ' with commas, e.g. "4,7,9".
-            If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
+            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
                 If strasmcode = "" Then
-                    strasmcode = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                    strasmcode = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 3)
                 Else
-                    strasmcode = strasmcode & "," & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                    strasmcode = strasmcode & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 3)
                 End If
                 slno = slno + 1
                 i1 = i1 + 1
@@ -102,11 +102,11 @@ Partial Public Class PmsMGTReportNet4
         Next
         ' With nothing ticked, every listed ASM is included, so the default is all ASMs.
         If i1 = 0 Then
-            For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+            For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If strasmcode = "" Then
-                    strasmcode = SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                    strasmcode = SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 3)
                 Else
-                    strasmcode = strasmcode & "," & SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)
+                    strasmcode = strasmcode & "," & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 3)
                 End If
                 slno = slno + 1
             Next

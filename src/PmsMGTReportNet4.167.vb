@@ -4,7 +4,7 @@ Partial Public Class PmsMGTReportNet4
     ''' <summary>
     ''' Fills MSHFlexGrid1 on myform with one row per product and a yellow TOTAL row, then logs the
     ''' run. Each row holds the target and the share-weighted sale, credit and stock for the ASM
-    ''' picked in Combo1 between cdt1 and cdt2. myform is late-bound and must expose Label3, Combo1
+    ''' given as asmn between cdt1 and cdt2. myform is late-bound and must expose Label3, Combo1
     ''' and MSHFlexGrid1.
     ''' </summary>
     Public Sub SalesAnalysisAsmProduct(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal asmn As Object, ByVal loginoperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "")
@@ -57,10 +57,6 @@ Partial Public Class PmsMGTReportNet4
                 Exit For
             End If
         Next
-        ' The ASM number is the text after the last space in Combo1, so "North 12" gives 12. It
-        ' replaces whatever asmn the caller passed. With no space the loop ends at i = 0 and Val
-        ' reads the whole text, which gives 0 if it starts with a letter.
-        asmn = Val(Mid(cmbtext, i + 1, Len(cmbtext)))
 
 
         rs5 = Nothing

@@ -83,7 +83,7 @@ Partial Public Class PmsMGTReportNet4
 		While date1 <= date2
 			month1 = SearchFdate(date1, con)
 			If month1 = 0 Then
-				ReturnDate(date1, Nothing, Nothing)
+				ReturnDate(date1, startmth, endmth)
 				cdt1 = startmth
 				cdt2 = endmth
 			End If
@@ -93,13 +93,13 @@ Partial Public Class PmsMGTReportNet4
 				pno = rssql1.Fields("pno1").Value
 				newdateF = 0
 				monthheader = 0
-				If P_RTYPE = 1 Then
+				If P_RTYPE = 1 Or P_RTYPE = 3 Then
 					If rs.State = 1 Then rs.Close()
 					rs.Open("select sum(quantity) as ss,sum((quantity*rate)-discount) as sss from saledetail where invno in (select sale.invno from sale where ((invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and pcode in(select party.pcode from party where partydistrict in(select district.districtno from district where areano In (" & form11val & "))))) and pno1= " & VB.LTrim(VB.RTrim(Str(pno))), con, ADODB.CursorTypeEnum.adOpenStatic)
 					If Not IsDBNull(rs.Fields("ss").Value) Then newdateF = rs.Fields("ss").Value
 					If Not IsDBNull(rs.Fields("SSS").Value) Then monthheader = rs.Fields("SSS").Value
 				End If
-				If P_RTYPE = 2 Then
+				If P_RTYPE = 2 Or P_RTYPE = 3 Then
 					If rsit.State = 1 Then rsit.Close()
 					rsit.Open("select sum(quantity) as ss,sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and pcode in(select party.pcode from party where partydistrict in(select district.districtno from district where areano In (" & form11val & "))))) and pno1= " & VB.LTrim(VB.RTrim(Str(pno))), con, ADODB.CursorTypeEnum.adOpenStatic)
 					If Not IsDBNull(rsit.Fields("ss").Value) Then newdateF = newdateF + rsit.Fields("ss").Value

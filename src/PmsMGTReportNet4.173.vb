@@ -128,8 +128,8 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 3) = CStr(cdt1)
         DispRecord(DispStack, 4) = CStr(cdt2)
         DispRecord(DispStack, 5) = fromDateText
-        DispRecord(DispStack, 5) = toDateText
-        DispRecord(DispStack, 5) = msrList
+        DispRecord(DispStack, 6) = toDateText
+        DispRecord(DispStack, 7) = msrList
 
         Call IncomeReportMsr(Form11, constring, cdt1, cdt2, fromDateText, toDateText, msrList, LoginOperator)
         ' Key "1" carries the new stack depth and key "2" carries the record array.

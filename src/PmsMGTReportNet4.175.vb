@@ -73,7 +73,7 @@ Partial Public Class PmsMGTReportNet4
         Do While tmpdate < DTO
             C = C + 1
             ReturnDate(tmpdate, firstdatetmp, lastdatetmp)
-            tmpdate = DateAdd("m", 1, tmpdate.AddDays(DateDiff(DateInterval.Day, firstdatetmp, lastdatetmp)))
+            tmpdate = DateAdd("d", 1, tmpdate.AddDays(DateDiff(DateInterval.Day, firstdatetmp, lastdatetmp)))
         Loop
         C = C + 1
         ' Only entries 1 to C are used, and header entry j goes to grid column j-1.
@@ -85,7 +85,7 @@ Partial Public Class PmsMGTReportNet4
         Do While ms < C
             ABC(ms) = UCase(VB.Format(tmpmonth, "MMM yyyy"))
             ReturnDate(tmpmonth, firstdatetmp, lastdatetmp)
-            tmpmonth = DateAdd("m", 1, tmpmonth.AddDays(DateDiff(DateInterval.Day, firstdatetmp, lastdatetmp)))
+            tmpmonth = DateAdd("d", 1, tmpmonth.AddDays(DateDiff(DateInterval.Day, firstdatetmp, lastdatetmp)))
             ms = ms + 1
         Loop
         ABC(ms) = "TOTAL"
@@ -112,13 +112,16 @@ Partial Public Class PmsMGTReportNet4
 
         f = 2
         Do While DFROM <= DTO
-            ' cdt1 and cdt2 are reset from ReturnDate only when SearchFdate returns 0. Otherwise
-            ' the query keeps its previous range.
+            ' A month listed in fyeardetail runs over the period SearchFdate leaves in Module1; any
+            ' other month runs from its first to its last day.
             p = SearchFdate(DFROM, CN)
             If p = 0 Then
                 ReturnDate(DFROM, firstdatetmp, lastdatetmp)
                 cdt1 = firstdatetmp
                 cdt2 = lastdatetmp
+            Else
+                cdt1 = Module1.cdt1
+                cdt2 = Module1.cdt2
             End If
 
             ' An empty area table ends the report here.
@@ -167,7 +170,7 @@ Partial Public Class PmsMGTReportNet4
                     TSA = TSA + no
                     dlr(j) = dlr(j) + no ' Without vat
                 Else
-                    myform.MSHFlexGrid1.set_TextMatrix(j, f, Format(TSA, "########0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(j, f, Format(no, "########0.00"))
                 End If
                 j = j + 1
                 Rs_count.MoveNext()
@@ -191,6 +194,13 @@ Partial Public Class PmsMGTReportNet4
             ' month and stays on 30 after that.
             DFROM = DFROM.AddMonths(1)
         Loop
+
+        ' The TOTAL column holds each area's sum over the months, and their sum on the total row.
+        For j = 1 To UBound(dlr)
+            myform.MSHFlexGrid1.set_TextMatrix(j, C - 1, Format(dlr(j), "########0.00"))
+            dlr(0) = dlr(0) + dlr(j)
+        Next
+        myform.MSHFlexGrid1.set_TextMatrix(j + 1, C - 1, Format(dlr(0), "########0.00"))
 
         pmsCloseProcess(processid)
         If Not IsNothing(Rs_count) Then

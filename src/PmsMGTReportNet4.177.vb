@@ -91,12 +91,15 @@ Partial Public Class PmsMGTReportNet4
 
         Do Until SD > fd
             sn = SearchFdate(SD, scn)
-            ' When SearchFdate returns 0, the month's range comes from startmth and endmth.
-            ' Otherwise cdt1 and cdt2 keep their earlier values.
+            ' When SearchFdate returns 0, the month's range comes from startmth and endmth;
+            ' otherwise from the period SearchFdate leaves in Module1.
             If sn = 0 Then
-                ReturnDate(SD, Nothing, Nothing)
+                ReturnDate(SD, startmth, endmth)
                 cdt1 = startmth
                 cdt2 = endmth
+            Else
+                cdt1 = Module1.cdt1
+                cdt2 = Module1.cdt2
             End If
 
             If RS5.RecordCount > 0 Then

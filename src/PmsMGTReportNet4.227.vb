@@ -166,7 +166,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 6) = cEndDate
             DispRecord(DispStack, 7) = CStr(ReportOption)
             DispRecord(DispStack, 8) = areanames
-            CompProductWiseSaleReportArea(Form11, constring, cdt1, cdt2, cStartDate, cEndDate, ReportOption, areanames, LoginOperator)
+            CompProductWiseSaleReportArea_G270218(Form11, constring, cdt1, cdt2, cStartDate, cEndDate, ReportOption, areanames, LoginOperator)
             ' DispStack and DispRecord are passed by value, so the new stack depth and records
             ' reach the caller only through this dictionary.
             retval11.Add("1", DispStack)

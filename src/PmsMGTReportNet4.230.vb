@@ -277,9 +277,9 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = reportheading
         DispRecord(DispStack, 8) = ReportsOn
-        DispRecord(DispStack, 9) = CStr(zone)
+        DispRecord(DispStack, 9) = zonelistid
         DispRecord(DispStack, 10) = prodlevellistid
-        AreaWiseSalevsTarget(myform, constring, agfromdate, agtodate, cdt1, cdt2, reportheading, ReportsOn, zone, prodlevellistid, LoginOperator, RptMenuPath, RptLegend, 0)
+        AreaWiseSalevsTarget(myform, constring, agfromdate, agtodate, cdt1, cdt2, reportheading, ReportsOn, zonelistid, prodlevellistid, LoginOperator, RptMenuPath, RptLegend, 0)
 
 
         ' ListDictionary.Add raises an error on a duplicate key. Under Resume Next, a second call

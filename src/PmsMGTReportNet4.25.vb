@@ -134,6 +134,7 @@ Partial Public Class PmsMGTReportNet4
             rsArea.MoveFirst()
 
             itmno = rsArea.RecordCount
+            Do While Not rsArea.EOF
             If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             rowno = rowno + 1
@@ -297,12 +298,6 @@ Partial Public Class PmsMGTReportNet4
                     Loop
                     rsTag.MoveNext()
                 Loop
-
-
-                If Not IsNothing(rsTag) Then
-                    If rsTag.State = 1 Then rsTag.Close()
-                    rsTag = Nothing
-                End If
             End If
 
             If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
@@ -394,6 +389,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             rowno = rowno + 1
             rsArea.MoveNext()
+            Loop
             If Not IsNothing(rsArea) Then
                 If rsArea.State = 1 Then rsArea.Close()
                 rsArea = Nothing

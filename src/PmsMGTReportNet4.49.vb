@@ -337,11 +337,11 @@ Partial Public Class PmsMGTReportNet4
 			
 			For cnt = LBound(p_HQArr, 1) To UBound(p_HQArr, 1)
 				LCnt = cnt
-				' The progress window is opened at index 1. At other indexes the status is polled,
-				' and a True result ends the sub before the grid is finished and before the log is
-				' written.
+				' The progress window is opened for the first headquarters (Split counts from 0).
+				' For the others the status is polled, and a True result ends the sub before the
+				' grid is finished and before the log is written.
 				If letterformat = 0 Then
-					RcdCol = LCnt
+					RcdCol = LCnt + 1
 					p_hdrname = "HQtr/Party Wise Inventory Report From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 					If Val(RcdCol) = 1 Then
 						pb_cnt = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", p_hdrname)
@@ -414,13 +414,13 @@ Partial Public Class PmsMGTReportNet4
 						p_PtyCnt = p_PtyCnt + 1
 						
 						For P_perd = LBound(p_Shought, 1) To UBound(p_Shought, 1)
-							p_Frtdatefrom = p_period(P_perd)
-							p_Frtdateto = p_period1(P_perd)
+							p_Frtdatefrom = Format(p_period(P_perd), "MM/dd/yyyy")
+							p_Frtdateto = Format(p_period1(P_perd), "MM/dd/yyyy")
 							
 							' Opening inventory is the stock recorded in the calendar month before
 							' the period starts. For a period starting 01/04, this reads inventory
 							' dated in March.
-							nf = DateAdd("m", -1, CDate(p_Frtdatefrom))
+							nf = DateAdd("m", -1, p_period(P_perd))
 							Rfdate = CDate(Format(nf, "MMM yy"))
 							
 							rs_Ichk = Nothing
@@ -506,14 +506,14 @@ Partial Public Class PmsMGTReportNet4
 								PrySaleAmt = Val(SaleAmt) + Val(TrfAmt)
 							End If
 							
-							Rtodate = CDate(Format(Date.Parse(p_Frtdatefrom), "MMM yy"))
+							Rtodate = CDate(Format(p_period(P_perd), "MMM yy"))
 							
 							rs_Ichk = Nothing
 							rs_Ichk = New ADODB.Recordset
 							' Closing inventory is the stock recorded in the calendar month in
 							' which the period starts. It becomes next period's opening figure
 							' only when periods follow calendar months.
-							rs_Ichk.Open("Select Sum(inventorydetail.quantity * inventorydetail.rate) As Amount From inventorydetail INNER JOIN inventory On inventory.inventoryno = inventorydetail.inventoryno Where Val(Inventory.Pcode) = '" & Replace(p_Partycode, "'", "''") & "' And Format(inventory.dateofinventory,'MMM yy') = '" & Format(CDate(p_Frtdatefrom), "MMM yy") & "'", P_CON, ADODB.CursorTypeEnum.adOpenStatic)
+							rs_Ichk.Open("Select Sum(inventorydetail.quantity * inventorydetail.rate) As Amount From inventorydetail INNER JOIN inventory On inventory.inventoryno = inventorydetail.inventoryno Where Val(Inventory.Pcode) = '" & Replace(p_Partycode, "'", "''") & "' And Format(inventory.dateofinventory,'MMM yy') = '" & Format(p_period(P_perd), "MMM yy") & "'", P_CON, ADODB.CursorTypeEnum.adOpenStatic)
 							If rs_Ichk.Fields("Amount").Value.ToString() <> "" Then
 								ClInvAmt = Format(rs_Ichk.Fields("Amount").Value, "########0.00")
 							Else

@@ -224,7 +224,7 @@ Partial Public Class PmsMGTReportNet4
             ' Only when letterformat is 0 is the progress window used. A cancel there ends the
             ' method at once, leaving the grid as far as it got.
             If letterformat = 0 Then
-                hqNo = CLng(iCount1primaHeader1)
+                hqNo = CLng(iCount1primaHeader1) + 1
                 pValue = "Hqr/Party Wise Inventory Report From " & cdt1 & " To " & cdt2
                 If Val(hqNo) = 1 Then
                     Proc_window = pmsSetProcess("Please Wait !!! Preparing Report.....", pValue)
@@ -336,7 +336,7 @@ Partial Public Class PmsMGTReportNet4
                         If P_RTYPE = 1 Then
                             ' Sales are quantity times rate less discount, within the period's own
                             ' start and end dates.
-                            Call rsRes.Open("Select Sum((Saledetail.quantity * Saledetail.rate) - Saledetail.discount) As Amount From Saledetail INNER JOIN sale On sale.invno = Saledetail.invno Where Val(Sale.Pcode) = '" & pcode & "' And sale.invdate Between #" & gopen & "# And #" & gclose & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
+                            Call rsRes.Open("Select Sum((Saledetail.quantity * Saledetail.rate) - Saledetail.discount) As Amount From Saledetail INNER JOIN sale On sale.invno = Saledetail.invno Where Val(Sale.Pcode) = '" & pcode & "' And sale.invdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
                             If rsRes.Fields("Amount").Value <> "" Then
                                 psval = Format(rsRes.Fields("Amount").Value, "########0.00")
                             Else
@@ -345,7 +345,7 @@ Partial Public Class PmsMGTReportNet4
 
                             call rsres.Close()
                         ElseIf P_RTYPE = 2 Then
-                            Call rsRes.Open("Select Sum((transferoutdetail.quantity * transferoutdetail.rate) - Transferoutdetail.discount) As Amount From transferoutdetail INNER JOIN transferout On transferout.invno = transferoutdetail.invno Where Val(Transferout.Pcode) = '" & pcode & "' And transferout.invdate Between #" & gopen & "# And #" & gclose & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
+                            Call rsRes.Open("Select Sum((transferoutdetail.quantity * transferoutdetail.rate) - Transferoutdetail.discount) As Amount From transferoutdetail INNER JOIN transferout On transferout.invno = transferoutdetail.invno Where Val(Transferout.Pcode) = '" & pcode & "' And transferout.invdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
                             If rsRes.Fields("Amount").Value <> "" Then
                                 psval = Format(rsRes.Fields("Amount").Value, "########0.00")
                             Else
@@ -354,7 +354,7 @@ Partial Public Class PmsMGTReportNet4
                             call rsres.Close()
                         ElseIf P_RTYPE = 3 Then
                             'primary sale
-                            Call rsRes.Open("Select Sum((Saledetail.quantity * Saledetail.rate) - Saledetail.discount) As Amount From Saledetail INNER JOIN sale On sale.invno = Saledetail.invno Where Val(Sale.Pcode) = '" & pcode & "' And sale.invdate Between #" & gopen & "# And #" & gclose & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
+                            Call rsRes.Open("Select Sum((Saledetail.quantity * Saledetail.rate) - Saledetail.discount) As Amount From Saledetail INNER JOIN sale On sale.invno = Saledetail.invno Where Val(Sale.Pcode) = '" & pcode & "' And sale.invdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
                             If rsRes.Fields("Amount").Value <> "" Then
                                 psval1 = Format(rsRes.Fields("Amount").Value, "########0.00")
                             Else
@@ -363,7 +363,7 @@ Partial Public Class PmsMGTReportNet4
 
                             call rsres.Close()
                             'Secondary sale
-                            Call rsRes.Open("Select Sum((transferoutdetail.quantity * transferoutdetail.rate) - Transferoutdetail.discount) As Amount From transferoutdetail INNER JOIN transferout On transferout.invno = transferoutdetail.invno Where Val(Transferout.Pcode) = '" & pcode & "' And transferout.invdate Between #" & gopen & "# And #" & gclose & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
+                            Call rsRes.Open("Select Sum((transferoutdetail.quantity * transferoutdetail.rate) - Transferoutdetail.discount) As Amount From transferoutdetail INNER JOIN transferout On transferout.invno = transferoutdetail.invno Where Val(Transferout.Pcode) = '" & pcode & "' And transferout.invdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
                             If rsRes.Fields("Amount").Value <> "" Then
                                 psval2 = Format(rsRes.Fields("Amount").Value, "########0.00")
                             Else
@@ -387,7 +387,7 @@ Partial Public Class PmsMGTReportNet4
                         End If
 
                         call rsres.Close()
-                        Call rsRes.Open("Select Sum(creditdetail.amount) As Amount From creditdetail INNER JOIN credit on credit.creditno = creditdetail.creditno Where Val(Credit.Pcode) = '" & pcode & "' And credit.creditdate Between #" & gopen & "# And #" & gclose & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
+                        Call rsRes.Open("Select Sum(creditdetail.amount) As Amount From creditdetail INNER JOIN credit on credit.creditno = creditdetail.creditno Where Val(Credit.Pcode) = '" & pcode & "' And credit.creditdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
                         If rsRes.Fields("Amount").Value <> "" Then
                             creval = Format(rsRes.Fields("Amount").Value, "########0.00")
                         Else
@@ -395,7 +395,7 @@ Partial Public Class PmsMGTReportNet4
                         End If
 
                         call rsres.Close()
-                        Call rsRes.Open("Select Sum(Moneydetail.Cramount) As Amount From Moneydetail Where Val(Moneydetail.Pcode) = '" & pcode & "' And Moneydetail.mdate Between #" & gopen & "# And #" & gclose & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
+                        Call rsRes.Open("Select Sum(Moneydetail.Cramount) As Amount From Moneydetail Where Val(Moneydetail.Pcode) = '" & pcode & "' And Moneydetail.mdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
                         If rsRes.Fields("Amount").Value <> "" Then
                             mdval = Format(rsRes.Fields("Amount").Value, "########0.00")
                         Else

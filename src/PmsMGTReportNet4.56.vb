@@ -214,7 +214,7 @@ Partial Public Class PmsMGTReportNet4
                             det = rt2.Fields("Sampno").Value
                             myform.MSHFlexGrid1.TextMatrix(j, 0) = rt2.Fields("Product").Value
                             prodno1 = rt2.Fields("Prdno").Value
-                            If rt2.Fields("Conv").Value <> "" Then
+                            If rt2.Fields("Conv").Value.ToString() <> "" Then
                                 convfac = rt2.Fields("Conv").Value
                             Else
                                 convfac = 0
@@ -222,7 +222,7 @@ Partial Public Class PmsMGTReportNet4
                             k1 = 2
                             For p_m = LBound(P_GMonth) To UBound(P_GMonth)
                                 rt1.Open("Select Sum(Saledetail.Quantity) As Qty From Saledetail , Sale , Party Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Format(Sale.Invdate,'MMM yy') = '" & Replace(P_GMonth(p_m) & "", "'", "''") & "' And Val(Saledetail.Pno1) = '" & prodno1 & "' And VAl(Party.Partydistrict) = '" & k3 & "'", rc, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-                                If rt1.Fields("Qty").Value <> "" Then
+                                If rt1.Fields("Qty").Value.ToString() <> "" Then
                                     qty = rt1.Fields("Qty").Value
                                 Else
                                     qty = 0
@@ -242,7 +242,7 @@ Partial Public Class PmsMGTReportNet4
                                 rt1.Close()
                                 If Val(m1) > 0 Then
                                     rt1.Open("Select Sum(Sampledetail.Quantity) As Qty From Sampledetail , Sample Where Sample.Invno = Sampledetail.Invno And Format(Sample.Invdate,'MMM yy') = '" & Replace(P_GMonth(p_m) & "", "'", "''") & "' And Val(Sampledetail.Pno1) = '" & sampno & "' And VAl(Sample.headqtr) = '" & k3 & "'", rc, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-                                    If rt1.Fields("Qty").Value <> "" Then
+                                    If rt1.Fields("Qty").Value.ToString() <> "" Then
                                         myform.MSHFlexGrid1.TextMatrix(j, k1 + 1) = rt1.Fields("Qty").Value
                                     Else
                                         myform.MSHFlexGrid1.TextMatrix(j, k1 + 1) = 0

@@ -328,7 +328,7 @@ Partial Public Class PmsMGTReportNet4
                                 .MSHFlexGrid1.set_TextMatrix(tRow, 0, cdrArr.Fields("Product").Value)
 
                                 tSamp_Prd = cdrArr.Fields("Prdno").Value
-                                If cdrArr.Fields("Conv").Value <> "" Then '050508
+                                If cdrArr.Fields("Conv").Value.ToString() <> "" Then '050508
                                     Conv = cdrArr.Fields("Conv").Value '050508
                                 Else
                                     Conv = 0
@@ -339,7 +339,7 @@ Partial Public Class PmsMGTReportNet4
                                 For p_m = LBound((P_GMonth)) To UBound((P_GMonth))
 
                                     cdrStat.Open("Select Sum(Saledetail.Quantity) As Qty From Saledetail , Sale , Party Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Format(Sale.Invdate,'MMM yy') = '" & Replace(P_GMonth(p_m) & "", "'", "''") & "' And Val(Saledetail.Pno1) = '" & Replace(tSamp_Prd & "", "'", "''") & "' And VAl(Party.Partydistrict) = '" & Replace(tHqNo & "", "'", "''") & "'", (DbCnt), ADODB.CursorTypeEnum.adOpenStatic)
-                                    If cdrStat.Fields("Qty").Value <> "" Then
+                                    If cdrStat.Fields("Qty").Value.ToString() <> "" Then
                                         iExlCnt = cdrStat.Fields("Qty").Value
                                     Else
                                         iExlCnt = 0
@@ -363,7 +363,7 @@ Partial Public Class PmsMGTReportNet4
 
                                     If Val(Ch_Val) > 0 Then
                                         cdrStat.Open("Select Sum(Sampledetail.Quantity) As Qty From Sampledetail , Sample Where Sample.Invno = Sampledetail.Invno And Format(Sample.Invdate,'MMM yy') = '" & Replace(P_GMonth(p_m) & "", "'", "''") & "' And Val(Sampledetail.Pno1) = '" & Replace(iSamp_Prd & "", "'", "''") & "' And VAl(Sample.headqtr) = '" & Replace(tHqNo & "", "'", "''") & "'", (DbCnt), ADODB.CursorTypeEnum.adOpenStatic)
-                                        If cdrStat.Fields("Qty").Value <> "" Then
+                                        If cdrStat.Fields("Qty").Value.ToString() <> "" Then
                                             .MSHFlexGrid1.set_TextMatrix(tRow, tdpqty + 1, cdrStat.Fields("Qty").Value)
 
                                         Else

@@ -410,6 +410,7 @@ Partial Public Class PmsMGTReportNet4
                 str3 = str3 + 1
 
             End If
+            pmsCloseProcess(pid)
 
         End With
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)

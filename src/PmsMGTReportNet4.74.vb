@@ -56,6 +56,7 @@ Partial Public Class PmsMGTReportNet4
         d0 = cdt1
         di = cdt2
         mcount = 1
+        myform.MSHFlexGrid1.Rows = 18
         myform.MSHFlexGrid1.set_Cols(1)
         myform.MSHFlexGrid1.set_TextMatrix(0, 0, "DESCRIPTION")
         myform.MSHFlexGrid1.set_ColWidth(0, 3500)
@@ -77,7 +78,6 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColAlignment(myMsgboxProgress, 7)
         myform.MSHFlexGrid1.set_ColAlignmentfixed(myMsgboxProgress, 7)
 
-        myform.MSHFlexGrid1.Rows = 18
         myform.MSHFlexGrid1.set_TextMatrix(1, 0, "Gross Sale")
         myform.MSHFlexGrid1.set_TextMatrix(2, 0, "Net Sale")
         myform.MSHFlexGrid1.set_TextMatrix(3, 0, "Free Amt")

@@ -267,7 +267,7 @@ Partial Public Class PmsMGTReportNet4
             Next K1
 
             For L = LBound(P_GHqr) To UBound(P_GHqr) - 1
-                If IsDBNull(P_GHqr(L)) = False Then
+                If IsDBNull(P_GHqr(L)) = False AndAlso P_GHqr(L) IsNot Nothing Then
                     Chek = False
                     count = 0
                     i = 0
@@ -276,7 +276,7 @@ Partial Public Class PmsMGTReportNet4
                         Dt1 = FDT1(J)
                         dt2 = Tdt1(J)
                         pr_fdt = DateAdd("m", -1, Dt1)
-                        P_month3 = Format(pr_fdt, "MMM YY")
+                        P_month3 = Format(pr_fdt, "MMM yy")
                         rs14 = Nothing
                         rs14 = New ADODB.Recordset
                         rs14.Open("Select Sum(inventorydetail.quantity) As Qty , Sum(inventorydetail.quantity * inventorydetail.rate) As Amount From inventorydetail INNER JOIN (inventory INNER JOIN Party On inventory.Pcode = Party.Pcode) On inventory.inventoryno = inventorydetail.inventoryno Where Val(Party.Partydistrict) = '" & P_GHqr(L) & "' And Val(inventorydetail.pno) = '" & Pno1 & "' And Format(inventory.dateofinventory,'MMM YY') = '" & P_month3 & "'", cn, 3, -1)
@@ -375,7 +375,7 @@ Partial Public Class PmsMGTReportNet4
                             Ramt1 = Val(PRamt) + Val(HRamt)
                         End If
 
-                        C_Month = Format(Dt1, "MMM YY")
+                        C_Month = Format(Dt1, "MMM yy")
                         rs14 = Nothing
                         rs14 = New ADODB.Recordset
                         rs14.Open("Select Sum(inventorydetail.quantity) As Qty , Sum(inventorydetail.quantity * inventorydetail.rate) As Amount From inventorydetail INNER JOIN (inventory INNER JOIN Party On inventory.Pcode = Party.Pcode) On inventory.inventoryno = inventorydetail.inventoryno Where Val(Party.Partydistrict) = '" & P_GHqr(L) & "' And Val(inventorydetail.pno) = '" & Pno1 & "' And Format(inventory.dateofinventory,'MMM YY') = '" & C_Month & "'", cn, 3, -1)

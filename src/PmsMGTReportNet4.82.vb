@@ -145,7 +145,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(cacode)
         DispRecord(DispStack, 8) = Mypcodestring
-        CompProductWiseSaleReportDistrict(myform, constring, d1, d2, cdt1, cdt2, cacode, Mypcodestring, LoginOperator, RptMenuPath, RptLegend, "", 0)
+        CompProductWiseSaleReportDistrict(myform, constring, d1, d2, cdt1, cdt2, cacode, Mypcodestring, h_cdt1, LoginOperator, RptMenuPath, RptLegend, 0)
         ' DispStack is passed by value, so the caller gets the new depth only through this
         ' dictionary.
         retval11.Add("1", DispStack)

@@ -414,7 +414,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = rstot1009
 
-        RsmSaleReportNew(myform, constring, cdtfrom1, cdtto2, cdt1, cdt1, rstot1009, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        RsmSaleReportNew(myform, constring, cdtfrom1, cdtto2, cdt1, cdt2, rstot1009, LoginOperator, RptMenuPath, RptLegend, letterformat)
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -121,7 +121,7 @@ Partial Public Class PmsMGTReportNet4
                 omobj10 = omobj10 + 1
             Next Y
         End If
-        CompProductWiseSaleReportArea(Form11, constring, cdt1, cdt2, FDate, TDate, WriteStr, omobj1, LoginOperator)
+        CompProductWiseSaleReportArea_G270218(Form11, constring, cdt1, cdt2, FDate, TDate, WriteStr, omobj1, LoginOperator)
 
     End Sub
 End Class

@@ -524,6 +524,7 @@ CREATE TABLE transferout (
 
 CREATE TABLE transferoutdetail (
     amount DOUBLE,
+    batchno TEXT,
     discount DOUBLE,
     freequantity DOUBLE,
     invno INTEGER,

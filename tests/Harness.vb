@@ -11,6 +11,7 @@ Public Module Harness
     Public Messages As New List(Of String)
     ''' <summary>What the last entry returned: the stack, or Nothing.</summary>
     Public LastResult As Object
+    Private lastWindow As ReportWindow
 
     ''' <summary>A new company database (schema.sql) with its user-log database beside it.</summary>
     Public Function NewDb() As String
@@ -94,7 +95,9 @@ Public Module Harness
     Public Function Run(ByVal entryName As String, ByVal constring As String, ByVal ParamArray answers() As Action(Of Form)) As ReportWindow
         Dim entry As MethodInfo = Program.FindEntry(entryName)
         Assert.NotNull(entry)
+        If lastWindow IsNot Nothing Then lastWindow.Dispose()
         Dim window As New ReportWindow
+        lastWindow = window
         window.Show()
         Messages.Clear()
         Dim seen As New HashSet(Of Form)
@@ -102,9 +105,13 @@ Public Module Harness
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick,
             Sub()
+                ' A dialog shown again (the same form) is a new question once it has been hidden.
+                seen.RemoveWhere(Function(f) Not f.Visible)
                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                     If Not f.Modal OrElse Not f.Visible OrElse seen.Contains(f) Then Continue For
                     seen.Add(f)
+                    ' A dialog shown again without being closed (the same instance) is answered again.
+                    AddHandler f.VisibleChanged, Sub() If Not f.Visible Then seen.Remove(f)
                     Dim name As String = f.GetType().Name
                     If nextAnswer < answers.Length AndAlso (name.StartsWith("SK_Frm", StringComparison.OrdinalIgnoreCase)) Then
                         nextAnswer += 1
