@@ -89,8 +89,8 @@ Public Module Harness
     End Function
 
     ''' <summary>
-    ''' Opens the host's report window, calls the entry as the host does and answers its dialogs
-    ''' in order; any other modal window is noted in Messages and closed.
+    ''' Opens the host's report window and calls the entry as the host does, answering its
+    ''' dialogs in order.
     ''' </summary>
     Public Function Run(ByVal entryName As String, ByVal constring As String, ByVal ParamArray answers() As Action(Of Form)) As ReportWindow
         Dim entry As MethodInfo = Program.FindEntry(entryName)
@@ -99,6 +99,15 @@ Public Module Harness
         Dim window As New ReportWindow
         lastWindow = window
         window.Show()
+        Answering(Sub() LastResult = Program.RunEntry(entry, window, constring), answers)
+        Return window
+    End Function
+
+    ''' <summary>
+    ''' Does the work while answering the project's dialogs it shows, in order; any other modal
+    ''' window (a message box) is noted in Messages and closed.
+    ''' </summary>
+    Public Sub Answering(ByVal work As Action, ByVal ParamArray answers() As Action(Of Form))
         Messages.Clear()
         Dim seen As New HashSet(Of Form)
         Dim nextAnswer As Integer = 0
@@ -110,26 +119,22 @@ Public Module Harness
                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                     If Not f.Modal OrElse Not f.Visible OrElse seen.Contains(f) Then Continue For
                     seen.Add(f)
-                    ' A dialog shown again without being closed (the same instance) is answered again.
-                    AddHandler f.VisibleChanged, Sub() If Not f.Visible Then seen.Remove(f)
-                    Dim name As String = f.GetType().Name
-                    If nextAnswer < answers.Length AndAlso (name.StartsWith("SK_Frm", StringComparison.OrdinalIgnoreCase)) Then
+                    If nextAnswer < answers.Length AndAlso f.GetType().Name.StartsWith("SK_Frm", StringComparison.OrdinalIgnoreCase) Then
                         nextAnswer += 1
                         answers(nextAnswer - 1)(f)
                     Else
-                        Messages.Add(name & ": " & f.Text & " " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                        Messages.Add(f.Text & " " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
                         f.Close()
                     End If
                 Next
             End Sub
         timer.Start()
         Try
-            LastResult = Program.RunEntry(entry, window, constring)
+            work()
         Finally
             timer.Stop()
         End Try
-        Return window
-    End Function
+    End Sub
 
     ''' <summary>The grid's text, a line a row and cells split by "|", for assertions and messages.</summary>
     Public Function GridText(ByVal window As ReportWindow) As String
