@@ -110,22 +110,28 @@ Public Module Harness
     Public Sub Answering(ByVal work As Action, ByVal ParamArray answers() As Action(Of Form))
         Messages.Clear()
         Dim seen As New HashSet(Of Form)
+        Dim hidden As EventHandler = Sub(sender, e) If Not CType(sender, Form).Visible Then seen.Remove(CType(sender, Form))
         Dim nextAnswer As Integer = 0
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick,
             Sub()
-                ' A dialog shown again (the same form) is a new question once it has been hidden.
-                seen.RemoveWhere(Function(f) Not f.Visible)
                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                     If Not f.Modal OrElse Not f.Visible OrElse seen.Contains(f) Then Continue For
+                    ' A dialog shown again (the same form) is a new question once it has been hidden.
                     seen.Add(f)
-                    If nextAnswer < answers.Length AndAlso f.GetType().Name.StartsWith("SK_Frm", StringComparison.OrdinalIgnoreCase) Then
-                        nextAnswer += 1
-                        answers(nextAnswer - 1)(f)
-                    Else
-                        Messages.Add(f.Text & " " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
-                        f.Close()
-                    End If
+                    RemoveHandler f.VisibleChanged, hidden
+                    AddHandler f.VisibleChanged, hidden
+                    Try
+                        If nextAnswer < answers.Length AndAlso f.GetType().Name.StartsWith("SK_Frm", StringComparison.OrdinalIgnoreCase) Then
+                            nextAnswer += 1
+                            answers(nextAnswer - 1)(f)
+                            Continue For
+                        End If
+                    Catch ex As Exception
+                        Messages.Add("answer failed: " & ex.Message)
+                    End Try
+                    Messages.Add(f.Text & " " & String.Join(" ", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                    f.Close()
                 Next
             End Sub
         timer.Start()

@@ -21,6 +21,25 @@ Public Class SharedCallsTests
     End Sub
 
     <Fact>
+    Public Sub U2_EnterSendsTabAndUpSendsShiftTab()
+        Dim f As New Form, box As New TextBox
+        Dim keys As New List(Of String)
+        AddHandler box.KeyDown, Sub(s, e) keys.Add(e.Modifiers.ToString() & "+" & e.KeyCode.ToString())
+        f.Controls.Add(box)
+        f.Show()
+        f.Activate()
+        box.Focus()
+        KeyF(New KeyPressEventArgs("a"c))
+        Keyb(New KeyEventArgs(Windows.Forms.Keys.Down))
+        KeyF(New KeyPressEventArgs(ChrW(13)))
+        For i As Integer = 1 To 30 : Application.DoEvents() : Threading.Thread.Sleep(10) : Next
+        Keyb(New KeyEventArgs(Windows.Forms.Keys.Up))
+        For i As Integer = 1 To 30 : Application.DoEvents() : Threading.Thread.Sleep(10) : Next
+        f.Dispose()
+        Assert.Equal({"None+Tab", "Shift+ShiftKey", "Shift+Tab"}, keys.Where(Function(k) k <> "None+ShiftKey").ToArray())
+    End Sub
+
+    <Fact>
     Public Sub U3_APartlyTypedDateIsCompletedFromToday()
         Dim box As New MaskedTextBox With {.Mask = "##/##/####", .Text = "15"}
         Sk_Fulldate(box)
