@@ -10,7 +10,7 @@ Partial Public Class PmsMGTReportNet4
         Dim j As Integer
         Dim Area_Pcnt As Integer
         Dim Dramount As String
-        Dim Dr_Tot_Amt, Dr_Pcnt As Double
+        Dim Dr_Tot_Amt As String, Dr_Pcnt As Double
         Dim Cr_Tot_Amt As Double, Cr_Pcnt As String
         Dim Openbal As Double
         Dim Openbaltotal As Double

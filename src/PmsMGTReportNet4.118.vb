@@ -176,6 +176,9 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = CStr(Resultpur)
 
         SK_Saletypeutstandings(myform, constring, cdtfr, cdtto, cdt1, cdt2, ReportTypeNo, mlistStr, Resultpur, LoginOperator, RptMenuPath, RptLegend, 0)
+        retval11.Add("1", DispStack)
+        retval11.Add("2", DispRecord)
+        Return retval11
     End Function
 
 End Class

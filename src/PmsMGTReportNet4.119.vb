@@ -143,7 +143,7 @@ Partial Public Class PmsMGTReportNet4
                             If P_RTYPE = 1 Then
                                 myads = New ADODB.Recordset
                                 myads.Open("Select Sum(Sale.Gross) As Gross From Sale,Party,District,Area,State,Partydetail,Saletype Where Sale.Pcode = Party.Pcode And Party.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Party.Partydistrict = District.districtno And District.Areano = Area.Areano And Area.Stateno = State.Stateno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And State.Statename = '" & myads1.Fields("STATENAME").Value & "' And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                If myads.Fields("Gross").Value <> "" Then
+                                If myads.Fields("Gross").Value & "" <> "" Then
                                     gamount = myads.Fields("Gross").Value
                                 Else
                                     gamount = 0
@@ -158,7 +158,7 @@ Partial Public Class PmsMGTReportNet4
                                 myads = Nothing
                                 myads = New ADODB.Recordset
                                 myads.Open("Select Sum(Transferout.Gross) As Gross From Transferout,Party,District,Area,State,Partydetail,Saletype Where Transferout.Pcode = Party.Pcode And Party.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Party.Partydistrict = District.districtno And District.Areano = Area.Areano And Area.Stateno = State.Stateno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And State.Statename = '" & myads1.Fields("STATENAME").Value & "' And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                If myads.Fields("Gross").Value <> "" Then
+                                If myads.Fields("Gross").Value & "" <> "" Then
                                     gamount = myads.Fields("Gross").Value
                                 Else
                                     gamount = 0
@@ -173,7 +173,7 @@ Partial Public Class PmsMGTReportNet4
                                 myads = Nothing
                                 myads = New ADODB.Recordset
                                 myads.Open("Select Sum(Sale.Gross) As Gross From Sale,Party,District,Area,State,Partydetail,Saletype Where Sale.Pcode = Party.Pcode And Party.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Party.Partydistrict = District.districtno And District.Areano = Area.Areano And Area.Stateno = State.Stateno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And State.Statename = '" & myads1.Fields("STATENAME").Value & "' And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                If myads.Fields("Gross").Value <> "" Then
+                                If myads.Fields("Gross").Value & "" <> "" Then
                                     pcgross = myads.Fields("Gross").Value
                                 Else
                                     pcgross = 0
@@ -188,7 +188,7 @@ Partial Public Class PmsMGTReportNet4
                                 myads = Nothing
                                 myads = New ADODB.Recordset
                                 myads.Open("Select Sum(Transferout.Gross) As Gross From Transferout,Party,District,Area,State,Partydetail,Saletype Where Transferout.Pcode = Party.Pcode And Party.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Party.Partydistrict = District.districtno And District.Areano = Area.Areano And Area.Stateno = State.Stateno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And State.Statename = '" & myads1.Fields("STATENAME").Value & "' And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                If myads.Fields("Gross").Value <> "" Then
+                                If myads.Fields("Gross").Value & "" <> "" Then
                                     Cashgross = myads.Fields("Gross").Value
                                 Else
                                     Cashgross = 0
@@ -227,7 +227,7 @@ Partial Public Class PmsMGTReportNet4
                                 myads = Nothing
                                 myads = New ADODB.Recordset
                                 myads.Open("Select Sum(Moneydetail.Dramount) As Paid From Moneydetail INNER JOIN Party On Moneydetail.Pcode = Party.Pcode Where Moneydetail.mno In(" & Selections & ") And Moneydetail.Acctype = 'Dr' And Val(Party.accounttype) In (" & [type] & ")", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                If myads.Fields("Paid").Value <> "" Then
+                                If myads.Fields("Paid").Value & "" <> "" Then
                                     TAmt = myads.Fields("Paid").Value
                                 Else
                                     TAmt = 0
@@ -375,7 +375,7 @@ Partial Public Class PmsMGTReportNet4
                                             myads = Nothing
                                             myads = New ADODB.Recordset
                                             myads.Open("Select Sum(Sale.Gross) As Gross From Sale,Partydetail,Saletype Where Sale.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And Val(Sale.Pcode) = '" & pcode & "' And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                            If myads.Fields("Gross").Value <> "" Then
+                                            If myads.Fields("Gross").Value & "" <> "" Then
                                                 gamount = myads.Fields("Gross").Value
                                             Else
                                                 gamount = 0
@@ -391,7 +391,7 @@ Partial Public Class PmsMGTReportNet4
                                             myads = Nothing
                                             myads = New ADODB.Recordset
                                             myads.Open("Select Sum(Transferout.Gross) As Gross From Transferout,Partydetail,Saletype Where Transferout.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And Val(Transferout.Pcode) = '" & pcode & "' And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                            If myads.Fields("Gross").Value <> "" Then
+                                            If myads.Fields("Gross").Value & "" <> "" Then
                                                 gamount = myads.Fields("Gross").Value
                                             Else
                                                 gamount = 0
@@ -406,7 +406,7 @@ Partial Public Class PmsMGTReportNet4
                                             myads = Nothing
                                             myads = New ADODB.Recordset
                                             myads.Open("Select Sum(Sale.Gross) As Gross From Sale,Partydetail,Saletype Where Sale.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And Val(Sale.Pcode) = '" & pcode & "' And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                            If myads.Fields("Gross").Value <> "" Then
+                                            If myads.Fields("Gross").Value & "" <> "" Then
                                                 pcgross = myads.Fields("Gross").Value
                                             Else
                                                 pcgross = 0
@@ -421,7 +421,7 @@ Partial Public Class PmsMGTReportNet4
                                             myads = Nothing
                                             myads = New ADODB.Recordset
                                             myads.Open("Select Sum(Transferout.Gross) As Gross From Transferout,Partydetail,Saletype Where Transferout.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Saletype.Saletype = '" & .MSHFlexGrid1.get_TextMatrix(0, n) & "' And Val(Transferout.Pcode) = '" & pcode & "' And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                            If myads.Fields("Gross").Value <> "" Then
+                                            If myads.Fields("Gross").Value & "" <> "" Then
                                                 Cashgross = myads.Fields("Gross").Value
                                             Else
                                                 Cashgross = 0
@@ -460,7 +460,7 @@ Partial Public Class PmsMGTReportNet4
                                             [type] = "'16','17'"
                                             myads = New ADODB.Recordset
                                             myads.Open("Select Sum(Moneydetail.Dramount) As Paid From Moneydetail INNER JOIN Party On Moneydetail.Pcode = Party.Pcode Where Moneydetail.mno In(" & Selections & ") And Moneydetail.Acctype = 'Dr' And Val(Party.accounttype) In (" & [type] & ")", cn, ADODB.CursorTypeEnum.adOpenStatic)
-                                            If myads.Fields("Paid").Value <> "" Then
+                                            If myads.Fields("Paid").Value & "" <> "" Then
                                                 TAmt = myads.Fields("Paid").Value
                                             Else
                                                 TAmt = 0

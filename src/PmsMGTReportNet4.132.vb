@@ -206,6 +206,7 @@ Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = 
                     am1 = Val(am1) + Val(.MSHFlexGrid1.get_TextMatrix(d2, d1 + 1))
                     d1 = d1 + 2
                 Next
+                .MSHFlexGrid1.set_TextMatrix(d2, d1 + 1, Format(Val(am1), "########0.00"))
             End If
             d2 = .MSHFlexGrid1.Rows
             .MSHFlexGrid1.Rows = d2 + 1

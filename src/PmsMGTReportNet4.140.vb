@@ -40,7 +40,7 @@ Partial Public Class PmsMGTReportNet4
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, Drawing.FontStyle.Bold)
         myform.Text = "|| TARGET DETAIL REPORT HQtr WISE ||"
         myform.Label3.Text = "Target Detail Report HQtr Wise From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-        pcol = p_d + 1
+        pcol = p_d
         If p_d < 0 Then p_d = 0
         myform.MSHFlexGrid1.Clear()
         myform.MSHFlexGrid1.Rows = 1

@@ -39,7 +39,7 @@ Partial Public Class PmsMGTReportNet4
 
         p_Dt2 = Format(cdt2, "MM/dd/yyyy")
 
-        rw = p_d + 1
+        rw = p_d
         myform.MSHFlexGrid1.Clear()
         myform.MSHFlexGrid1.Rows = 1
         myform.MSHFlexGrid1.set_Cols(1)

@@ -27,7 +27,7 @@ Partial Public Class PmsMGTReportNet4
 
         Dim rs As ADODB.Recordset
         Dim sqlstr, grp, ggrp, msr2 As String
-        Dim dt1, dt2 As Date
+        Dim dt1, dt2 As String
         Dim chk131, chk132, rr, value1, value1old, ctext151, sqlgrp, value1grp As String
         Dim mrstyp As Integer
 
@@ -63,7 +63,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
             End If
         End If
-
+        ' The MM/dd/yyyy text that the #...# date literals of the report's SQL expect.
         ' Formatting and converting back drops the time part, so the report limits are whole days.
         dt1 = Format(cdt1, "MM/dd/yyyy")
         dt2 = Format(cdt2, "MM/dd/yyyy")

@@ -82,8 +82,8 @@ Partial Public Class PmsMGTReportNet4
             jcd = DateAdd("M", 1, jcd)
             mfincyear = mfincyear + 1
         Loop
-        ' ReDim to mfincyear gives indices 0 to mfincyear. retval later holds the picked
-        ' district numbers.
+        ' ReDim to mfincyear gives room for every month; retval later holds the picked months
+        ' and is cut to their number.
         ReDim retval(mfincyear)
         ReDim retval2(mfincyear)
 
@@ -167,6 +167,7 @@ Partial Public Class PmsMGTReportNet4
                 ccount = ccount + 1
             Next
         End If
+        ReDim Preserve retval(ccount - 1)
         ' An empty selection from the first grid ends the function without a report.
         If ajk_main = "" Then
             Exit Function
@@ -196,7 +197,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 10) = brokerProductType
         DispRecord(DispStack, 11) = mfnosk
         DispRecord(DispStack, 12) = CStr(retval)
-        SK_TargetHQRReportMonthwise_g25042019(myform, constring, prevdate, CurrDate, cdt1, cdt2, UserReptCusnos, ajk_main, brokerProduct, CBool(brokerProductType), mfnosk, retval, LoginOperator, RptMenuPath, RptLegend, 0)
+        SK_TargetHQRReportMonthwise_g25042019(myform, constring, prevdate, CurrDate, cdt1, cdt2, UserReptCusnos, ajk_main, brokerProduct, CBool(Val(brokerProductType)), mfnosk, retval, LoginOperator, RptMenuPath, RptLegend, 0)
         Exit Function
     End Function
 End Class

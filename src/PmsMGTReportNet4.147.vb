@@ -144,7 +144,7 @@ Partial Public Class PmsMGTReportNet4
             iNoOfMonth = iNoOfMonth + 1
         End While
         Dim sm1 As Object
-        ' With an upper bound of iNoOfMonth, sm1 has iNoOfMonth + 1 elements, indexed from 0.
+        ' sm1 has room for every month; it is cut to the picked months once they are known.
         ReDim sm1(iNoOfMonth)
         Dim rptgrandtotalF(iNoOfMonth) As Object
 
@@ -277,6 +277,7 @@ Partial Public Class PmsMGTReportNet4
 
                     Next
                 End If
+                ReDim Preserve sm1(noaslist - 1)
                 If str1 = "" Then
                     Exit Function
                 End If

@@ -172,8 +172,8 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         Dim chkall As Integer
-        ' chkall is taken from the first data row's tick only.
-        If Sk_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
+        ' chkall is the tick of the second grid's one row, BATCH WISE DETAIL.
+        If Sk_FrmCusparty.MSHFlexGrid2.get_TextMatrix(1, 1) = 1 Then
             chkall = 1
         Else
             chkall = 0

@@ -124,8 +124,8 @@ Partial Public Class PmsMGTReportNet4
                 m_q1 = m_q1 + 1
             Next i
         End If
-        ' Only the first row's tick sets bill separation.
-        If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 Then
+        ' The tick of the second grid's one row, BATCH WISE DETAIL, sets bill separation.
+        If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(1, 1) = 1 Then
             billseperation = 1
         Else
             billseperation = 0

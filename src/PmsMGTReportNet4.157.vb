@@ -168,7 +168,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         If BTYPE = 1 Then
-            connORSet = "select sum(saledetail.quantity+saledetail.freequantity+saledetail.repqty) as qa1,saledetail.batchno,saledetail.pno1,product.pname as pname from (saledetail left join product on product.pno1=saledetail.pno1) where invno in(select sale.invno from (sale left join party on party.pcode=sale.pcode) where  SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.partydistrict in (" & P_TPROD1 & ")) group by pno1,batchno,product.pname"
+            connORSet = "select sum(saledetail.quantity+saledetail.freequantity+saledetail.repqty) as qa1,saledetail.batchno,saledetail.pno1,product.pname as pname from (saledetail left join product on product.pno1=saledetail.pno1) where invno in(select sale.invno from (sale left join party on party.pcode=sale.pcode) where  SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.partydistrict in (" & P_TPROD1 & ")) group by saledetail.pno1,batchno,product.pname"
 
             ORSet1.Open(connORSet, adoConn, adOpenStatic)
             If ORSet1.RecordCount > 0 Then

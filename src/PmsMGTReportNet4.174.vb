@@ -154,40 +154,40 @@ Partial Public Class PmsMGTReportNet4
                         Do While rsadjust.EOF = False
                             If rsadjust.Fields("type").Value = 11 Then    ' ************* Work Satarted 20101122
                                 If Len(LTrim(RTrim(str20091))) > 0 Then
-                                    str20091 = Str(str20091) & ","
+                                    str20091 = str20091 & ","
                                 End If
                                 If Len(LTrim(RTrim(str200912))) > 0 Then
-                                    str200912 = Str(str200912) & ","
+                                    str200912 = str200912 & ","
                                 End If
                                 If UCase(LTrim(RTrim(CType(rsadjust.Fields("totype").Value, String)))) = "OPENING" Then
-                                    str20091 = Str(str20091) & "O" & LTrim(RTrim(CType(rsadjust.Fields("fromno").Value, String)))
+                                    str20091 = str20091 & "O" & LTrim(RTrim(CType(rsadjust.Fields("fromno").Value, String)))
                                     Opening = rsadjust.Fields("fromno").Value
                                     If RSPARTYSHARE.State = 1 Then RSPARTYSHARE.Close()
                                     RSPARTYSHARE.Open("select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(mno)) & "' and type='Distribution'", constr, ADODB.CursorTypeEnum.adOpenStatic)
                                     If RSPARTYSHARE.RecordCount > 0 Then
                                         RSPARTYSHARE.MoveFirst()
                                     End If
-                                    str200912 = Str(str200912) & Str(LTrim(RTrim(Format(CType(RSPARTYSHARE.Fields("date").Value, Date), "dd/MM/yy"))))
+                                    str200912 = str200912 & LTrim(RTrim(Format(CType(RSPARTYSHARE.Fields("date").Value, Date), "dd/MM/yy")))
                                 ElseIf UCase(LTrim(RTrim(CType(rsadjust.Fields("totype").Value, String)))) = "DISTRIBUTION" Then
-                                    str20091 = Str(str20091) & "D" & LTrim(RTrim(CType(rsadjust.Fields("fromno").Value, String)))
+                                    str20091 = str20091 & "D" & LTrim(RTrim(CType(rsadjust.Fields("fromno").Value, String)))
                                     If RSSALE.State = 1 Then RSSALE.Close()
                                     RSSALE.Open("select * from sale where invno='" & rsadjust.Fields("fromno").Value & "'", constr, ADODB.CursorTypeEnum.adOpenStatic)
                                     If RSSALE.RecordCount > 0 Then
                                         If RSPARTYSHARE.RecordCount > 0 Then
                                             RSPARTYSHARE.MoveFirst()
                                         End If
-                                        str200912 = Str(str200912) & Str(LTrim(RTrim(Format(CType(RSSALE.Fields("invdate").Value, Date), "dd/MM/yy"))))
+                                        str200912 = str200912 & LTrim(RTrim(Format(CType(RSSALE.Fields("invdate").Value, Date), "dd/MM/yy")))
                                     End If
                                 Else
-                                    str20091 = Str(str20091) & LTrim(RTrim(CType(rsadjust.Fields("fromno").Value, String)))
+                                    str20091 = str20091 & LTrim(RTrim(CType(rsadjust.Fields("fromno").Value, String)))
                                 End If
                                 InvestmentAmount += Val(rsadjust.Fields("amount").Value)
                             ElseIf rsadjust.Fields("type").Value = 15 Then
                                 If Len(LTrim(RTrim(str20091))) > 0 Then
-                                    str20091 = Str(str20091) & ","
+                                    str20091 = str20091 & ","
                                 End If
                                 If Len(LTrim(RTrim(str200912))) > 0 Then
-                                    str200912 = Str(str200912) & ","
+                                    str200912 = str200912 & ","
                                 End If
                                 If UCase(LTrim(RTrim(CType(rsadjust.Fields("totype").Value, String)))) = "OPENING" Then
                                     str20091 = str20091 & "O" & LTrim(RTrim(Str(rsadjust.Fields("tono").Value)))
@@ -197,17 +197,17 @@ Partial Public Class PmsMGTReportNet4
                                     If RSPARTYSHARE.RecordCount > 0 Then
                                         RSPARTYSHARE.MoveFirst()
                                     End If
-                                    str200912 = Str(str200912) & Str(LTrim(RTrim(Format(CType(RSPARTYSHARE.Fields("date").Value, Date), "dd/MM/yy"))))
+                                    str200912 = str200912 & LTrim(RTrim(Format(CType(RSPARTYSHARE.Fields("date").Value, Date), "dd/MM/yy")))
                                 ElseIf UCase(LTrim(RTrim(CType(rsadjust.Fields("totype").Value, String)))) = "DISTRIBUTION" Then
-                                    str20091 = Str(str20091) & "D" & LTrim(RTrim(Str(rsadjust.Fields("tono").Value)))
+                                    str20091 = str20091 & "D" & LTrim(RTrim(Str(rsadjust.Fields("tono").Value)))
                                     If RSSALE.State = 1 Then RSSALE.Close()
                                     RSSALE.Open("select * from sale where invno='" & rsadjust.Fields("tono").Value & "'", constr, ADODB.CursorTypeEnum.adOpenStatic)
                                     If RSSALE.RecordCount > 0 Then
-                                        str200912 = Str(str200912) & Str(LTrim(RTrim(Format(CType(RSSALE.Fields("invdate").Value, Date), "dd/MM/yy"))))
+                                        str200912 = str200912 & LTrim(RTrim(Format(CType(RSSALE.Fields("invdate").Value, Date), "dd/MM/yy")))
                                     End If
                                     ' ********* WORK END HERE 20101122
                                 Else
-                                    str20091 = Str(str20091) & LTrim(RTrim(Str(rsadjust.Fields("tono").Value)))
+                                    str20091 = str20091 & LTrim(RTrim(Str(rsadjust.Fields("tono").Value)))
                                 End If
                                 InvestmentAmount += Val(rsadjust.Fields("amount").Value)
                             End If

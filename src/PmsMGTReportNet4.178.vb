@@ -228,7 +228,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = CStr(ss_msrset)
 
 
-        Sk_MSRSALEXP_100210(Form11, constring, cdt1, cdt2, ss_approve, ss_rupees, ss_print_hqname, ss_print_asmname, ss_bokformat, ML_YearVisited, ss_msrset, LoginOperator)
+        Sk_MSRSALEXP_100210(Form11, constring, cdt1, cdt2, ss_approve, ss_rupees, ss_print_hqname, ss_print_asmname, ss_bokformat, ML_YearVisited, ss_msrset, LoginOperator, ss_reportbody)
 
 
         ' The form is closed only after all of its grids have been read.

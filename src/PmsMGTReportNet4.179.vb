@@ -3,14 +3,13 @@ Option Explicit On
 Imports ADODB
 Partial Public Class PmsMGTReportNet4
 	
-    Public Sub Sk_MSRSALEXP_100210(ByVal Form11 As Object, ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TSalaryGroup As Object, ByVal P_TMSRMGT As Object, ByVal P_TMsrno As Object, ByVal P_TMSR As Object, ByVal P_Rt As Object, ByVal P_ARt As Object, ByVal P_HRt As Object, ByVal LoginOperator As String)
+    Public Sub Sk_MSRSALEXP_100210(ByVal Form11 As Object, ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TSalaryGroup As Object, ByVal P_TMSRMGT As Object, ByVal P_TMsrno As Object, ByVal P_TMSR As Object, ByVal P_Rt As Object, ByVal P_ARt As Object, ByVal P_HRt As Object, ByVal LoginOperator As String, Optional ByVal expensePer As Object = 0)
         ' A failing statement is skipped and the next one runs, so a failed query leaves earlier
         ' values in place.
         On Error Resume Next
         Dim msrIndex As Object
         Dim hqrName As Object
         Dim districtList As Object
-        Dim expensePer As Object
         Dim grandSalary, grandExpense As Object
         Dim monthCount, msrCount As Object
         Dim firstDate As Object

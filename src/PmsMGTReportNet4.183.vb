@@ -71,7 +71,7 @@ PROC_100210_2:
         grid3Widths = "3500"
         grid3Flags = "1"
 
-        rsMGTR_MSRCredit.Open("Select * From LevelProducts", cn, cursorType)
+        rsMGTR_MSRCredit.Open("Select * From LevelProducts", cn, ADODB.CursorTypeEnum.adOpenStatic)
         levelCount = rsMGTR_MSRCredit.RecordCount
         rsMGTR_MSRCredit.Close()
         ' An empty title is passed when LevelProducts has no rows.
@@ -126,7 +126,7 @@ ZEP:
                     ' code gets no leading comma. Val turns non-numeric text into 0, so rows with
                     ' codes 12 and 15 give "12,15".
                     If msrList = "" Then
-                        msrList = Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3))
+                        msrList = CStr(Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3)))
                     Else
                         msrList = msrList & "," & Val(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 3))
                     End If
@@ -202,7 +202,7 @@ ZAREA:
                 For i = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
                     If h_arng = 0 Or SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 1) = 1 Then
                         If categoryList = "" Then
-                            categoryList = Val(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 3))
+                            categoryList = CStr(Val(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 3)))
                         Else
                             categoryList = categoryList & "," & Val(SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 3))
                         End If

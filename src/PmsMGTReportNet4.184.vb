@@ -4,8 +4,8 @@ Partial Public Class PmsMGTReportNet4
         On Error Resume Next
 
         Dim Rtype As Object
-        Dim OpenType As Object
-        Dim OpenType2 As Object
+        Dim OpenType As Object = ADODB.CursorTypeEnum.adOpenStatic
+        Dim OpenType2 As Object = ADODB.CursorTypeEnum.adOpenStatic
 
         Dim cn As New ADODB.Connection
         cn.Open(constring)

@@ -177,16 +177,16 @@ Public Sub SK_MonthCycleSaleReport(ByVal myform As Object, ByVal constring As St
                 VCondtn = Val(VCondtn) + 1
             End If
         Next
-        AbsRowCnt = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+        AbsRowCnt = Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 2
         If AbsRowCnt < 0 Then AbsRowCnt = 0
         ' If any month is checked, only the checked months are reported. Otherwise every month row
-        ' is used, so valArr needs Rows slots (index 0 to Rows - 1).
+        ' below the header is used, so valArr needs Rows - 1 slots (index 0 to Rows - 2).
         If VCondtn > 0 Then ReDim valArr(VCondtn - 1)
         If VCondtn = 0 Then ReDim valArr(AbsRowCnt)
 
         BudgetMnth = ""
         dfcnt = 0
-        For ColCntr = 0 To (Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
+        For ColCntr = 1 To (Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows - 1)
             If VCondtn = 0 Or Val(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(ColCntr, 1)) = 1 Then
                 valArr(dfcnt) = LTrim(RTrim(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(ColCntr, 2)))
                 If BudgetMnth = "" Then
@@ -223,7 +223,7 @@ Public Sub SK_MonthCycleSaleReport(ByVal myform As Object, ByVal constring As St
         .MSHFlexGrid1.set_ColAlignment(0, 1)
         .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
         Cntr = 0
-        For ColCntr = 0 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
+        For ColCntr = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' District columns are added in picker order, each with a zeroed accumulator slot.
             If VCondtn = 0 Or Val(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(ColCntr, 1)) = 1 Then
                 FinalArr(Cntr) = 0

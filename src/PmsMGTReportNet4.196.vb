@@ -177,16 +177,16 @@ Partial Public Class PmsMGTReportNet4
                 DisCount = Val(DisCount) + 1
             End If
         Next I
-        TotRow = SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+        TotRow = SK_FrmCusparty.MSHFlexGrid2.Rows - 2
         If TotRow < 0 Then TotRow = 0
         Dim tCy() As Object
-        ' When no month is ticked, every row of MSHFlexGrid2 is used, so tCy is sized to the whole
-        ' grid.
+        ' When no month is ticked, every row of MSHFlexGrid2 below the header is used, so tCy is
+        ' sized to them.
         If DisCount > 0 Then ReDim tCy(DisCount - 1)
         If DisCount = 0 Then ReDim tCy(TotRow)
         TotalDisTarget = ""
         I = 0
-        For J = 0 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+        For J = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If DisCount = 0 Or Val(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(J, 1)) = 1 Then
                 tCy(I) = LTrim(RTrim(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(J, 2)))
                 If TotalDisTarget = "" Then

@@ -111,7 +111,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(btch)
-        Call Sk_MSRGiftDetails_100210Sub(myform, constring, ckdt1, ckdt2, cdt1, cdt2, btch, strmsrpcode, strpsrreport, strMsrcname4, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        Call Sk_MSRGiftDetails_100210Sub(myform, constring, ckdt1, ckdt2, cdt1, cdt2, btch, strmsrpcode, strpsrreport, strMsrcname4, LoginOperator, RptMenuPath, RptLegend, letterformat, rptsp1, rptsp2, rptsp3, rptsp4)
         ''now normal report
         retval11.Clear()
         retval11.Add("1", DispStack)

@@ -7,7 +7,7 @@ Partial Public Class PmsMGTReportNet4
     ''' same order. letterformat 0 shows the form and a progress window; any other value keeps the
     ''' form hidden.
     ''' </summary>
-    Public Sub Sk_MSRGiftDetails_100210Sub(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_Sl As Object, ByVal P_TMSR As Object, ByVal P_TMsrno As Object, ByVal P_TMSRMGT As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Public Sub Sk_MSRGiftDetails_100210Sub(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_Sl As Object, ByVal P_TMSR As Object, ByVal P_TMsrno As Object, ByVal P_TMSRMGT As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0, Optional ByVal h As Integer = 0, Optional ByVal TwoSheet As Integer = 0, Optional ByVal sel As Integer = 0, Optional ByVal sel1 As Integer = 0)
         'PURPOSE   : MSR Wise Gift Details...
         'PARAMETERS: constring : Connection string...
         '            cdt1   Report Start date....
@@ -21,10 +21,10 @@ Partial Public Class PmsMGTReportNet4
         Dim Proceed As Integer
         Dim iRecsetStatus As Integer
         Dim SumAmt As Double, Sumr As Double, gtamt As Double, gtamtr As Double, gtbal As Double
-        Dim rows As Integer, sel As Integer, sel1 As Integer, TwoSheet As Integer = 0, letterdesign As Integer = 0
+        Dim rows As Integer, letterdesign As Integer = 0
         Dim count As Object, SerialNo As Integer, i As Integer
         Dim ctr1 As Integer, ctr2 As Integer     ' Ctr1 for render only, Ctr2 for count row...
-        Dim monthly As String, h As Integer, monthlyname As String
+        Dim monthly As String, monthlyname As String
         Dim msrmm As String, msryy As String, startdate As Date
         Dim citem() As String, cit1 As String, empno() As String
         cn.Open(constring)
@@ -191,6 +191,7 @@ Partial Public Class PmsMGTReportNet4
                     ' name row, or the ASM or HQtr row if one was added.
                     .MSHFlexGrid1.set_TextMatrix(rows, 2, Format(Val(gtamt), "########0.00"))
                     ctr1 = 12
+                    p_Dt1 = cdt1
                     Do While p_Dt1 < cdt2
                         Dim mmyy As Date = p_Dt1
                         msg = mmyy.ToString("MMM yy")

@@ -179,6 +179,7 @@ Partial Public Class PmsMGTReportNet4
                     Sk_Dispflag = Sk_Dispflag + 1
                 Next
             End If
+            ReDim Preserve Sk_Rep_AreaNo(Sk_Dispflag - 1)
             If Sk_Area = "" Then
                 Exit Function
             End If
@@ -195,8 +196,8 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 6) = cdt2
             DispRecord(DispStack, 7) = SK_Status
             DispRecord(DispStack, 8) = Sk_Area
-            DispRecord(DispStack, 8) = Sk_Iv_Type
-            DispRecord(DispStack, 8) = Sk_Ctr
+            DispRecord(DispStack, 9) = Sk_Iv_Type
+            DispRecord(DispStack, 10) = Sk_Ctr
             SK_AreaWisedeficitSurplus(myform, constring, Sk_Cdt1, _
             Sk_Cdt2, cdt1, cdt2, SK_Status, Sk_Area, Sk_Iv_Type, Sk_Rep_AreaNo, _
             Sk_Ctr, LoginOperator, RptMenuPath, RptLegend, 0)

@@ -93,9 +93,9 @@ Partial Public Class PmsMGTReportNet4
 
                 ' stngdate is overwritten on every pass, so only the value from the last entry of
                 ' P_GMonth reaches the cumulative queries further down.
-                Vdate = DateAdd("m", 1, Vdate)
+                Vdate = DateAdd("m", 1, DateSerial(yr, mthn, 1))
                 Udate = DateAdd("d", -1, Vdate)
-                stngdate = Format(Udate, "mm/dd/yyyy")
+                stngdate = Format(CDate(Udate), "MM/dd/yyyy")
             Next Rowk
 
             ' The four cumulative columns always follow the last month block.

@@ -208,7 +208,7 @@ Partial Public Class PmsMGTReportNet4
                         F5 = 2
                         For p_m = LBound(P_GMonth) To UBound(P_GMonth)
                             Rs.Open("Select Sum(Saledetail.Quantity) As Qty From Saledetail , Sale , Party Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Format(Sale.Invdate,'MMM yy') = '" & Replace(CStr(P_GMonth(p_m)), "'", "''") & "' And Val(Saledetail.Pno1) = '" & prdno & "' And VAl(Party.Partydistrict) = '" & Partfild & "'", cn, 3)
-                            If Rs.Fields("Qty").Value <> "" Then
+                            If Rs.Fields("Qty").Value & "" <> "" Then
                                 Qty = Rs.Fields("Qty").Value
                             Else
                                 Qty = 0

@@ -104,8 +104,8 @@ Partial Public Class PmsMGTReportNet4
                 AreaCount = AreaCount + 1
             Next
         End If
-        ' Only the first row's tick sets phWise.
-        If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
+        ' A tick on BATCH WISE DETAIL sets phWise.
+        If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(1, 1) = 1 Then
             phWise = 1
         Else
             phWise = 0

@@ -60,8 +60,8 @@ Partial Public Class PmsMGTReportNet4
                 Next i
             End If
             Dim Tse As Object
-            ' Tse is 1 only when the first row is ticked.
-            If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 Then Tse = 1 Else Tse = 0
+            ' Tse is 1 when BATCH WISE DETAIL is ticked.
+            If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(1, 1) = 1 Then Tse = 1 Else Tse = 0
             Dim arg6 As Object
             If temp = "" Then Exit Sub
             cn.Close()

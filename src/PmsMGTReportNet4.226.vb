@@ -211,8 +211,8 @@ Partial Public Class PmsMGTReportNet4
             End If
             While Not Rsslub.EOF
                 ptycd = Rsslub.Fields("partycode").Value
-                ' P_RTYPE 1 sums sales and 2 sums transfers out; any other value adds nothing.
-                If P_RTYPE = 1 Then
+                ' P_RTYPE 1 sums sales, 2 transfers out and 3 both.
+                If P_RTYPE = 1 Or P_RTYPE = 3 Then
                     If Rssale1.State = 1 Then
                         Rssale1.Close()
                     End If
@@ -236,7 +236,7 @@ Partial Public Class PmsMGTReportNet4
                         Rssale1.MoveNext()
                     End While
                 End If
-                If P_RTYPE = 2 Then
+                If P_RTYPE = 2 Or P_RTYPE = 3 Then
                     If RsMSRDet.State = 1 Then
                         RsMSRDet.Close()
                     End If

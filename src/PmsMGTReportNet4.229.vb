@@ -74,7 +74,7 @@ Partial Public Class PmsMGTReportNet4
         errc = counts
         Do Until scnt > errd
             If letterformat = 0 Then
-                counts = scnt
+                counts = errc - DateDiff(DateInterval.Month, scnt, errd) + 1
                 curc = counts
                 errmsg = "Product Wise Msr Wise Sale Report" & cdt1 & " To " & cdt2
                 If Val(curc) = 1 Then
@@ -88,11 +88,11 @@ Partial Public Class PmsMGTReportNet4
             End If
 
 
-            Call ReturnDate(scnt, Nothing, Nothing)
+            Call ReturnDate(scnt, startmth, endms)
 
             cdt1 = startmth
             cdt2 = endms
-
+            p_Dt1 = Format(cdt1, "MM/dd/yyyy") : p_Dt2 = Format(cdt2, "MM/dd/yyyy")
             Dim lestr_1 As String
             lestr_1 = ""
             lestr_1 = " select partysharedetail.msrper,partysharedetail.partycode from partysharedetail where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and msrno  in (" & msrn & " )"

@@ -83,6 +83,20 @@ Partial Public Class PmsMGTReportNet4
 
             cddt1 = cdt1
             cddt2 = cdt2
+            .Text = "HQtr Wise Sample Allocation"
+            .Label3.Text = "HQtr Wise Sample Allocation From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+            ' One month a step from the first date: baamt holds "Apr 19" for the columns, mnth
+            ' the quoted "Apr19" list.
+            Dim mDate As Date = cdt1
+            Do While mDate <= cdt2
+                ReDim Preserve baamt(Mon)
+                baamt(Mon) = Format(mDate, "MMM yy")
+                mnth = mnth & IIf(mnth = "", "", ",") & "'" & Format(mDate, "MMMyy") & "'"
+                Mon = Mon + 1
+                mDate = DateAdd("m", 1, mDate)
+            Loop
+            ReDim baqty(Mon - 1)
+            ReDim batotal(Mon - 1)
 
             rs = New Recordset
             RsDist = New Recordset

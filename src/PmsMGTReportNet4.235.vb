@@ -43,6 +43,7 @@ Partial Public Class PmsMGTReportNet4
 		Dim n1 As Object
 		Dim ii As Object
 		Dim icol As Object
+		ADOStrcnn = constring
 		cnn.Open(ADOStrcnn)
 
 		' sdate holds the output form from here on and is set to Nothing once the form is shown.
@@ -362,7 +363,7 @@ Partial Public Class PmsMGTReportNet4
 		ReDim distrangequery(noofmsr)
 		ReDim distrangetext(noofmsr)
 		sdate.MSHFlexGrid1.Rows = 1
-		sdate.MSHFlexGrid1.get_cols(1)
+		sdate.MSHFlexGrid1.set_cols(1)
 		If (Val(cashamount) > 0) Then
 			sdate.MSHFlexGrid1.set_TextMatrix(0, 0, "HEAD QTR")
 			sdate.MSHFlexGrid1.set_ColWidth(0, 3000)
@@ -460,7 +461,7 @@ Partial Public Class PmsMGTReportNet4
 					' takes all of January and all of March. The label text must keep matching
 					' what the database's Format returns for 'MMM YY'.
 					datrs.Open("SELECT Sum(Targetdetail.quantity * Targetdetail.rate) As Amount FROM (Target INNER JOIN ((msr INNER JOIN party ON msr.msrno = party.msrno) INNER JOIN district ON party.partydistrict = district.districtno) ON Target.msrno = msr.msrno) LEFT JOIN Targetdetail ON Target.targetno = Targetdetail.targetno Where Val(Party.Partydistrict) = '" & distname & "' And Format(Target.Targetmonth,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-					If CStr(datrs.Fields("Amount").Value) <> "" Then
+					If datrs.Fields("Amount").Value.ToString <> "" Then
 						billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 					Else
 						billamount = "0.00"
@@ -470,7 +471,7 @@ Partial Public Class PmsMGTReportNet4
 					If vcnt = 2 Then
 						If checkcount = 1 Then
 							datrs.Open("Select Sum((Saledetail.Quantity * Saledetail.Rate) - Saledetail.discount) As Amount " & "From Saledetail INNER JOIN (Sale INNER JOIN Party On Sale.Pcode = Party.Pcode) On Sale.Invno = Saledetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Sale.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-							If CStr(datrs.Fields("Amount").Value) <> "" Then
+							If datrs.Fields("Amount").Value.ToString <> "" Then
 								billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 							Else
 								billamount = "0.00"
@@ -479,7 +480,7 @@ Partial Public Class PmsMGTReportNet4
 						Else
 							If checkcount = 2 Then
 								datrs.Open("Select Sum((Transferoutdetail.Quantity * Transferoutdetail.Rate) - Transferoutdetail.discount) As Amount " & "From Transferoutdetail INNER JOIN (Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode) On Transferout.Invno = Transferoutdetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Transferout.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-								If CStr(datrs.Fields("Amount").Value) <> "" Then
+								If datrs.Fields("Amount").Value.ToString <> "" Then
 									billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 								Else
 									billamount = "0.00"
@@ -488,14 +489,14 @@ Partial Public Class PmsMGTReportNet4
 							Else
 								If checkcount = 3 Then
 									datrs.Open("Select Sum((Saledetail.Quantity * Saledetail.Rate) - Saledetail.discount) As Amount " & "From Saledetail INNER JOIN (Sale INNER JOIN Party On Sale.Pcode = Party.Pcode) On Sale.Invno = Saledetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Sale.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-									If CStr(datrs.Fields("Amount").Value) <> "" Then
+									If datrs.Fields("Amount").Value.ToString <> "" Then
 										tempmsprate = Format((datrs.Fields("Amount").Value), "########0.00")
 									Else
 										tempmsprate = "0.00"
 									End If
 									datrs.Close()
 									datrs.Open("Select Sum((Transferoutdetail.Quantity * Transferoutdetail.Rate) - Transferoutdetail.discount) As Amount " & "From Transferoutdetail INNER JOIN (Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode) On Transferout.Invno = Transferoutdetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Transferout.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-									If CStr(datrs.Fields("Amount").Value) <> "" Then
+									If datrs.Fields("Amount").Value.ToString <> "" Then
 										tempmsprate1 = Format((datrs.Fields("Amount").Value), "########0.00")
 									Else
 										tempmsprate1 = "0.00"
@@ -508,7 +509,7 @@ Partial Public Class PmsMGTReportNet4
 					Else
 						If vcnt = 3 Then
 							datrs.Open("Select Sum(Creditdetail.AMOUNT - Creditdetail.discount) As Amount From Creditdetail INNER JOIN (Credit INNER JOIN Party On Credit.Pcode = Party.Pcode) On Credit.Creditno = Creditdetail.Creditno Where Val(Party.Partydistrict) = '" & distname & "' And Format(Credit.Creditdate,'MMM YY') = '" & monthname(noofmonth) & "' And Creditdetail.Status in (" & checkcount & ")", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-							If CStr(datrs.Fields("Amount").Value) <> "" Then
+							If datrs.Fields("Amount").Value.ToString <> "" Then
 								billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 							Else
 								billamount = "0.00"
@@ -518,7 +519,7 @@ Partial Public Class PmsMGTReportNet4
 							If vcnt = 4 Then
 								If checkcount = 1 Then
 									datrs.Open("Select Sum((Saledetail.Quantity * Saledetail.Rate) - Saledetail.discount) As Amount " & "From Saledetail INNER JOIN (Sale INNER JOIN Party On Sale.Pcode = Party.Pcode) On Sale.Invno = Saledetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Sale.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-									If CStr(datrs.Fields("Amount").Value) <> "" Then
+									If datrs.Fields("Amount").Value.ToString <> "" Then
 										billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 									Else
 										billamount = "0.00"
@@ -527,7 +528,7 @@ Partial Public Class PmsMGTReportNet4
 								Else
 									If checkcount = 2 Then
 										datrs.Open("Select Sum((Transferoutdetail.Quantity * Transferoutdetail.Rate) - Transferoutdetail.discount) As Amount " & "From Transferoutdetail INNER JOIN (Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode) On Transferout.Invno = Transferoutdetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Transferout.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-										If CStr(datrs.Fields("Amount").Value) <> "" Then
+										If datrs.Fields("Amount").Value.ToString <> "" Then
 											billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 										Else
 											billamount = "0.00"
@@ -536,14 +537,14 @@ Partial Public Class PmsMGTReportNet4
 									Else
 										If checkcount = 3 Then
 											datrs.Open("Select Sum((Saledetail.Quantity * Saledetail.Rate) - Saledetail.discount) As Amount " & "From Saledetail INNER JOIN (Sale INNER JOIN Party On Sale.Pcode = Party.Pcode) On Sale.Invno = Saledetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Sale.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-											If CStr(datrs.Fields("Amount").Value) <> "" Then
+											If datrs.Fields("Amount").Value.ToString <> "" Then
 												tempmsprate = Format((datrs.Fields("Amount").Value), "########0.00")
 											Else
 												tempmsprate = "0.00"
 											End If
 											datrs.Close()
 											datrs.Open("Select Sum((Transferoutdetail.Quantity * Transferoutdetail.Rate) - Transferoutdetail.discount) As Amount " & "From Transferoutdetail INNER JOIN (Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode) On Transferout.Invno = Transferoutdetail.Invno " & "Where Val(Party.Partydistrict) = '" & distname & "' And Format(Transferout.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-											If CStr(datrs.Fields("Amount").Value) <> "" Then
+											If datrs.Fields("Amount").Value.ToString <> "" Then
 												tempmsprate1 = Format((datrs.Fields("Amount").Value), "########0.00")
 											Else
 												tempmsprate1 = "0.00"
@@ -557,7 +558,7 @@ Partial Public Class PmsMGTReportNet4
 								' the credit picker gives to SALES RETURN. Example: sales of
 								' 1000.00 and status F credits of 150.00 give 850.00.
 								datrs.Open("Select Sum(Creditdetail.amount - Creditdetail.discount) As Amount From Creditdetail INNER JOIN (Credit INNER JOIN Party On Credit.Pcode = Party.Pcode) On Credit.Creditno = Creditdetail.Creditno Where Val(Party.Partydistrict) = '" & distname & "' And Format(Credit.Creditdate,'MMM YY') = '" & monthname(noofmonth) & "' And Creditdetail.Status = 'F'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-								If CStr(datrs.Fields("Amount").Value) <> "" Then
+								If datrs.Fields("Amount").Value.ToString <> "" Then
 									creditamount = Format((datrs.Fields("Amount").Value), "########0.00")
 								Else
 									creditamount = "0.00"
@@ -569,7 +570,7 @@ Partial Public Class PmsMGTReportNet4
 									' Only Moneydetail rows whose Dramount is 0 are counted, and
 									' their Cramount is summed.
 									datrs.Open("Select Sum(Moneydetail.Cramount) As Amount From Moneydetail INNER JOIN Party On Moneydetail.Pcode = Party.Pcode Where Val(Party.Partydistrict) = '" & distname & "' And Format(Moneydetail.mdate,'MMM YY') = '" & monthname(noofmonth) & "' And Val(Moneydetail.Dramount) = '0'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
-									If CStr(datrs.Fields("Amount").Value) <> "" Then
+									If datrs.Fields("Amount").Value.ToString <> "" Then
 										billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 									Else
 										billamount = "0.00"
@@ -579,7 +580,7 @@ Partial Public Class PmsMGTReportNet4
 									If vcnt = 6 Then
 										datrs.Open("Select Sum((Sampledetail.Quantity * Sampledetail.Rate) - Sampledetail.discount) As Amount From Sampledetail INNER JOIN (Sample INNER JOIN Party On Sample.Pcode = Party.Pcode) On Sample.Invno = Sampledetail.Invno Where Val(Party.Partydistrict) = '" & distname & "' And Format(Sample.Invdate,'MMM YY') = '" & monthname(noofmonth) & "'", cnn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified, )
 
-										If CStr(datrs.Fields("Amount").Value) <> "" Then
+										If datrs.Fields("Amount").Value.ToString <> "" Then
 											billamount = Format((datrs.Fields("Amount").Value), "########0.00")
 										Else
 											billamount = "0.00"

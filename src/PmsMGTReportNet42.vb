@@ -222,7 +222,7 @@ Partial Public Class PmsMGTReportNet4
 		codeno = 5
 		effect = 0
 		grandsum = 0
-		While codeno < pc3
+		While codeno <= pc3
 			If Int(sum(codeno)) <> sum(codeno) Then
 				myform.MSHFlexGrid1.set_TextMatrix(pc2, codeno - 1, Format(sum(codeno), "########0.0"))
 			Else

@@ -17,6 +17,7 @@ Partial Public Class PmsMGTReportNet4
         On Error Resume Next
         Dim msg As New clsPmsErrorLog
         Dim xcn As New ADODB.Connection
+        ADOStrcnn = constring
         xcn.Open(ADOStrcnn)
         myform.mshflexgrid1.rows = 0
         myform.mshflexgrid1.set_cols(0) ' clear mshflexgrid1 again
@@ -353,6 +354,11 @@ Partial Public Class PmsMGTReportNet4
                     hqflg = 0
                 End If
             Else
+                SK_FrmCusparty.Close()
+                Sk_LoadCusparty(sdistrict, 0, "DISTRICT", "3000", "1", 1, xcn, 0, "No of Month For Sub Total", "HQtr In Row", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, invtypetxt, "", "", False)
+                If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    Exit Sub
+                End If
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo jj
 
                 objrs = Nothing
@@ -485,7 +491,7 @@ Partial Public Class PmsMGTReportNet4
 
         qtr1 = 1
         For j = LBound(datearray) To UBound(datearray) ' month loop
-            loopcnt = objrs.AbsolutePosition
+            loopcnt = j + 1
             x = loopcnt
             tempsql = "Quarterly Sale Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             ' The progress window is opened only when x is 1. On other passes pmsProcessStatus
@@ -600,7 +606,7 @@ Partial Public Class PmsMGTReportNet4
                                    " INNER JOIN (Sale INNER JOIN Party On Sale.Pcode = Party.Pcode) On Sale.Invno = Saledetail.Invno" &
                                    " Where Val(Party.Partydistrict) = '" & distno & "' And " &
                                    "Format(Sale.Invdate,'MMM YY') = '" & datearray(j) & "'", xcn, adOpenStatic)
-                        If objrs.Fields("Amount").Value <> "" Then
+                        If objrs.Fields("Amount").Value.ToString <> "" Then
                             tempval = Format(objrs.Fields("Amount").Value, "########0.00")
                         Else
                             tempval = "0.00"
@@ -621,7 +627,7 @@ Partial Public Class PmsMGTReportNet4
                                        " INNER JOIN (Transferout INNER JOIN Party On Transferout.Pcode = Party.Pcode) On Transferout.Invno = Transferoutdetail.Invno" &
                                        " Where Val(Party.Partydistrict) = '" & distno & "' And " &
                                        "Format(Transferout.Invdate,'MMM YY') = '" & datearray(j) & "'", xcn, adOpenStatic)
-                            If objrs.Fields("Amount").Value <> "" Then
+                            If objrs.Fields("Amount").Value.ToString <> "" Then
                                 tempval = Format(objrs.Fields("Amount").Value, "########0.00")
                             Else
                                 tempval = "0.00"

@@ -223,7 +223,7 @@ Partial Public Class PmsMGTReportNet4
         J = 5
         Gttv1 = 0
 
-        While J < wcnt
+        While J <= wcnt
             If Int(Pqty(J)) <> Pqty(J) Then
                 myform.MSHFlexGrid1.set_TextMatrix(r1, J - 1, Format(Pqty(J), "########0.0"))
             Else

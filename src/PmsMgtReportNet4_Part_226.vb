@@ -106,8 +106,8 @@ Partial Public Class PmsMGTReportNet4
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
                     m1 = 5
+                    Exit For
                 End If
-                Exit For
             Next i
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 ' When m1 is 0 every listed rep is taken. Otherwise only rows whose column 1 holds
@@ -303,6 +303,7 @@ Partial Public Class PmsMGTReportNet4
                     ' A month is listed only while com, which keeps the start day, is before cdt2.
                     ' Example: 15/04/2019 to 31/03/2020 gives 12 rows. With an end of 10/03/2020,
                     ' March is left out because 15/03/2020 is not before it.
+                    com = cdt1
                     Do While CDate(com) < cdt2
                         Dim msrg As Date
                         msrg = com
@@ -361,8 +362,9 @@ Partial Public Class PmsMGTReportNet4
                     End If
                     frc.MSHFlexGrid1.set_TextMatrix(j, 2, Format(Val(msrgift), "########0.00"))
                     nmonth = 12
-                    Do While cdt1 < cdt2
-                        montho = cdt1.ToString("MMM yy")
+                    Dim mdt As Date = cdt1
+                    Do While mdt < cdt2
+                        montho = mdt.ToString("MMM yy")
                         If crec.State = 1 Then
                             crec.Close()
                         End If
@@ -389,7 +391,7 @@ Partial Public Class PmsMGTReportNet4
                             frc.MSHFlexGrid1.set_TextMatrix(j, 2, Format(Val(msrgift), "########0.00"))
                         End If
 
-                        cdt1 = DateAdd("m", 1, cdt1)
+                        mdt = DateAdd("m", 1, mdt)
 
                         tcnt = tcnt + 1
                     Loop

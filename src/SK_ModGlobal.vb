@@ -372,7 +372,9 @@ Public Module SK_ModGlobal
     Function pmsProcessStatus(ByVal procId As Integer, ByVal Optional Details As String = "") As Boolean
         Dim ps As New Process()
         ps = Process.GetProcessById(procId)
-        ' Ends the helper and returns True only when its main window title is "X". Any other title
+        ' A progress window the user has closed counts as cancelled.
+        If ps.HasExited Then Return True
+        ' Ends the helper and returns True when its main window title is "X". Any other title
         ' leaves it running.
         If ps.MainWindowTitle = "X" Then
             ps.Kill()

@@ -128,18 +128,27 @@ Public Class SharedCallsTests
     End Sub
 
     <Fact>
-    Public Sub U8_ProgressWindowStartsRunsAndCloses()
+    Public Sub U8_ProgressWindowRunsUntilClosedAndAClosedWindowMeansCancel()
         Dim id As Integer = pmsSetProcess("Please Wait", "Sales")
         Threading.Thread.Sleep(1500)
         Assert.False(pmsProcessStatus(id))
-        pmsCloseProcess(id)
-        Threading.Thread.Sleep(500)
-        Dim ended As Boolean = True
+        Dim window As Process = Process.GetProcessById(id)
+        window.Kill()
+        window.WaitForExit()
+        ' The report polls under On Error Resume Next: True, or the error of a process already
+        ' gone, both take its cancel branch.
+        Dim cancelled As Boolean
         Try
-            ended = Process.GetProcessById(id).HasExited
+            cancelled = pmsProcessStatus(id)
         Catch ex As ArgumentException
+            cancelled = True
         End Try
-        Assert.True(ended)
+        Assert.True(cancelled)
+        id = pmsSetProcess("Please Wait", "Stock")
+        Threading.Thread.Sleep(1500)
+        window = Process.GetProcessById(id)
+        pmsCloseProcess(id)
+        Assert.True(window.WaitForExit(5000))
     End Sub
 
     <Fact>

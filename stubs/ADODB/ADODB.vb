@@ -279,8 +279,20 @@ Namespace ADODB
             Rows = New List(Of Object())
             Position = 0
             Using cmd As SqliteCommand = AccessSql.CreateCommand(Db, text, values), r As SqliteDataReader = cmd.ExecuteReader()
+                Dim names(r.FieldCount - 1) As String
                 For i As Integer = 0 To r.FieldCount - 1
-                    Fields.List.Add(New Field(Me, i, r.GetName(i), r.GetDataTypeName(i)))
+                    names(i) = r.GetName(i)
+                Next
+                ' As in Jet, a table's column that shares its name with an alias is named "table.column".
+                If names.Distinct(StringComparer.OrdinalIgnoreCase).Count() < names.Length Then
+                    Dim schema As DataTable = r.GetSchemaTable()
+                    For i As Integer = 0 To names.Length - 1
+                        Dim n As String = names(i)
+                        If Not Equals(schema.Rows(i)("IsAliased"), True) AndAlso Enumerable.Range(0, names.Length).Any(Function(j) j <> i AndAlso String.Equals(names(j), n, StringComparison.OrdinalIgnoreCase) AndAlso Equals(schema.Rows(j)("IsAliased"), True)) Then names(i) = schema.Rows(i)("BaseTableName") & "." & n
+                    Next
+                End If
+                For i As Integer = 0 To r.FieldCount - 1
+                    Fields.List.Add(New Field(Me, i, names(i), r.GetDataTypeName(i)))
                 Next
                 While r.Read()
                     Dim row(r.FieldCount - 1) As Object
