@@ -34,6 +34,7 @@ Partial Public Class PmsMGTReportNet4
         'pass prefix
         cdt1 = cddt1
         stdt2 = cddt2
+        cdt2 = cddt2
 
         If UseReportDateUniv = False Then
 
@@ -76,6 +77,8 @@ Partial Public Class PmsMGTReportNet4
         '======================================
         ' Declaration of SP Variables
         '--------------------------------------
+        ' The date dialog sets cdt2; the report runs to it.
+        stdt2 = cdt2
         sdt1 = Format(cdt1, "MM/dd/yyyy")
         sdt2 = Format(stdt2, "MM/dd/yyyy")
         cddt1 = cdt1

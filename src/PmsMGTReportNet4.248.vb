@@ -125,6 +125,8 @@ Partial Public Class PmsMGTReportNet4
             MsgBox("Partial Sharing Has Been Done For This Month. Please Check It.  !!!!!!!")
             Exit Sub
         End If
+        rsItax.Open("select partyshare.* from partyshare", con_tran, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
+        rsSalesitax.Open("select partysharedetail.* from partysharedetail", con_tran, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
         ' Each header is copied under a new sno counted from 1. IncVal rises twice per header, so
         ' the copies get 1, 3, 5 and so on, whatever the source numbers were.
@@ -312,6 +314,7 @@ Partial Public Class PmsMGTReportNet4
         If Val(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1)) = 1 Then
             iii1 = 2
         End If
+        transtolist = iii1
 
         SK_FrmCusparty.Close()
         ' DispStack is passed ByVal, so the caller sees the new depth only through retval11 key

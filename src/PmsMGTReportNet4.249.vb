@@ -80,6 +80,9 @@ Partial Public Class PmsMGTReportNet4
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString(), CSng(myform.Label3.Font.size), System.Drawing.FontStyle.Bold)
         myform.Text = "Sales Exe Wise Sales Vs Expense Report"
         myform.Label3.Text = "Sales Exe Wise Sales Vs Expense Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+        ' tHead brings the invoice types the caller ticked: sale always, transferout when 2.
+        tMainformat = 1
+        tTransferformat = tHead
         tHead = head1
         ' The msr row's pcode becomes tccode, the key used for salespersonno and for the expense
         ' voucher pcode. With no matching row tccode is 0, so those queries match salespersonno or
@@ -254,6 +257,7 @@ Partial Public Class PmsMGTReportNet4
             mFreeMrVat = 0
             mTransAmt = 0
             mgross = 0
+            mAmount = 0
             ' Sale-table figures are read only when tMainformat is 1, and transferout figures only
             ' when tTransferformat is 2.
             If tMainformat = 1 Then
@@ -327,8 +331,8 @@ Partial Public Class PmsMGTReportNet4
                     mTransAmt = mTransAmt + rsExpense.Fields("m711").Value
                     mMrAmount = mMrAmount + rsExpense.Fields("m711").Value
                 End If
-                R4 = R4 + mMrAmount
             End If
+            R4 = R4 + mMrAmount
             myform.MSHFlexGrid1.set_TextMatrix(5, mCol, Format(mTransAmt, "########0.00"))
             If tMainformat = 1 Then
                 If rsExe.State = 1 Then rsExe.Close()
@@ -343,12 +347,12 @@ Partial Public Class PmsMGTReportNet4
             If tTransferformat = 2 Then
                 If rsLifeTimeCredit.State = 1 Then rsLifeTimeCredit.Close()
                 rsLifeTimeCredit.Open("select sum((freequantity*rate)) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
-                If IsDBNull(CObj(rsLifeTimeCredit).fielsd("m711").value) = False Then
-                    mFreeMrVat = mFreeMrVat + CObj(rsLifeTimeCredit).fielsd("m711").value
-                    toamt = toamt + CObj(rsLifeTimeCredit).fielsd("m711").value
+                If IsDBNull(rsLifeTimeCredit.Fields("m711").Value) = False Then
+                    mFreeMrVat = mFreeMrVat + rsLifeTimeCredit.Fields("m711").Value
+                    toamt = toamt + rsLifeTimeCredit.Fields("m711").Value
                 End If
-                TotalFree = TotalFree + toamt
             End If
+            TotalFree = TotalFree + toamt
             myform.MSHFlexGrid1.set_TextMatrix(6, mCol, Format(mFreeMrVat, "########0.00"))
             myform.MSHFlexGrid1.set_TextMatrix(7, mCol, Format((mTransAmt - mFreeMrVat), "########0.00"))
             ' rsTotalCredit is replaced with a fresh recordset each time rather than reopened, and
@@ -440,7 +444,7 @@ Partial Public Class PmsMGTReportNet4
                 rsPayment.MoveFirst()
                 Do While rsPayment.EOF = False
                     ccode = rsPayment.Fields("pcode").Value
-                    mTransAmt = mTransAmt + ReturnBalance(ccode, cdt2, Nothing, "")
+                    mTransAmt = mTransAmt + ReturnBalance(ccode, cdt2, rst, "")
                     rsPayment.MoveNext()
                 Loop
             End If

@@ -621,7 +621,7 @@ Partial Public Class PmsMGTReportNet4
                 While Not rspcode.EOF
                     PcodeOfTheParty = rspcode.Fields("pcode").Value
 
-                    RP1 = RP1 + ReturnBalance(PcodeOfTheParty, cdt2, Nothing, "")
+                    RP1 = RP1 + ReturnBalance(PcodeOfTheParty, cdt2, cn, "")
 
                     rspcode.MoveNext()
                 End While

@@ -538,8 +538,6 @@ On Error Resume Next
 
             Next
         End If
-        ' The form is closed only after all its grids have been read.
-        SK_FrmCusparty.Close()
         ' DispStack is passed ByVal, so the caller sees the new index only through retval11 "1".
         ' The DispRecord writes go into the caller's array, which must have room for this index.
         DispStack = DispStack + 1
@@ -552,7 +550,9 @@ On Error Resume Next
         DispRecord(DispStack, 4) = UtoDate
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
-        MasterMonthlyReportPartySub(myform, constring, cddt1, cddt2, BrkVar3, Cstr1, LoginOperator, "", "")
+        MasterMonthlyReportPartySub(myform, constring, cddt1, cddt2, BrkVar3, Ans1, LoginOperator, "", "")
+        ' The form is closed only after the report has read its Check1.
+        SK_FrmCusparty.Close()
         retval11.Clear() : retval11.Add("1", DispStack) : retval11.Add("2", DispRecord) : SK_MasterMonthlyReportParty_g13022019 = retval11
 
         Conn5.Close()

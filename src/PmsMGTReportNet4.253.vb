@@ -32,6 +32,13 @@ Partial Public Class PmsMGTReportNet4
 
         ' Grid column i is stored at index i - 1 because column 0 holds labels, so the upper bound
         ' must be at least Cols - 2.
+        ' P_TName holds the entry's report query. The order by kind, HQR, party and month is what
+        ' the loop below walks; Check1 of the selection dialog turns the HQR total rows on.
+        cntcol = myform.MSHFlexGrid1.get_Cols()
+        lvl1totflag = IIf(SK_FrmCusparty.Check1.Checked, 1, 0)
+        qrsteOBJ.Open(P_TName & " Order By Type1,Area,Hqr,Sdate,Type2", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        cntlvl2 = qrsteOBJ.RecordCount
+        ProcessT1 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", "HQR/Party Wise Master Monthly Report")
         ReDim LvL1Totalcol(cntcol)
         ReDim LvL1Totalqty(cntcol)
         With qrsteOBJ

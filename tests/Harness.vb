@@ -99,6 +99,8 @@ Public Module Harness
         Dim window As New ReportWindow
         lastWindow = window
         window.Show()
+        ' Each run is a host just started: its back-navigation stack is empty.
+        PmsMGTReportNet4.SK_ModGlobal.DispStack = 0
         Answering(Sub() LastResult = Program.RunEntry(entry, window, constring), answers)
         Return window
     End Function

@@ -83,14 +83,13 @@ Public Class Reports01To10Tests
 
     <Fact>
     Public Sub R2_PastBudgetAnalysisOfHQtr_ShowsEachHQsSale()
-        Dim depth As Integer = PmsMGTReportNet4.SK_ModGlobal.DispStack
         Dim w As ReportWindow = Run("PastBudgetingHeadQtr_mAIN", SalesDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:PUNE", "2:NASHIK"))
         Dim grid As String = GridText(w)
         Assert.StartsWith("Monthly Past Budget Analysis Of HQtr From : 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Contains("NASHIK|", grid)
         Assert.Contains("TOTAL SALE OF HQtr :|250.00|", grid)
         Assert.Contains("TOTAL SALE OF HQtr :|100.00|", grid)
-        Assert.Equal(depth + 1, CType(LastResult, Collections.Specialized.ListDictionary)("1"))
+        Assert.Equal(1, CType(LastResult, Collections.Specialized.ListDictionary)("1"))
     End Sub
 
     <Fact>

@@ -60,14 +60,13 @@ Public Class Reports18To30Tests
 
     <Fact>
     Public Sub R18_SalesAnalysisMonthlyForHQtr_ShowsEachPartysMonths()
-        Dim depth As Integer = PmsMGTReportNet4.SK_ModGlobal.DispStack
         Dim w As ReportWindow = Run("SalesAnalysisHead_mAIN", Db(), April(), Pick("1:PUNE"))
         Dim grid As String = GridText(w)
         Assert.Equal("Sales Analysis Monthly For HQtr From : 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Contains("|Apr. 2019|100.00|30.00|70.00|0.00|0.00||", grid)
         Assert.Contains("|H Total :|340.00|30.00|310.00|10.00|60.00|340.00|", grid)
         Assert.DoesNotContain("NASHIK", grid)
-        Assert.Equal(depth + 1, CType(LastResult, ListDictionary)("1"))
+        Assert.Equal(1, CType(LastResult, ListDictionary)("1"))
     End Sub
 
     <Fact>
