@@ -179,6 +179,9 @@ Partial Public Class PmsMGTReportNet4
 
             C = 0
             tmsrno = myRs22.Fields("partycode").Value
+            ' The party's own row and its HQtr give the name, city, phone and HQtr lines below.
+            myRs3 = AsmOpenStaticRecordset(cn1, "select * from party where pcode = ?", New List(Of Object) From {CDbl(tmsrno)})
+            myRs11 = AsmOpenStaticRecordset(cn1, "select district.* from district inner join party on district.districtno = party.partydistrict where party.pcode = ?", New List(Of Object) From {CDbl(tmsrno)})
 
             If myRs3.RecordCount > 0 Then
 
@@ -352,6 +355,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.Col = 0
                 myform.MSHFlexGrid1.CellBackColor = Color.Yellow
                 Narr = ""
+                If myRs3.RecordCount > 0 Then myRs3.MoveFirst()
 
                 Narr = "Name : " + myRs3.Fields("pname").Value
 
@@ -398,7 +402,7 @@ Partial Public Class PmsMGTReportNet4
                 ' The opening balance uses cdt1 and the closing balance uses the day after cdt2.
                 ' Whatever cut-off ReturnBalance applies, the two calls are therefore exactly the
                 ' days cdt1 through cdt2 apart.
-                BFOPTotal = ReturnBalance(tmsrno, cdt1, Nothing, "")
+                BFOPTotal = ReturnBalance(tmsrno, cdt1, cn1, "")
 
                 A = A + 1
 
@@ -410,7 +414,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.set_TextMatrix(A, 0, "OP BALANCE : " & Format(BFOPTotal, "########0.00"))
 
                 BFOPTotal = 0
-                BFOPTotal = ReturnBalance(tmsrno, cdt2.AddDays(1), Nothing, "")
+                BFOPTotal = ReturnBalance(tmsrno, cdt2.AddDays(1), cn1, "")
 
                 A = A + 1
 
@@ -445,11 +449,11 @@ Partial Public Class PmsMGTReportNet4
                         xdt1 = Nothing
                     End If
 
-                    ' DateDiff counts days from now to the document date, so a document dated 45
-                    ' days before today gives -45 and a future-dated one gives a positive number.
+                    ' DateDiff counts days from the document date to now, so a document dated 45
+                    ' days before today is 45 days old and goes to the second bucket.
                     ' Age is taken from the clock at run time, not from cdt2, so the same data can
                     ' fall into other buckets on a later day.
-                    If DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge1) Then
+                    If DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge1) Then
 
                         myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 6, Format(myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value, "########0.00"))
 
@@ -460,12 +464,12 @@ Partial Public Class PmsMGTReportNet4
                         ' column and 600 in column 10.
                         Tpdamt = Tpdamt + (myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value)
                         Amount11 = Amount11 + (myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value)
-                    ElseIf ((DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge1)) And (DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge2))) Then
+                    ElseIf DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge2) Then
                         myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 7, Format(myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value, "########0.00"))
                         tpdamt1 = tpdamt1 + (myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value)
                         Amount12 = Amount12 + (myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value)
 
-                    ElseIf ((DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge2)) And (DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge3))) Then
+                    ElseIf DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge3) Then
                         myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 8, Format(myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value, "########0.00"))
                         bsvartamt = bsvartamt + (myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value)
                         Amount13 = Amount13 + (myRs4.Fields("dramount").Value - myRs4.Fields("paid").Value)
@@ -540,16 +544,16 @@ Partial Public Class PmsMGTReportNet4
                             Else
                                 xdt1 = Nothing
                             End If
-                            If DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge1) Then
+                            If DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge1) Then
                                 myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 6, Format(myRs5.Fields("gross").Value - myRs5.Fields("paid").Value, "########0.00"))
                                 Tpdamt = Tpdamt + myRs5.Fields("gross").Value - myRs5.Fields("paid").Value
                                 Amount11 = Amount11 + myRs5.Fields("gross").Value - myRs5.Fields("paid").Value
 
-                            ElseIf (Not (DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge1))) And CBool(OutstandingAge1) And (DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge2)) Then
+                            ElseIf (Not (DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge1))) And CBool(OutstandingAge1) And (DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge2)) Then
                                 myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 7, Format(myRs5.Fields("gross").Value - myRs5.Fields("paid").Value, "########0.00"))
                                 tpdamt1 = tpdamt1 + myRs5.Fields("gross").Value - myRs5.Fields("paid").Value
                                 Amount12 = Amount12 + myRs5.Fields("gross").Value - myRs5.Fields("paid").Value
-                            ElseIf ((DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge2)) And (DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge3))) Then
+                            ElseIf DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge3) Then
                                 myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 8, Format(myRs5.Fields("gross").Value - myRs5.Fields("paid").Value, "########0.00"))
                                 bsvartamt = bsvartamt + myRs5.Fields("gross").Value - myRs5.Fields("paid").Value
                                 Amount13 = Amount13 + myRs5.Fields("gross").Value - myRs5.Fields("paid").Value
@@ -611,16 +615,16 @@ Partial Public Class PmsMGTReportNet4
                             Else
                                 xdt1 = Nothing
                             End If
-                            If DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge1) Then
+                            If DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge1) Then
                                 myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 6, Format(myRs1.Fields("gross").Value - myRs1.Fields("paid").Value, "########0.00"))
                                 Tpdamt = Tpdamt + myRs1.Fields("gross").Value - myRs1.Fields("paid").Value
                                 Amount11 = Amount11 + myRs1.Fields("gross").Value - myRs1.Fields("paid").Value
-                            ElseIf ((DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge1)) And (DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge2))) Then
+                            ElseIf DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge2) Then
                                 myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 7, Format(myRs1.Fields("gross").Value - myRs1.Fields("paid").Value, "########0.00"))
 
                                 tpdamt1 = tpdamt1 + myRs1.Fields("gross").Value - myRs1.Fields("paid").Value
                                 Amount12 = Amount12 + myRs1.Fields("gross").Value - myRs1.Fields("paid").Value
-                            ElseIf ((DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge1)) And (DateDiff("d", Date.Now, xdt1) <= Val(OutstandingAge3))) Then
+                            ElseIf DateDiff("d", xdt1, Date.Now) <= Val(OutstandingAge3) Then
                                 myform.MSHFlexGrid1.set_TextMatrix(a1Srno, 8, Format(myRs1.Fields("gross").Value - myRs1.Fields("paid").Value, "########0.00"))
                                 bsvartamt = bsvartamt + myRs1.Fields("gross").Value - myRs1.Fields("paid").Value
                                 Amount13 = Amount13 + myRs1.Fields("gross").Value - myRs1.Fields("paid").Value
@@ -680,6 +684,7 @@ Partial Public Class PmsMGTReportNet4
                             Nopbal = Nopbal - (myRs7.Fields("gross").Value - myRs7.Fields("paid").Value)
                             coamt = coamt - (myRs7.Fields("gross").Value - myRs7.Fields("paid").Value)
 
+                            myRs14 = AsmOpenStaticRecordset(cn1, "select narration from credit where creditno = ?", New List(Of Object) From {CDbl(myRs7.Fields("creditno").Value)})
                             If myRs14.RecordCount > 0 Then
                                 myRs14.MoveFirst()
                             End If
@@ -733,6 +738,7 @@ Partial Public Class PmsMGTReportNet4
                                 Nopbal = Nopbal - (myRs13.Fields("cramount").Value - myRs13.Fields("paid").Value)
                                 coamt = coamt - (myRs13.Fields("cramount").Value - myRs13.Fields("paid").Value)
 
+                                myRs14 = AsmOpenStaticRecordset(cn1, "select narration from [money] where mno = ?", New List(Of Object) From {CDbl(myRs13.Fields("mno").Value)})
                                 If myRs14.RecordCount > 0 Then
                                     myRs14.MoveFirst()
                                 End If
@@ -810,6 +816,7 @@ Partial Public Class PmsMGTReportNet4
                                 Nopbal = Nopbal + amount1
                                 coamt = coamt + amount1
 
+                                myRs18 = AsmOpenStaticRecordset(cn1, "select narration from journal where mno = ?", New List(Of Object) From {CDbl(myRs12.Fields("mno").Value)})
                                 If myRs18.RecordCount > 0 Then
                                     myRs18.MoveFirst()
                                 End If

@@ -54,6 +54,7 @@ CREATE TABLE credit (
     creditno INTEGER,
     gross DOUBLE,
     lessdiscount DOUBLE,
+    narration TEXT,
     paid DOUBLE,
     pcode INTEGER,
     postinginaccount BOOLEAN
@@ -124,7 +125,8 @@ CREATE TABLE inventorydetail (
 
 CREATE TABLE journal (
     mdate DATETIME,
-    mno INTEGER
+    mno INTEGER,
+    narration TEXT
 );
 
 CREATE TABLE journaldetail (

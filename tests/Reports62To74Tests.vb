@@ -1,13 +1,15 @@
+Imports Tests.Reports01To10Tests
+
 ''' <summary>Jobs R62 to R74 of JOBS.md, run as the host runs them.</summary>
 Public Class Reports62To74Tests
     ''' <summary>
-    ''' Sales: ALPHA (PUNE) 10 (and 2 free) x PARACIP (batch B7) at 10 on 20/04/2019, GAMMA (NASHIK) 5 x COUGHEX at 50 on
-    ''' 15/05/2019, DELTA (SURAT) 4 x VITAMAX at 20 on 14/06/2019. Targets: PUNE (MSR ONE) April
-    ''' 20 x PARACIP at 10; NASHIK (MSR TWO) May 8 x COUGHEX at 50; SURAT (MSR TWO) June 6 x
-    ''' VITAMAX at 20 and 5 x PARACIP at 10. Shares: ALPHA's April all MSR ONE's, GAMMA's May 40% MSR
+    ''' Sales: ALPHA (PUNE) 10 (and 2 free) x PARACIP (batch B7) at 10 on 20/04/2019, GAMMA
+    ''' (NASHIK) 5 x COUGHEX at 50 on 15/05/2019, DELTA (SURAT) 4 x VITAMAX at 20 on 14/06/2019.
+    ''' Targets: PUNE (MSR ONE) April 20 x PARACIP at 10; NASHIK (MSR TWO) May 8 x COUGHEX at 50;
+    ''' SURAT (MSR TWO) June 6 x VITAMAX at 20 and 5 x PARACIP at 10. Shares: ALPHA's April all MSR ONE's, GAMMA's May 40% MSR
     ''' ONE's and 60% MSR TWO's, DELTA's June all MSR TWO's.
     ''' </summary>
-    Friend Shared Function Db() As String
+    Private Function Db() As String
         Dim cs As String = NewSeededDb()
         Exec(cs,
              "INSERT INTO sale (invno, pcode, invdate, total, gross, prodwisediscount) VALUES (1, 11, #04/20/2019#, 100, 100, 0)",
@@ -52,11 +54,6 @@ Public Class Reports62To74Tests
         Finally
             timer.Stop()
         End Try
-    End Function
-
-    ''' <summary>The first grid row that shows text, its cells joined by "|".</summary>
-    Private Shared Function Row(ByVal w As ReportWindow, ByVal text As String) As String
-        Return String.Join("|", RowOf(w, text))
     End Function
 
     <Fact>
