@@ -97,4 +97,11 @@ Public Class ProductComparisonTests
                             Harness.Pick("1:DISTRIBUTION", "2:PUNE AREA"))
         Assert.Equal({"1", "PARACIP", "17", "170.00", "2", "20.00"}, Harness.RowOf(w, "PARACIP"))
     End Sub
+
+    <Fact>
+    Public Sub AreaMonthlyComparisonG270218AddsTransfersWhenBothTypesAreTicked()
+        Dim w = Harness.Run("CompProductWiseSaleReportArea_Main_G270218", Db(), Harness.Dates("01/04/2019", "31/05/2019"),
+                            Harness.Pick("1:TRANSFEROUT", "2:PUNE AREA"))
+        Assert.Equal({"1", "PARACIP", "21", "210.00", "2", "20.00"}, Harness.RowOf(w, "PARACIP"))
+    End Sub
 End Class
