@@ -12,7 +12,9 @@ Public Module Program
     Public Function FindEntry(ByVal name As String) As MethodInfo
         For Each t As Type In New Type() {GetType(PmsMGTReportNet4.PmsMGTReportNet4), GetType(CallaZa.CallaZa)}
             For Each m As MethodInfo In t.GetMethods()
-                If String.Equals(m.Name, name, StringComparison.OrdinalIgnoreCase) AndAlso m.DeclaringType Is t Then Return m
+                ' A body may share its entry's name (CheckListMgt); the entry takes the dates fourth.
+                If String.Equals(m.Name, name, StringComparison.OrdinalIgnoreCase) AndAlso m.DeclaringType Is t AndAlso
+                   m.GetParameters().Length > 4 AndAlso m.GetParameters()(3).ParameterType Is GetType(Date) Then Return m
             Next
         Next
         Return Nothing
