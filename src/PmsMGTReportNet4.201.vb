@@ -587,7 +587,7 @@ Partial Public Class PmsMGTReportNet4
             .Label3.Font = New System.Drawing.Font(.Label3.Font.name.ToString, .Label3.Font.size, System.Drawing.FontStyle.Bold)
             ' This label text is also the log message, and only its first 200 characters are
             ' written.
-            .Label3.Text = "Product Wise Ledger By Invoice From : " + Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+            .Label3.Text = "Area Wise Deficit / Surplus From : " + Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
             myform.Text = "Area Wise Deficit / Surplus"
         End With

@@ -329,6 +329,7 @@ Public Class Reports75To88Tests
     <Fact>
     Public Sub R88_AreaWiseDeficitSurplus_ShowsEachHQsMonthsAndAccumulation()
         Dim w As ReportWindow = Run("SK_AreaWisedeficitSurplus_main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick())
+        Assert.Equal("Area Wise Deficit / Surplus From : 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Equal("AREA / HQtr|APR 19:TGT|SALE|DEF/SUR|ACH%|MAY 19:TGT|SALE|DEF/SUR|ACH%|ACCU TGT|ACCU SALE|ACCU DEF / SUR|ACCU ACH%", Row(w, "AREA / HQtr"))
         Assert.Equal("PUNE|350.00|100.00|-250.00|29.00|100.00|0.00|-100.00|0.00|450.00|100.00|-350.00|22.00", Row(w, "PUNE"))
         Assert.Equal("AREA TOTAL :|450.00|100.00|-350.00|22.00|100.00|250.00|150.00|250.00|550.00|350.00|-200.00|64.00", Row(w, "AREA TOTAL :"))
