@@ -29,6 +29,12 @@ Public Class SharedCallsTests
         f.Show()
         f.Activate()
         box.Focus()
+        ' Keys go to the active window: wait until the window manager has made it so.
+        For i As Integer = 1 To 150
+            Application.DoEvents()
+            If Form.ActiveForm Is f Then Exit For
+            Threading.Thread.Sleep(20)
+        Next
         KeyF(New KeyPressEventArgs("a"c))
         Keyb(New KeyEventArgs(Windows.Forms.Keys.Down))
         KeyF(New KeyPressEventArgs(ChrW(13)))
