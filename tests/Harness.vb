@@ -98,6 +98,7 @@ Public Module Harness
         If lastWindow IsNot Nothing Then lastWindow.Dispose()
         Dim window As New ReportWindow
         lastWindow = window
+        Program.FillMsrs(window, constring)
         window.Show()
         ' Each run is a host just started: its back-navigation stack is empty.
         PmsMGTReportNet4.SK_ModGlobal.DispStack = 0

@@ -102,13 +102,6 @@ Public Class Reports104To108Tests
     ''' <summary>
     ''' The date dialog's answer, with the MSR box of the report window opened last showing MSR ONE.
     ''' </summary>
-    Private Shared Function MsrOneDates(ByVal fromDate As String, ByVal toDate As String) As Action(Of Form)
-        Return Sub(f As Form)
-                   Application.OpenForms.OfType(Of ReportWindow)().Last().Combo1.Text = "MSR ONE 1"
-                   Dates(fromDate, toDate)(f)
-               End Sub
-    End Function
-
     Private Shared Function Row(ByVal w As ReportWindow, ByVal text As String) As String
         Return String.Join("|", RowOf(w, text))
     End Function
@@ -171,7 +164,7 @@ Public Class Reports104To108Tests
 
     <Fact>
     Public Sub R106_AgeWiseOutstanding_PutsEachUnpaidBillInItsAgeBucket()
-        Dim w As ReportWindow = Run("AgeOutMsr", AgeDb(), MsrOneDates(Today.AddDays(-120).ToString("dd/MM/yyyy"), Today.ToString("dd/MM/yyyy")), Pick())
+        Dim w As ReportWindow = Run("AgeOutMsr", AgeDb(), Dates(Today.AddDays(-120).ToString("dd/MM/yyyy"), Today.ToString("dd/MM/yyyy")), Pick())
         Dim grid As String = GridText(w)
         Assert.Equal("MSR Wise Age Wise OutStanding", w.Label3.Text.Trim())
         Assert.StartsWith("Name : ALPHA MEDICALS, PUNE|Opn. - 7|500.00|", Row(w, "Opn. - 7"))

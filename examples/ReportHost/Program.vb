@@ -39,6 +39,17 @@ Public Module Program
         Return result
     End Function
 
+    ''' <summary>Combo1 lists the MSRs as "name number", the first chosen, for the reports that read it.</summary>
+    Public Sub FillMsrs(ByVal window As ReportWindow, ByVal constring As String)
+        Dim rs As New ADODB.Recordset
+        rs.Open("SELECT msrname, msrno FROM msr ORDER BY msrname", constring, ADODB.CursorTypeEnum.adOpenStatic)
+        Do While Not rs.EOF
+            window.Combo1.Items.Add(rs.Fields("msrname").Value & " " & rs.Fields("msrno").Value)
+            rs.MoveNext()
+        Loop
+        If window.Combo1.Items.Count > 0 Then window.Combo1.SelectedIndex = 0
+    End Sub
+
     Public Function Main(ByVal args() As String) As Integer
         If args.Length < 2 Then
             Console.Error.WriteLine("usage: ReportHost <database file> <report entry>")
@@ -51,6 +62,7 @@ Public Module Program
         End If
         Application.EnableVisualStyles()
         Dim window As New ReportWindow
+        FillMsrs(window, ConnectionString(args(0)))
         AddHandler window.Shown, Sub() RunEntry(entry, window, ConnectionString(args(0)))
         Application.Run(window)
         Return 0
