@@ -5,9 +5,4 @@ End Interface
 
 Partial Public Class PmsMGTReportNet4
     Implements IPmsMGTReportNet4
-
-    ' Parts that import an enum's members would get Enum.Format; Format here is Visual Basic's.
-    Private Shared Function Format(ByVal Expression As Object, Optional ByVal Style As String = "") As String
-        Return Strings.Format(Expression, Style)
-    End Function
 End Class

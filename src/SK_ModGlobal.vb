@@ -12,8 +12,9 @@ Public Module SK_ModGlobal
     Public newclick(40) As Short
     Dim startmth, endmth As Date
 
-    ' The imported enum members bring Enum.Format in; Format here is Visual Basic's.
-    Private Function Format(ByVal Expression As Object, Optional ByVal Style As String = "") As String
+    ' Files that import an enum's members would get Enum.Format; within the library, Format is
+    ' Visual Basic's.
+    Friend Function Format(ByVal Expression As Object, Optional ByVal Style As String = "") As String
         Return Strings.Format(Expression, Style)
     End Function
 
