@@ -62,8 +62,9 @@ Public Module Program
         End If
         Application.EnableVisualStyles()
         Dim window As New ReportWindow
-        FillMsrs(window, ConnectionString(args(0)))
-        AddHandler window.Shown, Sub() RunEntry(entry, window, ConnectionString(args(0)))
+        Dim constring As String = ConnectionString(args(0))
+        FillMsrs(window, constring)
+        AddHandler window.Shown, Sub() RunEntry(entry, window, constring)
         Application.Run(window)
         Return 0
     End Function
