@@ -1,9 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports ADODB
-Imports System.Collections.Generic
-
 Partial Public Class PmsMGTReportNet4
 
     ''' <summary>
@@ -12,125 +9,8 @@ Partial Public Class PmsMGTReportNet4
     ''' sales and transfer-outs less credit notes.
     ''' </summary>
     Public Sub AreaProdCompReport(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_TPROD1 As Object, ByVal P_TPROD2 As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        On Error Resume Next
-        Dim g As New clsPmsErrorLog
-        Dim cn As New ADODB.Connection
-        cn.Open(constring)
-        Dim dt1 As Date = AsmParseQueryDate(p_Dt1)
-        Dim dt2 As Date = AsmParseQueryDate(p_Dt2)
-        Dim prm As List(Of Object)
-        Dim q As String
-        Dim rsProd, rsArea, rsSum As ADODB.Recordset
-        Dim i, q2, q3, nc, ProgressId As Integer
-        Dim pno, acode As Object
-        Dim sQty, sAmt, cQty, cAmt As Double
-
-        If letterformat = 0 Then
-            myform.Show()
-        Else
-            myform.Hide()
-        End If
-        myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)
-        myform.Text = "Sales Report Of Area Comparison"
-        myform.Label3.Text = "Comparison Of Areas (" & P_TPROD2 & ") From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-
-        prm = New List(Of Object)(New Object() {dt1, dt2, dt1, dt2, dt1, dt2})
-        q = "SELECT product.pno1, product.pname FROM (sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1 where invdate between ? and ?" & _
-            " union SELECT product.pno1, product.pname FROM (transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1 where invdate between ? and ?" & _
-            " UNION SELECT product.pno1, product.pname FROM (credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1 where credit.creditdate between ? and ?"
-        rsProd = AsmOpenStaticRecordset(cn, q, prm)
-
-        prm = New List(Of Object)
-        q = "select area.areano, area.areaname from area where stateno in (" & AsmInListPlaceholders(P_TPROD1, prm) & ") order by area.areaname"
-        rsArea = AsmOpenStaticRecordset(cn, q, prm)
-        nc = rsArea.RecordCount
-        Dim nAmt(nc) As Double
-        Dim nPur(nc) As Double
-
-        myform.MSHFlexGrid1.Rows = 3
-        myform.MSHFlexGrid1.set_Cols(nc * 2 + 2)
-        myform.MSHFlexGrid1.fixedrows = 1
-        myform.MSHFlexGrid1.set_TextMatrix(0, 0, "P NO")
-        myform.MSHFlexGrid1.set_TextMatrix(0, 1, "PRODUCT NAME")
-        i = 2
-        Do While Not rsArea.EOF
-            myform.MSHFlexGrid1.set_TextMatrix(0, i, rsArea.Fields("areaname").Value)
-            myform.MSHFlexGrid1.set_TextMatrix(0, i + 1, "AMT")
-            i = i + 2
-            rsArea.MoveNext()
-        Loop
-        For i = 0 To nc * 2 + 1
-            If i > 1 Then myform.MSHFlexGrid1.set_ColAlignment(i, 7)
-            myform.MSHFlexGrid1.set_ColAlignmentFixed(i, 7)
-            myform.MSHFlexGrid1.set_ColWidth(i, 1500)
-        Next
-        myform.MSHFlexGrid1.set_ColWidth(0, 800)
-        myform.MSHFlexGrid1.set_ColAlignment(0, 1)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
-        myform.MSHFlexGrid1.set_ColWidth(1, 3000)
-        myform.MSHFlexGrid1.set_ColAlignment(1, 1)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(1, 1)
-
-        q2 = 1
-        If rsProd.RecordCount > 0 Then rsProd.MoveFirst()
-        While Not rsProd.EOF
-            If letterformat = 0 Then
-                If rsProd.AbsolutePosition = 1 Then
-                    ProgressId = pmsSetProcess("Please Wait !!! Preparing Report.....", myform.Label3.Text)
-                Else
-                    If pmsProcessStatus(ProgressId, "") Then Exit Sub
-                End If
-            End If
-            pno = rsProd.Fields("pno1").Value
-            myform.MSHFlexGrid1.set_TextMatrix(q2, 0, Str(pno))
-            myform.MSHFlexGrid1.set_TextMatrix(q2, 1, rsProd.Fields("pname").Value)
-            If rsArea.RecordCount > 0 Then rsArea.MoveFirst()
-            q3 = 2
-            i = 0
-            While Not rsArea.EOF
-                acode = rsArea.Fields("areano").Value
-                prm = New List(Of Object)(New Object() {dt1, dt2, acode, pno, dt1, dt2, acode, pno})
-                q = "select sum(quantity) as ss1, sum(amount-discount) as ss11 from saledetail where invno in (select sale.invno from sale where (invdate between ? and ?) and pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano = ?))) and pno1 = ?" & _
-                    " union all select sum(quantity) as ss1, sum(amount-discount) as ss11 from transferoutdetail where invno in (select transferout.invno from transferout where (invdate between ? and ?) and pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano = ?))) and pno1 = ?"
-                rsSum = AsmOpenStaticRecordset(cn, "select sum(ss1) as ss, sum(ss11) as ss1 from ( " & q & " )", prm)
-                sQty = 0 : sAmt = 0
-                If Not IsDBNull(rsSum.Fields("ss").Value) Then sQty = rsSum.Fields("ss").Value
-                If Not IsDBNull(rsSum.Fields("ss1").Value) Then sAmt = rsSum.Fields("ss1").Value
-                rsSum.Close()
-
-                prm = New List(Of Object)(New Object() {dt1, dt2, acode, pno})
-                rsSum = AsmOpenStaticRecordset(cn, "select sum(quantity) as ss1, sum(amount-discount) as ss11 from creditdetail where creditno in (select credit.creditno from credit where (creditdate between ? and ?) and pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano = ?))) and pno1 = ?", prm)
-                cQty = 0 : cAmt = 0
-                If Not IsDBNull(rsSum.Fields("ss1").Value) Then cQty = rsSum.Fields("ss1").Value
-                If Not IsDBNull(rsSum.Fields("ss11").Value) Then cAmt = rsSum.Fields("ss11").Value
-                rsSum.Close()
-
-                myform.MSHFlexGrid1.set_TextMatrix(q2, q3, sQty - cQty)
-                myform.MSHFlexGrid1.set_TextMatrix(q2, q3 + 1, Format(sAmt - cAmt, "########0.00"))
-                nAmt(i) = nAmt(i) + sQty - cQty
-                nPur(i) = nPur(i) + sAmt - cAmt
-                q3 = q3 + 2
-                i = i + 1
-                rsArea.MoveNext()
-            End While
-            myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
-            q2 = q2 + 1
-            rsProd.MoveNext()
-        End While
-
-        myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
-        myform.MSHFlexGrid1.Row = q2 + 1
-        myform.MSHFlexGrid1.Col = 1
-        myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
-        myform.MSHFlexGrid1.set_TextMatrix(q2 + 1, 1, "Total :" & q2 - 1)
-        For i = 0 To nc - 1
-            myform.MSHFlexGrid1.set_TextMatrix(q2 + 1, i * 2 + 2, Format(nAmt(i), "########0.0"))
-            myform.MSHFlexGrid1.set_TextMatrix(q2 + 1, i * 2 + 3, Format(nPur(i), "########0.00"))
-        Next
-        myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows - 1
-
-        Call pmsCloseProcess(ProgressId)
-        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
-        cn.Close()
+        ProdCompByLevel(myform, constring, p_Dt1, p_Dt2, cdt1, cdt2, "Sales Report Of Area Comparison", "Comparison Of Areas (" & P_TPROD2 & ")",
+                        "select area.areano, area.areaname from area where stateno in ({0}) order by area.areaname", P_TPROD1,
+                        "in (select party.pcode from party where partydistrict in (select district.districtno from district where areano = ?))", 3, 0, 0, 1, 0, LoginOperator, letterformat)
     End Sub
 End Class

@@ -14,6 +14,18 @@ Partial Public Class PmsMGTReportNet4
     ''' taken off the sale amount.
     ''' </summary>
     Public Sub DistrictProdCompReport(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Object, ByVal P_TPROD1 As Object, ByVal P_FREE As Object, ByVal P_NOAMT As Object, ByVal P_LESSCR As Object, ByVal P_LESS As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+        ProdCompByLevel(myform, constring, p_Dt1, p_Dt2, cdt1, cdt2, "Sales Report By Head Qtr Comparison From Area", "Comparison Of Head Qtrs",
+                        "select district.districtno, district.districtname from district where areano in ({0}) order by district.districtname", P_TPROD1,
+                        "in (select party.pcode from party where partydistrict = ?)", P_RTYPE, P_FREE, P_NOAMT, P_LESSCR, P_LESS, LoginOperator, letterformat)
+    End Sub
+
+    ''' <summary>
+    ''' The product comparison of the party, head quarter and area reports: a quantity column (and,
+    ''' unless P_NOAMT is 1, an amount column) for each code that columnSql lists for the codes in
+    ''' P_TPROD1 (its {0}), where a code's parties are those whose pcode is partiesOf (one ?).
+    ''' </summary>
+    Private Sub ProdCompByLevel(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal title As String, ByVal caption As String,
+                                ByVal columnSql As String, ByVal P_TPROD1 As Object, ByVal partiesOf As String, ByVal P_RTYPE As Object, ByVal P_FREE As Object, ByVal P_NOAMT As Object, ByVal P_LESSCR As Object, ByVal P_LESS As Object, ByVal LoginOperator As String, ByVal letterformat As Integer)
         On Error Resume Next
         Dim g As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
@@ -22,9 +34,9 @@ Partial Public Class PmsMGTReportNet4
         Dim dt2 As Date = AsmParseQueryDate(p_Dt2)
         Dim prm As List(Of Object)
         Dim q, qx As String
-        Dim rsProd, rsDist, rsSum As ADODB.Recordset
+        Dim rsProd, rsCol, rsSum As ADODB.Recordset
         Dim i, q2, q3, nc, w, ProgressId As Integer
-        Dim pno, dcode As Object
+        Dim pno, code As Object
         Dim sQty, sAmt, cQty, cAmt As Double
 
         If letterformat = 0 Then
@@ -33,8 +45,8 @@ Partial Public Class PmsMGTReportNet4
             myform.Hide()
         End If
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)
-        myform.Text = "Sales Report By Head Qtr Comparison From Area"
-        myform.Label3.Text = "Comparison Of Head Qtrs From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
+        myform.Text = title
+        myform.Label3.Text = caption & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
         prm = New List(Of Object)(New Object() {dt1, dt2, dt1, dt2, dt1, dt2})
         q = "SELECT product.pno1, product.pname FROM (sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1 where invdate between ? and ?" & _
@@ -43,12 +55,11 @@ Partial Public Class PmsMGTReportNet4
         rsProd = AsmOpenStaticRecordset(cn, q, prm)
 
         prm = New List(Of Object)
-        q = "select district.districtno, district.districtname from district where areano in (" & AsmInListPlaceholders(P_TPROD1, prm) & ") order by district.districtname"
-        rsDist = AsmOpenStaticRecordset(cn, q, prm)
-        nc = rsDist.RecordCount
+        rsCol = AsmOpenStaticRecordset(cn, String.Format(columnSql, AsmInListPlaceholders(P_TPROD1, prm)), prm)
+        nc = rsCol.RecordCount
         Dim nAmt(nc) As Double
         Dim nPur(nc) As Double
-        ' Each head quarter takes two columns, or one when the amount column is not wanted.
+        ' Each code takes two columns, or one when the amount column is not wanted.
         w = IIf(P_NOAMT = 0, 2, 1)
 
         myform.MSHFlexGrid1.Rows = 3
@@ -57,11 +68,11 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(0, 0, "P NO")
         myform.MSHFlexGrid1.set_TextMatrix(0, 1, "PRODUCT NAME")
         i = 2
-        Do While Not rsDist.EOF
-            myform.MSHFlexGrid1.set_TextMatrix(0, i, rsDist.Fields("districtname").Value)
+        Do While Not rsCol.EOF
+            myform.MSHFlexGrid1.set_TextMatrix(0, i, rsCol.Fields(1).Value)
             If w = 2 Then myform.MSHFlexGrid1.set_TextMatrix(0, i + 1, "AMT")
             i = i + w
-            rsDist.MoveNext()
+            rsCol.MoveNext()
         Loop
         For i = 0 To nc * w + 1
             If i > 1 Then myform.MSHFlexGrid1.set_ColAlignment(i, 7)
@@ -89,22 +100,22 @@ Partial Public Class PmsMGTReportNet4
             pno = rsProd.Fields("pno1").Value
             myform.MSHFlexGrid1.set_TextMatrix(q2, 0, Str(pno))
             myform.MSHFlexGrid1.set_TextMatrix(q2, 1, rsProd.Fields("pname").Value)
-            If rsDist.RecordCount > 0 Then rsDist.MoveFirst()
+            If rsCol.RecordCount > 0 Then rsCol.MoveFirst()
             q3 = 2
             i = 0
-            While Not rsDist.EOF
-                dcode = rsDist.Fields("districtno").Value
+            While Not rsCol.EOF
+                code = rsCol.Fields(0).Value
                 ' Type 1 leaves out the transfer-outs and type 2 the sales; UNION ALL adds the two.
                 prm = New List(Of Object)
                 q = ""
                 If P_RTYPE <> 2 Then
-                    q = "select sum(" & qx & ") as ss1, sum(amount-discount) as ss11 from saledetail where invno in (select sale.invno from sale where (invdate between ? and ?) and pcode in (select party.pcode from party where partydistrict = ?)) and pno1 = ?"
-                    prm.AddRange(New Object() {dt1, dt2, dcode, pno})
+                    q = "select sum(" & qx & ") as ss1, sum(amount-discount) as ss11 from saledetail where invno in (select sale.invno from sale where (invdate between ? and ?) and pcode " & partiesOf & ") and pno1 = ?"
+                    prm.AddRange(New Object() {dt1, dt2, code, pno})
                 End If
                 If P_RTYPE <> 1 Then
                     If q <> "" Then q = q & " union all "
-                    q = q & "select sum(" & qx & ") as ss1, sum(amount-discount) as ss11 from transferoutdetail where invno in (select transferout.invno from transferout where (invdate between ? and ?) and pcode in (select party.pcode from party where partydistrict = ?)) and pno1 = ?"
-                    prm.AddRange(New Object() {dt1, dt2, dcode, pno})
+                    q = q & "select sum(" & qx & ") as ss1, sum(amount-discount) as ss11 from transferoutdetail where invno in (select transferout.invno from transferout where (invdate between ? and ?) and pcode " & partiesOf & ") and pno1 = ?"
+                    prm.AddRange(New Object() {dt1, dt2, code, pno})
                 End If
                 rsSum = AsmOpenStaticRecordset(cn, "select sum(ss1) as ss, sum(ss11) as ss1 from ( " & q & " )", prm)
                 sQty = 0 : sAmt = 0
@@ -115,8 +126,8 @@ Partial Public Class PmsMGTReportNet4
 
                 cQty = 0 : cAmt = 0
                 If P_LESSCR = 1 Then
-                    prm = New List(Of Object)(New Object() {dt1, dt2, dcode, pno})
-                    rsSum = AsmOpenStaticRecordset(cn, "select sum(quantity) as ss1, sum(amount-discount) as ss11 from creditdetail where creditno in (select credit.creditno from credit where (creditdate between ? and ?) and pcode in (select party.pcode from party where partydistrict = ?)) and pno1 = ?", prm)
+                    prm = New List(Of Object)(New Object() {dt1, dt2, code, pno})
+                    rsSum = AsmOpenStaticRecordset(cn, "select sum(quantity) as ss1, sum(amount-discount) as ss11 from creditdetail where creditno in (select credit.creditno from credit where (creditdate between ? and ?) and pcode " & partiesOf & ") and pno1 = ?", prm)
                     If Not IsDBNull(rsSum.Fields("ss1").Value) Then cQty = rsSum.Fields("ss1").Value
                     If Not IsDBNull(rsSum.Fields("ss11").Value) Then cAmt = rsSum.Fields("ss11").Value
                     rsSum.Close()
@@ -128,7 +139,7 @@ Partial Public Class PmsMGTReportNet4
                 nPur(i) = nPur(i) + sAmt - cAmt
                 q3 = q3 + w
                 i = i + 1
-                rsDist.MoveNext()
+                rsCol.MoveNext()
             End While
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             q2 = q2 + 1
