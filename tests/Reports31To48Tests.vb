@@ -312,4 +312,13 @@ Public Class Reports31To48Tests
         Dim w As ReportWindow = Run("SalesAnalysisMsr_Main", MsrDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:ASM ONE", "3:ON GROSS", "text=0"))
         Assert.Equal("1|MSR ONE|1000.00|120.00|12.00|102.00|10.20|30.00|18.00|60.00|0.00", Row(w, "MSR ONE"))
     End Sub
+
+    <Fact>
+    Public Sub R48_CollectionOfAPartyWhoseShareRowIsNotTheFirst_Counts()
+        Dim cs As String = MsrDb()
+        Exec(cs, "INSERT INTO moneydetail (mno, pcode, mdate, cramount, dramount) VALUES (2, 13, #05/10/2019#, 100, 0)")
+        Dim w As ReportWindow = Run("SalesAnalysisMsr_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:ASM ONE", "2:ASM TWO", "3:ON GROSS"))
+        Assert.Equal("120.00", RowOf(w, "MSR TWO")(7))
+        Assert.Equal("150.00", RowOf(w, "G TOTAL :2")(7))
+    End Sub
 End Class

@@ -175,8 +175,9 @@ Namespace ADODB
                     End If
                 ElseIf c = "("c Then
                     tok = "(" : outText = tok
-                    ' A parenthesised member of a UNION, "(select …) union (select …)", is a subquery to SQLite.
-                    If Regex.IsMatch(prev, "^(union|all|)$", RegexOptions.IgnoreCase) AndAlso Regex.IsMatch(sql.Substring(j), "^\s*select\b", RegexOptions.IgnoreCase) Then outText = "select * from ("
+                    ' A parenthesised member of a UNION, "(select …) union (select …)", or a bracketed
+                    ' subquery of an IN, "x in ((select …))", is a subquery to SQLite.
+                    If (Regex.IsMatch(prev, "^(union|all|)$", RegexOptions.IgnoreCase) OrElse (prev = "(" AndAlso prev2.ToLowerInvariant() = "in")) AndAlso Regex.IsMatch(sql.Substring(j), "^\s*select\b", RegexOptions.IgnoreCase) Then outText = "select * from ("
                     opens.Push(If(prev2 = ")" AndAlso closedNumeric AndAlso prev.ToLowerInvariant() = "in", NumericList, prev.ToLowerInvariant()))
                 ElseIf c = ")"c Then
                     ' Access compares text without regard to case: Format(d, 'MMM yy') In ('APR 19').
