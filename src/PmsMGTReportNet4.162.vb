@@ -157,7 +157,7 @@ Partial Public Class PmsMGTReportNet4
                 MgrHdr = "CATEGORY-LEVEL2,NO,Level1no"
                 p_Dist = "3000,1,1"
                 p_MSRType = "1,1,1"
-                TransportCaption = "Select Sname,Sno,Level2no From ProdLevel3 Order By Snam 2=1"
+                TransportCaption = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname 2=1"
                 DlrHdr = "CATEGORY-LEVEL3,NO,Level2no"
                 p_Trans = "3000,1,1"
                 p_Pro = "1,1,1"

@@ -86,6 +86,9 @@ Partial Public Class PmsMGTReportNet4
 				ReturnDate(date1, startmth, endmth)
 				cdt1 = startmth
 				cdt2 = endmth
+			Else
+				cdt1 = Module1.cdt1
+				cdt2 = Module1.cdt2
 			End If
 			monthsale = 0 : totalsale = 0 : i = 1
 			If rssql1.RecordCount > 0 Then rssql1.MoveFirst()

@@ -6,7 +6,7 @@ Partial Public Class PmsMGTReportNet4
 	
 	''' <summary>
 	''' Fills the form's grid with one row per area and one column per month. P_RTYPE 1 sums sale
-	''' values and 2 sums transfer-out values; any other value leaves every amount at zero.
+	''' values, 2 sums transfer-out values and 3 sums both.
 	''' </summary>
 	Public Sub CompProductWiseSaleReportArea_All(ByVal myform As Object, ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal P_RTYPE As Object, ByVal LoginOperator As String)
         ' Any runtime error moves on to the next statement, so a failed query leaves the previous
@@ -135,7 +135,7 @@ Partial Public Class PmsMGTReportNet4
                 p = Rs_count.Fields("areano").Value
 
                 no = 0
-                If P_RTYPE = 1 Then
+                If P_RTYPE = 1 Or P_RTYPE = 3 Then
                     If Rs_SAL.State = 1 Then Rs_SAL.Close()
                     ' Mid assumes the date converts to a dd/MM/yyyy string and rearranges it to
                     ' MM-dd-yyyy for the # literal.
@@ -145,7 +145,7 @@ Partial Public Class PmsMGTReportNet4
                     If Not IsDBNull(Rs_SAL.Fields("SSS").Value) Then no = Rs_SAL.Fields("SSS").Value
                 End If
 
-                If P_RTYPE = 2 Then
+                If P_RTYPE = 2 Or P_RTYPE = 3 Then
                     If Rs_CrNote.State = 1 Then Rs_CrNote.Close()
                     Rs_CrNote.Open("select sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout " & _
                                     "where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(p))) & "))))", CN, 3)

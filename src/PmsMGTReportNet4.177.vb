@@ -117,16 +117,15 @@ Partial Public Class PmsMGTReportNet4
                 AREANO = RS5.Fields("areano").Value
                 Qty3 = 0
 
-                ' The value 1 selects sales and 2 selects transfer-out. Any other value leaves
-                ' every cell at 0.
-                If P_RTYPE = 1 Then
+                ' The value 1 selects sales, 2 transfer-out and 3 both.
+                If P_RTYPE = 1 Or P_RTYPE = 3 Then
                     If RS1.State = 1 Then RS1.Close()
                     ' Mid assumes the date converts to dd/mm/yyyy text and reorders it, so
                     ' 05/03/2018 becomes #03-05-2018#.
                     RS1.Open("select sum((quantity*rate)-discount) as sss from saledetail where invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(AREANO))) & "))))", scn, 3)
                     If IsDBNull(RS1.Fields("SSS").Value) = False Then Qty3 = RS1.Fields("SSS").Value
                 End If
-                If P_RTYPE = 2 Then
+                If P_RTYPE = 2 Or P_RTYPE = 3 Then
                     If RS2.State = 1 Then RS2.Close()
                     RS2.Open("select sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(AREANO))) & "))))", scn, 3)
                     If IsDBNull(RS2.Fields("SSS").Value) = False Then Qty3 = Qty3 + RS2.Fields("SSS").Value

@@ -355,7 +355,7 @@ Partial Public Class PmsMGTReportNet4
                         ElseIf P_RTYPE = 3 Then
                             'primary sale
                             Call rsRes.Open("Select Sum((Saledetail.quantity * Saledetail.rate) - Saledetail.discount) As Amount From Saledetail INNER JOIN sale On sale.invno = Saledetail.invno Where Val(Sale.Pcode) = '" & pcode & "' And sale.invdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
-                            If rsRes.Fields("Amount").Value <> "" Then
+                            If rsRes.Fields("Amount").Value & "" <> "" Then
                                 psval1 = Format(rsRes.Fields("Amount").Value, "########0.00")
                             Else
                                 psval1 = "0.00"
@@ -364,7 +364,7 @@ Partial Public Class PmsMGTReportNet4
                             call rsres.Close()
                             'Secondary sale
                             Call rsRes.Open("Select Sum((transferoutdetail.quantity * transferoutdetail.rate) - Transferoutdetail.discount) As Amount From transferoutdetail INNER JOIN transferout On transferout.invno = transferoutdetail.invno Where Val(Transferout.Pcode) = '" & pcode & "' And transferout.invdate Between #" & Format(gopen, "MM/dd/yyyy") & "# And #" & Format(gclose, "MM/dd/yyyy") & "#", cDB, ADODB.CursorTypeEnum.adOpenStatic)
-                            If rsRes.Fields("Amount").Value <> "" Then
+                            If rsRes.Fields("Amount").Value & "" <> "" Then
                                 psval2 = Format(rsRes.Fields("Amount").Value, "########0.00")
                             Else
                                 psval2 = "0.00"

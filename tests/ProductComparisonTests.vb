@@ -99,6 +99,15 @@ Public Class ProductComparisonTests
     End Sub
 
     <Fact>
+    Public Sub AreaMonthlyComparisonMonthInFyearDetailRunsOverItsOwnPeriod()
+        Dim con As String = Db()
+        Harness.Exec(con, "insert into fyeardetail (month, fdate, todate) values (#05/01/2019#, #04/11/2019#, #05/31/2019#)")
+        Dim w = Harness.Run("CompProductWiseSaleReportArea_Main", con, Harness.Dates("01/04/2019", "31/05/2019"),
+                            Harness.Pick("1:DISTRIBUTION", "2:PUNE AREA"))
+        Assert.Equal({"1", "PARACIP", "17", "170.00", "9", "90.00"}, Harness.RowOf(w, "PARACIP"))
+    End Sub
+
+    <Fact>
     Public Sub AreaMonthlyComparisonG270218AddsTransfersWhenBothTypesAreTicked()
         Dim w = Harness.Run("CompProductWiseSaleReportArea_Main_G270218", Db(), Harness.Dates("01/04/2019", "31/05/2019"),
                             Harness.Pick("1:TRANSFEROUT", "2:PUNE AREA"))

@@ -58,9 +58,13 @@ Public Class Reports01To10Tests
     End Sub
 
     <Fact>
-    Public Sub R1_InvoiceType_TransferOutAloneSumsTransfersAndNoneEndsWithAMessage()
+    Public Sub R1_InvoiceType_TransferOutAloneSumsTransfersBothSumBothAndNoneEndsWithAMessage()
         Dim w As ReportWindow = Run("CompProductWiseSaleReportArea_All_Main", TradeDb(), Dates("01/04/2019", "31/05/2019"), Untick("1:TRANSFEROUT"))
         Assert.Equal("WEST MH|MAHARASHTRA|30.00|0.00|30.00", Row(w, "WEST MH"))
+        w = Run("CompProductWiseSaleReportArea_All_Main", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:TRANSFEROUT"))
+        Assert.Equal("WEST MH|MAHARASHTRA|130.00|250.00|380.00", Row(w, "WEST MH"))
+        w = Run("CompProductWiseSaleReportArea_All_Main_g170318", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:TRANSFEROUT"))
+        Assert.Equal("WEST MH|MAHARASHTRA|130.00|250.00|380.00", Row(w, "WEST MH"))
         Run("CompProductWiseSaleReportArea_All_Main", TradeDb(), Dates("01/04/2019", "31/05/2019"), Untick())
         Assert.Null(LastResult)
         Assert.Single(Messages)

@@ -174,11 +174,15 @@ Public Class Reports18To30Tests
     End Sub
 
     <Fact>
-    Public Sub R23_g160318_NothingTicked_TakesEveryHQtr()
+    Public Sub R23_g160318_NothingTickedTakesEveryHQtr_BothTypesAddTransfers()
         Dim w As ReportWindow = Run("SK_CommonReport_mAIN_g160318", Db(), April(), Pick())
         Dim grid As String = GridText(w)
         Assert.Contains("GAMMA STORES|0.00|50.00|0.00|50.00|0.00|50.00|0.00|0.00|0.00|", grid)
         Assert.Contains("GRAND TOTAL|0.00|150.00|30.00|120.00|0.00|120.00|0.00|30.00|240.00|0.00|270.00|10.00|260.00|60.00|", grid)
+        ' Both types: GAMMA's May transfer counts, and BETA's April, with neither, stays at nought.
+        grid = GridText(Run("SK_CommonReport_mAIN_g160318", Db(), April(), Pick("1:*")))
+        Assert.Contains("GAMMA STORES|0.00|50.00|0.00|50.00|0.00|50.00|0.00|0.00|70.00|0.00|70.00|0.00|70.00|0.00|", grid)
+        Assert.Contains("BETA PHARMA|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|200.00|", grid)
     End Sub
 
     <Fact>

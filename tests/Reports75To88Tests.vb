@@ -58,6 +58,20 @@ Public Class Reports75To88Tests
         Return cs
     End Function
 
+    ''' <summary>TargetDb with PARACIP in category PAIN and COUGHEX in COLD, under one level 1 to 3 chain.</summary>
+    Private Function CategoryDb() As String
+        Dim cs As String = TargetDb()
+        Exec(cs,
+             "INSERT INTO prodlevel1 (sno, sname) VALUES (1, 'PHARMA')",
+             "INSERT INTO prodlevel2 (sno, sname, level1no) VALUES (1, 'TABLETS', 1)",
+             "INSERT INTO prodlevel3 (sno, sname, level2no) VALUES (1, 'GENERAL', 1)",
+             "INSERT INTO prodlevel4 (sno, sname, level3no) VALUES (1, 'PAIN', 1)",
+             "INSERT INTO prodlevel4 (sno, sname, level3no) VALUES (2, 'COLD', 1)",
+             "INSERT INTO levelproducts (levelno, pno1) VALUES (1, 1)",
+             "INSERT INTO levelproducts (levelno, pno1) VALUES (2, 2)")
+        Return cs
+    End Function
+
     Private Shared Function Row(ByVal w As ReportWindow, ByVal text As String) As String
         Return Reports01To10Tests.Row(w, text)
     End Function
@@ -95,6 +109,13 @@ Public Class Reports75To88Tests
         Assert.Equal("COUGHEX|3|150.00|0.00|0.00|3|150.00", Row(w, "COUGHEX"))
         Assert.DoesNotContain("NASHIK", GridText(w))
         Assert.DoesNotContain("GRAND TOTAL", GridText(w))
+    End Sub
+
+    <Fact>
+    Public Sub R75_TickedCategory_ShowsOnlyItsProducts()
+        Dim w As ReportWindow = Run("TargetListing_Main", CategoryDb(), Pick(), Dates("01/04/2019", "31/05/2019"), Pick("check1"), Pick("4:PAIN"))
+        Assert.Equal("PARACIP|20|200.00|10|100.00|30|300.00", Row(w, "PARACIP"))
+        Assert.DoesNotContain("COUGHEX", GridText(w))
     End Sub
 
     <Fact>
