@@ -10,11 +10,21 @@ Partial Public Class PmsMGTReportNet4
     ''' "Combined" the products of all districts in P_HQ are summed into one block.
     ''' </summary>
     Public Sub SK_InvHQRReport(ByVal myform As Object, ByVal constring As String, ByVal p_Dt1 As String, ByVal p_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Object, ByVal P_HQ As Object, ByVal P_Pattern As Object, ByVal P_HQArr As Object, ByVal P_HQNameArr As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+        SK_InvByLevel(myform, constring, cdt1, cdt2, P_RTYPE, "HQtr Wise Inventory Report", "HQtr / PRODUCT", "Party.Partydistrict", P_HQ, P_Pattern, P_HQArr, Function(con As ADODB.Connection, i As Integer) P_HQNameArr(i), "HQtr TOTAL : ", LoginOperator, letterformat)
+    End Sub
+
+    ''' <summary>
+    ''' The body of the HQtr-wise and party-wise inventory reports: for each non-empty key of keys
+    ''' (district numbers or party codes, matched against keyColumn) a yellow row with
+    ''' blockName(connection, index), its product rows, a block total when it has more than one
+    ''' product, then a grand total over the blocks. With P_Pattern "Combined" the products of all
+    ''' keys in allKeys are summed into one block.
+    ''' </summary>
+    Private Sub SK_InvByLevel(ByVal myform As Object, ByVal constring As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal P_RTYPE As Object, ByVal x As String, ByVal headCaption As String, ByVal keyColumn As String, ByVal allKeys As Object, ByVal P_Pattern As Object, ByVal keys As Object, ByVal blockName As Func(Of ADODB.Connection, Integer, Object), ByVal totalCaption As String, ByVal LoginOperator As String, ByVal letterformat As Integer)
         On Error Resume Next
         Dim myErrorLog As New clsPmsErrorLog
         Dim mcon As New ADODB.Connection
         mcon.Open(constring)
-        Dim x As String
         Dim mnths As New List(Of Date)
         Dim TOTALARR() As Double
         Dim TotalArr1() As Double
@@ -24,7 +34,6 @@ Partial Public Class PmsMGTReportNet4
         Dim HtpStore As Integer
         Dim process_id As Integer
 
-        x = "HQtr Wise Inventory Report"
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Label3.Text = x & " From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         myform.Text = x
@@ -33,27 +42,27 @@ Partial Public Class PmsMGTReportNet4
             process_id = pmsSetProcess("Please Wait !!! Preparing Report.....", myform.Label3.Text)
         End If
 
-        SK_InvMonthCols(myform, "HQtr / PRODUCT", cdt1, cdt2, mnths)
+        SK_InvMonthCols(myform, headCaption, cdt1, cdt2, mnths)
         ReDim TotalArr1(myform.MSHFlexGrid1.get_Cols - 1)
 
         If P_Pattern = "Combined" Then
-            HtpStore = SK_InvFillProducts(myform, mcon, P_RTYPE, "Party.Partydistrict", P_HQ, mnths, TotalArr1)
+            HtpStore = SK_InvFillProducts(myform, mcon, P_RTYPE, keyColumn, allKeys, mnths, TotalArr1)
         Else
-            For loopi = LBound(P_HQArr) To UBound(P_HQArr)
-                If CStr(P_HQArr(loopi)) <> "" Then
+            For loopi = LBound(keys) To UBound(keys)
+                If CStr(keys(loopi)) <> "" Then
                     If letterformat = 0 And HtpStore > 0 Then
                         If pmsProcessStatus(process_id, "") Then Exit Sub
                     End If
                     y2 = myform.MSHFlexGrid1.Rows
                     myform.MSHFlexGrid1.Rows = y2 + 1
-                    myform.MSHFlexGrid1.set_TextMatrix(y2, 0, P_HQNameArr(loopi))
+                    myform.MSHFlexGrid1.set_TextMatrix(y2, 0, blockName(mcon, loopi))
                     myform.MSHFlexGrid1.Row = y2
                     myform.MSHFlexGrid1.Col = 0
                     myform.MSHFlexGrid1.CellBackColor = Color.Yellow
 
                     ReDim TOTALARR(myform.MSHFlexGrid1.get_Cols - 1)
-                    If SK_InvFillProducts(myform, mcon, P_RTYPE, "Party.Partydistrict", P_HQArr(loopi), mnths, TOTALARR) > 1 Then
-                        SK_InvTotalRow(myform, "HQtr TOTAL : ", TOTALARR, False)
+                    If SK_InvFillProducts(myform, mcon, P_RTYPE, keyColumn, keys(loopi), mnths, TOTALARR) > 1 Then
+                        SK_InvTotalRow(myform, totalCaption, TOTALARR, False)
                     End If
                     For colindex1 = 1 To UBound(TOTALARR)
                         TotalArr1(colindex1) = TotalArr1(colindex1) + TOTALARR(colindex1)
