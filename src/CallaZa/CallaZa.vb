@@ -54,14 +54,14 @@ Partial Public Class CallaZa
 			rsty.Close()
             ' This path always shows the date dialog. A return of 5 ends the run.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-                Exit Function
+                GoTo ExitFast11
             End If
 		Else
             ' Here the dialog appears only when either date is unset.
             If Not IsDate(cdt1) = True Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    Exit Function
+                    GoTo ExitFast11
                 End If
             End If
         End If
@@ -74,10 +74,10 @@ Partial Public Class CallaZa
         cddt2 = cdt2
 
         If Not IsDate(cdt1) = True Then
-            Exit Function
+            GoTo ExitFast11
         End If
         If Not IsDate(cdt2) = True Then
-            Exit Function
+            GoTo ExitFast11
         End If
 
         Dim ABc As String
@@ -144,6 +144,7 @@ Partial Public Class CallaZa
         CompProductWiseSaleReportArea_All_Main = retval11
 
 ExitFast11:
+        If cnt1.State <> ADODB.ObjectStateEnum.adStateClosed Then cnt1.Close()
         Exit Function
     End Function
 
