@@ -92,7 +92,7 @@ Partial Public Class PmsMGTReportNet4
 
                 sqlstr2 = "SELECT SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
             End If
-            sqlstr = "SELECT SUM(AMT1) AS AMT FROM (" & sqlstr1 & " UNION " & sqlstr2 & ")"
+            sqlstr = "SELECT SUM(AMT1) AS AMT FROM (" & sqlstr1 & " UNION ALL " & sqlstr2 & ")"
         End If
 
         RS1.Open(sqlstr, DBConn, CursorTypeEnum.adOpenStatic)
@@ -121,7 +121,7 @@ Partial Public Class PmsMGTReportNet4
                     sqlstr1 = "SELECT   SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE sale.pcode in(" & P_TPROD1 & ")" & " AND Format(SALE.INVDATE, 'yyMM')=Format('" & VCDT1 & "', 'yyMM') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
 
                     sqlstr2 = "SELECT   SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) WHERE transferout.pcode in(" & P_TPROD1 & ")" & " AND Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & VCDT1 & "', 'yyMM') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                    sqlstr = "SELECT  SUM(AMT1) AS AMT FROM(" & sqlstr1 & " UNION " & sqlstr2 & ")"
+                    sqlstr = "SELECT  SUM(AMT1) AS AMT FROM(" & sqlstr1 & " UNION ALL " & sqlstr2 & ")"
                 End If
             Else
                 If qtype = 1 Then
@@ -131,10 +131,11 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     sqlstr1 = "SELECT   SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE  Format(SALE.INVDATE, 'yyMM')=Format('" & VCDT1 & "', 'yyMM') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                     sqlstr2 = "SELECT   SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & VCDT1 & "', 'yyMM') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                    sqlstr = "SELECT  SUM(AMT1) AS AMT FROM(" & sqlstr1 & " UNION " & sqlstr2 & ")"
+                    sqlstr = "SELECT  SUM(AMT1) AS AMT FROM(" & sqlstr1 & " UNION ALL " & sqlstr2 & ")"
                 End If
             End If
             RS1.Open(sqlstr, DBConn, CursorTypeEnum.adOpenStatic)
+            MONTHVALUE = 0
             If Not IsDBNull(RS1.Fields("AMT").Value) Then
                 MONTHVALUE = RS1.Fields("AMT").Value
             Else
@@ -184,7 +185,7 @@ Partial Public Class PmsMGTReportNet4
                     sqlstr1 = "SELECT  SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE sale.pcode in(" & P_CODE & ")" & " AND Format(SALE.INVDATE, 'yyMM')=Format('" & VCDT1 & "', 'yyMM')  AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
 
                     sqlstr2 = "SELECT   SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) WHERE transferout.pcode in(" & P_CODE & ")" & " AND Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & VCDT1 & "', 'yyMM')  AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
-                    sqlstr = "SELECT  SUM(AMT1) AS AMT FROM(" & sqlstr1 & " UNION " & sqlstr2 & ")"
+                    sqlstr = "SELECT  SUM(AMT1) AS AMT FROM(" & sqlstr1 & " UNION ALL " & sqlstr2 & ")"
 
                 End If
                 RS1.Open(sqlstr, DBConn, CursorTypeEnum.adOpenStatic)
@@ -218,6 +219,7 @@ Partial Public Class PmsMGTReportNet4
             RS3.MoveNext()
         End While
         RS3.Close()
+        DBConn.Close()
         myform.MSHFlexGrid1.FixedCols = 2
 
         If letterformat = 0 Then
