@@ -18,7 +18,7 @@ Partial Public Class PmsMGTReportNet4
         Dim Td As Date = Now
         ' Today's date without time, used as the cutoff for splitting outstanding amounts into
         ' due and open below.
-        Dim TodDt As Date = Format(Td.Date, "dd/MM/yyyy")
+        Dim TodDt As Date = Td.Date
         Dim rs, rs1, rs2, rs3, rs4, rs5, rs6, rs7, rs8, rs9 As New ADODB.Recordset
         Dim a, b, c, d, e, f, g, h, j, k As Double
         Dim srl As Integer
@@ -44,8 +44,8 @@ Partial Public Class PmsMGTReportNet4
         RowBuf(7) = "T/S(%) PER"
         RowBuf(8) = "COLLECTION"
         RowBuf(9) = "Stock Holding"
-        RowBuf(10) = "TOTAL OUTSTANDING"
-        RowBuf(11) = "DUE OUTSTANDING"
+        RowBuf(10) = "DUE OUTSTANDING"
+        RowBuf(11) = "OPEN OUTSTANDING"
 
         ' RowBuf is filled from index 1, so column i takes RowBuf(i + 1) and index 0 is never
         ' used.
@@ -129,7 +129,11 @@ Partial Public Class PmsMGTReportNet4
                     pb = pmsSetProcess("Please Wait !!! Preparing Report.....", TopPnl)
 
                 Else
-                    If pmsProcessStatus(pb, "") = True Then Return
+                    If pmsProcessStatus(pb, "") = True Then
+                        rs.Close()
+                        mC.Close()
+                        Return
+                    End If
 
                 End If
                 msgtxt = "Gathering Information....."
@@ -365,7 +369,7 @@ Partial Public Class PmsMGTReportNet4
 
                     End If
 
-                    If (((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100) > 0 And (totaldpvalue > 0) Then
+                    If (((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100) > 0 And (totaldpvalue > 0) And (totalpdvalue > 0) Then
 
                         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 6, Format(((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100, "########0.00"))
                         e = e + (((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100)
@@ -558,15 +562,17 @@ Partial Public Class PmsMGTReportNet4
 
                 myform.MSHFlexGrid1.set_TextMatrix(MyRow, 2, Format(a, "########0.00"))
 
-                ' Grand totals add up each area's subtotal, including the percentage columns c
-                ' and e.
+                ' Grand totals add up each area's subtotal. The percentage columns c and e are
+                ' taken from the summed target and sales instead.
                 AllAsmtotall = AllAsmtotall + a
                 myform.MSHFlexGrid1.set_TextMatrix(MyRow, 3, Format(b, "########0.00"))
                 AllAsmtotal = AllAsmtotal + b
+                If a > 0 Then c = (b / a) * 100 Else c = 0
                 myform.MSHFlexGrid1.set_TextMatrix(MyRow, 4, Format(c, "########0.00"))
                 AllAsmtotalc = AllAsmtotalc + c
                 myform.MSHFlexGrid1.set_TextMatrix(MyRow, 5, Format(d, "########0.00"))
                 AllAsmtotald = AllAsmtotald + d
+                If a > 0 Then e = (d / a) * 100 Else e = 0
                 myform.MSHFlexGrid1.set_TextMatrix(MyRow, 6, Format(e, "########0.00"))
                 AllAsmtotale = AllAsmtotale + e
 
@@ -644,8 +650,10 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 1, "G TOTAL" & cnt)
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 2, Format(AllAsmtotall, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 3, Format(AllAsmtotal, "########0.00"))
+        If AllAsmtotall > 0 Then AllAsmtotalc = (AllAsmtotal / AllAsmtotall) * 100 Else AllAsmtotalc = 0
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 4, Format(AllAsmtotalc, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 5, Format(AllAsmtotald, "########0.00"))
+        If AllAsmtotall > 0 Then AllAsmtotale = (AllAsmtotald / AllAsmtotall) * 100 Else AllAsmtotale = 0
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 6, Format(AllAsmtotale, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 7, Format(AllAsmtotalf, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 8, Format(AllAsmtotalg, "########0.00"))
@@ -708,6 +716,7 @@ Partial Public Class PmsMGTReportNet4
         ' Closes the dialog opened for the first manager. This line is reached only when the
         ' report is not cancelled.
         pmsCloseProcess(pb)
+        mC.Close()
 
     End Sub
 
