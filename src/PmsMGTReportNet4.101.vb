@@ -64,11 +64,13 @@ Partial Public Class PmsMGTReportNet4
 			
 			' A return of 5 ends here with nothing recorded or run.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				cn.Close()
 				Exit Function
 			End If
 		Else
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					cn.Close()
 					Exit Function
 				End If
 			End If
@@ -104,7 +106,7 @@ Partial Public Class PmsMGTReportNet4
 		Call Sk_LoadCusparty(curr_form, 1, "SELECT SALE TYPE", "3000", "1", 1, cn, 0, "% Less For Sales Figure", "", "SELECT dsmname,dsmno from dsm ORDER BY dsmname", 0, "DSM NAME,NO.", "3000,1000", "1", 1, cn, "|SL|ON GROSS,ON SALE,ON SALE-DIS", 1, "SELECT TYPE", "3000", "1", 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / DSM Wise Report", "", "", False)
 		
 		' A rejected dialog exits before the choices are stored.
-		If Sk_FrmCusparty.cbCheckReject.Checked Then Exit Function
+		If Sk_FrmCusparty.cbCheckReject.Checked Then cn.Close() : Exit Function
 		
 		' Both sale-type rows ticked, or neither, gives 3; only row 1 gives 1; only row 2 gives 2.
 		If Sk_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 And Sk_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Or Sk_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And Sk_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
@@ -118,6 +120,7 @@ Partial Public Class PmsMGTReportNet4
 		rowtemp = 0
 		' One row is only the header, so there is nothing to choose and no report runs.
 		If Sk_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+			cn.Close()
 			Exit Function
 		End If
 		'UPGRADE_WARNING: Couldn't resolve default property of object i. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
