@@ -17,7 +17,7 @@ Partial Public Class PmsMGTReportNet4
         Dim temptsd As ADODB.Recordset
         Dim temptsd1 As ADODB.Recordset
         Dim cdt As Date
-        cdt = Format(Now.Date, "dd/MM/yyyy")
+        cdt = Now.Date
         cn = New ADODB.Recordset
         temptc = New ADODB.Recordset
         temptar = New ADODB.Recordset
@@ -154,6 +154,8 @@ Partial Public Class PmsMGTReportNet4
                     maxcount = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", pbstr1)
                 Else
                     If SK_ModGlobal.pmsProcessStatus(maxcount, "") = True Then
+                        If cn.State = 1 Then cn.Close()
+                        adoCon.Close()
                         Return
                     End If
                 End If
@@ -374,6 +376,10 @@ Partial Public Class PmsMGTReportNet4
                                 If temptsd.State = 1 Then temptsd.Close()
                                 temptsd = Nothing
                             End If
+                            If IsNothing(temptps) = False Then
+                                If temptps.State = 1 Then temptps.Close()
+                                temptps = Nothing
+                            End If
                             tempsf1.MoveNext()
                         Loop
                         If QtyRate > 0 Then
@@ -410,6 +416,10 @@ Partial Public Class PmsMGTReportNet4
                             If IsNothing(temptsd1) = False Then
                                 If temptsd1.State = 1 Then temptsd1.Close()
                                 temptsd1 = Nothing
+                            End If
+                            If IsNothing(temptps) = False Then
+                                If temptps.State = 1 Then temptps.Close()
+                                temptps = Nothing
                             End If
                             tempsf1.MoveNext()
                         Loop
@@ -467,7 +477,7 @@ Partial Public Class PmsMGTReportNet4
                         End If
 
                         If IsDBNull(temptar.Fields("gr1").Value) <> True Then
-                            If ((((QtyRate - t11) / temptar.Fields("gr1").Value) * 100) > 0) And QtyRate > 0 Then
+                            If ((((QtyRate - t11) / temptar.Fields("gr1").Value) * 100) > 0) And QtyRate > 0 And t11 > 0 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(((QtyRate - t11) / temptar.Fields("gr1").Value) * 100, "########0.00"))
                                 T8 = T8 + ((QtyRate - t11) / temptar.Fields("gr1").Value) * 100
                             Else
@@ -629,11 +639,11 @@ Partial Public Class PmsMGTReportNet4
                     e6 = e6 + T1
                     myform.MSHFlexGrid1.set_TextMatrix(ist, 5, Format(T3, "########0.00"))
                     e7 = e7 + T3
-                    myform.MSHFlexGrid1.set_TextMatrix(ist, 6, Format(T4, "########0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(ist, 6, Format(If(G1 > 0, (T3 / G1) * 100, 0), "########0.00"))
                     e4 = e4 + T4
                     myform.MSHFlexGrid1.set_TextMatrix(ist, 7, Format(T5, "########0.00"))
                     e5 = e5 + T5
-                    myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(T8, "########0.00"))
+                    myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(If(G1 > 0, (T5 / G1) * 100, 0), "########0.00"))
                     e8 = e8 + T8
                     myform.MSHFlexGrid1.set_TextMatrix(ist, 9, Format(T6, "########0.00"))
                     try1 = try1 + T6
@@ -688,11 +698,11 @@ Partial Public Class PmsMGTReportNet4
                 ts3 = ts3 + e6
                 myform.MSHFlexGrid1.set_TextMatrix(ist, 5, Format(e7, "########0.00"))
                 ts4 = ts4 + e7
-                myform.MSHFlexGrid1.set_TextMatrix(ist, 6, Format(e4, "########0.00"))
+                myform.MSHFlexGrid1.set_TextMatrix(ist, 6, Format(If(rs1 > 0, (e7 / rs1) * 100, 0), "########0.00"))
                 ts6 = ts6 + e4
                 myform.MSHFlexGrid1.set_TextMatrix(ist, 7, Format(e5, "########0.00"))
                 ts7 = ts7 + e5
-                myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(e8, "########0.00"))
+                myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(If(rs1 > 0, (e5 / rs1) * 100, 0), "########0.00"))
                 ts8 = ts8 + e8
                 myform.MSHFlexGrid1.set_TextMatrix(ist, 9, Format(try1, "########0.00"))
                 ts10 = ts10 + try1
@@ -759,9 +769,9 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(ist, 3, Format(ts2, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(ist, 4, Format(ts3, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(ist, 5, Format(ts4, "########0.00"))
-        myform.MSHFlexGrid1.set_TextMatrix(ist, 6, Format(ts6, "########0.00"))
+        myform.MSHFlexGrid1.set_TextMatrix(ist, 6, Format(If(ts1 > 0, (ts4 / ts1) * 100, 0), "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(ist, 7, Format(ts7, "########0.00"))
-        myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(ts8, "########0.00"))
+        myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(If(ts1 > 0, (ts7 / ts1) * 100, 0), "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(ist, 9, Format(ts10, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(ist, 10, Format(ts9, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(ist, 11, Format(ts11, "########0.00"))
