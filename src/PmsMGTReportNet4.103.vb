@@ -37,10 +37,10 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' The date dialog still appears after the company year is read; a result of 5 returns
             ' Nothing before the view is pushed.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+            If Sk_CallDateDialog(constring, 0) = 5 Then cnx.Close() : Return Nothing
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+                If Sk_CallDateDialog(constring, 0) = 5 Then cnx.Close() : Return Nothing
             End If
         End If
         Dim dtfrom As String = Format(cdt1, "MM/dd/yyyy")
