@@ -123,6 +123,9 @@ Partial Public Class PmsMGTReportNet4
                     wsp = pmsSetProcess("Please Wait !!! Preparing Report.....", mess)
                 Else
                     If pmsProcessStatus(wsp, "") Then
+                        If rs.State = 1 Then rs.Close()
+                        rs = Nothing
+                        conn.Close()
                         Exit Sub
                     End If
                 End If
