@@ -2,8 +2,8 @@ Partial Public Class PmsMGTReportNet4
 
     Function SalesAnalysisMsrProduct_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
-        ' Any failing step, including Conn.Open, carries on with the next line instead of
-        ' stopping, so later steps can run on unset values.
+        ' Apart from opening the connection and reading the company dates, a failing step carries
+        ' on with the next line instead of stopping, so later steps can run on unset values.
         On Error Resume Next
         Dim k, m As Object
         Dim xlsmsg As New clsPmsErrorLog
@@ -12,6 +12,7 @@ Partial Public Class PmsMGTReportNet4
         Dim rsobj As ADODB.Recordset
         Dim strsql As String
         Conn.Open(constring)
+        If Err.Number <> 0 Then Return k
 
         myform.MSHFlexGrid1.Rows = 0
         myform.MSHFlexGrid1.set_Cols(0)
@@ -24,7 +25,9 @@ Partial Public Class PmsMGTReportNet4
         If UseReportDateUniv = False Then
             rsobj = New ADODB.Recordset
             strsql = "SELECT yearfrom, yearto,prefix From company"
+            Err.Clear()
             rsobj.Open(strsql, Conn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            If Err.Number <> 0 Then Conn.Close() : Return k
             ' A date left at its zero value converts to "12:00:00 AM", so this test treats it as
             ' not supplied.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
@@ -41,11 +44,11 @@ Partial Public Class PmsMGTReportNet4
             End If
             rsobj.Close()
             ' A dialog result of 5 ends the run without producing a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return k
+            If Sk_CallDateDialog(constring, 0) = 5 Then Conn.Close() : Return k
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Return k
+                If Sk_CallDateDialog(constring, 0) = 5 Then Conn.Close() : Return k
             End If
         End If
         Dim dt1, dt2 As String
@@ -78,6 +81,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(hniall, 1, prodreportval, defalutamt, defalutqty, 1, Conn, 0, "", "", msrnameval, 0, rptheaderval, colsizemsr, defalutqty, 1, Conn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, erCaptions, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Conn.Close()
             Return k
 
         ElseIf (SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1) Or (SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0) Then
@@ -95,6 +99,7 @@ Partial Public Class PmsMGTReportNet4
         ' A grid with only its header row lists no representatives, so there is nothing to report
         ' on.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            Conn.Close()
             Return k
         End If
 
