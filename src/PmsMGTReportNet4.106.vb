@@ -107,7 +107,11 @@ Partial Public Class PmsMGTReportNet4
         If Val(mrset) = 1 Then
           pid = pmsSetProcess("Please Wait !!! Preparing Report.....", m11)
         Else
-          If pmsProcessStatus(pid, "") Then Exit Sub
+          If pmsProcessStatus(pid, "") Then
+            If mrecord.State = ADODB.ObjectStateEnum.adStateOpen Then mrecord.Close()
+            conn.Close()
+            Exit Sub
+          End If
         End If
         m1msg1 = "Gathering Information....."
       End If
@@ -195,7 +199,7 @@ Partial Public Class PmsMGTReportNet4
       ElseIf P_RTYPE = 3 Then
         cd1 = "select saledetail.quantity,saledetail.rate, sale.pcode from (saledetail left join sale on sale.invno = saledetail.invno) where saledetail.invno in (select sale.invno from sale where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and sale.pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & msrn & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  ) order by [partycode]) and pno1 in (" & oldpansno & ") order by [invdate])"
         cd2 = "select transferoutdetail.quantity,transferoutdetail.rate, transferout.pcode from (transferoutdetail left join transferout on transferout.invno= transferoutdetail.invno) where transferoutdetail.invno in (select transferout.invno from transferout where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & msrn & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) and pno1 in (" & oldpansno & ") order by [invdate])"
-        mysql = cd1 & " union " & cd2
+        mysql = cd1 & " union all " & cd2
         mrecord1 = Nothing
         mrecord1 = New ADODB.Recordset
         mrecord1.Open(mysql, conn, 3)
