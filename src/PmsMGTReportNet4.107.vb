@@ -59,10 +59,10 @@ Partial Public Class PmsMGTReportNet4
             rs11.Close()
             ' The date dialog is still shown, and a return of 5 ends the call before any report
             ' runs.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn1.Close() : Exit Function
             End If
         End If
 
@@ -118,6 +118,8 @@ Partial Public Class PmsMGTReportNet4
 
         ' When the reject box is ticked, nothing runs and no value is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
+            SK_FrmCusparty.Close()
         Else
 
             Dim flag As Integer
@@ -140,6 +142,8 @@ Partial Public Class PmsMGTReportNet4
             Dim CNT As Integer
             'code end
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn1.Close()
+                SK_FrmCusparty.Close()
                 Exit Function
             End If
             ' Column 3 values of the ticked states are joined with commas, so ticked rows holding
