@@ -55,10 +55,10 @@ Partial Public Class PmsMGTReportNet4
             rst.Close()
             ' A dialog result of 5 ends the function before any request is recorded or any report
             ' is run.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn5.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn5.Close() : Exit Function
             End If
         End If
 
@@ -87,6 +87,8 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(mycondition, 1, slidercaption, sliderwidth, sliderstr, 1, cn5, 0, "", "", cBynameStr, 0, AccountStr, AccountCaption, sliderstr, 1, cn5, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A checked reject box skips the rest, so nothing is recorded and no report is produced.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn5.Close()
+            SK_FrmCusparty.Close()
             GoTo Proceed
         End If
 
@@ -107,7 +109,7 @@ Partial Public Class PmsMGTReportNet4
         cntq = 0
 
         ' A grid with only its header row has no states to offer, so the function ends.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn5.Close() : SK_FrmCusparty.Close() : Exit Function
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
                 If mystr = "" Then
