@@ -103,11 +103,11 @@ Partial Public Class PmsMGTReportNet4
                   "GROUP BY state.statename, area.areaname, district.districtname, product.pname"
 
         If P_RTYPE = 1 Then
-            sql = SqlTxt1 & " UNION " & SqlTxt2 & ""
+            sql = SqlTxt1 & " UNION ALL " & SqlTxt2 & ""
         ElseIf P_RTYPE = 2 Then
-            sql = SqlTxt1 & " UNION " & SqlTxt3 & ""
+            sql = SqlTxt1 & " UNION ALL " & SqlTxt3 & ""
         ElseIf P_RTYPE = 3 Then
-            sql = SqlTxt1 & " UNION " & SqlTxt2 & " UNION " & SqlTxt3 & ""
+            sql = SqlTxt1 & " UNION ALL " & SqlTxt2 & " UNION ALL " & SqlTxt3 & ""
         End If
 
         rs.Open(sql & " Order By State,Area,HQR,Product", db, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockUnspecified, -1)
@@ -123,7 +123,10 @@ Partial Public Class PmsMGTReportNet4
                 If Val(intProcessRefno) = 1 Then
                     intProcessValue = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcessMsg)
                 Else
-                    If pmsProcessStatus(intProcessValue, "") = True Then Exit Sub
+                    If pmsProcessStatus(intProcessValue, "") = True Then
+                        db.Close()
+                        Exit Sub
+                    End If
                 End If
 
                 Period_St = "Gathering Information....."
@@ -324,17 +327,21 @@ Partial Public Class PmsMGTReportNet4
                     PrvHQR = "BLANK HQR"
                 End If
 
-                prod = rs.Fields("product").Value
+                If Not IsDBNull(rs.Fields("product").Value) Then
+                    prod = rs.Fields("product").Value
+                Else
+                    prod = "BLANK PRODUCT"
+                End If
 
-                If prod <> PrvProd Then
+                If prod <> PrvProd OrElse StateTpqty = 0 Then
                     r1 = myfrm.MSHFlexGrid1.Rows
                 End If
 
                 myfrm.MSHFlexGrid1.Rows = r1 + 1
-                myfrm.MSHFlexGrid1.set_TextMatrix(r1, 0, rs.Fields("product").Value)
+                myfrm.MSHFlexGrid1.set_TextMatrix(r1, 0, prod)
 
                 StateTpqty = StateTpqty + 1
-                PrvProd = rs.Fields("product").Value
+                PrvProd = prod
                 If Not IsDBNull(rs.Fields("qty").Value) Then
                     repnm = rs.Fields("qty").Value
                 Else
@@ -359,31 +366,31 @@ Partial Public Class PmsMGTReportNet4
 
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 1, Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 1)) + Val(repnm))
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 1, Format(Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 1)), "########0.0###"))
-                I_Tot_Qty = Val(I_Tot_Qty) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 1))
-                I_Tot_Tem_Dr = Val(I_Tot_Tem_Dr) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 1))
-                Io_Frm2 = Val(Io_Frm2) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 1))
-                I_No_Of_Pri_Pline = Val(I_No_Of_Pri_Pline) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 1))
+                I_Tot_Qty = Val(I_Tot_Qty) + Val(repnm)
+                I_Tot_Tem_Dr = Val(I_Tot_Tem_Dr) + Val(repnm)
+                Io_Frm2 = Val(Io_Frm2) + Val(repnm)
+                I_No_Of_Pri_Pline = Val(I_No_Of_Pri_Pline) + Val(repnm)
 
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 2, Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 2)) + Val(d_free))
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 2, Format(Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 2)), "########0.0###"))
-                I_Tot_Free = Val(I_Tot_Free) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 2))
-                I_Tot_Pri_Dr = Val(I_Tot_Pri_Dr) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 2))
-                Io_To1 = Val(Io_To1) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 2))
-                I_No_Of_Pline = Val(I_No_Of_Pline) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 2))
+                I_Tot_Free = Val(I_Tot_Free) + Val(d_free)
+                I_Tot_Pri_Dr = Val(I_Tot_Pri_Dr) + Val(d_free)
+                Io_To1 = Val(Io_To1) + Val(d_free)
+                I_No_Of_Pline = Val(I_No_Of_Pline) + Val(d_free)
 
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 3, Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 3)) + Val(d_rpl))
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 3, Format(Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 3)), "########0.0###"))
-                I_Tot_Rpl = Val(I_Tot_Rpl) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 3))
-                I_Tot_Cal1 = Val(I_Tot_Cal1) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 3))
-                Io_To2 = Val(Io_To2) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 3))
-                Io_Frm1 = Val(Io_Frm1) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 3))
+                I_Tot_Rpl = Val(I_Tot_Rpl) + Val(d_rpl)
+                I_Tot_Cal1 = Val(I_Tot_Cal1) + Val(d_rpl)
+                Io_To2 = Val(Io_To2) + Val(d_rpl)
+                Io_Frm1 = Val(Io_Frm1) + Val(d_rpl)
 
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 4, Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 4)) + Val(Partyname))
                 myfrm.MSHFlexGrid1.set_TextMatrix(r1, 4, Format(Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 4)), "########0.00"))
-                I_Tot_Amt = Val(I_Tot_Amt) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 4))
-                I_Tot_Cal2 = Val(I_Tot_Cal2) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 4))
-                I_Tot_Dr = Val(I_Tot_Dr) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 4))
-                I_Tot_Cal3 = Val(I_Tot_Cal3) + Val(myfrm.MSHFlexGrid1.get_TextMatrix(r1, 4))
+                I_Tot_Amt = Val(I_Tot_Amt) + Val(Partyname)
+                I_Tot_Cal2 = Val(I_Tot_Cal2) + Val(Partyname)
+                I_Tot_Dr = Val(I_Tot_Dr) + Val(Partyname)
+                I_Tot_Cal3 = Val(I_Tot_Cal3) + Val(Partyname)
 
                 Prvqty = Prvqty + 1
                 '++++++++++++++++++ END OF HQRWISE TOTAL ++++++++++++++++++++++++++++++++
