@@ -33,11 +33,13 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the step without running the report.
             If (Sk_CallDateDialog(constring, 0) = 5) Then
+                connut.Close()
                 Exit Function
             End If
         Else ''-- Tab 2235-- Added condition 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If (Sk_CallDateDialog(constring, 0) = 5) Then
+                    connut.Close()
                     Exit Function
                 End If
             End If
@@ -52,6 +54,7 @@ Partial Public Class PmsMGTReportNet4
         erange = "3000"
         Call Sk_LoadCusparty(strcus, 1, selquery, erange, srange, 1, connut, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            connut.Close()
             Exit Function
         End If
         ' Both rows ticked or both unticked gives 3; only row 1 ticked gives 1; only row 2 ticked
