@@ -107,7 +107,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' Reject skips the rest of the routine, so nothing is recorded or run.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            Connection1.Close()
         Else
 
             ' chk4 is 1 for sales only, 2 for transfers only and 3 for both. Ticking neither
@@ -153,11 +153,13 @@ Partial Public Class PmsMGTReportNet4
             Call Sk_LoadCusparty(sql1, 0, sqlstr, stf1, stf, 1, Connection1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select State Wise Report", "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                Connection1.Close()
                 Exit Function
             End If
             Dim rowValue As Integer = 0
             ' One row is only the header, meaning no state has such invoices in the range.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Connection1.Close()
                 Exit Function
             End If
 
