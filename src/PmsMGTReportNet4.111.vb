@@ -115,6 +115,8 @@ Partial Public Class PmsMGTReportNet4
                         pmsMessageRowCnt = pmsSetProcess("Please Wait !!! Preparing Report.....", myheader1)
                     Else
                         If pmsProcessStatus(pmsMessageRowCnt, "") Then
+                            If gBooks3.State = 1 Then gBooks3.Close()
+                            mycn.Close()
                             Exit Sub
                         End If
                     End If
