@@ -11,6 +11,9 @@ Partial Public Class PmsMGTReportNet4
         Dim objerror As New clsPmsErrorLog
         Dim mainCnt As New ADODB.Connection
         mainCnt.Open(constring)
+        If mainCnt.State <> 1 Then
+            Exit Function
+        End If
         myform.MSHFlexGrid1.Rows = 0
         myform.MSHFlexGrid1.Cols = 0
         myform.Label3.Text = ""
@@ -45,27 +48,31 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the report without output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mainCnt.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mainCnt.Close()
                     Exit Function
                 End If
             End If
         End If
 
         ' The state query below embeds these between # marks, so they must stay month/day/year.
-        sdt1 = Format(cdt1, "MM/dd/yyyy")
-        sdt2 = Format(cdt2, "MM/dd/yyyy")
+        sdt1 = Format(cdt1, "MM\/dd\/yyyy")
+        sdt2 = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
 
         If Not IsDate(cdt1) Then
+            mainCnt.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then
+            mainCnt.Close()
             Exit Function
         End If
         ' Lists only states with a sale or a transfer out in the period, merged by the union and
@@ -73,6 +80,7 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty("|SL|SALE, TRANSEROUT", 1, "SELECT TYPE", "3000", "1", 1, mainCnt, 0, "", "", "Select Distinct State.Statename As State,state.stateno From Sale ,Party,District,Area,State Where Sale.Pcode = Party.Pcode And Party.Partydistrict = District.Districtno And District.Areano = Area.Areano And Area.Stateno = State.Stateno And Sale.Invdate Between #" & sdt1 & "# And #" & sdt2 & "# Union Select Distinct State.Statename As State,state.stateno From Transferout ,Party,District,Area,State Where Transferout.Pcode = Party.Pcode And Party.Partydistrict = District.Districtno And District.Areano = Area.Areano And Area.Stateno = State.Stateno And Transferout.Invdate Between #" & sdt1 & "# And #" & sdt2 & "# Order By State ASC", 0, "HQtr NAME, HQtr NO", "5000,1000", "1,1", 1, mainCnt, "|SL|SUMMARY,DETAIL", 1, "SELECT TYPE", "3000", "1", 2, mainCnt, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / HQtr Wise Report ", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mainCnt.Close()
             Exit Function
         End If
         ' Both types ticked, or neither, means both (3); otherwise 1 is sale only and 2 is
@@ -91,6 +99,7 @@ Partial Public Class PmsMGTReportNet4
         grSelhq = 0
         ' A single row is just the header, meaning no state was offered.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            mainCnt.Close()
             Exit Function
         End If
         ' Ticked rows give their column 3 values joined by commas, for example "4,7" with a count
@@ -127,6 +136,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         If grhqty = "" Then
+            mainCnt.Close()
             Exit Function
         End If
 
