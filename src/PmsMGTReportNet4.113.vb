@@ -372,7 +372,7 @@ Partial Public Class PmsMGTReportNet4
                                             AdorsReport = Nothing
                                             AdorsReport = New ADODB.Recordset
                                             AdorsReport.Open("Select Sum(Sale.Gross) As Gross From Sale,Partydetail,Saletype Where Sale.Pcode = Partydetail.Pcode And Partydetail.Saletype = Saletype.Sno And Saletype.Saletype = '" & SqlText(.MSHFlexGrid1.get_TextMatrix(0, p1)) & "' And Val(Sale.Pcode) = '" & pcode & "' And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "#", conn, ADODB.CursorTypeEnum.adOpenStatic)
-                                            If AdorsReport.Fields("Gross").Value <> "" Then
+                                            If Not AdorsReport.Fields("Gross").Value.ToString = "" Then
                                                 tempgross_Sale = AdorsReport.Fields("Gross").Value
                                             Else
                                                 tempgross_Sale = 0
