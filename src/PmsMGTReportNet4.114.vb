@@ -56,6 +56,7 @@ Partial Public Class PmsMGTReportNet4
             '......................start new codes 290801
 
             If SK_CallDateDialog(constring, 0) = 5 Then
+                mconn.Close()
                 Exit Function
             End If
 
@@ -64,6 +65,7 @@ Partial Public Class PmsMGTReportNet4
             ' '''''Used for universal report datebox.
             If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
+                    mconn.Close()
                     Exit Function
                 End If
             End If
@@ -99,10 +101,12 @@ Partial Public Class PmsMGTReportNet4
         slabel = "Select State Wise / Type of Report"
         SK_LoadCusparty(fnddt1, 0, cstr2, cstr6, cstr4, 1, mconn, 0, "", "", cstr7, 1, cstr1, cstr5, cstr3, 2, mconn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, slabel, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mconn.Close()
             Exit Function
         Else
             ' A single row is just the header, so there are no states to pick.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                mconn.Close()
                 Exit Function
             End If
             ' A 1 in column 1 marks a ticked row; column 3 holds the state number, joined into a
@@ -138,6 +142,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
             End If
             If soption = "" Then
+                mconn.Close()
                 Exit Function
             End If
             mconn.Close()
