@@ -37,12 +37,14 @@ Partial Public Class PmsMGTReportNet4
             ' In this branch the date dialog is always shown; a return of 5 ends the sub without a
             ' report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Sub
             End If
             '****************************************************************************************************************************
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Sub
                 End If
             End If
@@ -80,10 +82,11 @@ Partial Public Class PmsMGTReportNet4
 
         ' When reject is ticked nothing further runs.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            conn.Close()
         Else
 
             ' Only the header row means no state had a credit in the period.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then conn.Close() : Exit Sub
             'Customer
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 'All customer
@@ -121,7 +124,7 @@ Partial Public Class PmsMGTReportNet4
 
 
             'Meaning no row was selected
-            If si = "" Then Exit Sub
+            If si = "" Then conn.Close() : Exit Sub
             conn.Close()                    ' Disconnects the database.
 
             DispStack = DispStack + 1
@@ -137,7 +140,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = CStr(si)
-            DispRecord(DispStack, 8) = CStr(adc1)
+            DispRecord(DispStack, 8) = CStr(adt2)
 
             SK_SaletypeCollection_g210318(myform, constring, dfrom, dto, cdt1, cdt2, si, adt2, LoginOperator, RptMenuPath, RptLegend, 0)
 
