@@ -336,6 +336,8 @@ Partial Public Class PmsMGTReportNet4
         rptfrm.Text = "Sale Type Collection"
         rptfrm.Show()
         rptfrm = Nothing
+        If Lrs.State = ADODB.ObjectStateEnum.adStateOpen Then Lrs.Close()
+        If BCnn.State = ADODB.ObjectStateEnum.adStateOpen Then BCnn.Close()
 Exitproc:
         Exit Sub
 Errsub:
