@@ -49,11 +49,11 @@ Partial Public Class PmsMGTReportNet4
 
             rscom.Close()
             ' A dialog result of 5 ends here without running the report.
-            If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
 
-                If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 
             End If
         End If
@@ -98,6 +98,7 @@ Partial Public Class PmsMGTReportNet4
         SK_LoadCusparty(IncludeGroup, 1, Gridstring, fildw, Gridstring3, 1, cn, 0, "", "", strsql, 0, Gridstring2, fildst, fildx, 1, cn, CurFields, 1, Gridstring, fildw, Gridstring3, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, ReportTitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -121,6 +122,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' Only the header row means no state had sales or transfers in the period.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -157,6 +159,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         If mlistStr = "" Then
+            cn.Close()
             Exit Function
 
         End If
@@ -173,7 +176,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(ReportTypeNo)
         DispRecord(DispStack, 8) = mlistStr
-        DispRecord(DispStack, 8) = CStr(Resultpur)
+        DispRecord(DispStack, 9) = CStr(Resultpur)
 
         SK_Saletypeutstandings(myform, constring, cdtfr, cdtto, cdt1, cdt2, ReportTypeNo, mlistStr, Resultpur, LoginOperator, RptMenuPath, RptLegend, 0)
         retval11.Add("1", DispStack)
