@@ -84,7 +84,7 @@ Partial Public Class PmsMGTReportNet4
         Else
             prosqlstring = "SELECT  SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) WHERE  SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
             tsqlstring = "SELECT  SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)  WHERE  TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
-            sqlstring = "SELECT SUM(AMT1) AS AMT FROM(" & prosqlstring & " UNION " & tsqlstring & ")"
+            sqlstring = "SELECT SUM(AMT1) AS AMT FROM(" & prosqlstring & " UNION ALL " & tsqlstring & ")"
         End If
         rs.Open(sqlstring, cn, CursorTypeEnum.adOpenStatic)
         ' With no rows in the range the sum is DBNull, so totamount stays 0 and no total row is
@@ -114,7 +114,7 @@ Partial Public Class PmsMGTReportNet4
             Else
                 prosqlstring = "SELECT SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) WHERE  Val(Format(SALE.INVDATE, 'yyMM'))=Val(Format('" & curdate & "', 'yyMM')) AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                 tsqlstring = "SELECT SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) WHERE  Val(Format(TRANSFEROUT.INVDATE, 'yyMM'))=Val(Format('" & curdate & "', 'yyMM')) AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                sqlstring = "SELECT SUM(AMT1) AS AMT FROM(" & prosqlstring & " UNION " & tsqlstring & ")"
+                sqlstring = "SELECT SUM(AMT1) AS AMT FROM(" & prosqlstring & " UNION ALL " & tsqlstring & ")"
             End If
             rs.Open(sqlstring, cn, CursorTypeEnum.adOpenStatic)
             If Not IsDBNull(rs("AMT").Value) Then
@@ -164,11 +164,16 @@ Partial Public Class PmsMGTReportNet4
             iresult = arrcol
             heading = "Contribution Analysis Overall Vs. Head Qtr. From " & cdt1 & " To " & cdt2
             ' The progress panel is created only for the first district; after that, a True status
-            ' ends the method before the user log is written and the panel closed.
+            ' (the panel is gone) closes the district recordset and the connection and ends the
+            ' method before the user log is written.
             If Val(iresult) = 1 Then
                 pnlProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", heading)
             Else
-                If pmsProcessStatus(pnlProcess, "") Then Exit Sub
+                If pmsProcessStatus(pnlProcess, "") Then
+                    sts.Close()
+                    cn.Close()
+                    Exit Sub
+                End If
             End If
             xslabel = "Gathering Information....."
             myform.MSHFlexGrid1.set_TextMatrix(col, 0, sts.Fields("DISTRICTNAME").Value)
@@ -186,7 +191,7 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     prosqlstring = "SELECT SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict IN(" & ptyarea & ") AND Val(Format(SALE.INVDATE, 'yyMM'))=Val(Format('" & curdate & "', 'yyMM')) AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                     tsqlstring = "SELECT SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=transferout.pcode) WHERE party.partydistrict IN(" & ptyarea & ") AND Val(Format(TRANSFEROUT.INVDATE, 'yyMM'))=Val(Format('" & curdate & "', 'yyMM')) AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                    sqlstring = "SELECT SUM(AMT1) AS AMT FROM(" & prosqlstring & " UNION " & tsqlstring & ")"
+                    sqlstring = "SELECT SUM(AMT1) AS AMT FROM(" & prosqlstring & " UNION ALL " & tsqlstring & ")"
                 End If
                 rs.Open(sqlstring, cn, CursorTypeEnum.adOpenStatic)
                 damount = 0
@@ -217,5 +222,6 @@ Partial Public Class PmsMGTReportNet4
         ' Only the first 200 characters of the caption go into the log entry.
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         pmsCloseProcess(pnlProcess)
+        cn.Close()
     End Sub
   End Class
