@@ -60,10 +60,10 @@ Partial Public Class PmsMGTReportNet4
                 End If
                 RsCompany.Close()
                 ' This path always shows the date dialog; a result of 5 leaves without a report.
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then CompCn.Close() : Exit Function
             Case Else
                 If IsDate(Module1.cdt1) = False Or Module1.cdt1 = "12:00:00 AM" Or (IsDate(Module1.cdt2) = False Or Module1.cdt2 = "12:00:00 AM") Then
-                    If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                    If Sk_CallDateDialog(constring, 0) = 5 Then CompCn.Close() : Exit Function
                 End If
         End Select
         Dim tmp_hdate1, tmp_hdate2 As String
@@ -105,6 +105,7 @@ Partial Public Class PmsMGTReportNet4
         Call SK_LoadCusparty(temp, 1, head2, typ2, cutoff, 1, CompCn, 0, "", "", strg1, 0, headcaption, columnwidth, headerlineflag, 1, CompCn, typ1, 1, head2, typ2, cutoff, 1, CompCn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, headrecord, "", "", False)
         ' When reject is checked, nothing below runs and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            CompCn.Close()
         Else
             If SK_FrmCusparty.cbCheckReject.Checked Then Return Nothing
             ' Rows 1 and 2 are the two type choices. Both or neither gives 3, only row 1 gives 1,
@@ -120,6 +121,7 @@ Partial Public Class PmsMGTReportNet4
             i1 = 0
             ' A grid with only its header row offers no choices.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                CompCn.Close()
                 Return Nothing
             End If
             Dim cntline As Integer
@@ -152,6 +154,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             i1 = 0
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                CompCn.Close()
                 Return Nothing
             End If
             ' head28 is a quoted list such as 'A','B', and El1 holds the same names unquoted. If
@@ -181,8 +184,8 @@ Partial Public Class PmsMGTReportNet4
                 Next i
             End If
 
-            If head24 = "" Then Exit Function
             CompCn.Close()
+            If head24 = "" Then Exit Function
 
             ' Slots 1 to 12 hold the same values, in the same order, as the report call below, so
             ' keep the two in step.
