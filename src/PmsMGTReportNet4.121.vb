@@ -126,6 +126,8 @@ Partial Public Class PmsMGTReportNet4
                     ival = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", pdetStr)
                 Else
                     If SK_ModGlobal.pmsProcessStatus(ival, "") Then
+                        If mRs.State = 1 Then mRs.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
