@@ -82,11 +82,13 @@ Partial Public Class PmsMGTReportNet4
 
             ' A return of 5 from the date dialog ends the function before any choice is offered.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Pmsconn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Pmsconn.Close()
                     Exit Function
                 End If
             End If
