@@ -142,7 +142,11 @@ Partial Public Class PmsMGTReportNet4
 			If Val(CntRow) = 1 Then
 				FlagSet = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", STRPRG)
 			Else
-				If SK_ModGlobal.pmsProcessStatus(FlagSet, "") Then Exit Sub
+				If SK_ModGlobal.pmsProcessStatus(FlagSet, "") Then
+					If RsState.State = 1 Then RsState.Close()
+					cnt.Close()
+					Exit Sub
+				End If
 			End If
 			PPP = "Gathering Information....."
 			FLAG_STATE = 5
