@@ -51,11 +51,13 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog return of 5 ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -65,11 +67,10 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
 
-        curdate = cdt1
+        curdate = DateSerial(Year(cdt1), Month(cdt1), 1)
         lastdate = cdt2
-        ' One label is added per step of one month from the start day. A range from the 15th of a
-        ' month to the 10th two months later lists only the first two months, because the third
-        ' step falls past the end date.
+        ' One label is added per step of one month from the first day of the start month, so
+        ' every calendar month that the range touches gets a label.
         Do While curdate <= lastdate
             If TranMonth = "" Then
                 TranMonth = Format(curdate, "MMM yy")
@@ -98,11 +99,13 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(TranMonth, 1, sqlTmp, searchfld, Tstr, 1, cn, 0, "", "", field, 0, title, width, "", 1, cn, selfield, 1, sqlTmp, searchfld, Tstr, 1, cn, "", 0, "", "", "", 0, Nothing, "", False, False, False, False, False, False, False, False, CusReportName)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
         ' Row 0 is the header, so a single row means there is nothing to pick.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -122,6 +125,7 @@ Partial Public Class PmsMGTReportNet4
         CustCntval = 0
 
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -161,6 +165,7 @@ Partial Public Class PmsMGTReportNet4
         ' CustCntval is reset here and reused as the next free index into ArySubTotal.
         CustCntval = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -191,6 +196,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         If ProgTotalStr = "" Then
+            cn.Close()
             Exit Function
         End If
         cn.Close()
