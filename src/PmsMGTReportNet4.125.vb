@@ -226,7 +226,11 @@ Partial Public Class PmsMGTReportNet4
                     Else
                         ' If the status call returns True, the method exits here, leaving the grid
                         ' partly filled and skipping the user log.
-                        If pmsProcessStatus(ind, "") Then Exit Sub
+                        If pmsProcessStatus(ind, "") Then
+                            datmain.Close()
+                            mstrConn.Close()
+                            Exit Sub
+                        End If
                     End If
 
                     msg4 = "Gathering Information....."
@@ -246,9 +250,13 @@ Partial Public Class PmsMGTReportNet4
                 Next
                 datT = Nothing
                 datT = New ADODB.Recordset
-                ' The district is looked up again by name to get its Districtno, with quotes
-                ' doubled. A Null number becomes 0.
-                datT.Open("Select * From District Where Districtname = '" & Replace(datmain.Fields("districtname").Value & "", "'", "''") & "'", mstrConn, CursorTypeEnum.adOpenStatic)
+                ' The district is looked up again by its number to get its Districtno. A Null
+                ' number becomes 0.
+                Dim distCmd As New ADODB.Command
+                distCmd.ActiveConnection = mstrConn
+                distCmd.CommandText = "Select * From District Where Districtno = ?"
+                distCmd.Parameters.Append(distCmd.CreateParameter("", DataTypeEnum.adInteger, ParameterDirectionEnum.adParamInput, 0, Val(datmain.Fields("Districtno").Value & "")))
+                datT.Open(distCmd, , CursorTypeEnum.adOpenStatic)
                 If IsDBNull(datT.Fields("Districtno").Value) = False Then
                     gdist = datT.Fields("Districtno").Value
                 Else
