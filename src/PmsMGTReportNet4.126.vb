@@ -63,9 +63,15 @@ getsignal1:
             rs.Close()
 
             ' A dialog result of 5 ends the function, which then returns Nothing.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
+                Exit Function
+            End If
         ElseIf Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or (Not IsDate(cdt2) Or cdt2 = #12:00:00 AM#) Then
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
+                Exit Function
+            End If
         End If
 
         ' Slots 3 and 4 hold fixed MM/dd/yyyy text. Slots 5 and 6 hold CStr text, which follows
