@@ -184,12 +184,14 @@ Partial Public Class PmsMGTReportNet4
 
                     prtword = " Quarterly Target Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     ' The progress dialog opens on the first record. On later records a True
-                    ' status leaves at once, skipping the connection close, progress close and
-                    ' user log below.
+                    ' status (the dialog is gone) closes the recordset and connection, then
+                    ' leaves at once, skipping the user log below.
                     If Val(cnt) = 1 Then
                         lbsk = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", prtword)
                     Else
                         If SK_ModGlobal.pmsProcessStatus(lbsk, "") Then
+                            If rs.State = 1 Then rs.Close()
+                            cn.Close()
                             Exit Sub
                         End If
                     End If
