@@ -37,10 +37,16 @@ Partial Public Class PmsMGTReportNet4
             End If
             RsYear.Close()
             ' A return value of 5 from the date dialog ends the report before any grid is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                Cn.Close()
+                Exit Function
+            End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Cn.Close()
+                    Exit Function
+                End If
             End If
         End If
         Dim cdtFrom As Date, cdtTo As String
@@ -187,11 +193,16 @@ Partial Public Class PmsMGTReportNet4
                         stemp = " Quarterly Target Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                         ' The progress window opens on the first record, and only when
                         ' letterformat is 0. If pmsProcessStatus returns True, the function exits
-                        ' before closing the window or writing the log.
+                        ' (the window is gone) after closing the recordset and connection, without
+                        ' writing the log.
                         If Val(nprogress) = 1 Then
                             kk = pmsSetProcess("Please Wait !!! Preparing Report.....", stemp)
                         Else
-                            If (pmsProcessStatus(kk, "")) Then Exit Function
+                            If (pmsProcessStatus(kk, "")) Then
+                                rsTmp.Close()
+                                Cn.Close()
+                                Exit Function
+                            End If
 
                         End If
                         Dim cVal As String
