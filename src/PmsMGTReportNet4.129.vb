@@ -59,6 +59,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 aborts the report before anything is shown.
             If Sk_ModGlobal.Sk_CallDateDialog(constring, letterformat) = 5 Then
+                outCon.Close()
                 Exit Function
             End If
 
@@ -67,6 +68,7 @@ Partial Public Class PmsMGTReportNet4
             If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
                 If Sk_ModGlobal.Sk_CallDateDialog(constring, letterformat) = 5 Then
 
+                    outCon.Close()
                     Exit Function
                 End If
             End If
@@ -121,10 +123,12 @@ Partial Public Class PmsMGTReportNet4
 
         ' A ticked reject box means the picker was cancelled, so nothing is run.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            outCon.Close()
         Else
             Dim type1, type As Integer
             ' A grid with one row holds only its header, so there is no invoice type to read.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                outCon.Close()
                 Exit Function
             Else
                 ' VB gives And a higher precedence than Or, so this reads (both ticked) Or
@@ -143,6 +147,7 @@ Partial Public Class PmsMGTReportNet4
             Dim districtCount, storedCount As Integer
             Dim ii As Object
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                outCon.Close()
                 Exit Function
             Else
                 ' Column 1 holds 1 for a ticked district, and column 3 gives the value joined
@@ -176,6 +181,7 @@ Partial Public Class PmsMGTReportNet4
                 ' An empty list here means the grid held no district values, so there is
                 ' nothing to report.
                 If districtList = "" Then
+                    outCon.Close()
                     Exit Function
                 End If
             End If
@@ -194,6 +200,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = districtList
+            storedCount = districtCount
             DispRecord(DispStack, 8) = CStr(storedCount)
 
 
