@@ -27,6 +27,7 @@ Partial Public Class PmsMGTReportNet4
         ADOStrcnn = constring
 
         cn.Open(constring)
+        If cn.State <> ADODB.ObjectStateEnum.adStateOpen Then GoTo exitproc
         cdt1 = cddt1
         cdt2 = cddt2
 
@@ -76,6 +77,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' A rejected selection returns Nothing and leaves the navigation stack unchanged.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
         Dim cbcustomergrp As String
@@ -113,6 +115,7 @@ Partial Public Class PmsMGTReportNet4
         retval11.Add("2", DispRecord)
         Return retval11
 exitproc:
+        cn.Close()
     End Function
 
 End Class
