@@ -79,6 +79,7 @@ Partial Public Class PmsMGTReportNet4
         Dim totamt As Double
         Dim bestprodname As String
         Dim bestqty As Integer
+        Dim bestidx As Integer
         '-------------------------------------------
         Dim fdramt As Object(), fdqty As Object(), fdbestsale As Object()
         Dim rcHK3 As New ADODB.Recordset
@@ -141,7 +142,11 @@ Partial Public Class PmsMGTReportNet4
                     If Val(districtdet) = 1 Then
                         Processid = pmsSetProcess("Please Wait !!! Preparing Report.....", statusstr)
                     Else
-                        If pmsProcessStatus(Processid, "") Then Exit Sub
+                        If pmsProcessStatus(Processid, "") Then
+                            RcHK.Close()
+                            cn1.Close()
+                            Exit Sub
+                        End If
                     End If
                     DlrStr = "Gathering Information....."
                 End If
@@ -236,8 +241,9 @@ Partial Public Class PmsMGTReportNet4
 
                     ' The quantity column starts at 1 and moves two columns per district.
                     a = 1
-                    ' bestqty is reset for each product, while bestprodname is not.
+                    ' bestqty and bestprodname are reset for each product.
                     bestqty = 0
+                    bestprodname = ""
                     For I = LBound(mdistrict) To UBound(mdistrict)
                         distid = mdistrictcd(I)
                         If P_RTYPE = 1 Then
@@ -349,16 +355,16 @@ Partial Public Class PmsMGTReportNet4
                         If Val(totqty) > Val(bestqty) Then
                             bestprodname = mdistrict(I)
                             bestqty = totqty
-                        End If
-                        ' This counts products with any quantity in the district, not the products
-                        ' for which it was top.
-                        If Val(totqty) > 0 Then
-                            bestcount(I) = Val(bestcount(I)) + 1
+                            bestidx = I
                         End If
 
 
                         a = a + 2
                     Next I
+                    ' Each product counts once, for the district where it was top.
+                    If Val(bestqty) > 0 Then
+                        bestcount(bestidx) = Val(bestcount(bestidx)) + 1
+                    End If
                     .MSHFlexGrid1.set_TextMatrix(nRow, a, bestprodname)
 
                     ' finalcnt counts product rows and decides whether a grand total row is added.
@@ -413,7 +419,7 @@ Partial Public Class PmsMGTReportNet4
 
             For I = LBound(mdistrict) To UBound(mdistrict)
 
-                ' A district with no product quantity gets no summary row.
+                ' A district that was top for no product gets no summary row.
                 If Val(bestcount(I)) > 0 Then
                     nRow = .MSHFlexGrid1.Rows
                     .MSHFlexGrid1.Rows = nRow + 1
