@@ -39,6 +39,7 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog result of 5 ends the function without a report, returning Nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -46,6 +47,7 @@ Partial Public Class PmsMGTReportNet4
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 'check the date
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -69,10 +71,12 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(Sqlclause, 0, cFld, cWidth, grdClause, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strReportName, "", "", False)
         ' A checked reject box on the picker stops the report.
         If Sk_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
         ' A single row means the grid holds only its header, so there are no states to offer.
         If Sk_FrmCusparty.mshflexgrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         For i = 1 To Sk_FrmCusparty.mshflexgrid1.Rows - 1
@@ -104,6 +108,7 @@ Partial Public Class PmsMGTReportNet4
         End If
         If State = "" Then
             MsgBox("Data Not Available...!!!")
+            cn.Close()
             Exit Function
         End If
         cn.Close()
