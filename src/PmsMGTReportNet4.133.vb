@@ -74,12 +74,14 @@ On Error Resume Next
 
 		' The reject box is checked when the user turned the list down; no report is shown.
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			adocn.Close()
 			Exit Sub
 		End If
 
 		' Only the header row means no state had targets in the range, so there is nothing to
 		' report.
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			adocn.Close()
 			Exit Sub
 		End If
 
