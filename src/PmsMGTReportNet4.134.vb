@@ -151,7 +151,12 @@ Partial Public Class PmsMGTReportNet4
                     If Val(g) = 1 Then
                         o = pmsSetProcess("Please Wait !!! Preparing Report.....", n)
                     Else
-                        If pmsProcessStatus(o, "") Then Exit Sub
+                        If pmsProcessStatus(o, "") Then
+                            rs_PacQty.Close()
+                            rs_destination.Close()
+                            cnn.Close()
+                            Exit Sub
+                        End If
                     End If
                     s = "Gathering Information....."
                 End If
