@@ -48,7 +48,7 @@ Partial Public Class PmsMGTReportNet4
         ' A grid of one row holds only the header, so no state has targets in the period.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Cnt.Close() : Exit Sub
         End If
         cstate = ""
         v = ""
@@ -83,6 +83,7 @@ Partial Public Class PmsMGTReportNet4
         End If
         ' This is reached only when the grid had no data rows.
         If cstate = "" Then 'if no one selected
+            Cnt.Close()
             Exit Sub
         End If
 
