@@ -44,15 +44,15 @@ Partial Public Class PmsMGTReportNet4
             End If
             rs.Close()
             ' A dialog result of 5 ends the report with nothing pushed.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         ' Month comes first, as the #...# date literals in the query expect.
-        frm = Format(cdt1, "MM/dd/yyyy")
-        dstr2 = Format(cdt2, "MM/dd/yyyy")
+        frm = Format(cdt1, "MM\/dd\/yyyy")
+        dstr2 = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
         ' Only areas with a target in the period are offered, linked through their districts.
@@ -64,11 +64,11 @@ Partial Public Class PmsMGTReportNet4
         pCriteria = "Select Area Wise Report"
         Call Sk_LoadCusparty(sql, 0, fcolnames, collens, colJustify, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, pCriteria, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cn.Close()
             Exit Function
         End If
         ' A single row is only the header, so there are no areas to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         Dim j As Object
         Dim sno As Integer
         Dim notwise As Integer
@@ -104,6 +104,7 @@ Partial Public Class PmsMGTReportNet4
         End If
         If ardefault = "" Then
             MsgBox("Data Not Available...!!!")
+            cn.Close()
             Exit Function
         End If
         cn.Close()
