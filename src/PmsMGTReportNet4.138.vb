@@ -126,7 +126,12 @@ Partial Public Class PmsMGTReportNet4
                     If Val(pos) = 1 Then
                         PB1 = pmsSetProcess("Please Wait !!! Preparing Report.....", PBT)
                     Else
-                        If pmsProcessStatus(PB1, "") = True Then Exit Sub
+                        If pmsProcessStatus(PB1, "") = True Then
+                            If rs.State = 1 Then rs.Close()
+                            If RSTYPE1.State = 1 Then RSTYPE1.Close()
+                            Ocn.Close()
+                            Exit Sub
+                        End If
                     End If
                     PBF = "Gathering Information....."
 
