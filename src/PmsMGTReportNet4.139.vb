@@ -56,6 +56,7 @@ Partial Public Class PmsMGTReportNet4
             ' On this branch the date dialog is always shown. On the other branch it is shown only
             ' when a date is unset.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                PmsConn.Close()
                 Exit Function
             End If
         Else
@@ -63,6 +64,7 @@ Partial Public Class PmsMGTReportNet4
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    PmsConn.Close()
                     Exit Function
                 End If
             End If
@@ -91,11 +93,13 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(Y, 0, mSelct, mstrlist, mSortkey, 1, PmsConn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Formheadingname, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            PmsConn.Close()
             Exit Function
         End If
 
         ' One row is the header alone, so there is nothing to choose.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            PmsConn.Close()
             Exit Function
         End If
 
@@ -128,6 +132,7 @@ Partial Public Class PmsMGTReportNet4
 
         If mstr1 = "" Then
             MsgBox("HQtr Not Available...!!!")
+            PmsConn.Close()
             Exit Function
         End If
         PmsConn.Close()
