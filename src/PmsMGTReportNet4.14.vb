@@ -95,7 +95,7 @@ Partial Public Class PmsMGTReportNet4
             Dim qsql, rsql As String
             qsql = "SELECT  SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) WHERE  SALE.INVDATE between ? and ? "
             rsql = "SELECT  SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)  WHERE  TRANSFEROUT.INVDATE between ? and ?  "
-            SQL = "SELECT SUM(AMT1) AS AMT FROM(" & qsql & " UNION " & rsql & ")"
+            SQL = "SELECT SUM(AMT1) AS AMT FROM(" & qsql & " UNION ALL " & rsql & ")"
 
         End If
         rstmoney.Open(DateRangeCommand(cn, SQL, dtFrom, dtTo), , ADODB.CursorTypeEnum.adOpenStatic)
@@ -147,6 +147,8 @@ Partial Public Class PmsMGTReportNet4
                     IncPrcPB = pmsSetProcess("Please Wait !!! Preparing Report.....", lgText)
                 Else
                     If pmsProcessStatus(IncPrcPB, "") Then
+                        rs.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -178,7 +180,7 @@ Partial Public Class PmsMGTReportNet4
                 Dim qsql, rsql As String
                 qsql = "SELECT  SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)left join party on party.pcode=sale.pcode WHERE  SALE.INVDATE between ? and ? and party.partydistrict in (" & hdrr & ")"
                 rsql = "SELECT  SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)left join party on party.pcode=transferout.pcode WHERE  TRANSFEROUT.INVDATE between ? and ? and party.partydistrict in (" & hdrr & ") "
-                SQL = "SELECT SUM(AMT1) AS AMT FROM(" & qsql & " UNION " & rsql & ")"
+                SQL = "SELECT SUM(AMT1) AS AMT FROM(" & qsql & " UNION ALL " & rsql & ")"
             End If
             rstmoney.Open(DateRangeCommand(cn, SQL, dtFrom, dtTo), , ADODB.CursorTypeEnum.adOpenStatic)
             featuretotamt = 0
@@ -237,6 +239,8 @@ Partial Public Class PmsMGTReportNet4
         ' The caption is cut to 200 characters for the log entry.
         WriteUserlog(myform.Text, Mid(CStr(myform.Label3.Text), 1, 200), constring, LoginOperator)
         pmsCloseProcess(IncPrcPB)
+        rs.Close()
+        cn.Close()
 
     End Sub
 
