@@ -140,6 +140,8 @@ Partial Public Class PmsMGTReportNet4
                         proc1 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", t1)
                     Else
                         If SK_ModGlobal.pmsProcessStatus(proc1, "") Then
+                            Rs.Close()
+                            cn.Close()
                             Exit Sub
                         End If
                     End If
