@@ -124,6 +124,8 @@ Partial Public Class PmsMGTReportNet4
                         rowcnt = pmsSetProcess("Please Wait !!! Preparing Report.....", pact)
                     Else
                         If pmsProcessStatus(rowcnt, "") = True Then
+                            rs3.Close()
+                            ood.Close()
                             Exit Sub
                         End If
                     End If
@@ -195,7 +197,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.Col = 0
         myform.Show()
 
-        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
+        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         pmsCloseProcess(rowcnt)
         myform = Nothing
     End Sub
