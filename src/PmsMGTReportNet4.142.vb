@@ -54,11 +54,13 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog result of 5 ends the function before the choice screen opens.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -88,6 +90,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(chk131, 1, sqlgrp, ggrp, value1grp, 1, cn, 0, "", "", chk132, 0, ctext151, value1, grp, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             ' Both type rows ticked, or neither, gives 3; only the first row gives 1 and only the
@@ -101,11 +104,13 @@ Partial Public Class PmsMGTReportNet4
             End If
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Function
             End If
             ' A single row is only the header, so there is no representative to report on and
             ' nothing is pushed on the stack.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             Else
                 imsrcount = 0
