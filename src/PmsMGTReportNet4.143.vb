@@ -115,6 +115,8 @@ Partial Public Class PmsMGTReportNet4
                         ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", temp2)
                     Else
                         If pmsProcessStatus(ProcessId) Then
+                            RsReport.Close()
+                            Mycn.Close()
                             Exit Sub
                         End If
                     End If
@@ -191,6 +193,8 @@ Partial Public Class PmsMGTReportNet4
 
 
         pmsCloseProcess(ProcessId)
+        If RsReport.State <> 0 Then RsReport.Close()
+        If Mycn.State <> 0 Then Mycn.Close()
 
     End Sub
 
