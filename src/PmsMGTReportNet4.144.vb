@@ -74,12 +74,14 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog result of 5 ends without a report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                gDbTrans.Close()
                 Exit Function
             End If
         Else
             ' Here the dialog opens only when a passed bound is unset.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    gDbTrans.Close()
                     Exit Function
                 End If
             End If
@@ -94,14 +96,14 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
 
-        dt1 = cdt1
+        dt1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         Dim dt2 As Date
         dt2 = cdt2
         Dim monthcounter As Integer
         Dim monthstring_B As String
 
-        ' Steps one month from cdt1's day. For example, 15 Apr 23 to 10 Jun 23 gives "Apr 23,May
-        ' 23" and monthcounter 2, because 15 Jun is past the end.
+        ' Steps one month from the first day of cdt1's month. For example, 15 Apr 23 to 10 Jun 23
+        ' gives "Apr 23,May 23,Jun 23" and monthcounter 3.
         While dt1 <= dt2
             If monthstring_B = "" Then
                 monthstring_B = Format(dt1, "MMM yy")
@@ -137,14 +139,16 @@ Partial Public Class PmsMGTReportNet4
                                             "", 0, 0, 0, 0, 0, 0, 0, False, PrintTitle, "", "", False)
         ' When the picker is rejected, nothing else runs.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            gDbTrans.Close()
         Else
             ' A single row is only the header, so there is nothing to pick.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                gDbTrans.Close()
                 Exit Function
             End If
             cnt = 0
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                gDbTrans.Close()
                 Exit Function
             End If
             ' Column 1 equal to 1 marks a ticked row; its column 3 values are comma-joined, e.g.
@@ -174,6 +178,7 @@ Partial Public Class PmsMGTReportNet4
             ' cnt is reused as the count of picked months and the next index into hqr.
             cnt = 0
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                gDbTrans.Close()
                 Exit Function
             End If
             For i1 = 1 To Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -206,6 +211,7 @@ Partial Public Class PmsMGTReportNet4
 
 
             If hqrstring = "" Then
+                gDbTrans.Close()
                 Exit Function
             End If
 
