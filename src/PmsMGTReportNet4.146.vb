@@ -221,6 +221,8 @@ labb1:
             rsmain.MoveNext()
 
         End While
+        rsmain.Close()
+        cnt1.Close()
 
 
         If Val(amt2) > 1 Then
