@@ -111,12 +111,14 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                currentconn.Close()
                 Exit Function
 
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    currentconn.Close()
                     Exit Function
 
                 End If
@@ -129,10 +131,10 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
         datestmpMnth = ""
-        cdt1Mnth = cdt1
+        cdt1Mnth = DateSerial(Year(cdt1), Month(cdt1), 1)
         cdt2Mnth = cdt2
         Dim iNoOfMonth As Double
-        ' One entry per step of one calendar month from cdt1 while it is not past cdt2. For 1 Apr
+        ' One entry per step of one calendar month from the first day of cdt1's month while it is not past cdt2. For 1 Apr
         ' 2023 to 31 Mar 2024 this gives "Apr 23,May 23,...,Mar 24" and iNoOfMonth = 12.
         While cdt1Mnth <= cdt2Mnth
             If datestmpMnth = "" Then
@@ -176,11 +178,12 @@ Partial Public Class PmsMGTReportNet4
         With Sk_ModCusparty.SK_FrmCusparty
             ' When this box is checked, nothing is run and nothing is recorded.
             If .cbCheckReject.Checked Then
-
+                currentconn.Close()
             Else
                 ' One row means only the header is present, so there is nothing to choose and the
                 ' function ends.
                 If .MSHFlexGrid1.Rows = 1 Then
+                    currentconn.Close()
                     Exit Function
                 End If
                 Dim intflag As String
@@ -217,6 +220,7 @@ Partial Public Class PmsMGTReportNet4
 
                 Dim forlimit As Integer
                 If .MSHFlexGrid2.Rows = 1 Then
+                    currentconn.Close()
                     Exit Function
                 End If
                 ' Column 3 of each checked headquarters row is joined with commas. If no row is
@@ -247,6 +251,7 @@ Partial Public Class PmsMGTReportNet4
                 ' selections. That count is what is stored and passed on.
                 noaslist = 0
                 If .MSHFlexGrid3.Rows = 1 Then
+                    currentconn.Close()
                     Exit Function
                 End If
                 ' Column 2 of each checked invoice-type row is quoted for use in an SQL list and
@@ -279,6 +284,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
                 ReDim Preserve sm1(noaslist - 1)
                 If str1 = "" Then
+                    currentconn.Close()
                     Exit Function
                 End If
                 ' The report is given constring rather than this connection.
