@@ -286,7 +286,6 @@ Partial Public Class PmsMGTReportNet4
                         tachperc = 0
                         tacuperc = 0
 
-                        clm = clm + 1
                         rssale1.MoveNext()
                     End While
 
@@ -336,11 +335,13 @@ Partial Public Class PmsMGTReportNet4
                     rows = .MSHFlexGrid1.Rows
                     .MSHFlexGrid1.Rows = rows + 1
 
-                    rssale1.Close()
                 End If
+                rssale1.Close()
 
                 rstrec1.MoveNext()
             End While
+            rstrec1.Close()
+            Jcn.Close()
 
             If Val(cnt) > 1 Then
                 rows = .MSHFlexGrid1.Rows
