@@ -97,6 +97,11 @@ Partial Public Class PmsMGTReportNet4
                     ii = pmsSetProcess("Please Wait !!! Preparing Report.....", Y1)
                 Else
                     If pmsProcessStatus(ii, "") Then
+                        If IsNothing(rs3) = False Then
+                            If rs3.State = 1 Then rs3.Close()
+                        End If
+                        If rs5.State = 1 Then rs5.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -400,7 +405,6 @@ Partial Public Class PmsMGTReportNet4
                     Ach = 0
                     AccAch = 0
 
-                    srno = srno + 1
                     rs3.MoveNext()
                 Loop
                 If Val(srno) > 1 Then
