@@ -37,11 +37,11 @@ Partial Public Class PmsMGTReportNet4
                 cdt2 = cddt2
             End If
             Rscomp.Close()
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+            If Sk_CallDateDialog(constring, 0) = 5 Then AcDataConn.Close() : Return Nothing
         Else
 
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then 'Use app lication report date if date param not supplied or supplied date is invalid
-                If Sk_CallDateDialog(constring, 0) = 5 Then Return Nothing
+                If Sk_CallDateDialog(constring, 0) = 5 Then AcDataConn.Close() : Return Nothing
             End If
         End If
         Dim scdt1, scdt2 As String
@@ -62,6 +62,7 @@ Partial Public Class PmsMGTReportNet4
         ' A rejected selection ends here with no report and no history row.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
 
+            AcDataConn.Close()
             Exit Function
 
         Else
