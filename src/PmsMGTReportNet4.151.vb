@@ -43,11 +43,11 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' The date dialog always opens on this path; a result of 5 ends the function,
             ' returning Nothing.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or _
              cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -68,12 +68,13 @@ Partial Public Class PmsMGTReportNet4
                               0, 0, 0, 0, 0, 0, 0, False, reportname, "", "", False)
         ' Rejecting the type dialog skips the choice, so ty1 stays 0.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             GoTo nxp1
         End If
         Dim ty1 As Long
 
         ' With only the header row there are no types to choose from.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then : Exit Function : End If
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then : cn.Close() : Exit Function : End If
 
         ' Both rows set, or neither, gives 3; only row 1 gives 1; only row 2 gives 2.
         If (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1) _
