@@ -177,6 +177,10 @@ Partial Public Class PmsMGTReportNet4
                 If Val(StrSaleNO) = 1 Then
                     processno = pmsSetProcess("Please Wait !!! Preparing Report.....", reportdataprocessed)
                 ElseIf pmsProcessStatus(processno, "") Then
+                    rs2.Close()
+                    rs1.Close()
+                    rs21.Close()
+                    db.Close()
                     Exit Sub
                 End If
                 reptdataprocess = "Gathering Information....."
@@ -217,7 +221,7 @@ Partial Public Class PmsMGTReportNet4
                 ' carries the previous row's quantity, so the cell shows the combined figure and
                 ' not just the last row.
                 If ctr2 = vcols(rs3.Fields("pno1").Value) Then
-                    ctr3 = Temp_qty
+                    ctr3 = ctr3 + Temp_qty
                 Else
                     ctr3 = 0
                     ctr2 = vcols(rs3.Fields("pno1").Value)
