@@ -146,6 +146,10 @@ Partial Public Class PmsMGTReportNet4
                 If Val(beg0) = 1 Then
                     qrylog = pmsSetProcess("Please Wait !!! Preparing Report.....", temp)
                 ElseIf pmsProcessStatus(qrylog, "") Then
+                    b_rs.Close()
+                    p_rs.Close()
+                    pt.Close()
+                    a_db.Close()
                     Return
                 End If
                 beg = "Gathering Information....."
@@ -175,9 +179,9 @@ Partial Public Class PmsMGTReportNet4
             temp12 = 0
             Do While Not c_rs.EOF
                 ' Detail lines are sorted by pno1, so repeated lines for one product are adjacent.
-                ' temp12 carries the previous line's quantity into that cell.
+                ' temp12 carries the earlier lines' quantities into that cell.
                 If temp15 = ar1(c_rs.Fields("pno1").Value) Then
-                    temp12 = temp19
+                    temp12 = temp12 + temp19
                 Else
                     temp12 = 0
                     temp15 = ar1(c_rs.Fields("pno1").Value)
@@ -226,6 +230,9 @@ Partial Public Class PmsMGTReportNet4
         ' The report title is cut to 200 characters for the log.
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         pmsCloseProcess(qrylog)
+        p_rs.Close()
+        pt.Close()
+        a_db.Close()
         Exit Sub
 reportnofind_err:
         MsgBox(Err.Description & " " & Err.Number)
