@@ -14,8 +14,8 @@ Partial Public Class PmsMGTReportNet4
                             , ByVal LoginOperator As String, _
                             Optional ByVal RptMenuPath As String = "", _
                             Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any failing statement is skipped and the next one runs, so a failed open or query does
-        ' not stop the function.
+        ' Any failing statement is skipped and the next one runs; a failed open or company query
+        ' ends the function with nothing returned.
         On Error Resume Next
         Dim i
         Dim errlog As New clsPmsErrorLog
@@ -53,6 +53,7 @@ Partial Public Class PmsMGTReportNet4
 
         cn = New Connection
         cn.Open(constring)
+        If cn.State <> 1 Then Exit Function
 
         myform.MSHFlexGrid1.Rows = 0 : myform.MSHFlexGrid1.Cols = 0
         myform.Label3.Text = "" : myform.Text = ""
@@ -74,6 +75,7 @@ Partial Public Class PmsMGTReportNet4
             SqlStr = "SELECT yearfrom, yearto,prefix From company"
             If cmpny.State = 1 Then cmpny.Close()
             cmpny.Open(SqlStr, cn, CursorTypeEnum.adOpenStatic)
+            If cmpny.State <> 1 Then cn.Close() : Exit Function
 
 
             ErrorIntTr = 0
@@ -94,13 +96,13 @@ Partial Public Class PmsMGTReportNet4
             cmpny.Close()
 
             ' A dialog result of 5 ends the report before anything is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 
         Else 'ITS A DAY WISE REPORT
 
             ' For a day-wise report the dialog appears only when a date is unset.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
 
         End If
@@ -129,11 +131,12 @@ Partial Public Class PmsMGTReportNet4
         Dim IsItAll As String = "1"
         Call Sk_LoadCusparty(SqlStr, 0, colheads, widths, alignment, 1, cn, 0, "", "", reporthead, 1, selectionstype, cwidth, IsItAll, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select District Wise / Batch Wise Report", "", "", False)
         If Sk_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
         ' A single row is only the header, meaning no district had sales in the range.
-        If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
 
         Dim cnt As Integer = 0
         Dim gridstart As Integer = 0
@@ -144,7 +147,7 @@ Partial Public Class PmsMGTReportNet4
         'For Selecting All District
         'Begin ********
 
-        If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If Sk_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
 
         ' A 1 in column 1 marks a ticked row, and column 3 of that row is added to the
         ' comma-separated list.
@@ -178,7 +181,7 @@ Partial Public Class PmsMGTReportNet4
         Else
             chkall = 0
         End If
-        If SelectedDistrictList = "" Then Exit Function
+        If SelectedDistrictList = "" Then cn.Close() : Exit Function
 
         ''end***********
 
