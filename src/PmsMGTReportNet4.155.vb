@@ -27,14 +27,14 @@ Partial Public Class PmsMGTReportNet4
         Dim Ats1, Ats2, Q8, Q9, Q7 As Double
         Dim ProductArray() As String
         Dim Qty() As Integer
-        Dim Qty1() As Integer
+        Dim Qty1() As Double
         Rs2 = New ADODB.Recordset
         Rs1 = New ADODB.Recordset
         Rs5 = New ADODB.Recordset
         Rs7 = New ADODB.Recordset
         Index = 0
         Lstr = ""
-        Lstr = "SELECT PRODUCT.* FROM (((PRODUCT LEFT JOIN SALEDETAIL ON SALEDETAIL.pno1=product.pno1) LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN PARTY ON PARTY.PCODE=SALE.PCODE) LEFT JOIN DISTRICT ON DISTRICT.DISTRICTNO=PARTY.PARTYDISTRICT WHERE SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND DISTRICT.DISTRICTNO IN (" & P_TPROD1 & ") ORDER BY product.pno1"
+        Lstr = "SELECT DISTINCT PRODUCT.pno1 FROM (((PRODUCT LEFT JOIN SALEDETAIL ON SALEDETAIL.pno1=product.pno1) LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN PARTY ON PARTY.PCODE=SALE.PCODE) LEFT JOIN DISTRICT ON DISTRICT.DISTRICTNO=PARTY.PARTYDISTRICT WHERE SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND DISTRICT.DISTRICTNO IN (" & P_TPROD1 & ") ORDER BY product.pno1"
         Rs2 = Nothing
         Rs2 = New ADODB.Recordset
         Rs2.Open(Lstr, Cn, CursorTypeEnum.adOpenStatic)
@@ -52,7 +52,7 @@ Partial Public Class PmsMGTReportNet4
         Rs7.Open(Lstr, Cn, CursorTypeEnum.adOpenStatic)
         P1 = Rs2.RecordCount + 5
         ReDim ProductArray(P1 + 1)
-        ReDim Qty(P1 + 200)
+        ReDim Qty(Max(P1 + 200, Val(Rs7.Fields("PQ").Value & "")))
         ReDim Qty1(P1 + 1)
         For C = 1 To P1 + 1
             Qty1(C) = 0
@@ -116,6 +116,7 @@ Partial Public Class PmsMGTReportNet4
                     ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", ProgTitle)
                 Else
                     If pmsProcessStatus(ProcessId, "") Then
+                        Cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -231,7 +232,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             K = K + 1
             myform.MSHFlexGrid1.Rows = K + 1
-            myform.MSHFlexGrid1.Cols = TC1 + 4
+            myform.MSHFlexGrid1.Cols = P1 - 1
         End If
         pmsCloseProcess(ProcessId)
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
