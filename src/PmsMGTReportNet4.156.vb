@@ -29,8 +29,8 @@ Partial Public Class PmsMGTReportNet4
 
 
         Dim cABL As New ADODB.Connection
-        ' From here on, any error shows a message and carries on at the next statement, so later
-        ' steps can run after a failed open or query.
+        ' From here on, any error shows a message, closes the connection if it is open and ends
+        ' the procedure.
         On Error GoTo dbCheck
         ADOStrcnn = constring
         cABL.Open(constring)
@@ -90,6 +90,7 @@ Partial Public Class PmsMGTReportNet4
         ''''''   IF NO ACCOUNTS SELECTION THAN END THE PROC
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             ' Only the header row means no district had invoices in the period.
+            cABL.Close()
             Exit Sub
         End If
 
@@ -164,7 +165,8 @@ Partial Public Class PmsMGTReportNet4
             Exit Sub
 dbCheck:
             MsgBox(Err.Description & " " & Err.Number)
-            Resume Next
+            If cABL.State <> ObjectStateEnum.adStateClosed Then cABL.Close()
+            Exit Sub
 
         End Sub
 
