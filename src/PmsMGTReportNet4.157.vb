@@ -16,7 +16,7 @@ Partial Public Class PmsMGTReportNet4
         Dim ORSet, ORSet1, ORSet2, ORSet3, ORSet4, ORSet5 As New Recordset
         Dim MaxPageNo As Integer
         connORSet = ""
-        connORSet = "SELECT PRODUCT.* FROM (((PRODUCT LEFT JOIN SALEDETAIL ON SALEDETAIL.pno1=product.pno1) LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN PARTY ON PARTY.PCODE=SALE.PCODE) LEFT JOIN DISTRICT ON DISTRICT.DISTRICTNO=PARTY.PARTYDISTRICT " & _
+        connORSet = "SELECT DISTINCT PRODUCT.pno1 FROM (((PRODUCT LEFT JOIN SALEDETAIL ON SALEDETAIL.pno1=product.pno1) LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN PARTY ON PARTY.PCODE=SALE.PCODE) LEFT JOIN DISTRICT ON DISTRICT.DISTRICTNO=PARTY.PARTYDISTRICT " & _
          "WHERE SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND DISTRICT.DISTRICTNO IN (" & P_TPROD1 & ") ORDER BY product.pno1"
         ORSet.Open(connORSet, adoConn, adOpenStatic)
         If ORSet.RecordCount > 0 Then
@@ -33,7 +33,7 @@ Partial Public Class PmsMGTReportNet4
         colCount = ORSet.RecordCount + 5
         Dim rowNo As Integer
         Dim cols(colCount + 1) As String
-        Dim prodno(colCount + 1) As Integer
+        Dim prodno(Math.Max(CInt(colCount) + 1, CInt(Val(ORSet3.Fields("PQ").Value & "")))) As Integer
         Dim Qty(colCount + 1) As Double
         For idx = 1 To colCount + 1
             Qty(idx) = 0
@@ -95,6 +95,7 @@ Partial Public Class PmsMGTReportNet4
                     ProcessHandle = pmsSetProcess("Please Wait !!! Preparing Report.....", titleText)
                 Else
                     If pmsProcessStatus(ProcessHandle, "") Then
+                        adoConn.Close()
                         Exit Sub
                     End If
                 End If
@@ -191,8 +192,11 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             rowNo = rowNo + 1
             myform.MSHFlexGrid1.Rows = rowNo + 1
-            myform.MSHFlexGrid1.set_Cols(cdt3 + 4)
+            myform.MSHFlexGrid1.set_Cols(colCount - 1)
         End If
+        ORSet.Close() : ORSet3.Close()
+        If ORSet1.State = ObjectStateEnum.adStateOpen Then ORSet1.Close()
+        adoConn.Close()
         Call pmsCloseProcess(ProcessHandle)
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         Exit Sub
