@@ -52,12 +52,12 @@ Partial Public Class PmsMGTReportNet4
 
             ' A result of 5 from the date dialog cancels the run before anything is pushed onto
             ' the stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then County.Close() : Exit Function
 
         Else
 
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then County.Close() : Exit Function
             End If
 
         End If
@@ -84,7 +84,7 @@ Partial Public Class PmsMGTReportNet4
 
         Sk_ModCusparty.Sk_LoadCusparty(stSQLs, 1, stSQLd, stSQLw, stSQLf, 1, County, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, stSQLt, "", "", False)
         ' A rejected type dialog ends the run without producing a report.
-        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then County.Close() : Exit Function
         ' Row 1 and row 2 of column 1 hold the two invoice-type selections. Both set or both clear
         ' gives 3, only row 1 gives 1 and only row 2 gives 2.
         If (CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 1 And CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1)) = 1) Or (CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 0 And CDbl(Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1)) = 0) Then
