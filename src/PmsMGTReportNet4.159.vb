@@ -79,7 +79,7 @@ Partial Public Class PmsMGTReportNet4
         drs = New ADODB.Recordset
         drs.Open(sp2, oconat, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
-        d1 = cdt1
+        d1 = New Date(cdt1.Year, cdt1.Month, 1)
         d2 = cdt2
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, Drawing.FontStyle.Bold)
 
@@ -99,8 +99,8 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColWidth(0, 4000)
         myform.MSHFlexGrid1.set_ColWidth(1, 2500)
         col = 2
-        ' Each step keeps the start day, so the last month only gets a column once its day is
-        ' reached. For 15 Jan to 10 Mar this gives Jan and Feb. The data loop below uses the same
+        ' Each step starts on the first day of a month, so every month the range touches gets a
+        ' column. For 15 Jan to 10 Mar this gives Jan, Feb and Mar. The data loop below uses the same
         ' test, so the columns and passes stay aligned.
         Do While (d3 <= d4)
             myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols() + 1)
@@ -132,8 +132,11 @@ Partial Public Class PmsMGTReportNet4
             If drs.RecordCount > 0 Then
                 drs.MoveFirst()
             Else
-                ' With no parties the method returns here. The progress window is not closed and
-                ' the user log is not written.
+                ' With no parties the method returns here after closing the recordset, the
+                ' connection and the progress window. The user log is not written.
+                drs.Close()
+                oconat.Close()
+                Call pmsCloseProcess(prog)
                 Exit Sub
             End If
             ptotal = 0
