@@ -91,7 +91,7 @@ Partial Public Class PmsMGTReportNet4
             cnt8a = "SELECT  SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1" & _
               " FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) " & _
               " WHERE  TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
-            strsql = "SELECT SUM(AMT1) AS AMT FROM(" & cnt7a & " UNION " & cnt8a & ")"
+            strsql = "SELECT SUM(AMT1) AS AMT FROM(" & cnt7a & " UNION ALL " & cnt8a & ")"
         End If
         RS1.Open((strsql), cn7, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         If IsDBNull(RS1.Fields("AMT").Value) = False Then
@@ -158,7 +158,7 @@ Partial Public Class PmsMGTReportNet4
                     cnt8a = "SELECT  SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1" & _
                       " FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)left join party on party.pcode=transferout.pcode" & _
                       " WHERE  TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# and party.partydistrict in (" & cnt182 & ") "
-                    strsql = "SELECT SUM(AMT1) AS AMT FROM(" & cnt7a & " UNION " & cnt8a & ")"
+                    strsql = "SELECT SUM(AMT1) AS AMT FROM(" & cnt7a & " UNION ALL " & cnt8a & ")"
                 End If
                 RS1.Open((strsql), cn7, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 cnt207 = 0
@@ -207,6 +207,8 @@ Partial Public Class PmsMGTReportNet4
         Else
             myform.Hide()
         End If
+        rsDistrict.Close()
+        cn7.Close()
         Exit Sub
         MsgBox(Err.Description + " " + CStr(Err.Number))
         Resume Next
