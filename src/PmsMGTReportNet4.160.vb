@@ -38,10 +38,10 @@ Partial Public Class PmsMGTReportNet4
             rstCompany.Close()
             ' A dialog result of 5 leaves the function with no report and nothing pushed on the
             ' stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then GoTo No_Rpt
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then GoTo No_Rpt
             End If
         End If
 
@@ -89,5 +89,6 @@ Partial Public Class PmsMGTReportNet4
         Me.retval11.Add("2", DispRecord)
         Return retval11
 No_Rpt:
+        If con.State = ObjectStateEnum.adStateOpen Then con.Close()
     End Function
 End Class
