@@ -50,6 +50,9 @@ Partial Public Class PmsMGTReportNet4
         End If
 
 
+        cdt1 = cddt1
+        cdt2 = cddt2
+
         If rptname = 1 Then
             ' The stack is bumped before writing, so DispStack 2 writes row 3. DispRecord needs
             ' that row and columns 0 to 7.
