@@ -54,10 +54,10 @@ Partial Public Class PmsMGTReportNet4
             rsCompany.Close()
 
             ' A return of 5 from the date dialog ends the report before any grid is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn_Acc.Close() : Exit Sub
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn_Acc.Close() : Exit Sub
             End If
         End If
         p_Dt1 = Format(cdt1, "MM/dd/yyyy")
@@ -66,8 +66,8 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
         ' Both dates must still be valid after the dialog, since they drive the month columns and
         ' the SQL month filter.
-        If IsDate(cdt1) = False Then Exit Sub
-        If IsDate(cdt2) = False Then Exit Sub
+        If IsDate(cdt1) = False Then cn_Acc.Close() : Exit Sub
+        If IsDate(cdt2) = False Then cn_Acc.Close() : Exit Sub
 
         tempsql = "Select asmname From asm order by asmname"
         colHead = "ASM NAME"
@@ -132,7 +132,7 @@ Partial Public Class PmsMGTReportNet4
                 labels = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname 2=1"
                 valarea = "CATEGORY-LEVEL2,NO,Level1no"
                 Col1 = "3000,1,1"
-                Width1 = "1,1,1"
+                Width2 = "1,1,1"
                 ValAsmRep = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname 2=1"
                 dummy = "CATEGORY-LEVEL3,NO,Level2no"
                 CtrlName = "3000,1,1"
@@ -143,10 +143,12 @@ Partial Public Class PmsMGTReportNet4
                 Width3 = "1,1,1"
                 Sk_LoadCusparty(tempsql, 0, colHead, Col2, Width1, 1, cn_Acc, 0, "", "GROUP BY PRODUCT CATEGORY", labels, 0, valarea, Col1, Width2, 1, cn_Acc, ValAsmRep, 0, dummy, CtrlName, Labelstr, 1, cn_Acc, fields, 0, dsumm, Col3, Width3, 1, cn_Acc, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked Then
+                    cn_Acc.Close()
                     Exit Sub
                 End If
                 ' A grid with only its header row offers nothing to choose, so the report stops.
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    cn_Acc.Close()
                     Exit Sub
                 End If
                 ' If no category is ticked, PCatSelected stays 0 and every listed category is
@@ -191,13 +193,12 @@ Partial Public Class PmsMGTReportNet4
                 myform1.MSHFlexGrid1.set_ColWidth(0, 3500)
                 myform1.MSHFlexGrid1.set_ColAlignment(0, 1)
                 myform1.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
-                dtc = cdt1
+                dtc = DateSerial(Year(cdt1), Month(cdt1), 1)
                 dtn = cdt2
                 ' There is one column per calendar month, stepping a month at a time from the
-                ' start day. A month is included only if its step date is not after cdt2. From the
-                ' 15th of one month to the 10th of the month two later gives two columns, not
-                ' three. Prvsmonth collects the same captions as a quoted, comma-separated list
-                ' for the SQL month filter.
+                ' first of cdt1's month, so every month up to cdt2 gets its column. Prvsmonth
+                ' collects the same captions as a quoted, comma-separated list for the SQL month
+                ' filter.
                 While dtc <= dtn
                     ColHd = Format(dtc, "MMM yy")
                     ColIndex = myform1.MSHFlexGrid1.get_Cols()
@@ -229,7 +230,7 @@ Partial Public Class PmsMGTReportNet4
                 myform1.MSHFlexGrid1.set_ColWidth(0, 3500)
                 myform1.MSHFlexGrid1.set_ColAlignment(0, 1)
                 myform1.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
-                dtc = cdt1
+                dtc = DateSerial(Year(cdt1), Month(cdt1), 1)
                 dtn = cdt2
                 While dtc <= dtn
                     ColHd = Format(dtc, "MMM yy")
@@ -322,7 +323,7 @@ Partial Public Class PmsMGTReportNet4
                             myform1.MSHFlexGrid1.Rows = GRowno + 1
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, 0, "GROUP TOTAL")
                             For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                                If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ar_targetAmt(i)), "########0.00"))
                                 End If
                             Next
@@ -330,7 +331,7 @@ Partial Public Class PmsMGTReportNet4
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, GrptotCol, Format(Val(ar_targetAmt(GrptotCol)), "########0.00"))
                             If Val(AmtEtg) > 0 Then
                                 For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Math.Round(Val(myform1.MSHFlexGrid1.get_TextMatrix(GRowno, i))))
                                     End If
                                 Next
@@ -344,7 +345,7 @@ Partial Public Class PmsMGTReportNet4
                                 If AmtEtg = 1 Then
                                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(RowTotamt(i)), "########0.00"))
                                 Else
-                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(RowTotamt(i)), "########0.00"))
                                     End If
                                 End If
@@ -360,7 +361,7 @@ Partial Public Class PmsMGTReportNet4
                                 If AmtEtg = 1 Then
                                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ASMTotAmt(i)), "########0.00"))
                                 Else
-                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ASMTotAmt(i)), "########0.00"))
                                     End If
                                 End If
@@ -410,7 +411,7 @@ Partial Public Class PmsMGTReportNet4
                             myform1.MSHFlexGrid1.Rows = GRowno + 1
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, 0, "GROUP TOTAL")
                             For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                                If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ar_targetAmt(i)), "########0.00"))
                                 End If
                             Next
@@ -418,7 +419,7 @@ Partial Public Class PmsMGTReportNet4
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, GrptotCol, Format(Val(ar_targetAmt(GrptotCol)), "########0.00"))
                             If Val(AmtEtg) > 0 Then
                                 For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Math.Round(Val(myform1.MSHFlexGrid1.get_TextMatrix(GRowno, i))))
                                     End If
                                 Next
@@ -435,7 +436,7 @@ Partial Public Class PmsMGTReportNet4
                                 If AmtEtg = 1 Then
                                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(RowTotamt(i)), "########0.00"))
                                 Else
-                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(RowTotamt(i)), "########0.00"))
                                     End If
                                 End If
@@ -481,7 +482,7 @@ Partial Public Class PmsMGTReportNet4
                                 myform1.MSHFlexGrid1.Rows = GRowno + 1
                                 myform1.MSHFlexGrid1.set_TextMatrix(GRowno, 0, "GROUP TOTAL")
                                 For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ar_targetAmt(i)), "########0.00"))
                                     End If
                                 Next
@@ -489,7 +490,7 @@ Partial Public Class PmsMGTReportNet4
                                 myform1.MSHFlexGrid1.set_TextMatrix(GRowno, GrptotCol, Format(Val(ar_targetAmt(GrptotCol)), "########0.00"))
                                 If Val(AmtEtg) > 0 Then
                                     For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                                        If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                        If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Math.Round(Val(myform1.MSHFlexGrid1.get_TextMatrix(GRowno, i))))
                                         End If
                                     Next
@@ -527,7 +528,7 @@ Partial Public Class PmsMGTReportNet4
                             myform1.MSHFlexGrid1.Rows = GRowno + 1
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, 0, latestProduct)
                             For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                                If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, "0.00")
                                 Else
                                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, 0)
@@ -733,7 +734,7 @@ Partial Public Class PmsMGTReportNet4
                     myform1.MSHFlexGrid1.Rows = GRowno + 1
                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, 0, "GROUP TOTAL")
                     For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                        If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                        If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ar_targetAmt(i)), "########0.00"))
                         End If
                     Next
@@ -741,7 +742,7 @@ Partial Public Class PmsMGTReportNet4
                     myform1.MSHFlexGrid1.set_TextMatrix(GRowno, GrptotCol, Format(Val(ar_targetAmt(GrptotCol)), "########0.00"))
                     If Val(AmtEtg) > 0 Then
                         For i = 1 To myform1.MSHFlexGrid1.get_Cols() - 1
-                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Math.Round(Val(myform1.MSHFlexGrid1.get_TextMatrix(GRowno, i))))
                             End If
                         Next
@@ -755,7 +756,7 @@ Partial Public Class PmsMGTReportNet4
                         If AmtEtg = 1 Then
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(RowTotamt(i)), "########0.00"))
                         Else
-                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(RowTotamt(i)), "########0.00"))
                             End If
                         End If
@@ -772,7 +773,7 @@ Partial Public Class PmsMGTReportNet4
                         If AmtEtg = 1 Then
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ASMTotAmt(i)), "########0.00"))
                         Else
-                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(ASMTotAmt(i)), "########0.00"))
                             End If
                         End If
@@ -792,7 +793,7 @@ Partial Public Class PmsMGTReportNet4
                         If AmtEtg = 1 Then
                             myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(colTotAmt(i)), "########0.00"))
                         Else
-                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If myform1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 myform1.MSHFlexGrid1.set_TextMatrix(GRowno, i, Format(Val(colTotAmt(i)), "########0.00"))
                             End If
                         End If
@@ -812,6 +813,8 @@ Partial Public Class PmsMGTReportNet4
             ' log.
             WriteUserlog(myform1.Text, Mid(myform1.Label3.Text, 1, 200), constring, LoginOperator)
             myform1 = Nothing
+        Else
+            cn_Acc.Close()
         End If
     End Sub
 End Class
