@@ -54,10 +54,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             mssql1.Close()
             ' A return of 5 from the date dialog ends the report before anything is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then ConN.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then ConN.Close() : Exit Sub
             End If
         End If
         p_Dt1 = Format(cdt1, "MM/dd/yyyy")
@@ -65,8 +65,8 @@ Partial Public Class PmsMGTReportNet4
 
         cddt1 = cdt1
         cddt2 = cdt2
-        If VB.IsDate(cdt1) = False Then Exit Sub
-        If VB.IsDate(cdt2) = False Then Exit Sub
+        If VB.IsDate(cdt1) = False Then ConN.Close() : Exit Sub
+        If VB.IsDate(cdt2) = False Then ConN.Close() : Exit Sub
 
         Sql = "Select asmname From asm order by asmname" : cname2a = "A.S.M NAME" : cfld2 = "3000" : cfld1 = "1"
         cname2 = "Select areaname From area order by areaname" : cname4 = "AREA NAME" : cfld3 = "3000" : cfld4 = "1"
@@ -87,6 +87,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' With the dialog's reject box ticked, nothing below runs and no report is built.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            ConN.Close()
         Else
             ' Column 1 holds the tick and column 2 the name. Single quotes are doubled so that a
             ' name such as St John's becomes 'St John''s' inside the SQL list. With nothing
@@ -117,14 +118,14 @@ Partial Public Class PmsMGTReportNet4
             If Val(tic) > 0 And SK_FrmCusparty.Check1.Checked = True Then
 
                 Sql = "Select Sname,Sno From ProdLevel1 Order By Sname" : cname2a = "CATEGORY-LEVEL1,NO" : cfld2 = "3000,1" : cfld1 = "1,1"
-                cname2 = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname 2=1" : cname4 = "CATEGORY-LEVEL2,NO,Level1no" : cfld3 = "3000,1,1" : cfld1 = "1,1,1"
+                cname2 = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname 2=1" : cname4 = "CATEGORY-LEVEL2,NO,Level1no" : cfld3 = "3000,1,1" : cfld4 = "1,1,1"
                 cname4a = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname 2=1" : cname8 = "CATEGORY-LEVEL3,NO,Level2no" : cfld5 = "3000,1,1" : cname6 = "1,1,1"
-                cname7 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname 2=1" : cname9 = "CATEGORY-LEVEL1,NO,Level3no" : cname4b = "3000,1,1" : cname5 = "1,1,1"
+                cname7 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname 2=1" : cname9 = "CATEGORY-LEVEL4,NO,Level3no" : cname4b = "3000,1,1" : cname5 = "1,1,1"
                 Call Sk_LoadCusparty(Sql, 0, cname2a, cfld2, cfld1, 1, ConN, 0, "", "GROUP BY PRODUCT CATEGORY", cname2, 0, cname4, cfld3, cfld4, 1, ConN, cname4a, 0, cname8, cfld5, cname6, 1, ConN, cname7, 0, cname9, cname4b, cname5, 1, ConN, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-                If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+                If SK_FrmCusparty.cbCheckReject.Checked = True Then ConN.Close() : Exit Sub
                 ' A first grid with only its header row means there are no level-1 categories, and
                 ' the report ends.
-                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then ConN.Close() : Exit Sub
                 ProdCat = 0
                 ' ProdCat becomes 5 once any level-4 row is ticked. If none is ticked, every
                 ' listed level number in column 3 is used.
@@ -168,11 +169,11 @@ Partial Public Class PmsMGTReportNet4
             frm.MSHFlexGrid1.set_ColAlignment(0, 1)
             frm.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
             Dim cdt01 As Date, cdt02 As Date
-            cdt01 = cdt1
+            cdt01 = DateSerial(Year(cdt1), Month(cdt1), 1)
             cdt02 = cdt2
 
-            ' Months step from the start date's day, so an end date with a smaller day leaves its
-            ' own month out. For example, 15 Apr to 10 Jun gives only Apr and May.
+            ' Months step from the first of the start date's month, so every month up to the end
+            ' date gets its columns. For example, 15 Apr to 10 Jun gives Apr, May and Jun.
             Do While cdt01 <= cdt02
                 cnsFld = Format(cdt01, "MMM yy")
                 ColNo = frm.MSHFlexGrid1.get_Cols()
@@ -304,13 +305,15 @@ Partial Public Class PmsMGTReportNet4
                         frm.MSHFlexGrid1.CellBackColor = Color.Yellow
                         oldrow = frm.MSHFlexGrid1.Rows
                         frm.MSHFlexGrid1.Rows = oldrow + 1
-                        frm.MSHFlexGrid1.set_TextMatrix(oldrow, 0, "ARE" & SArea)
+                        frm.MSHFlexGrid1.set_TextMatrix(oldrow, 0, "AREA : " & SArea)
                         frm.MSHFlexGrid1.Row = oldrow : frm.MSHFlexGrid1.Col = 0
                         frm.MSHFlexGrid1.CellBackColor = Color.Yellow
                         ' Product and category counts restart with each ASM. cntAsm keeps running
                         ' and decides whether a grand total is written.
                         cntProdCat = 0
                         cntAsm = cntAsm + 1
+                        ChkProd0 = ""
+                        ChkProdCat = ""
                         cntProd = 0
                         For lCol = LBound(cnsArr) To UBound(cnsArr)
                             cnsArr(lCol) = 0
