@@ -52,12 +52,12 @@ Partial Public Class PmsMGTReportNet4
                 ' A return of 5 from the date dialog ends the report before anything is
                 ' queried or shown.
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-                    Exit Sub
+                    GoTo b1
                 End If
             Else
                 If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                     If Sk_CallDateDialog(constring, 0) = 5 Then
-                        Exit Sub
+                        GoTo b1
                     End If
                 End If
             End If
@@ -116,7 +116,7 @@ Partial Public Class PmsMGTReportNet4
             If SK_FrmCusparty.cbCheckReject.Checked = True Then GoTo b1
             ' A grid with a single row holds only its header, so there is nothing to choose
             ' from.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo b1
 
             ' Column 1 holds the tick, which is 1 when selected, and column 2 holds the name.
             ' Apostrophes are doubled for the SQL literal, so A and B's become 'A','B''s'.
@@ -182,11 +182,11 @@ Partial Public Class PmsMGTReportNet4
 
                 ' Any empty level grid or a rejection here ends the report before the grid is
                 ' built.
-                If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
-                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
-                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
-                If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Sub
-                If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then Exit Sub
+                If SK_FrmCusparty.cbCheckReject.Checked = True Then GoTo b1
+                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo b1
+                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then GoTo b1
+                If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then GoTo b1
+                If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then GoTo b1
 
                 ' gg becomes 5 as soon as any level-4 row is ticked. While it stays 0, every
                 ' level-4 row goes into the list, so ticking none means all categories.
@@ -236,12 +236,11 @@ Partial Public Class PmsMGTReportNet4
             .MSHFlexGrid1.set_ColWidth(0, 3500)
             .MSHFlexGrid1.set_ColAlignment(0, 1)
             .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
-            cS1_Dt1 = cdt1
+            cS1_Dt1 = DateSerial(Year(cdt1), Month(cdt1), 1)
             cs2_Dt2 = cdt2
             ' Each month adds a quantity column and an AMT column, both captioned with the
-            ' month label that the row loop later searches for. Stepping by DateAdd keeps
-            ' cdt1's day of month, so a range of 15 Apr to 10 Jun stops after May and June
-            ' gets no columns.
+            ' month label that the row loop later searches for. Stepping by DateAdd from the
+            ' first day of cdt1's month gives every month up to cdt2 its columns.
             Do While cS1_Dt1 <= cs2_Dt2
                 SumMonthName = Format(cS1_Dt1, "MMM yy")
                 Lcnt = .MSHFlexGrid1.get_Cols()
@@ -406,6 +405,8 @@ Partial Public Class PmsMGTReportNet4
                         ' one RSM appears, since with one RSM it would repeat RSM TOTAL.
                         HqCnt = HqCnt + 1
                         Gpcnt = 0
+                        Lev2prod = ""
+                        tmpprd = ""
 
                         For kl = LBound(QtySumValue) To UBound(QtySumValue)
                             QtySumValue(kl) = 0
@@ -490,7 +491,7 @@ Partial Public Class PmsMGTReportNet4
                         .MSHFlexGrid1.Rows = Rcnt + 1
                         .MSHFlexGrid1.set_TextMatrix(Rcnt, 0, CurPrd)
                         For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                            If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                            If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                 .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, "0.00")
                             Else
                                 .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, 0)
@@ -719,5 +720,6 @@ Partial Public Class PmsMGTReportNet4
             WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
         End With
 b1:
+        If con.State = ADODB.ObjectStateEnum.adStateOpen Then con.Close()
     End Sub
 End Class
