@@ -51,10 +51,10 @@ Partial Public Class PmsMGTReportNet4
             rssys.Close()
             ' The date dialog still runs after the defaults are set. A return of 5 ends the report
             ' before the navigation stack changes.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con1.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con1.Close() : Exit Function
             End If
         End If
 
@@ -66,9 +66,11 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
         If Not IsDate(cdt1) Then
+            con1.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then
+            con1.Close()
             Exit Function
         End If
         Dim strsqlstr, lbcap, colwidstr, colalign, banner As String
@@ -79,10 +81,11 @@ Partial Public Class PmsMGTReportNet4
         banner = "Select ASM Wise Report"
         Sk_LoadCusparty(strsqlstr, 0, lbcap, colwidstr, colalign, 1, con1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, banner, "", "", False)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then con1.Close() : Exit Function
         Dim strasmcode As String
         ' A single row is only the header, meaning no ASMs exist to report on.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            con1.Close()
             Exit Function
         End If
         Dim i1, slno As Integer
