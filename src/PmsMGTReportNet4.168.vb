@@ -56,11 +56,11 @@ Partial Public Class PmsMGTReportNet4
             End If
             rs.Close()
             ' A return of 5 from the date dialog ends the run without a report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then dscon.Close() : Exit Function
 
         Else
             If Not IsDate(CDT1) Or CDT1 = "12:00:00 AM" Or (Not IsDate(CDT2) Or CDT2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then dscon.Close() : Exit Function
             End If
         End If
         Dim RF1 As String, RF2 As String
@@ -71,10 +71,12 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
         If Not IsDate(CDT1) Then
+            dscon.Close()
             Exit Function
         End If
 
         If Not IsDate(CDT2) Then
+            dscon.Close()
             Exit Function
         End If
 
@@ -96,6 +98,7 @@ Partial Public Class PmsMGTReportNet4
         ' A single row is only the header, so there are no RSMs to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             MsgBox("Nothing Selected, Operation Cancelled")
+            dscon.Close()
             Exit Function
         End If
 
@@ -152,8 +155,10 @@ Partial Public Class PmsMGTReportNet4
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 
+        dscon.Close()
         Return retval11
 jmp1:
+        dscon.Close()
         Exit Function
 
     End Function
