@@ -19,7 +19,7 @@ Partial Public Class PmsMGTReportNet4
 		Dim invoice As Integer
 		Dim row As Integer
 		Dim vv As Integer
-		Dim INvQty As Integer
+		Dim INvQty As Double
 		
 		Dim product As New ADODB.Recordset
 		Dim targetdetail As New ADODB.Recordset
@@ -39,6 +39,8 @@ Partial Public Class PmsMGTReportNet4
 		If productlist.RecordCount > 0 Then
 			productlist.MoveFirst()
 		Else
+			productlist.Close()
+			cn.Close()
 			Exit Sub
 		End If
 		If IsNothing(productlist) = False Then
@@ -126,7 +128,11 @@ Partial Public Class PmsMGTReportNet4
 				If Val(CaptionNo) = 1 Then
 					ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", labelText)
 				Else
-					If pmsProcessStatus(CInt(ProcessId), "") = True Then Exit Sub
+					If pmsProcessStatus(CInt(ProcessId), "") = True Then
+						product.Close()
+						cn.Close()
+						Exit Sub
+					End If
 				End If
 				AllTrim = "Gathering Information....."
 			End If
@@ -136,9 +142,8 @@ Partial Public Class PmsMGTReportNet4
 			targetdetail = Nothing
 			targetdetail = New ADODB.Recordset
 			
-			' Mid$ takes characters 4-5 as month, 1-2 as day and 7-10 as year. This assumes the
-			' Date renders as dd/MM/yyyy text, which becomes a #MM-dd-yyyy# literal.
-			targetdetail.Open("select sum(quantity) as tqty from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "# and (msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno=" & (LTrim(RTrim(Str(rsmn)))) & "))) and pno=" & (LTrim(RTrim(Str(pcode)))) & ")) group by pno", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+			' Month, day and year are read from the Date itself and become a #M-d-yyyy# literal.
+			targetdetail.Open("select sum(quantity) as tqty from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "# and (msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno=" & (LTrim(RTrim(Str(rsmn)))) & "))) and pno=" & (LTrim(RTrim(Str(pcode)))) & ")) group by pno", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			myform.MSHFlexGrid1.set_TextMatrix(row, 0, product.Fields("pno1").Value)
 			myform.MSHFlexGrid1.set_TextMatrix(row, 1, product.Fields("pname").Value)
 			' vv is cleared first because reading tqty fails when a product has no target rows.
@@ -164,7 +169,7 @@ Partial Public Class PmsMGTReportNet4
 			saledetail = Nothing
 			saledetail = New ADODB.Recordset
 			
-			saledetail.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno=" & (LTrim(RTrim(Str(rsmn)))) & ")) and sno in (select partyshare.sno from partyshare where sdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) order by [partycode]) and pno1=" & (LTrim(RTrim(Str(pcode)))) & " order by [invdate])", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+			saledetail.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno=" & (LTrim(RTrim(Str(rsmn)))) & ")) and sno in (select partyshare.sno from partyshare where sdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#) order by [partycode]) and pno1=" & (LTrim(RTrim(Str(pcode)))) & " order by [invdate])", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			If saledetail.RecordCount > 0 Then saledetail.MoveFirst()
 			
 			Do While Not saledetail.EOF
@@ -177,13 +182,17 @@ Partial Public Class PmsMGTReportNet4
 				partysharedetail = Nothing
 				partysharedetail = New ADODB.Recordset
 				
-				partysharedetail.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and partycode = " & (LTrim(RTrim(Str(invoice)))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#)", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+				partysharedetail.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and partycode = " & (LTrim(RTrim(Str(invoice)))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#)", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 				
 				' Each sale line is weighted by the share percent of the party's first matching
 				' share row. For example, msrper 40 on quantity 25 adds 10. If no share row
 				' exists, the read fails, the line is skipped and person is unchanged.
 				person = person + (((partysharedetail.Fields("msrper").Value) / 100) * saledetail.Fields("quantity").Value)
 				saledetail.MoveNext()
+				If IsNothing(partysharedetail) = False Then
+					If partysharedetail.State = 1 Then partysharedetail.Close()
+					partysharedetail = Nothing
+				End If
 				
 				If IsNothing(sale) = False Then
 					If sale.State = 1 Then sale.Close()
@@ -206,7 +215,7 @@ Partial Public Class PmsMGTReportNet4
 			saledetail = New ADODB.Recordset
 			' saledetail is reused here for credit lines, weighted per line by the same party
 			' share as sales.
-			saledetail.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno in (select asm.asmno from asm where rsmno=" & (LTrim(RTrim(Str(rsmn)))) & ")) and sno in (select partyshare.sno from partyshare where sdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) order by [partycode]) and pno1=" & (LTrim(RTrim(Str(pcode)))) & " order by [creditdate])", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+			saledetail.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno in (select asm.asmno from asm where rsmno=" & (LTrim(RTrim(Str(rsmn)))) & ")) and sno in (select partyshare.sno from partyshare where sdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#) order by [partycode]) and pno1=" & (LTrim(RTrim(Str(pcode)))) & " order by [creditdate])", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			If saledetail.RecordCount > 0 Then saledetail.MoveFirst()
 			
 			Do While Not saledetail.EOF
@@ -217,9 +226,13 @@ Partial Public Class PmsMGTReportNet4
 				
 				partysharedetail = Nothing
 				partysharedetail = New ADODB.Recordset
-				partysharedetail.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and partycode = " & (LTrim(RTrim(Str(invoice)))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#)", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+				partysharedetail.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and partycode = " & (LTrim(RTrim(Str(invoice)))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#)", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 				person = person + (((partysharedetail.Fields("msrper").Value) / 100) * saledetail.Fields("quantity").Value)
 				saledetail.MoveNext()
+				If IsNothing(partysharedetail) = False Then
+					If partysharedetail.State = 1 Then partysharedetail.Close()
+					partysharedetail = Nothing
+				End If
 				
 				If IsNothing(credit) = False Then
 					If credit.State = 1 Then credit.Close()
@@ -244,7 +257,7 @@ Partial Public Class PmsMGTReportNet4
 			saledetail = New ADODB.Recordset
 			' saledetail is reused again for inventory lines, which filter on pno rather than
 			' pno1.
-			saledetail.Open("select inventorydetail.* from inventorydetail where inventoryno in (select inventory.inventoryno from inventory where (dateofinventory between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and sno in (select partyshare.sno from partyshare where sdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) order by [partycode]) and pno=" & (LTrim(RTrim(Str(pcode)))) & " order by [dateofinventory])", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+			saledetail.Open("select inventorydetail.* from inventorydetail where inventoryno in (select inventory.inventoryno from inventory where (dateofinventory between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and sno in (select partyshare.sno from partyshare where sdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#) order by [partycode]) and pno=" & (LTrim(RTrim(Str(pcode)))) & " order by [dateofinventory])", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
 			
 			If saledetail.RecordCount > 0 Then saledetail.MoveFirst()
 			Do While Not saledetail.EOF
@@ -255,9 +268,9 @@ Partial Public Class PmsMGTReportNet4
 				partysharedetail = Nothing
 				partysharedetail = New ADODB.Recordset
 				
-				partysharedetail.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and partycode = " & (LTrim(RTrim(Str(invoice)))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#)", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-				' INvQty is an Integer, so each running sum is rounded to whole units, unlike
-				' person. For example, 50 percent of 3 gives 1.5, which is stored as 2.
+				partysharedetail.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno in(select asm.asmno from asm where rsmno= " & (LTrim(RTrim(Str(rsmn)))) & ")) and partycode = " & (LTrim(RTrim(Str(invoice)))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & cdt1.Month & "-" & cdt1.Day & "-" & cdt1.Year & "# and #" & cdt2.Month & "-" & cdt2.Day & "-" & cdt2.Year & "#)", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+				' INvQty is a Double, so the running sum keeps fractions, like person. For
+				' example, 50 percent of 3 gives 1.5.
 				INvQty = INvQty + (((partysharedetail.Fields("msrper").Value) / 100) * saledetail.Fields("quantity").Value)
 				saledetail.MoveNext()
 				If IsNothing(partysharedetail) = False Then
