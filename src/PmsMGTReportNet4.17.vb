@@ -52,11 +52,13 @@ Partial Public Class PmsMGTReportNet4
             ' A dialog result of 5 ends the run before any product list or stack entry is
             ' made.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -65,19 +67,21 @@ Partial Public Class PmsMGTReportNet4
         w2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
-        w = "SELECT DISTINCT product.pname,product.pno1 FROM (product RIGHT JOIN saledetail ON saledetail.pno1=product.pno1)RIGHT JOIN sale ON SALE.invno=saledetail.invno WHERE SALE.invdate ORDER BY product.pname"
+        w = "SELECT DISTINCT product.pname,product.pno1 FROM (product RIGHT JOIN saledetail ON saledetail.pno1=product.pno1)RIGHT JOIN sale ON SALE.invno=saledetail.invno WHERE SALE.invdate BETWEEN #" & w1 & "# AND #" & w2 & "# ORDER BY product.pname"
         Dim txtDispHeading As String
         txtDispHeading = "Select Product Wise Report"
         Sk_LoadCusparty(w, 0, "PRODUCT NAME,PNO1", "3000,2000", "1,1", 1, cn, False, "", "", "", False, "", "", "", False, Nothing, "", False, "", "", "", False, Nothing, "", False, "", "", "", False, Nothing, "", False, False, False, False, False, False, 0, False, txtDispHeading, "", "", False)
         Dim selstring As String
         ' Rejecting the product picker ends the run with nothing pushed.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
         m = 0
         ' One row is only the header, so no products were listed.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
