@@ -47,11 +47,13 @@ Partial Public Class PmsMGTReportNet4
             Rs1.Close()
 
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                sqlConnection1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = "12:00:00 AM" Or Not IsDate(Module1.cdt2) Or Module1.cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    sqlConnection1.Close()
                     Exit Function
                 End If
             End If
@@ -74,7 +76,9 @@ Partial Public Class PmsMGTReportNet4
         ' A rejected selection, or a grid holding only its header row, records nothing and returns
         ' Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            sqlConnection1.Close()
         ElseIf SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            sqlConnection1.Close()
         Else
             trcno = 0
 
