@@ -65,6 +65,8 @@ Partial Public Class PmsMGTReportNet4
         Dim p_dt22 As String
         Dim tot_pnqty_r As Double = 0
         Dim tot_pnqty_amt_r As Double = 0
+        Dim tot_ptqty_r As Double = 0
+        Dim tot_ptqty_amt_r As Double = 0
         Dim pcode As String
         Dim prg As String
         Dim prg_id As String
@@ -78,6 +80,8 @@ Partial Public Class PmsMGTReportNet4
         If pmsrs8.RecordCount > 0 Then
             pmsrs8.MoveFirst()
         Else
+            If pmsrs8.State = 1 Then pmsrs8.Close()
+            pmsconstr.Close()
             Exit Sub
         End If
         If IsNothing(pmsrs8) = False Then
@@ -226,7 +230,11 @@ Partial Public Class PmsMGTReportNet4
                 If pmsrs.AbsolutePosition = 1 Then
                     prg_id = pmsSetProcess("Please Wait !!! Preparing Report.....", "Product Wise Overall Performance of RSM From :" & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy"))
                 Else
-                    If pmsProcessStatus(prg_id) = True Then Exit Sub
+                    If pmsProcessStatus(prg_id) = True Then
+                        If pmsrs.State = 1 Then pmsrs.Close()
+                        pmsconstr.Close()
+                        Exit Sub
+                    End If
                 End If
             End If
 
@@ -289,6 +297,7 @@ Partial Public Class PmsMGTReportNet4
             If pmsrs4.RecordCount > 0 Then pmsrs4.MoveFirst()
 
             Do While pmsrs4.EOF = False
+                If IsNothing(pmsrs9) = False AndAlso pmsrs9.State = 1 Then pmsrs9.Close()
                 pmsrs9 = Nothing
                 pmsrs9 = New ADODB.Recordset
 
@@ -297,6 +306,7 @@ Partial Public Class PmsMGTReportNet4
 
                 pcode = pmsrs9.Fields("pcode").Value
 
+                If IsNothing(pmsrs2) = False AndAlso pmsrs2.State = 1 Then pmsrs2.Close()
                 pmsrs2 = Nothing
                 pmsrs2 = New ADODB.Recordset
 
@@ -330,6 +340,7 @@ Partial Public Class PmsMGTReportNet4
             cqty_r = 0
             cqty_amt_r = 0
 
+            If IsNothing(pmsrs4) = False AndAlso pmsrs4.State = 1 Then pmsrs4.Close()
             pmsrs4 = Nothing
             pmsrs4 = New ADODB.Recordset
 
@@ -339,6 +350,7 @@ Partial Public Class PmsMGTReportNet4
             If pmsrs4.RecordCount > 0 Then pmsrs4.MoveFirst()
 
             Do While pmsrs4.EOF = False
+                If IsNothing(pmsrs5) = False AndAlso pmsrs5.State = 1 Then pmsrs5.Close()
                 pmsrs5 = Nothing
                 pmsrs5 = New ADODB.Recordset
 
@@ -347,6 +359,7 @@ Partial Public Class PmsMGTReportNet4
 
                 pcode = pmsrs5.Fields("pcode").Value
 
+                If IsNothing(pmsrs2) = False AndAlso pmsrs2.State = 1 Then pmsrs2.Close()
                 pmsrs2 = Nothing
                 pmsrs2 = New ADODB.Recordset
 
@@ -439,7 +452,7 @@ Partial Public Class PmsMGTReportNet4
                     pmsrs10.Open("select sum(quantity) as tqty,sum(amount) as tqtyamt from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# and msrno =" & LTrim(RTrim(Str(msrn))) & ")) and pno=" & LTrim(RTrim(Str(pno))) & " group by pno", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
                     pstqty_r = pstqty_r + pmsrs10.Fields("tqty").Value
-                    pstqty_amt_r = pstqty_amt_r + pmsrs10.Fields("tqty").Value
+                    pstqty_amt_r = pstqty_amt_r + pmsrs10.Fields("tqtyamt").Value
 
                     pmsrs6 = Nothing
                     pmsrs6 = New ADODB.Recordset
@@ -451,6 +464,7 @@ Partial Public Class PmsMGTReportNet4
                     If pmsrs6.RecordCount > 0 Then pmsrs6.MoveFirst()
 
                     Do While pmsrs6.EOF = False
+                        If IsNothing(pmsrs9) = False AndAlso pmsrs9.State = 1 Then pmsrs9.Close()
                         pmsrs9 = Nothing
                         pmsrs9 = New ADODB.Recordset
 
@@ -458,6 +472,7 @@ Partial Public Class PmsMGTReportNet4
 
                         pcode = pmsrs9.Fields("pcode").Value
 
+                        If IsNothing(pmsrs2) = False AndAlso pmsrs2.State = 1 Then pmsrs2.Close()
                         pmsrs2 = Nothing
                         pmsrs2 = New ADODB.Recordset
 
@@ -492,6 +507,7 @@ Partial Public Class PmsMGTReportNet4
                     If pmsrs7.RecordCount > 0 Then pmsrs7.MoveFirst()
 
                     Do While pmsrs7.EOF = False
+                        If IsNothing(pmsrs5) = False AndAlso pmsrs5.State = 1 Then pmsrs5.Close()
                         pmsrs5 = Nothing
                         pmsrs5 = New ADODB.Recordset
 
@@ -500,6 +516,7 @@ Partial Public Class PmsMGTReportNet4
 
                         pcode = pmsrs5.Fields("pcode").Value
 
+                        If IsNothing(pmsrs2) = False AndAlso pmsrs2.State = 1 Then pmsrs2.Close()
                         pmsrs2 = Nothing
                         pmsrs2 = New ADODB.Recordset
 
@@ -545,6 +562,8 @@ Partial Public Class PmsMGTReportNet4
 
                 End If
 
+                tot_ptqty_r = tot_ptqty_r + pstqty_r
+                tot_ptqty_amt_r = tot_ptqty_amt_r + pstqty_amt_r
                 pnqty_r_tot = pnqty_r_tot + pnqty_r1
                 pnqty_amt_r_tot = pnqty_amt_r_tot + pnqty_amt_r1
 
@@ -671,11 +690,11 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.Row = cnt
         myform.MSHFlexGrid1.Col = 12
         myform.MSHFlexGrid1.CellBackColor = Color.Yellow
-        myform.MSHFlexGrid1.set_TextMatrix(cnt, 12, pstqty_r)
+        myform.MSHFlexGrid1.set_TextMatrix(cnt, 12, tot_ptqty_r)
         myform.MSHFlexGrid1.Row = cnt
         myform.MSHFlexGrid1.Col = 13
         myform.MSHFlexGrid1.CellBackColor = Color.Yellow
-        myform.MSHFlexGrid1.set_TextMatrix(cnt, 13, Format(pstqty_amt_r, "########0.00"))
+        myform.MSHFlexGrid1.set_TextMatrix(cnt, 13, Format(tot_ptqty_amt_r, "########0.00"))
 
         ' pnqty amt
 
