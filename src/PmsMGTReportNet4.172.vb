@@ -98,13 +98,13 @@ Partial Public Class PmsMGTReportNet4
 				monthheader = 0
 				If P_RTYPE = 1 Or P_RTYPE = 3 Then
 					If rs.State = 1 Then rs.Close()
-					rs.Open("select sum(quantity) as ss,sum((quantity*rate)-discount) as sss from saledetail where invno in (select sale.invno from sale where ((invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and pcode in(select party.pcode from party where partydistrict in(select district.districtno from district where areano In (" & form11val & "))))) and pno1= " & VB.LTrim(VB.RTrim(Str(pno))), con, ADODB.CursorTypeEnum.adOpenStatic)
+					rs.Open("select sum(quantity) as ss,sum((quantity*rate)-discount) as sss from saledetail where invno in (select sale.invno from sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and pcode in(select party.pcode from party where partydistrict in(select district.districtno from district where areano In (" & form11val & "))))) and pno1= " & VB.LTrim(VB.RTrim(Str(pno))), con, ADODB.CursorTypeEnum.adOpenStatic)
 					If Not IsDBNull(rs.Fields("ss").Value) Then newdateF = rs.Fields("ss").Value
 					If Not IsDBNull(rs.Fields("SSS").Value) Then monthheader = rs.Fields("SSS").Value
 				End If
 				If P_RTYPE = 2 Or P_RTYPE = 3 Then
 					If rsit.State = 1 Then rsit.Close()
-					rsit.Open("select sum(quantity) as ss,sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" & Mid(CStr(cdt1), 4, 2) & "-" & Mid(CStr(cdt1), 1, 2) & "-" & Mid(CStr(cdt1), 7, 4) & "# and #" & Mid(CStr(cdt2), 4, 2) & "-" & Mid(CStr(cdt2), 1, 2) & "-" & Mid(CStr(cdt2), 7, 4) & "#) and pcode in(select party.pcode from party where partydistrict in(select district.districtno from district where areano In (" & form11val & "))))) and pno1= " & VB.LTrim(VB.RTrim(Str(pno))), con, ADODB.CursorTypeEnum.adOpenStatic)
+					rsit.Open("select sum(quantity) as ss,sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and pcode in(select party.pcode from party where partydistrict in(select district.districtno from district where areano In (" & form11val & "))))) and pno1= " & VB.LTrim(VB.RTrim(Str(pno))), con, ADODB.CursorTypeEnum.adOpenStatic)
 					If Not IsDBNull(rsit.Fields("ss").Value) Then newdateF = newdateF + rsit.Fields("ss").Value
 					If Not IsDBNull(rsit.Fields("SSS").Value) Then monthheader = monthheader + rsit.Fields("SSS").Value
 				End If
@@ -132,6 +132,11 @@ Partial Public Class PmsMGTReportNet4
 			j = j + 2
 			date1 = date1.AddMonths(1)
 		End While
+		If rs.State = 1 Then rs.Close()
+		If rsit.State = 1 Then rsit.Close()
+		If rssql.State = 1 Then rssql.Close()
+		If rssql1.State = 1 Then rssql1.Close()
+		If con.State = 1 Then con.Close()
 		Form11.Show()
 	End Sub
 End Class
