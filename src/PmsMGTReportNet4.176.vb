@@ -48,8 +48,8 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = Module1.cdt1
         cddt2 = Module1.cdt2
         ' The dialog can leave the dates invalid, so stop before any report work.
-        If Not IsDate(Module1.cdt1) Then Exit Sub
-        If Not IsDate(Module1.cdt2) Then Exit Sub
+        If Not IsDate(Module1.cdt1) Then cnnSCr.Close() : Exit Sub
+        If Not IsDate(Module1.cdt2) Then cnnSCr.Close() : Exit Sub
 
 
         Dim cpname As String, cpname1 As String, srch As String = ""
@@ -68,9 +68,11 @@ Partial Public Class PmsMGTReportNet4
         ElseIf Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
 
             ' Only the header row means there were no types to pick.
+            cnnSCr.Close()
             Exit Sub
         ElseIf Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
             MsgBox("No Selection")
+            cnnSCr.Close()
             Exit Sub
         Else
             ' Row 1 alone gives 1, row 2 alone gives 2, and both gives 3.
@@ -84,5 +86,6 @@ Partial Public Class PmsMGTReportNet4
 
             Call CompProductWiseSaleReportArea_All_g170318(Form11, constring, Module1.cdt1, Module1.cdt2, Rsldate1, Rsldate2, DispFlg, LoginOperator)
         End If
+        cnnSCr.Close()
     End Sub
 End Class
