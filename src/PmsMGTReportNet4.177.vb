@@ -106,6 +106,7 @@ Partial Public Class PmsMGTReportNet4
                 RS5.MoveFirst()
             Else
                 ' With no areas, this returns before the form is shown.
+                scn.Close()
                 Exit Sub
             End If
             Qty1 = 0
@@ -120,14 +121,14 @@ Partial Public Class PmsMGTReportNet4
                 ' The value 1 selects sales, 2 transfer-out and 3 both.
                 If P_RTYPE = 1 Or P_RTYPE = 3 Then
                     If RS1.State = 1 Then RS1.Close()
-                    ' Mid assumes the date converts to dd/mm/yyyy text and reorders it, so
-                    ' 05/03/2018 becomes #03-05-2018#.
-                    RS1.Open("select sum((quantity*rate)-discount) as sss from saledetail where invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(AREANO))) & "))))", scn, 3)
+                    ' The date is written as mm-dd-yyyy, so 5 March 2018 becomes
+                    ' #03-05-2018#.
+                    RS1.Open("select sum((quantity*rate)-discount) as sss from saledetail where invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(AREANO))) & "))))", scn, 3)
                     If IsDBNull(RS1.Fields("SSS").Value) = False Then Qty3 = RS1.Fields("SSS").Value
                 End If
                 If P_RTYPE = 2 Or P_RTYPE = 3 Then
                     If RS2.State = 1 Then RS2.Close()
-                    RS2.Open("select sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(AREANO))) & "))))", scn, 3)
+                    RS2.Open("select sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(AREANO))) & "))))", scn, 3)
                     If IsDBNull(RS2.Fields("SSS").Value) = False Then Qty3 = Qty3 + RS2.Fields("SSS").Value
                 End If
                 ' Names are written only during the first month's pass.
@@ -172,6 +173,7 @@ Partial Public Class PmsMGTReportNet4
         Loop
 
         myform.MSHFlexGrid1.set_TextMatrix(K + 1, MonthCount - 1, Format(Qty2, "########0.00"))
+        scn.Close()
         myform.Show()
     End Sub
 
