@@ -82,12 +82,18 @@ Partial Public Class PmsMGTReportNet4
 
             Rs.Close()
             ' A return of 5 from the date dialog ends the launcher without running the report.
-            If Sk_CallDateDialog((constring), 0) = 5 Then Exit Function
+            If Sk_CallDateDialog((constring), 0) = 5 Then
+                OrdList_conn.Close()
+                Exit Function
+            End If
         Else ' If obtained from univ
 
             ' Dates from the universal setting open the dialog only when one of them is unset.
             If (Not (IsDate(cdt1))) Or (cdt1 = "12:00:00 AM") Or ((Not (IsDate(cdt2))) Or (cdt2 = "12:00:00 AM")) Then
-                If Sk_CallDateDialog((constring), 0) = 5 Then Exit Function
+                If Sk_CallDateDialog((constring), 0) = 5 Then
+                    OrdList_conn.Close()
+                    Exit Function
+                End If
             End If
         End If ' If obtained from univ
 
@@ -116,7 +122,10 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(SK_msrlist, 0, SK_msrlist1, SK_msrlist2, SK_msrlist3, 1, OrdList_conn, 0, "EXPENSE INCREASE/DECREASE BY %", "", SK_prlist, 0, SK_prlist1, SK_prlist2, SK_prlist3, 1, OrdList_conn, ss_rupees, 1, SK_whereclause, SK_whereclause2, SK_whereclause3, 1, OrdList_conn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         ' Rejecting the form leaves the history stack and the output grid's data untouched.
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then
+            OrdList_conn.Close()
+            Exit Function
+        End If
 
         BoolVar = 0
 
@@ -219,13 +228,13 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 5) = CStr(ss_approve)
         DispRecord(DispStack, 6) = CStr(ss_rupees)
         DispRecord(DispStack, 7) = CStr(ss_print_hqname)
-        DispRecord(DispStack, 7) = CStr(ss_print_asmname)
-        DispRecord(DispStack, 7) = CStr(ss_print_asmname)
+        DispRecord(DispStack, 8) = CStr(ss_print_asmname)
+        DispRecord(DispStack, 8) = CStr(ss_print_asmname)
 
-        DispRecord(DispStack, 7) = CStr(ss_bokformat)
-        DispRecord(DispStack, 7) = CStr(ML_YearVisited)
+        DispRecord(DispStack, 9) = CStr(ss_bokformat)
+        DispRecord(DispStack, 10) = CStr(ML_YearVisited)
 
-        DispRecord(DispStack, 7) = CStr(ss_msrset)
+        DispRecord(DispStack, 11) = CStr(ss_msrset)
 
 
         Sk_MSRSALEXP_100210(Form11, constring, cdt1, cdt2, ss_approve, ss_rupees, ss_print_hqname, ss_print_asmname, ss_bokformat, ML_YearVisited, ss_msrset, LoginOperator, ss_reportbody)
@@ -233,6 +242,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' The form is closed only after all of its grids have been read.
         SK_FrmCusparty.Close()
+        OrdList_conn.Close()
 
         ' retval11 must be empty here, because ListDictionary.Add rejects a key that is already
         ' present.
