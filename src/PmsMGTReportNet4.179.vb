@@ -83,6 +83,7 @@ Partial Public Class PmsMGTReportNet4
                 msrNo = msrNos(msrIndex)
                 msrAccount = msrAccounts(msrIndex)
                 partyCodes = ""
+                districtList = "'0'"
                 msrName = msrNames(msrIndex)
 
 
@@ -97,7 +98,7 @@ Partial Public Class PmsMGTReportNet4
                     ' Apostrophes are doubled so a name containing one still forms a valid SQL
                     ' literal.
                     RSppt.Open("Select asm.asmname As ASM From msr INNER JOIN asm on msr.asmno = asm.asmno Where msr.msrname = '" & Replace(msrName, "'", "''") & "'", CN, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-                    If Not (IsDBNull(RSppt.Fields("ASM").Value)) Then
+                    If Not RSppt.EOF AndAlso Not (IsDBNull(RSppt.Fields("ASM").Value)) Then
                         asmName = RSppt.Fields("ASM").Value
                     Else : asmName = ""
                     End If
@@ -111,6 +112,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
 
                 If P_HRt = 1 Then
+                    hqrName = ""
                     ' Only the first row is read, which is the district for the earliest share
                     ' date.
                     RSppt.Open("SELECT Last(district.districtname) As HQR FROM (msr INNER JOIN partysharedetail ON msr.msrno = partysharedetail.msrno) INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON partysharedetail.partycode = party.pcode Where msr.msrname = '" & Replace(msrName, "'", "''") & "' Group By partysharedetail.sdate Order By partysharedetail.sdate", CN, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -121,9 +123,9 @@ Partial Public Class PmsMGTReportNet4
                         End If
                     End If
                     RSppt.Close()
-                    ' A non-blank name from share details is then replaced by the district of
+                    ' A blank name from share details is then replaced by the district of
                     ' parties linked directly to the representative.
-                    If Not LTrim(RTrim(hqrName)) = "" Then
+                    If LTrim(RTrim(hqrName)) = "" Then
                         RSppt.Open("SELECT Last(district.districtname) As HQR FROM msr INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON msr.msrno = party.msrno Where msr.msrname = '" & Replace(msrName, "'", "''") & "'", CN, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         If Not (RSppt.EOF) Then
                             If Not (IsDBNull(RSppt.Fields("HQR").Value)) Then
@@ -149,10 +151,10 @@ Partial Public Class PmsMGTReportNet4
                 msrExpense = 0
                 sm = cdt1
                 td1 = cdt2
-                ' Steps one month at a time from cdt1 while the date is still before cdt2. With
-                ' cdt1 on 1 Jan and cdt2 on 1 Apr that gives Jan, Feb and Mar. If cdt1 is not
-                ' before cdt2, no month rows are written.
-                Do Until sm >= td1
+                ' Steps one month at a time from cdt1 up to and including the month of cdt2. With
+                ' cdt1 on 15 Jan and cdt2 on 10 Apr that gives Jan, Feb, Mar and Apr. If cdt1's
+                ' month is after cdt2, no month rows are written.
+                Do Until DateSerial(Year(sm), Month(sm), 1) > td1
                     smH = Format(sm, "MMM yy")
                     monthSalary = 0
                     monthExpense = 0
