@@ -119,7 +119,7 @@ Partial Public Class PmsMGTReportNet4
             Do While Val(Format(xm, "yyMM")) <= Val(Format(cdt2, "yyMM"))
 
 
-                If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then Exit Sub
+                If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then CloseReportObjects(pmsconstr, pmsqry, pmsdis, pmssub) : Exit Sub
                 strsql = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT" _
                     & " FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)" _
                     & " WHERE SALEDETAIL.PNO1 in(" & pno & ") AND Val(Format(SALE.INVDATE, 'yyMM'))=Val(Format('" & xm & "', 'yyMM'))AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
@@ -161,7 +161,7 @@ Partial Public Class PmsMGTReportNet4
             Loop
 
 
-            If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then Exit Sub
+            If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then CloseReportObjects(pmsconstr, pmsqry, pmsdis, pmssub) : Exit Sub
 
             ''STATE WISE' SS
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
@@ -231,7 +231,7 @@ Partial Public Class PmsMGTReportNet4
                 pmsdis.MoveNext()
 
             Loop
-            If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then Exit Sub
+            If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then CloseReportObjects(pmsconstr, pmsqry, pmsdis, pmssub) : Exit Sub
             If IsNothing(pmsdis) = False Then
                 If pmsdis.State = ADODB.ObjectStateEnum.adStateOpen Then
                     pmsdis.Close()
@@ -250,7 +250,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.set_TextMatrix(column, 1, "PRODUCT TOTAL : ")
             xm = cdt1
             Do While Val(Format(xm, "yyMM")) <= Val(Format(cdt2, "yyMM"))
-                If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then Exit Sub
+                If JK_ReSetProgressbar("Monthly Product Promotional Analysis", "Preparing...") = True Then CloseReportObjects(pmsconstr, pmsqry, pmsdis, pmssub) : Exit Sub
                 myform.MSHFlexGrid1.Row = column
                 myform.MSHFlexGrid1.Col = disycol
                 myform.MSHFlexGrid1.CellFontBold = True
@@ -322,5 +322,13 @@ Partial Public Class PmsMGTReportNet4
         pmsdis = Nothing
         pmssub = Nothing
         GC.Collect()
+    End Sub
+
+    Private Sub CloseReportObjects(ByVal con As ADODB.Connection, ByVal ParamArray rsList() As ADODB.Recordset)
+        For Each rs As ADODB.Recordset In rsList
+            If rs IsNot Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then rs.Close()
+        Next
+        If con IsNot Nothing AndAlso con.State = ADODB.ObjectStateEnum.adStateOpen Then con.Close()
+        JK_CloseProgressbar()
     End Sub
 End Class
