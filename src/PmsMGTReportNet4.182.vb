@@ -82,27 +82,28 @@ Partial Public Class PmsMGTReportNet4
                & "And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno " _
                & "And partysharedetail_1.Sdate <= Sale.Invdate"
 
-        M_Fld = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno " _
-               & "And Format(partysharedetail.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno " _
+        M_Fld = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.Partycode = Sale.Pcode " _
+               & "And Format(partysharedetail.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail.Partycode = Sale.Pcode " _
                & "And partysharedetail.Sdate <= Sale.Invdate"
 
         M_Fld1 = "Select Format(Max(partysharedetail_1.Sdate),'MMM yy') From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno " _
                & "And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno " _
                & "And partysharedetail_1.Sdate <= Transferout.Invdate"
 
-        M_Fld4 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno " _
-               & "And Format(partysharedetail.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno " _
+        M_Fld4 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.Partycode = Transferout.Pcode " _
+               & "And Format(partysharedetail.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail.Partycode = Transferout.Pcode " _
                & "And partysharedetail.Sdate <= Transferout.Invdate"
 
         M_Fld6 = "Select Format(Max(partysharedetail_1.Sdate),'MMM yy') From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno " _
                & "And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Credit.Creditdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno " _
                & "And partysharedetail_1.Sdate <= Credit.Creditdate"
 
-        M_Fld7 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno " _
-               & "And Format(partysharedetail.Sdate,'MMM yy') = Format(Credit.Creditdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno " _
+        M_Fld7 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.Partycode = Credit.Pcode " _
+               & "And Format(partysharedetail.Sdate,'MMM yy') = Format(Credit.Creditdate,'MMM yy') Or partysharedetail.Partycode = Credit.Pcode " _
                & "And partysharedetail.Sdate <= Credit.Creditdate"
 
         If LTrim(RTrim(P_TLblno)) <> "" Then
+            iPmsBaseno = 1
             'Sale
             strSQL = "SELECT '2' As Type1,'1' As Type,msr.msrname As MSR,asm.asmname As ASM,rsm.rsmname As RSM,dsm.dsmname As DSM,Sale.Invdate As Invdate,Format(Sale.Invdate,'MMM yy') As Smonth,Sum(Saledetail.quantity*Saledetail.Rate-Saledetail.discount) AS Amt,partysharedetail.msrper As Per,'0' As Status,ProdLevel4.Sname As PCategory " _
                    & "FROM (((((((sale INNER JOIN saledetail ON sale.invno = saledetail.invno) INNER JOIN partysharedetail ON sale.pcode = partysharedetail.partycode) " _
@@ -117,7 +118,7 @@ Partial Public Class PmsMGTReportNet4
                     & "INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN asm on msr.asmno = asm.asmno) INNER JOIN rsm on asm.rsmno = rsm.rsmno) INNER JOIN dsm On rsm.dsmno = dsm.dsmno) " _
                     & "INNER JOIN LevelProducts On Saledetail.Pno1 = LevelProducts.Pno1) INNER JOIN ProdLevel4 On LevelProducts.Levelno = ProdLevel4.Sno  " _
                     & "Where Format(Sale.invdate,'MMM yy') In (" & P_TMonth & ")" _
-                    & " And LevelProducts.Levelno In (" & P_TLblno & ") And " & M_ConQRY & " And iif((" & M_Fld & ")<>null,(" & M_Fld & "),0) = (0)" _
+                    & " And LevelProducts.Levelno In (" & P_TLblno & ") And " & M_ConQRY & " And iif((" & M_Fld & ") Is Null,0,(" & M_Fld & ")) = (0)" _
                     & " GROUP BY ProdLevel4.Sname,msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Sale.Invdate"
 
             'SaleReturn
@@ -134,7 +135,7 @@ Partial Public Class PmsMGTReportNet4
                    & "INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN asm on msr.asmno = asm.asmno) INNER JOIN rsm on asm.rsmno = rsm.rsmno) INNER JOIN dsm On rsm.dsmno = dsm.dsmno) " _
                    & "INNER JOIN LevelProducts On Transferoutdetail.Pno1 = LevelProducts.Pno1) INNER JOIN ProdLevel4 On LevelProducts.Levelno = ProdLevel4.Sno  " _
                    & "Where Format(Transferout.invdate,'MMM yy') In (" & P_TMonth & ")" _
-                   & " And LevelProducts.Levelno In (" & P_TLblno & ") And " & M_ConQRY & " And iif((" & M_Fld4 & ")<>null,(" & M_Fld4 & "),0) = (0)" _
+                   & " And LevelProducts.Levelno In (" & P_TLblno & ") And " & M_ConQRY & " And iif((" & M_Fld4 & ") Is Null,0,(" & M_Fld4 & ")) = (0)" _
                    & " GROUP BY ProdLevel4.Sname,msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Transferout.Invdate"
 
             If P_Rtype = 1 Then
@@ -159,7 +160,7 @@ Partial Public Class PmsMGTReportNet4
                       & "INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN asm on msr.asmno = asm.asmno) INNER JOIN rsm on asm.rsmno = rsm.rsmno) INNER JOIN dsm On rsm.dsmno = dsm.dsmno) " _
                       & "INNER JOIN LevelProducts On Creditdetail.Pno1 = LevelProducts.Pno1) INNER JOIN ProdLevel4 On LevelProducts.Levelno = ProdLevel4.Sno  " _
                       & "Where Format(Credit.Creditdate,'MMM yy') In (" & P_TMonth & ")" _
-                      & " And LevelProducts.Levelno In (" & P_TLblno & ") And " & M_ConQRY & " And iif((" & M_Fld7 & ")<>null,(" & M_Fld7 & "),0) = (0)" _
+                      & " And LevelProducts.Levelno In (" & P_TLblno & ") And " & M_ConQRY & " And iif((" & M_Fld7 & ") Is Null,0,(" & M_Fld7 & ")) = (0)" _
                       & " GROUP BY ProdLevel4.Sname,msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Credit.Creditdate,Creditdetail.status"
 
             strSQL4 = strSQL & " UNION " & strSQL1 & ""
@@ -175,7 +176,7 @@ Partial Public Class PmsMGTReportNet4
                     & "FROM (((((sale INNER JOIN saledetail ON sale.invno = saledetail.invno) INNER JOIN party ON sale.pcode = Party.pcode) " _
                     & "INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN asm on msr.asmno = asm.asmno) INNER JOIN rsm on asm.rsmno = rsm.rsmno) INNER JOIN dsm On rsm.dsmno = dsm.dsmno " _
                     & "Where Format(Sale.invdate,'MMM yy') In (" & P_TMonth & ")" _
-                    & " And " & M_ConQRY & " And iif((" & M_Fld & ")<>null,(" & M_Fld & "),0) = (0)" _
+                    & " And " & M_ConQRY & " And iif((" & M_Fld & ") Is Null,0,(" & M_Fld & ")) = (0)" _
                     & " GROUP BY msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Sale.Invdate"
 
             'SaleReturn
@@ -190,7 +191,7 @@ Partial Public Class PmsMGTReportNet4
                    & "FROM (((((Transferout INNER JOIN Transferoutdetail ON Transferout.invno = Transferoutdetail.invno) INNER JOIN party ON Transferout.pcode = Party.pcode) " _
                    & "INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN asm on msr.asmno = asm.asmno) INNER JOIN rsm on asm.rsmno = rsm.rsmno) INNER JOIN dsm On rsm.dsmno = dsm.dsmno " _
                    & "Where Format(Transferout.invdate,'MMM yy') In (" & P_TMonth & ")" _
-                   & " And " & M_ConQRY & " And iif((" & M_Fld4 & ")<>null,(" & M_Fld4 & "),0) = (0)" _
+                   & " And " & M_ConQRY & " And iif((" & M_Fld4 & ") Is Null,0,(" & M_Fld4 & ")) = (0)" _
                    & " GROUP BY msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Transferout.Invdate"
 
             If P_Rtype = 1 Then
@@ -212,7 +213,7 @@ Partial Public Class PmsMGTReportNet4
                       & "FROM (((((Credit INNER JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) INNER JOIN party ON Credit.pcode = Party.pcode) " _
                       & "INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN asm on msr.asmno = asm.asmno) INNER JOIN rsm on asm.rsmno = rsm.rsmno) INNER JOIN dsm On rsm.dsmno = dsm.dsmno " _
                       & "Where Format(Credit.Creditdate,'MMM yy') In (" & P_TMonth & ")" _
-                      & " And " & M_ConQRY & " And iif((" & M_Fld7 & ")<>null,(" & M_Fld7 & "),0) = (0)" _
+                      & " And " & M_ConQRY & " And iif((" & M_Fld7 & ") Is Null,0,(" & M_Fld7 & ")) = (0)" _
                       & " GROUP BY msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Credit.Creditdate,Creditdetail.status"
 
             strSQL4 = strSQL & " UNION " & strSQL1 & ""
@@ -247,7 +248,7 @@ Partial Public Class PmsMGTReportNet4
                      & "Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" _
                      & " And LevelProducts.Levelno In (" & P_TLblno & ") And " & M_ConQRY & ""
 
-            strSQLM = strSQLM1 & " UNION " & strSQLM2 & " UNION " & strSQLM3 & " UNION " & strSQLM4 & ""
+            strSQLM = strSQLM1 & " UNION ALL " & strSQLM2 & " UNION ALL " & strSQLM3 & " UNION ALL " & strSQLM4 & ""
         Else
             strSQLM1 = "SELECT '19' As Type1,'9' As Type,msr.msrname As MSR, asm.asmname As ASM, rsm.rsmname As RSM, dsm.dsmname As DSM, MSRTOMSR.Sdate As Invdate,Format(MSRTOMSR.Sdate,'MMM yy') As Smonth, (MSRTOMSRDETAIL.SaleAmt) AS Amt,'0' As Per,'F' As Status,'' As PCategory " _
                      & "FROM ((((MSRTOMSR INNER JOIN MSRTOMSRDETAIL ON MSRTOMSR.Sno = MSRTOMSRDETAIL.Sno) INNER JOIN msr ON MSRTOMSR.Tomsrno = msr.msrno) " _
@@ -279,36 +280,36 @@ Partial Public Class PmsMGTReportNet4
                      & "FROM (((MSRTOMSR INNER JOIN msr ON MSRTOMSR.Tomsrno = msr.msrno) " _
                      & "INNER JOIN asm ON msr.asmno = asm.asmno) INNER JOIN rsm ON asm.rsmno = rsm.rsmno) INNER JOIN dsm ON rsm.dsmno = dsm.dsmno " _
                      & "Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" _
-                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ")<>null,(" & M_Fld5 & "),0) = (0)"
+                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ") Is Null,0,(" & M_Fld5 & ")) = (0)"
 
             strSQLM6 = "SELECT '21' As Type1,'10' As Type,msr.msrname As MSR, asm.asmname As ASM, rsm.rsmname As RSM, dsm.dsmname As DSM, MSRTOMSR.Sdate As Invdate,Format(MSRTOMSR.Sdate,'MMM yy') As Smonth, (MSRTOMSR.SaleAmt) AS Amt,'0' As Per,'F' As Status,'' As PCategory " _
                      & "FROM (((MSRTOMSR INNER JOIN msr ON MSRTOMSR.Frommsrno = msr.msrno) " _
                      & "INNER JOIN asm ON msr.asmno = asm.asmno) INNER JOIN rsm ON asm.rsmno = rsm.rsmno) INNER JOIN dsm ON rsm.dsmno = dsm.dsmno " _
                      & "Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" _
-                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ")<>null,(" & M_Fld5 & "),0) = (0)"
+                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ") Is Null,0,(" & M_Fld5 & ")) = (0)"
 
             strSQLM7 = "SELECT '20' As Type1,'11' As Type,msr.msrname As MSR, asm.asmname As ASM, rsm.rsmname As RSM, dsm.dsmname As DSM, MSRTOMSR.Sdate As Invdate,Format(MSRTOMSR.Sdate,'MMM yy') As Smonth, (MSRTOMSR.CreditAmt) AS Amt,'0' As Per,'F' As Status,'' As PCategory " _
                      & "FROM (((MSRTOMSR INNER JOIN msr ON MSRTOMSR.Tomsrno = msr.msrno) " _
                      & "INNER JOIN asm ON msr.asmno = asm.asmno) INNER JOIN rsm ON asm.rsmno = rsm.rsmno) INNER JOIN dsm ON rsm.dsmno = dsm.dsmno " _
                      & "Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" _
-                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ")<>null,(" & M_Fld5 & "),0) = (0)"
+                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ") Is Null,0,(" & M_Fld5 & ")) = (0)"
 
             strSQLM8 = "SELECT '22' As Type1,'12' As Type,msr.msrname As MSR, asm.asmname As ASM, rsm.rsmname As RSM, dsm.dsmname As DSM, MSRTOMSR.Sdate As Invdate,Format(MSRTOMSR.Sdate,'MMM yy') As Smonth, (MSRTOMSR.CreditAmt) AS Amt,'0' As Per,'F' As Status,'' As PCategory " _
                      & "FROM (((MSRTOMSR INNER JOIN msr ON MSRTOMSR.Frommsrno = msr.msrno) " _
                      & "INNER JOIN asm ON msr.asmno = asm.asmno) INNER JOIN rsm ON asm.rsmno = rsm.rsmno) INNER JOIN dsm ON rsm.dsmno = dsm.dsmno " _
                      & "Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" _
-                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ")<>null,(" & M_Fld5 & "),0) = (0)"
+                     & " And " & M_ConQRY & " And iif((" & M_Fld5 & ") Is Null,0,(" & M_Fld5 & ")) = (0)"
 
-            strSQLM = strSQLM1 & " UNION " & strSQLM2 & " UNION " & strSQLM3 & " UNION " & strSQLM4 & " UNION " & strSQLM5 & " UNION " & strSQLM6 & " UNION " & strSQLM7 & " UNION " & strSQLM8 & ""
+            strSQLM = strSQLM1 & " UNION ALL " & strSQLM2 & " UNION ALL " & strSQLM3 & " UNION ALL " & strSQLM4 & " UNION ALL " & strSQLM5 & " UNION ALL " & strSQLM6 & " UNION ALL " & strSQLM7 & " UNION ALL " & strSQLM8 & ""
         End If
 
         RstMainH = Nothing
         RstMainH = New ADODB.Recordset
         If P_MSRTOMSRCONV = 1 Then
             If iPmsBaseno = 1 Then
-                RstMainH.Open(strSQLH & " UNION " & strSQL4 & " UNION " & strSQLM & " Order By MSR,PCategory,Invdate,Type", DbCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                RstMainH.Open(strSQLH & " UNION " & strSQL4 & " UNION ALL " & strSQLM & " Order By MSR,PCategory,Invdate,Type", DbCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             Else
-                RstMainH.Open(strSQLH & " UNION " & strSQL4 & " UNION " & strSQLM & " Order By MSR,Invdate,Type", DbCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                RstMainH.Open(strSQLH & " UNION " & strSQL4 & " UNION ALL " & strSQLM & " Order By MSR,Invdate,Type", DbCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             End If
         Else
             If iPmsBaseno = 1 Then
