@@ -59,8 +59,8 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         ' This is closing stock as a share of SK_TTL_TTL. It is shown only when the column 11
-        ' percentage and the closing quantity are both positive.
-        If Val(SK_TTL_DIFFPER) > 0 And Val(P_CURINVQ) > 0 Then
+        ' percentage, the closing quantity and SK_TTL_TTL are all positive.
+        If Val(SK_TTL_DIFFPER) > 0 And Val(P_CURINVQ) > 0 And Val(SK_TTL_TTL) > 0 Then
             SK_TTL_CLOBHPER = (Val(P_CURINVQ) / Val(SK_TTL_TTL)) * 100
         Else
             SK_TTL_CLOBHPER = 0
