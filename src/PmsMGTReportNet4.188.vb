@@ -42,10 +42,10 @@ Partial Public Class PmsMGTReportNet4
 
             rs11.Close()
             ' A dialog result of 5 ends the run before any report is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -74,15 +74,18 @@ Partial Public Class PmsMGTReportNet4
 
         Sk_LoadCusparty(strsql, 1, strtitle, strcolwidth, strformat, 1, cn, 0, "", "action", hstr, 1, htitle, hcolwidth, strhead, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strheader, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         Else
 
 
             ' A grid with only its header row means nothing can be picked.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -122,12 +125,18 @@ Partial Public Class PmsMGTReportNet4
                     End If
                 End If
             End If
+            If prttype2 = 0 Then
+                cn.Close()
+                Exit Function
+            End If
             strheader = "Select ASM / RSM / DSM Wise Report "
             Sk_LoadCusparty(strsql, 0, strtitle, strcolwidth, strformat, 1, cn, 0, "", "action", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, strheader, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked Then
+                cn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             Dim I As Object
