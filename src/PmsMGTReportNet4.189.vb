@@ -57,6 +57,7 @@ Partial Public Class PmsMGTReportNet4
         Dim tcddisc As Double
 
         Dim tmanno As String
+        Dim crdnew As Boolean
 
         If msrtype = 1 Then
             salesql = "Select asm.asmname,Product.Pname As Product,Sum(Saledetail.Quantity) As Qty,Sum(Saledetail.freequantity) As Free,Sum(Saledetail.RepQty) As Rpl,Sum(Saledetail.Quantity * Saledetail.rate) As Amount,Sum(Saledetail.discount) As discount From ((((((Sale LEFT JOIN Saledetail On Sale.Invno = Saledetail.Invno) LEFT JOIN Product On Saledetail.Pno1 = Product.Pno1) LEFT JOIN Party On Sale.Pcode = Party.Pcode)left join msr on party.msrno=msr.msrno )left join asm on msr.asmno=asm.asmno) LEFT JOIN district On Party.Partydistrict = district.districtno) LEFT JOIN Area On district.Areano = Area.Areano Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And asm.asmno In (" & slman & ") Group By Product.Pname,asm.asmno,asm.asmname"
@@ -67,7 +68,7 @@ Partial Public Class PmsMGTReportNet4
             ElseIf qtype = 2 Then
                 strsql = transql & " Order By asm.asmname,Product.Pname"
             ElseIf qtype = 3 Then
-                strsql = salesql & " UNION " & transql & " Order By asm.asmname,Product"
+                strsql = salesql & " UNION ALL " & transql & " Order By asm.asmname,Product"
             End If
         ElseIf msrtype = 2 Then
             salesql = "Select rsm.rsmname,Product.Pname As Product,Sum(Saledetail.Quantity) As Qty,Sum(Saledetail.freequantity) As Free,Sum(Saledetail.RepQty) As Rpl,Sum(Saledetail.Quantity * Saledetail.rate) As Amount,Sum(Saledetail.discount) As discount From (((((((Sale LEFT JOIN Saledetail On Sale.Invno = Saledetail.Invno) LEFT JOIN Product On Saledetail.Pno1 = Product.Pno1) LEFT JOIN Party On Sale.Pcode = Party.Pcode)left join msr on party.msrno=msr.msrno )left join asm on msr.asmno=asm.asmno)left join rsm on asm.rsmno=rsm.rsmno) LEFT JOIN district On Party.Partydistrict = district.districtno) LEFT JOIN Area On district.Areano = Area.Areano Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And rsm.rsmno In (" & slman & ") Group By Product.Pname,asm.asmno,rsm.rsmname"
@@ -78,7 +79,7 @@ Partial Public Class PmsMGTReportNet4
             ElseIf qtype = 2 Then
                 strsql = transql & " Order By rsm.rsmname,Product.Pname"
             ElseIf qtype = 3 Then
-                strsql = salesql & " UNION " & transql & " Order By rsm.rsmname,Product"
+                strsql = salesql & " UNION ALL " & transql & " Order By rsm.rsmname,Product"
             End If
         ElseIf msrtype = 3 Then
             salesql = "Select dsm.dsmname,Product.Pname As Product,Sum(Saledetail.Quantity) As Qty,Sum(Saledetail.freequantity) As Free,Sum(Saledetail.RepQty) As Rpl,Sum(Saledetail.Quantity * Saledetail.rate) As Amount,Sum(Saledetail.discount) As discount From ((((((((Sale LEFT JOIN Saledetail On Sale.Invno = Saledetail.Invno) LEFT JOIN Product On Saledetail.Pno1 = Product.Pno1) LEFT JOIN Party On Sale.Pcode = Party.Pcode)left join msr on party.msrno=msr.msrno )left join asm on msr.asmno=asm.asmno)left join rsm on asm.rsmno=rsm.rsmno)left join dsm on rsm.dsmno=dsm.dsmno) LEFT JOIN district On Party.Partydistrict = district.districtno) LEFT JOIN Area On district.Areano = Area.Areano Where Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And dsm.dsmno In (" & slman & ") Group By Product.Pname,asm.asmno,dsm.dsmname"
@@ -89,7 +90,7 @@ Partial Public Class PmsMGTReportNet4
             ElseIf qtype = 2 Then
                 strsql = transql & " Order By dsm.dsmname,Product.Pname"
             ElseIf qtype = 3 Then
-                strsql = salesql & " UNION " & transql & " Order By dsm.dsmname,Product"
+                strsql = salesql & " UNION ALL " & transql & " Order By dsm.dsmname,Product"
             End If
         End If
 
@@ -183,7 +184,12 @@ Partial Public Class PmsMGTReportNet4
                     If Val(processrow) = 1 Then
                         pcnt2 = pmsSetProcess("Please Wait !!! Preparing Report.....", StrHeading)
                     Else
-                        If pmsProcessStatus(pcnt2, "") = True Then Exit Sub
+                        If pmsProcessStatus(pcnt2, "") = True Then
+                            If rsSale.State = ADODB.ObjectStateEnum.adStateOpen Then rsSale.Close()
+                            If rsHead.State = ADODB.ObjectStateEnum.adStateOpen Then rsHead.Close()
+                            con1.Close()
+                            Exit Sub
+                        End If
 
                     End If
                     strValue = "Gathering Information....."
@@ -298,9 +304,11 @@ Partial Public Class PmsMGTReportNet4
                         strsql1 = "Select Sum(Creditdetail.Quantity) As Qty,Sum(Creditdetail.quantityfree) As Free,'0' As Rpl,Sum(Creditdetail.AMOUNT) As Amount,Sum(Creditdetail.discount) As discount From ((((((((Credit LEFT JOIN Creditdetail On Credit.Creditno = Creditdetail.Creditno) LEFT JOIN Product On Creditdetail.Pno1 = Product.Pno1) LEFT JOIN Party On Credit.Pcode = Party.Pcode)left join msr on party.msrno=msr.msrno )left join asm on msr.asmno=asm.asmno)left join rsm on asm.rsmno=rsm.rsmno)left join dsm on rsm.dsmno=dsm.dsmno) LEFT JOIN district On Party.Partydistrict = district.districtno) LEFT JOIN Area On district.Areano = Area.Areano Where Credit.Creditdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And dsm.dsmname = '" & CStr(rsHead.Fields("dsmname").Value & "").Replace("'", "''") & "' and product.pname='" & CStr(rsHead.Fields("product").Value & "").Replace("'", "''") & "' and creditdetail.status<>'P'"
                     End If
 
+                    If rsSale.State = ADODB.ObjectStateEnum.adStateOpen Then rsSale.Close()
                     rsSale = Nothing
                     rsSale = New ADODB.Recordset
                     rsSale.Open(strsql1, con1, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                    crdnew = True
                 End If
                 oldprdname = rsHead.Fields("Product").Value
                 ' Normal All Total -----------------
@@ -369,6 +377,12 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     tcdisc = 0
                 End If
+                If Not crdnew Then
+                    tcrqty = 0
+                    tcamt = 0
+                    tcdisc = 0
+                End If
+                crdnew = False
                 myform.MSHFlexGrid1.set_TextMatrix(tgrows, 7, Val(myform.MSHFlexGrid1.get_TextMatrix(tgrows, 7)) + Val(tcrqty))
                 tcdrqty = Val(tcdrqty) + Val(tcrqty)
                 tscdrqty = Val(tscdrqty) + Val(tcrqty)
