@@ -121,7 +121,11 @@ Partial Public Class PmsMGTReportNet4
 				If Val(RecCount1) = 1 Then
 					row1 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", ptitle)
 				Else
-					If SK_ModGlobal.pmsProcessStatus(row1, "") Then Exit Sub
+					If SK_ModGlobal.pmsProcessStatus(row1, "") Then
+						If Rs.State = 1 Then Rs.Close()
+						StpredCnn.Close()
+						Exit Sub
+					End If
 				End If
 				Processinfo = "Gathering Information....."
 			End If
