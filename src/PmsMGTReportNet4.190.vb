@@ -26,10 +26,10 @@ On Error Resume Next
             myheading = "SELECT REPORT "
             myselection = "Select Management List"
             Call Sk_LoadCusparty(parameter1, 1, myheading, sqlstr, parameter2, 2, localcon, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, myselection, "", "", False)
-            If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked Then localcon.Close() : Exit Function
             ' A grid with only its header row means nothing was offered to pick, so no report
             ' runs.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then localcon.Close() : Exit Function
             ' The first row whose column 1 holds 1 wins; if none does, voption stays 0 and no
             ' report is produced.
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then
@@ -89,6 +89,7 @@ On Error Resume Next
             DispRecord(DispStack, 4) = CStr(cdt2)
             MarketingHierarchy(myform, constring, LoginOperator, RptMenuPath, RptLegend, letterformat)
         End If
+        If localcon.State <> ADODB.ObjectStateEnum.adStateClosed Then localcon.Close()
         ' Key "1" carries the stack depth and key "2" the stack records.
         retval11.Clear()
         retval11.Add("1", DispStack)
@@ -119,6 +120,7 @@ On Error Resume Next
         ' Rows hold the header, one per DSM, one blank row and the total row; for 4 DSMs that is 7
         ' rows (0 to 6).
         myform.MSHFlexGrid1.Rows = localrec1.RecordCount + 3
+        localrec1.Close()
         myform.MSHFlexGrid1.set_Cols(prjColCount)
         myform.MSHFlexGrid1.Fixedrows = 1
         For i = 1 To prjColCount
@@ -153,7 +155,11 @@ On Error Resume Next
                 If Val(currentrecord) = 1 Then
                     myselection = pmsSetProcess("Please Wait !!! Preparing Report.....", myrec)
                 Else
-                    If pmsProcessStatus(myselection, "") Then Exit Sub
+                    If pmsProcessStatus(myselection, "") Then
+                        localrec.Close()
+                        localcon.Close()
+                        Exit Sub
+                    End If
                 End If
                 Label1 = "Gathering Information....."
             End If
@@ -186,5 +192,7 @@ On Error Resume Next
             myform.Hide()
         End If
         Call pmsCloseProcess(myselection) ' Close Process Progress Bar
+        localrec.Close()
+        localcon.Close()
     End Sub
 End Class
