@@ -3,12 +3,15 @@ Imports System.Math
 Partial Public Class PmsMGTReportNet4
 
     Public Sub RSMList(ByVal myform As Object, ByVal constring As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any failing statement is skipped and the next one runs, so a failed open or grid call
-        ' leaves the report partly filled rather than stopping it.
+        ' Any failing statement is skipped and the next one runs, so a failed grid call
+        ' leaves the report partly filled rather than stopping it; a failed open ends the report.
         On Error Resume Next
         Dim errlog As New clsPmsErrorLog
         Dim acccn As New Connection
         acccn.Open(constring)
+        If acccn.State <> ObjectStateEnum.adStateOpen Then
+            Exit Sub
+        End If
         Dim accrs As New Recordset
         Dim accrstemp As New Recordset
         Dim sqlstn
@@ -75,6 +78,9 @@ Partial Public Class PmsMGTReportNet4
                     ' If this returns true, the sub exits before the total row, the user log and
                     ' Show.
                     If pmsProcessStatus(processcntrl, "") Then
+                        accrs.Close()
+                        accrstemp.Close()
+                        acccn.Close()
                         Exit Sub
                     End If
                 End If
@@ -115,6 +121,10 @@ Partial Public Class PmsMGTReportNet4
         pmsCloseProcess(processcntrl)
 
         pmsCloseProcess(processcntrl)
+
+        accrs.Close()
+        accrstemp.Close()
+        acccn.Close()
 
     End Sub
 
