@@ -83,7 +83,12 @@ Partial Public Class PmsMGTReportNet4
                 If Val(recpos) = 1 Then
                     rs = pmsSetProcess("Please Wait !!! Preparing Report.....", Msgs)
                 Else
-                    If pmsProcessStatus(rs, "") Then Exit Sub
+                    If pmsProcessStatus(rs, "") Then
+                        rdbtable.Close()
+                        lsrs_vch.Close()
+                        DbCon.Close()
+                        Exit Sub
+                    End If
                 End If
                 msg = "Gathering Information....."
             End If
@@ -120,6 +125,10 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         Call pmsCloseProcess(rs)
+
+        rdbtable.Close()
+        lsrs_vch.Close()
+        DbCon.Close()
 
     End Sub
 
