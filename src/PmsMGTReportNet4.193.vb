@@ -67,6 +67,9 @@ Partial Public Class PmsMGTReportNet4
                     ' When this returns True the method exits at once, which skips the user log
                     ' entry, showing the form and pmsCloseProcess.
                     If pmsProcessStatus(status, "") = True Then
+                        MSRRs.Close()
+                        PmsSMRRs.Close()
+                        Conn.Close()
                         Exit Sub
                     End If
                 End If
@@ -100,5 +103,8 @@ Partial Public Class PmsMGTReportNet4
             myform.Hide()
         End If
         pmsCloseProcess(status)
+        MSRRs.Close()
+        PmsSMRRs.Close()
+        Conn.Close()
     End Sub
 End Class
