@@ -8,7 +8,8 @@ Imports Microsoft.VisualBasic.Compatibility
 Partial Public Class PmsMGTReportNet4
 
   Public Sub MarketingHierarchy(ByVal myform As Object, ByVal constring As String, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-    ' Any runtime error skips only the failing statement and the routine carries on.
+    ' Any runtime error skips only the failing statement and the routine carries on; a query
+    ' that fails to open ends the report, since its loop would never end.
     On Error Resume Next
     Dim acc As New clsPmsErrorLog
     Dim pmscn As New ADODB.Connection
@@ -45,6 +46,7 @@ Partial Public Class PmsMGTReportNet4
     isql = "select * from dsm"
     ' A static cursor is used so RecordCount and AbsolutePosition are available.
     rs.Open(isql, pmscn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+    If rs.State <> 1 Then GoTo CloseAll
     If rs.RecordCount > 0 Then rs.MoveFirst()
 
     recno = 1
@@ -64,7 +66,7 @@ Partial Public Class PmsMGTReportNet4
         If Val(count) = 1 Then
           process = pmsSetProcess("Please Wait !!! Preparing Report.....", strCaption)
         Else
-          If pmsProcessStatus(process) = True Then Exit Sub
+          If pmsProcessStatus(process) = True Then GoTo CloseAll
         End If
         strmsg = "Gathering Information....."
       End If
@@ -85,6 +87,7 @@ Partial Public Class PmsMGTReportNet4
 
       isql = "select rsm.* from rsm where dsmno =" & RTrim(LTrim(Str((recno1))))
       rs1.Open(isql, pmscn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+      If rs1.State <> 1 Then GoTo CloseAll
       If rs1.RecordCount > 0 Then rs1.MoveFirst()
 
       Do While rs1.EOF <> True
@@ -99,6 +102,7 @@ Partial Public Class PmsMGTReportNet4
 
         isql = "select asm.* from asm where rsmno =" & RTrim(LTrim(Str((recno2))))
         rs2.Open(isql, pmscn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+        If rs2.State <> 1 Then GoTo CloseAll
         If rs2.RecordCount > 0 Then rs2.MoveFirst()
 
         Do While rs2.EOF <> True
@@ -114,6 +118,7 @@ Partial Public Class PmsMGTReportNet4
 
           isql = "select msr.* from msr where asmno =" & RTrim(LTrim(Str((recno3))))
           rs3.Open(isql, pmscn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+          If rs3.State <> 1 Then GoTo CloseAll
           If rs3.RecordCount > 0 Then rs3.MoveFirst()
 
           Do While rs3.EOF <> True
@@ -128,6 +133,7 @@ Partial Public Class PmsMGTReportNet4
 
             isql = "select party.pcode,party.pname  from party where msrno =" & RTrim(LTrim(Str((recno4))))
             rs4.Open(isql, pmscn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If rs4.State <> 1 Then GoTo CloseAll
             If rs4.RecordCount > 0 Then rs4.MoveFirst()
 
             Do While rs4.EOF <> True
@@ -206,7 +212,9 @@ Partial Public Class PmsMGTReportNet4
     End If
     ' The log text is cut to 200 characters.
     WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+CloseAll:
     pmsCloseProcess(process)
+    pmscn.Close()
   End Sub
 
 
