@@ -70,11 +70,13 @@ Public Sub SK_MonthCycleSaleReport(ByVal myform As Object, ByVal constring As St
         rsUseYearDate.Close()
         ' A return of 5 ends the report before the grid is built.
         If Sk_CallDateDialog(constring, 0) = 5 Then
+            CnnSaleType.Close()
             Exit Sub
         End If
     Else
         If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                CnnSaleType.Close()
                 Exit Sub
             End If
         End If
@@ -84,8 +86,8 @@ Public Sub SK_MonthCycleSaleReport(ByVal myform As Object, ByVal constring As St
 
     cddt1 = cdt1
     cddt2 = cdt2
-    If Not IsDate(cdt1) Then Exit Sub
-    If Not IsDate(cdt2) Then Exit Sub
+    If Not IsDate(cdt1) Then CnnSaleType.Close() : Exit Sub
+    If Not IsDate(cdt2) Then CnnSaleType.Close() : Exit Sub
 
     myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.Name.ToString, myform.Label3.Font.Size, Drawing.FontStyle.Bold)
     myform.Label3.Text = "HQtr Wise Budget Planning From : " & Format(cdt1, "MMM yy") & " To " & Format(cdt2, "MMM yy")
@@ -150,7 +152,7 @@ Public Sub SK_MonthCycleSaleReport(ByVal myform As Object, ByVal constring As St
         Sk_ModCusparty.Sk_LoadCusparty(sql, 0, xrelfld, xArythird, xRelSecnd, 1, CnnSaleType, 0, "MONTH CYCLE:", "", xrelThird, 1, xcolhdr1, xwthqt1, xwthqt3, 1, CnnSaleType, XCntn1, 1, xColHdr2, xwthqt4, xrelthrd1, 1, CnnSaleType, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         ' When cbCheckReject is checked, the report stops before any rows are built.
-        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then CnnSaleType.Close() : Exit Sub
 
         Dim budgLimit As Integer
         budgLimit = Val(Sk_ModCusparty.SK_FrmCusparty.Text1.Text)
@@ -483,5 +485,6 @@ Public Sub SK_MonthCycleSaleReport(ByVal myform As Object, ByVal constring As St
         WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
 
     End With
+    CnnSaleType.Close()
 End Sub
 End Class
