@@ -2,12 +2,14 @@ Imports ADODB
 Imports VB = Microsoft.VisualBasic
 Partial Public Class PmsMGTReportNet4
     Function Sk_MSRGiftDetails_100210(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Errors are suppressed, so every later step still runs after an earlier one fails.
+        ' A failed connection or company query ends the report with nothing returned; other errors
+        ' are suppressed, so every later step still runs after an earlier one fails.
         On Error Resume Next
         Dim retval1 As Object
         Dim mgtconnection As New clsPmsErrorLog()
         Dim ConnMgt As New ADODB.Connection
         ConnMgt.Open(constring)
+        If ConnMgt.State <> 1 Then Exit Function
         myform.Label3.Text = "" : myform.Text = ""
         cdt1 = cddt1 : cdt2 = cddt2
         Dim strmsrpcode As String = ""
@@ -24,6 +26,7 @@ Partial Public Class PmsMGTReportNet4
             cs = New ADODB.Recordset
             s = "SELECT yearfrom, yearto,prefix From company"
             cs.Open(s, ConnMgt, ADODB.CursorTypeEnum.adOpenStatic)
+            If cs.State <> 1 Then ConnMgt.Close() : Exit Function
             ' A Date equal to "12:00:00 AM" is treated as unset, and both dates then fall back to
             ' the company year range.
             If (Not IsDate(cdt1)) Or cdt1 = ("12:00:00 AM") Or (Not IsDate(cdt2)) Or cdt2 = ("12:00:00 AM") Then
@@ -40,11 +43,11 @@ Partial Public Class PmsMGTReportNet4
             cs = Nothing
             retval1 = Sk_CallDateDialog(constring, 0)
             ' A date dialog result of 5 ends the report with nothing returned.
-            If retval1 = 5 Then Exit Function
+            If retval1 = 5 Then ConnMgt.Close() : Exit Function
         Else
             If (Not IsDate(cdt1)) Or cdt1 = ("12:00:00 AM") Or (Not IsDate(cdt2)) Or cdt2 = ("12:00:00 AM") Then
                 retval1 = Sk_CallDateDialog(constring, 0)
-                If retval1 = 5 Then Exit Function
+                If retval1 = 5 Then ConnMgt.Close() : Exit Function
             End If
         End If
         ckdt1 = Format(cdt1, "MM/dd/yyyy") : ckdt2 = Format(cdt2, "MM/dd/yyyy")
@@ -52,8 +55,8 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1 : cddt2 = cdt2
         cddt1 = cdt1 : cddt2 = cdt2
 
-        If Not IsDate(cdt1) Then Exit Function
-        If Not IsDate(cdt2) Then Exit Function
+        If Not IsDate(cdt1) Then ConnMgt.Close() : Exit Function
+        If Not IsDate(cdt2) Then ConnMgt.Close() : Exit Function
 
         ckdt1 = Format(cdt1, "MM/dd/yyyy")
         ckdt2 = Format(cdt2, "MM/dd/yyyy")
@@ -69,9 +72,9 @@ Partial Public Class PmsMGTReportNet4
         prmsdcolumnumber = "1"
         prmsdreportname = "Select MSR Wise Report"
         Call Sk_LoadCusParty(custmsrsql, 0, custmsrsql1, prchkcondition, prinperkgs, 1, ConnMgt, 0, "", "", prmsdoption2, 1, prmsdsql1, prmsdcriteria, prmsdcolumnumber, 1, ConnMgt, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, prmsdreportname, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then ConnMgt.Close() : Exit Function
         ' A grid with only its header row has no representatives to report.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then ConnMgt.Close() : Exit Function
         Dim btch As Integer
         btch = 0
         ' If any representative row is ticked in column 1, btch becomes 5 and only ticked rows are
