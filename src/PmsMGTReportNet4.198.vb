@@ -92,14 +92,15 @@ Partial Public Class PmsMGTReportNet4
             str = "MSR Wise Monthly Gift Details From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             Proceed = pmsSetProcess("Please Wait !!! Preparing Report.....", str)
         End If
-        ' SumAmt, Sumr and gtamt are reset for each representative. ctr2 is not, so it counts
-        ' month rows across the whole report.
+        ' SumAmt, Sumr, gtamt and ctr2 are reset for each representative, so ctr2 counts that
+        ' representative's month rows.
         For count = LBound(citem) To UBound(citem)
             TicketNo = empno(count)
             'display header
             SumAmt = 0
             Sumr = 0
             gtamt = 0
+            ctr2 = 0
             Dim TMSR As String
             TMSR = citem(count)
             With myform
@@ -130,6 +131,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
 
                 If sel1 = 1 Then
+                    cit1 = ""
                     rs = Nothing
                     rs = New ADODB.Recordset
                     ' Only the first row is read. Because rows are ordered by share date, this is
@@ -192,7 +194,7 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.set_TextMatrix(rows, 2, Format(Val(gtamt), "########0.00"))
                     ctr1 = 12
                     p_Dt1 = cdt1
-                    Do While p_Dt1 < cdt2
+                    Do While DateSerial(Year(p_Dt1), Month(p_Dt1), 1) <= cdt2
                         Dim mmyy As Date = p_Dt1
                         msg = mmyy.ToString("MMM yy")
                         rsgt = Nothing
@@ -239,10 +241,13 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.set_TextMatrix(rows, 2, Format(Val(gtamt), "########0.00"))
                     ctr1 = 12
                     Dim mdt As Date = cdt1
-                    ' One row per month while the date is before cdt2. From 15 January to 10 April
-                    ' this gives January, February and March; April is left out.
-                    Do While mdt < cdt2
+                    ' One row per month up to and including the month of cdt2. From 15 January to
+                    ' 10 April this gives January, February, March and April.
+                    Do While DateSerial(Year(mdt), Month(mdt), 1) <= cdt2
                         msg = mdt.ToString("MMM yy")
+                        If Not IsNothing(rsgt) Then
+                            If rsgt.State = 1 Then rsgt.Close()
+                        End If
                         rsgt = Nothing
                         rsgt = New ADODB.Recordset
                         rsgt.Open("Select Sum(msrgift.amount) As Amt From msrgift Where msrgift.msrno = (" & Val(TicketNo) & ") And Format(msrgift.giftdate,'MMM YY') = '" & msg & "'", cn, ADODB.CursorTypeEnum.adOpenStatic)
