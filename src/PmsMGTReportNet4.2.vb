@@ -132,7 +132,7 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     sqlstring1 = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict in(" & distcode & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                     sqlstring2 = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE party.partydistrict in(" & distcode & ") AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
-                    sqlstring = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlstring1 & " UNION " & sqlstring2 & ")"
+                    sqlstring = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlstring1 & " UNION ALL " & sqlstring2 & ")"
                 End If
                 rs = Nothing
                 rs = New ADODB.Recordset
@@ -175,7 +175,7 @@ Partial Public Class PmsMGTReportNet4
                     Else
                         sqlstring1 = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict in(" & distcode & ") AND Format(SALE.INVDATE, 'YYMM')=Format('" & cdt & "', 'YYMM') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                         sqlstring2 = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE party.partydistrict in(" & distcode & ") AND Format(TRANSFEROUT.INVDATE, 'YYMM')=Format('" & cdt & "', 'YYMM') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                        sqlstring = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlstring1 & " UNION " & sqlstring2 & ")"
+                        sqlstring = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlstring1 & " UNION ALL " & sqlstring2 & ")"
                     End If
                     rs = Nothing
                     rs = New ADODB.Recordset
@@ -243,7 +243,7 @@ Partial Public Class PmsMGTReportNet4
                             Else
                                 sqlstring1 = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict in(" & distcode & ") AND Format(SALE.INVDATE, 'yyMM')=Format('" & cdt & "', 'yyMM') AND SALEDETAIL.PNO1=" & rp.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                                 sqlstring2 = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE party.partydistrict in(" & distcode & ") AND Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & cdt & "', 'yyMM') AND TRANSFEROUTDETAIL.PNO1=" & rp.Fields("PNO1").Value & " AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
-                                sqlstring = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlstring1 & " UNION " & sqlstring2 & ")"
+                                sqlstring = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlstring1 & " UNION ALL " & sqlstring2 & ")"
                             End If
                             rs = Nothing
                             rs = New ADODB.Recordset

@@ -218,7 +218,7 @@ Partial Public Class PmsMGTReportNet4
                             Else
                                 sqlrt1 = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict in(" & mdistrict & ") AND Format(SALE.INVDATE, 'yyMM')=Format('" & cdt & "', 'yyMM') AND SALEDETAIL.PNO1=" & v_rs2.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                                 sqlrt = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE party.partydistrict in(" & mdistrict & ") AND Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & cdt & "', 'yyMM') AND TRANSFEROUTDETAIL.PNO1=" & v_rs2.Fields("PNO1").Value & " AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
-                                sqlrt = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlrt1 & " UNION " & sqlrt & ")"
+                                sqlrt = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & sqlrt1 & " UNION ALL " & sqlrt & ")"
                             End If
                             v_rs = Nothing
                             v_rs = New ADODB.Recordset

@@ -196,7 +196,7 @@ Partial Public Class PmsMGTReportNet4
                         Else
                             strsql1 = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode)LEFT JOIN district ON district.districtno=party.partydistrict WHERE district.areano in(" & area & ") AND FORMAT(SALE.INVDATE,'MMM-yy')='" & invdate & "' AND SALEDETAIL.PNO1=" & rsTag.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                             strsql2 = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode)LEFT JOIN district ON district.districtno=party.partydistrict WHERE district.areano in(" & area & ") AND FORMAT(transferout.INVDATE,'MMM-yy')='" & invdate & "' AND TRANSFEROUTDETAIL.PNO1=" & rsTag.Fields("PNO1").Value & " AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
-                            strsql = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & strsql1 & " UNION " & strsql2 & ")"
+                            strsql = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & strsql1 & " UNION ALL " & strsql2 & ")"
                         End If
 
                         rs3 = Nothing

@@ -139,7 +139,7 @@ Partial Public Class PmsMGTReportNet4
                     ' Any qtype other than 1 or 2 combines sale and transferout figures. The inner
                     ' aliases are summed back into M7 and M7DIS so the reading code below works
                     ' the same for all three query types.
-                    strSql = "SELECT SUM(M71) AS M7, SUM(M7DIS1) AS M7DIS FROM (" & strSql1 & " UNION " & strsql2 & ") "
+                    strSql = "SELECT SUM(M71) AS M7, SUM(M7DIS1) AS M7DIS FROM (" & strSql1 & " UNION ALL " & strsql2 & ") "
                 End If
             End If
             rsTemp = Nothing

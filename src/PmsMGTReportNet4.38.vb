@@ -149,7 +149,7 @@ Partial Public Class PmsMGTReportNet4
                 sql2 = "select sum(gross) as m71,sum(total-prodwisediscount) as m7Dis1 from transferout left join party on party.pcode=transferout.pcode where party.partydistrict in(" & vdcode & ") and transferout.invdate between ? and ?  and postinginreport=true"
                 ' Each subquery has its own "between ? and ?", so two date pairs are bound, first
                 ' for sale and then for transferout.
-                sql = "select sum(m71) as m7, sum(m7Dis1) as m7Dis from (" & sql1 & " union " & sql2 & ")"
+                sql = "select sum(m71) as m7, sum(m7Dis1) as m7Dis from (" & sql1 & " union all " & sql2 & ")"
                 dateParamPairs = 2
             End If
             rs = Nothing

@@ -109,7 +109,7 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     G1NRS = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                     QQ1 = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
-                    sSQL = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & G1NRS & " UNION " & QQ1 & ")"
+                    sSQL = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & G1NRS & " UNION ALL " & QQ1 & ")"
                 End If
                 C_Rs = Nothing
                 C_Rs = New ADODB.Recordset
@@ -147,7 +147,7 @@ Partial Public Class PmsMGTReportNet4
                     Else
                         G1NRS = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode)LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND Val(Format(SALE.INVDATE, 'yyMM'))=Format('" & GDate & "', 'yyMM') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                         QQ1 = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND Val(Format(TRANSFEROUT.INVDATE, 'yyMM'))=Format('" & GDate & "', 'yyMM') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                        sSQL = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & G1NRS & " UNION " & QQ1 & ")"
+                        sSQL = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & G1NRS & " UNION ALL " & QQ1 & ")"
                     End If
                     C_Rs = Nothing
                     C_Rs = New ADODB.Recordset
@@ -207,7 +207,7 @@ Partial Public Class PmsMGTReportNet4
                             Else
                                 G1NRS = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND Val(Format(SALE.INVDATE, 'yyMM'))=Val(Format('" & GDate & "', 'yyMM'))" & " AND SALEDETAIL.PNO1=" & M_Rs.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                                 QQ1 = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND Val(Format(TRANSFEROUT.INVDATE, 'yyMM'))=Val(Format('" & GDate & "', 'yyMM'))" & " AND TRANSFEROUTDETAIL.PNO1=" & M_Rs.Fields("PNO1").Value & " AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
-                                sSQL = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & G1NRS & " UNION " & QQ1 & ")"
+                                sSQL = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & G1NRS & " UNION ALL " & QQ1 & ")"
                             End If
                             C_Rs = Nothing
                             C_Rs = New ADODB.Recordset

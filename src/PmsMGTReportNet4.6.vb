@@ -99,7 +99,7 @@ Partial Public Class PmsMGTReportNet4
         Else
             tmp1_query = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) WHERE SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
             tmp2_query = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno)WHERE TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
-            query = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & tmp1_query & " UNION " & tmp2_query & ")"
+            query = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & tmp1_query & " UNION ALL " & tmp2_query & ")"
         End If
         sal = Nothing
         sal = New ADODB.Recordset
@@ -146,7 +146,7 @@ Partial Public Class PmsMGTReportNet4
             Else
                 tmp1_query = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) WHERE Format(SALE.INVDATE, 'yyMM')=Format('" & dt & "', 'yyMM') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                 tmp2_query = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) WHERE  Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & dt & "', 'yyMM') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                query = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & tmp1_query & " UNION " & tmp2_query & ")"
+                query = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & tmp1_query & " UNION ALL " & tmp2_query & ")"
             End If
 
             sal = Nothing
@@ -248,7 +248,7 @@ Partial Public Class PmsMGTReportNet4
                     Else
                         tmp1_query = "SELECT  SUM(saledetail.quantity) AS QTY1, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)WHERE Val(Format(SALE.INVDATE, 'yyMM'))=Val(Format('" & dt & "', 'yyMM')) AND SALEDETAIL.PNO1=" & MR.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                         tmp2_query = "SELECT  SUM(TRANSFEROUTdetail.quantity) AS QTY1, SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) WHERE Val(Format(TRANSFEROUT.INVDATE, 'yyMM'))=Val(Format('" & dt & "', 'yyMM')) AND TRANSFEROUTDETAIL.PNO1=" & MR.Fields("PNO1").Value & " AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
-                        query = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & tmp1_query & " UNION " & tmp2_query & ")"
+                        query = "SELECT SUM(QTY1) AS QTY, SUM(AMT1) AS AMT FROM(" & tmp1_query & " UNION ALL " & tmp2_query & ")"
                     End If
 
                     sal = Nothing

@@ -212,7 +212,7 @@ Partial Public Class PmsMGTReportNet4
                         sqlstr11 = "select sum(gross) as m11A,sum(prodwisetax) as m12A from sale where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and pcode = " & (LTrim(Str(PARTYCCODE)))
                         sqlstr12 = "select sum(gross) as m11A,sum(prodwisetax) as m12A from transferout where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and postinginreport=true and pcode = " & (LTrim(Str(PARTYCCODE))) & ")"
 
-                        querystring = "SELECT SUM(M11A)AS M11, SUM(M12A) AS M12 FROM (" & sqlstr11 & " UNION " & sqlstr12 & ")"
+                        querystring = "SELECT SUM(M11A)AS M11, SUM(M12A) AS M12 FROM (" & sqlstr11 & " UNION ALL " & sqlstr12 & ")"
 
                         If myTransRs11.State = 1 Then myTransRs11.Close()
                         myTransRs11.Open(querystring, cntcon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
@@ -240,7 +240,7 @@ Partial Public Class PmsMGTReportNet4
                         sqlstr11 = "select sum((quantity*rate)-discount) as m11A from saledetail where invno in (select sale.invno from sale where invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "#  and pcode = " & (LTrim(Str(PARTYCCODE))) & ")"
                         sqlstr12 = "select sum((quantity*rate)-discount) as m11A from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and postinginreport=true and pcode = " & (LTrim(Str(PARTYCCODE))) & "))"
 
-                        querystring = "SELECT SUM(M11A) AS M11 FROM (" & sqlstr11 & " UNION " & sqlstr12 & ")"
+                        querystring = "SELECT SUM(M11A) AS M11 FROM (" & sqlstr11 & " UNION ALL " & sqlstr12 & ")"
 
                         If myTransRs11.State = 1 Then myTransRs11.Close()
                         myTransRs11.Open(querystring, cntcon, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)

@@ -136,7 +136,7 @@ Partial Public Class PmsMGTReportNet4
             sqlstr2 = "select sum(gross) as mgross1 from (transferout left join party on transferout.pcode=party.pcode)" &
             " where party.partydistrict in (" & P_TPROD1 & ") and transferout.invdate between # " & p_Dt1 & "# and # " &
             p_Dt2 & "# and postinginreport=true AND Format(TRANSFEROUT.INVDATE, 'MMM yy')='" & ThisMonth & "'"
-            sqlstr = "select sum(mgross1) as mgross from (" & sqlstr1 & " union " & sqlstr2 & ") "
+            sqlstr = "select sum(mgross1) as mgross from (" & sqlstr1 & " union all " & sqlstr2 & ") "
 
             rs01 = Nothing
             rs01 = New ADODB.Recordset
@@ -160,7 +160,7 @@ Partial Public Class PmsMGTReportNet4
             sqlstr2 = "select sum((quantity*rate)-discount) as m711a,sum((freequantity*rate)) as m711b from ((transferoutdetail left join transferout on transferout.invno=transferoutdetail.invno) left join party on party.pcode=transferout.pcode)" &
            "where party.partydistrict in (" & P_TPROD1 & ") and " &
            "transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and postinginreport=true AND Format(TRANSFEROUT.INVDATE, 'MMM yy')='" & ThisMonth & "'"
-            sqlstr = "select sum(m711a) as m711,sum(m711b) as m712 from (" & sqlstr1 & " union " & sqlstr2 & ") "
+            sqlstr = "select sum(m711a) as m711,sum(m711b) as m712 from (" & sqlstr1 & " union all " & sqlstr2 & ") "
             rs01 = Nothing
             rs01 = New ADODB.Recordset
             rs01.Open(sqlstr, cn, ADODB.CursorTypeEnum.adOpenStatic)

@@ -104,7 +104,7 @@ Partial Public Class PmsMGTReportNet4
 
             End If
 
-            strsql = "SELECT SUM(AMT1) AS AMT FROM (" & strSQL1 & " UNION " & strsqln & ")"
+            strsql = "SELECT SUM(AMT1) AS AMT FROM (" & strSQL1 & " UNION ALL " & strsqln & ")"
 
 
         End If
@@ -158,7 +158,7 @@ Partial Public Class PmsMGTReportNet4
                     strSQL1 = "SELECT   SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 " & "FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE sale.pcode in(" & P_TPROD1 & ") AND Format(SALE.INVDATE, 'yyMM')=Format('" & CDT & "', 'yyMM') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                     strsqln = "SELECT   SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 " & "FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) WHERE transferout.pcode in(" & P_TPROD1 & ") AND Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & CDT & "', 'yyMM') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
 
-                    strsql = "SELECT  SUM(AMT1) AS AMT FROM(" & strSQL1 & " UNION " & strsqln & ")"
+                    strsql = "SELECT  SUM(AMT1) AS AMT FROM(" & strSQL1 & " UNION ALL " & strsqln & ")"
 
                 End If
 
@@ -170,7 +170,7 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     strSQL1 = "SELECT   SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 " & "FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE  Format(SALE.INVDATE, 'yyMM')=Format('" & CDT & "', 'yyMM') AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
                     strsqln = "SELECT   SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 " & "FROM ((TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) LEFT JOIN party ON party.pcode=TRANSFEROUT.pcode) WHERE Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & CDT & "', 'yyMM') AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "# "
-                    strsql = "SELECT  SUM(AMT1) AS AMT FROM(" & strSQL1 & " UNION " & strsqln & ")"
+                    strsql = "SELECT  SUM(AMT1) AS AMT FROM(" & strSQL1 & " UNION ALL " & strsqln & ")"
 
                 End If
             End If
@@ -264,7 +264,7 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     strSQL1 = "SELECT  SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT1 " & "FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE sale.pcode in(" & x & ") AND Format(SALE.INVDATE, 'yyMM')=Format('" & CDT & "', 'yyMM')  AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                     strsqln = "SELECT   SUM(TRANSFEROUTdetail.quantity*TRANSFEROUTdetail.rate-TRANSFEROUTdetail.discount) AS AMT1 " & "FROM (TRANSFEROUTdetail LEFT JOIN TRANSFEROUT ON TRANSFEROUT.invno=TRANSFEROUTdetail.invno) WHERE transferout.pcode in(" & x & ") AND Format(TRANSFEROUT.INVDATE, 'yyMM')=Format('" & CDT & "', 'yyMM')  AND TRANSFEROUT.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
-                    strsql = "SELECT  SUM(AMT1) AS AMT FROM(" & strSQL1 & " UNION " & strsqln & ")"
+                    strsql = "SELECT  SUM(AMT1) AS AMT FROM(" & strSQL1 & " UNION ALL " & strsqln & ")"
                 End If
                 Rs1 = Nothing
                 Rs1 = New ADODB.Recordset

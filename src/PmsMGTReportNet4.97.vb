@@ -249,7 +249,7 @@ Partial Public Class PmsMGTReportNet4
                 ElseIf P_RTYPE = 3 Then
                     s1 = "select sale.pcode,sale.gross,sale.total,sale.prodwisediscount,sale.invdate from sale where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = (" & Bds & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) )"
                     f1 = "select transferout.pcode,transferout.gross,transferout.total,transferout.prodwisediscount,transferout.invdate from transferout where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = (" & Bds & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
-                    mstr = s1 & " union " & f1
+                    mstr = s1 & " union all " & f1
                     adoSale = Nothing
                     adoSale = New ADODB.Recordset
                     adoSale.Open(mstr, p_CN, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)

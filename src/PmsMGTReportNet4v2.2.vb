@@ -153,7 +153,7 @@ Partial Public Class PmsMGTReportNet4
                     m11 = "select sum(gross) as m71,sum(total-prodwisediscount) as m7Dis1 from transferout left join party on party.pcode=transferout.pcode where party.partydistrict in(" & k & ") and transferout.invdate between ? and ?  and postinginreport=true"
                     ' The outer query adds the two per-table sums. Its four markers are bound
                     ' from, to, from, to.
-                    MySQLStr = "select sum(m71) as m7, sum(m7Dis1) as m7Dis from (" & m10 & " union " & m11 & ")"
+                    MySQLStr = "select sum(m71) as m7, sum(m7Dis1) as m7Dis from (" & m10 & " union all " & m11 & ")"
                 End If
                 OpenWithDateRange(rsDis, MySQLStr, cn1, p_Dt1, p_Dt2)
                 If Not (IsDBNull(rsDis("m7").Value)) Then
