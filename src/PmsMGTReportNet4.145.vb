@@ -69,7 +69,7 @@ Partial Public Class PmsMGTReportNet4
         CurrDate = Format(cdt2, "MM/dd/yyyy")
 
         cddt1 = cdt1 : cddt2 = cdt2
-        jcd = cdt1
+        jcd = DateSerial(Year(cdt1), Month(cdt1), 1)
         todate = cdt2
         ' Counts the months from the start month through the month of the end date. For
         ' example, 1 Apr 2019 to 15 Jun 2019 gives "Apr 19,May 19,Jun 19" and mfincyear = 3.

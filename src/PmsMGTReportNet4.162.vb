@@ -231,11 +231,10 @@ Partial Public Class PmsMGTReportNet4
             frm1.MSHFlexGrid1.set_ColAlignment(0, 1)
             frm1.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
 
-            mnthLP = cdt1
+            mnthLP = DateSerial(Year(cdt1), Month(cdt1), 1)
             mnthEnd = cdt2
-            ' Each step adds one month to cdt1's day of the month. A start on day 15 and an end on
-            ' day 10 two months later gives only two month pairs, because the third step passes
-            ' the end.
+            ' Each step adds one month to the first of cdt1's month, so every month up to cdt2
+            ' gets its pair of columns.
             Do While mnthLP <= mnthEnd
                 mnthNme = Format(mnthLP, "MMM yy")
 

@@ -294,12 +294,11 @@ Partial Public Class PmsMGTReportNet4
         ' The selection form is closed only after all of its grids have been read.
         SK_FrmCusparty.Close()
 
-        strdtfrom = cdt1
+        strdtfrom = DateSerial(Year(cdt1), Month(cdt1), 1)
         strdtto = cdt2
         Dim strmon As String
-        ' The loop steps one month at a time from the start day. If the end's day of month is
-        ' earlier than the start's, the final month is left out. For example, starting on the
-        ' 15th and ending on the 10th three months later yields three month names, not four.
+        ' The loop steps one month at a time from the first day of the start month, so every
+        ' month the range touches is named.
         Do Until strdtfrom > strdtto
             strmon = Format(strdtfrom, "MMM yy")
             If strmonthlist = "" Then

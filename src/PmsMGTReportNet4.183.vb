@@ -220,11 +220,10 @@ ZAREA:
             ' The form is closed only after every grid value has been read.
             SK_FrmCusparty.Close()
 
-            monthDate = cdt1
+            monthDate = DateSerial(Year(cdt1), Month(cdt1), 1)
             lastDate = cdt2
-            ' Months step from the start day, so the end month is listed only if that day does not
-            ' pass the end date. A range from the 15th of one month to the 10th of two months
-            ' later lists only the first two months.
+            ' Months step from the first day of the start month, so every month the range touches
+            ' is listed.
             Do While Not (monthDate > lastDate)
                 monthText = Format(monthDate, "MMM yy")
                 ' Each month text is wrapped in single quotes and comma-joined.

@@ -62,10 +62,9 @@ Partial Public Class PmsMGTReportNet4
         Dim Sk_Rep_YEAR As String
         Dim Sk_Totmonth As Integer
         Dim Skmon As Date
-        ' There is one "MMM yy" entry per month stepped from cdt1 while it stays on or before
-        ' cdt2. Starting on the 15th and ending on the 10th three months later gives 3 entries,
-        ' because the fourth step passes the end date.
-        Skmon = cdt1
+        ' There is one "MMM yy" entry per month stepped from the first day of cdt1's month while
+        ' it stays on or before cdt2, so every calendar month the range touches is listed.
+        Skmon = DateSerial(Year(cdt1), Month(cdt1), 1)
         Do While Skmon <= cdt2
             If Sk_Rep_YEAR = "" Then
                 Sk_Rep_YEAR = Format(Skmon, "MMM yy")

@@ -92,10 +92,10 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
 
-        dt1 = cdt1
+        dt1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         dt2 = cdt2
-        ' Labels step by whole months from the start day. Starting on the 15th and ending on the
-        ' 10th two months later gives two labels, because the third step lands past the end.
+        ' Labels step by whole months from the first day of the start month, so every month the
+        ' range touches gets a label.
         Do Until dt1 > dt2
 
             If renamedmonth = "" Then

@@ -99,10 +99,9 @@ Partial Public Class PmsMGTReportNet4
 
         Colheadstring = ""
         sql = "Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO From district order by districtname"     'FIXED SQL
-        ' One "MMM yy" label per month, stepping from cdt1 while still on or before cdt2. Example:
-        ' start on the 15th of a month and end on the 10th three months later gives three labels,
-        ' because the fourth step falls past cdt2.
-        yr_dtt2 = cdt1
+        ' One "MMM yy" label per month, stepping from the first day of cdt1's month while still on
+        ' or before cdt2, so every calendar month the range touches gets a label.
+        yr_dtt2 = DateSerial(Year(cdt1), Month(cdt1), 1)
         While yr_dtt2 <= cdt2
             If Colheadstring = "" Then
                 Colheadstring = Format(yr_dtt2, "MMM yy")

@@ -48,7 +48,7 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1 : cddt2 = cdt2
         Dim ldate12 As Date, ldate13 As Date
 
-        ldate12 = cdt1
+        ldate12 = DateSerial(Year(cdt1), Month(cdt1), 1)
         ldate13 = cdt2
         ' Counts the months from cdt1 to cdt2 in one-month steps, counting the start month. For
         ' example, 1 Apr 2023 to 31 Mar 2024 gives cnt = 12. cnt sets the upper bound of
@@ -59,7 +59,7 @@ Partial Public Class PmsMGTReportNet4
         Loop
         Dim Datearray(cnt - 1) As String
         N = 0
-        ldate12 = cdt1
+        ldate12 = DateSerial(Year(cdt1), Month(cdt1), 1)
         ldate13 = cdt2
         ' This pass uses the same start, end and step as the counting loop, so N stays within 0 to
         ' cnt - 1.

@@ -61,7 +61,7 @@ Partial Public Class PmsMGTReportNet4
 
         '..... Compute Array Size
 
-        ff = cdt1
+        ff = DateSerial(Year(cdt1), Month(cdt1), 1)
         smdt2 = cdt2
         ' Counts the months in the period. For example, 1 Apr 2023 to 31 Mar 2024 gives i = 12,
         ' and the loop stops when ff reaches 1 Apr 2024.
@@ -73,7 +73,7 @@ Partial Public Class PmsMGTReportNet4
         ' The second loop steps exactly like the first, so k stays within the i slots.
         ReDim arrays(i - 1)
         k = 0
-        ff = cdt1
+        ff = DateSerial(Year(cdt1), Month(cdt1), 1)
         smdt2 = cdt2
         Do While Not ff > smdt2
             ' arrays holds column labels ("Apr 23"), while str holds quoted keys ('Apr23') that

@@ -87,7 +87,7 @@ Partial Public Class PmsMGTReportNet4
             .Label3.Text = "HQtr Wise Sample Allocation From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             ' One month a step from the first date: baamt holds "Apr 19" for the columns, mnth
             ' the quoted "Apr19" list.
-            Dim mDate As Date = cdt1
+            Dim mDate As Date = DateSerial(Year(cdt1), Month(cdt1), 1)
             Do While mDate <= cdt2
                 ReDim Preserve baamt(Mon)
                 baamt(Mon) = Format(mDate, "MMM yy")

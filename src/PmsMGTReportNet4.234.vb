@@ -228,7 +228,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.set_ColWidth(0, 3000)
             myform.MSHFlexGrid1.set_ColAlignment(0, 1)
             myform.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
-            MonthDate = cdt1
+            MonthDate = DateSerial(Year(cdt1), Month(cdt1), 1)
             EndDate = cdt2
             Do While MonthDate <= EndDate
                 bv = myform.MSHFlexGrid1.get_Cols

@@ -82,10 +82,10 @@ Partial Public Class PmsMGTReportNet4
         request_string2 = "select pname, pcode from party  order by pname"
         PartyCmb = "3000,1000"
         Partyname = "SELECT PARTY NAME,PCODE"
-        dtFrom = cdt1
+        dtFrom = DateSerial(Year(cdt1), Month(cdt1), 1)
         dtTo = cdt2
-        ' DateAdd keeps the day of dtFrom, so a month is listed only while that day is not after
-        ' dtTo. For example, 1 Apr 10 to 30 Jun 10 gives "Apr 10,May 10,Jun 10".
+        ' dtFrom starts on the first day of cdt1's month, so every month the range touches is
+        ' listed. For example, 1 Apr 10 to 30 Jun 10 gives "Apr 10,May 10,Jun 10".
         Do Until dtFrom > dtTo
             If sMonList = "" Then
                 sMonList = Format(dtFrom, "MMM yy")

@@ -107,11 +107,11 @@ On Error Resume Next
         FrmSelectStr2 = "SELECT PARTY NAME,PCODE"
         Dim MonthFrom_Fdt As Date
         Dim MonthFrm_Tdt As Date
-        MonthFrom_Fdt = cdt1
+        MonthFrom_Fdt = DateSerial(Year(cdt1), Month(cdt1), 1)
         MonthFrm_Tdt = cdt2
-        ' One "MMM yy" entry per month, stepping one month at a time from the start date while it
-        ' is not past the end date. E.g. 15 Jan 19 to 10 Mar 19 gives "Jan 19,Feb 19", because 15
-        ' Mar is past 10 Mar. A start on 31 Jan steps to 28 Feb, then 28 Mar.
+        ' One "MMM yy" entry per month, stepping one month at a time from the first day of the
+        ' start month while it is not past the end date. E.g. 15 Jan 19 to 10 Mar 19 gives
+        ' "Jan 19,Feb 19,Mar 19".
         Do While MonthFrom_Fdt <= MonthFrm_Tdt
             If multistr = "" Then
                 multistr = Format(MonthFrom_Fdt, "MMM yy")
