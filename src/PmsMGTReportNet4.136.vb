@@ -273,7 +273,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.Col = 0
 
         'Write ODBC User Activity Log
-        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
+        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
 
         pmsCloseProcess(p_2)
 

@@ -469,7 +469,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.FixedCols = 2
             myform.MSHFlexGrid1.Focus()
             Call pmsCloseProcess(vFlg)
-            Call WriteUserlog(.Text, Mid$(.Label3.Text, 1, 200), "", "")
+            Call WriteUserlog(.Text, Mid$(.Label3.Text, 1, 200), constring, LoginOperator)
         End With
     End Sub
 

@@ -795,7 +795,7 @@ Partial Public Class PmsMGTReportNet4
 
         Call pmsCloseProcess(iProcess)
         ' Only the first 200 characters of the label text go to the user log.
-        Call WriteUserlog(Form111.Text, Mid(Form111.Label3.Text, 1, 200), "", "")
+        Call WriteUserlog(Form111.Text, Mid(Form111.Label3.Text, 1, 200), constring, LoginOperator)
 
         cn.Close()
         rsmoney = Nothing

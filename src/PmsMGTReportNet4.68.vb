@@ -263,7 +263,7 @@ Partial Public Class PmsMGTReportNet4
         auto_update.Label3.Text = "STATE WISE SAMPLE REPORT FROM " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         auto_update.Text = "STATE WISE SAMPLE REPORT"
         auto_update.Show()
-        WriteUserlog(auto_update.Text, Mid(auto_update.Label3.Text, 1, 200), "", "")
+        WriteUserlog(auto_update.Text, Mid(auto_update.Label3.Text, 1, 200), constring, LoginOperator)
         auto_update = Nothing
         pmsCloseProcess(tt)
     End Sub
