@@ -230,9 +230,12 @@ Partial Public Class PmsMGTReportNet4
 
             Rs1 = Nothing
             Rs1 = New ADODB.Recordset
-            ' The district row is looked up again by name to get its number. Quotes in the name
-            ' are doubled so the string literal stays intact.
-            Rs1.Open("Select * From District Where Districtname = '" & Replace(Rs.Fields("districtname").Value & "", "'", "''") & "'", mcn, ADODB.CursorTypeEnum.adOpenStatic)
+            ' The district row is looked up again by its number.
+            Dim distCmd As New ADODB.Command
+            distCmd.ActiveConnection = mcn
+            distCmd.CommandText = "Select * From District Where Districtno = ?"
+            distCmd.Parameters.Append(distCmd.CreateParameter("", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(Rs.Fields("districtno").Value & "")))
+            Rs1.Open(distCmd, , ADODB.CursorTypeEnum.adOpenStatic)
 
             ' An empty district number becomes 0. The queries that follow then look for district
             ' 0.
