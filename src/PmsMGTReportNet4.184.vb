@@ -53,11 +53,11 @@ Partial Public Class PmsMGTReportNet4
 
             StrMsrNo = "msr.msrno In (" & P_TMsrno & ")"
             SStr8 = "Select Format(Max(partysharedetail_1.Sdate),'MMM yy') From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno And partysharedetail_1.Sdate <= Sale.Invdate"
-            SStr8S = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno And Format(partysharedetail.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno And partysharedetail.Sdate <= Sale.Invdate"
+            SStr8S = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.Partycode = Sale.Pcode And Format(partysharedetail.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail.Partycode = Sale.Pcode And partysharedetail.Sdate <= Sale.Invdate"
             StrDetShDN = "Select Format(Max(partysharedetail_1.Sdate),'MMM yy') From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno And partysharedetail_1.Sdate <= Transferout.Invdate"
-            SStr8D = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno And Format(partysharedetail.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno And partysharedetail.Sdate <= Transferout.Invdate"
+            SStr8D = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.Partycode = Transferout.Pcode And Format(partysharedetail.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail.Partycode = Transferout.Pcode And partysharedetail.Sdate <= Transferout.Invdate"
             StrSaleReturn = "Select Format(Max(partysharedetail_1.Sdate),'MMM yy') From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Credit.Creditdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno And partysharedetail_1.Sdate <= Credit.Creditdate"
-            StrSaleReturn2 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno And Format(partysharedetail.Sdate,'MMM yy') = Format(Credit.Creditdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno And partysharedetail.Sdate <= Credit.Creditdate"
+            StrSaleReturn2 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.Partycode = Credit.Pcode And Format(partysharedetail.Sdate,'MMM yy') = Format(Credit.Creditdate,'MMM yy') Or partysharedetail.Partycode = Credit.Pcode And partysharedetail.Sdate <= Credit.Creditdate"
 
             Dim StrMsrSummary5 As Object
             Dim StrMsrSummary7 As Object
@@ -99,7 +99,7 @@ Partial Public Class PmsMGTReportNet4
                                  " Where Format(Sale.invdate,'MMM yy') In (" & P_TMonth & ")" & _
                                  " And LevelProducts.Levelno In (" & P_TLblno & ")" & _
                                  " And " & StrMsrNo & _
-                                 " And iif((" & SStr8S & ")<>null,(" & SStr8S & "),0) = (0)" & _
+                                 " And iif((" & SStr8S & ") Is Null,0,(" & SStr8S & ")) = (0)" & _
                                  " GROUP BY ProdLevel4.Sname,msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Sale.Invdate")
 
                 StrMsrSummary13 = ("SELECT '4' As Type1,'1' As Type,msr.msrname As MSR,asm.asmname As ASM,rsm.rsmname As RSM,dsm.dsmname As DSM,Transferout.Invdate As Invdate,Format(Transferout.Invdate,'MMM yy') As Smonth" & _
@@ -131,7 +131,7 @@ Partial Public Class PmsMGTReportNet4
                                   " Where Format(Transferout.invdate,'MMM yy') In (" & P_TMonth & ")" & _
                                   " And LevelProducts.Levelno In (" & P_TLblno & ")" & _
                                   " And " & StrMsrNo & _
-                                  " And iif((" & SStr8D & ")<>null,(" & SStr8D & "),0) = (0)" & _
+                                  " And iif((" & SStr8D & ") Is Null,0,(" & SStr8D & ")) = (0)" & _
                                   " GROUP BY ProdLevel4.Sname,msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Transferout.Invdate")
 
                 If P_Rtype = 1 Then
@@ -171,7 +171,7 @@ Partial Public Class PmsMGTReportNet4
                                    " Where Format(Credit.Creditdate,'MMM yy') In (" & P_TMonth & ")" & _
                                    " And LevelProducts.Levelno In (" & P_TLblno & ")" & _
                                    " And " & StrMsrNo & _
-                                   " And iif((" & StrSaleReturn2 & ")<>null,(" & StrSaleReturn2 & "),0) = (0)" & _
+                                   " And iif((" & StrSaleReturn2 & ") Is Null,0,(" & StrSaleReturn2 & ")) = (0)" & _
                                    " GROUP BY ProdLevel4.Sname,msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Credit.Creditdate,Creditdetail.status")
 
                 Strscheme = ("" & StrMsrSummary17 & " UNION " & StrMsrSummary19 & "")
@@ -201,7 +201,7 @@ Partial Public Class PmsMGTReportNet4
                                  " INNER JOIN dsm On rsm.dsmno = dsm.dsmno" & _
                                  " Where Format(Sale.invdate,'MMM yy') In (" & P_TMonth & ")" & _
                                  " And " & StrMsrNo & _
-                                 " And iif((" & SStr8S & ")<>null,(" & SStr8S & "),0) = (0)" & _
+                                 " And iif((" & SStr8S & ") Is Null,0,(" & SStr8S & ")) = (0)" & _
                                  " GROUP BY msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Sale.Invdate")
 
                 StrMsrSummary13 = ("SELECT '4' As Type1,'1' As Type,msr.msrname As MSR,asm.asmname As ASM,rsm.rsmname As RSM,dsm.dsmname As DSM,Transferout.Invdate As Invdate,Format(Transferout.Invdate,'MMM yy') As Smonth" & _
@@ -227,7 +227,7 @@ Partial Public Class PmsMGTReportNet4
                                   " INNER JOIN dsm On rsm.dsmno = dsm.dsmno" & _
                                   " Where Format(Transferout.invdate,'MMM yy') In (" & P_TMonth & ")" & _
                                   " And " & StrMsrNo & _
-                                  " And iif((" & SStr8D & ")<>null,(" & SStr8D & "),0) = (0)" & _
+                                  " And iif((" & SStr8D & ") Is Null,0,(" & SStr8D & ")) = (0)" & _
                                   " GROUP BY msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Transferout.Invdate")
 
                 If P_Rtype = 1 Then
@@ -261,7 +261,7 @@ Partial Public Class PmsMGTReportNet4
                                   " INNER JOIN dsm On rsm.dsmno = dsm.dsmno" & _
                                   " Where Format(Credit.Creditdate,'MMM yy') In (" & P_TMonth & ")" & _
                                   " And " & StrMsrNo & _
-                                  " And iif((" & StrSaleReturn2 & ")<>null,(" & StrSaleReturn2 & "),0) = (0)" & _
+                                  " And iif((" & StrSaleReturn2 & ") Is Null,0,(" & StrSaleReturn2 & ")) = (0)" & _
                                   " GROUP BY msr.msrname,asm.asmname,rsm.rsmname,dsm.dsmname,Credit.Creditdate,Creditdetail.status")
 
                 Strscheme = ("" & StrMsrSummary17 & " UNION " & StrMsrSummary19 & "")
