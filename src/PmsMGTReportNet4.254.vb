@@ -122,10 +122,9 @@ Partial Public Class PmsMGTReportNet4
         sSQLw1 = "AREA NAME,AREA NO"
         sSQLsl1 = "3000,1000"
 
-        ' One label is made per month from the start date, stepping by whole months while not past
-        ' the end. The day of month is kept, so a range from the 15th to the 10th two months later
-        ' yields only two labels, because the last step passes the end date.
-        cloop = cdt1
+        ' One label is made per month from the first day of the start month, stepping by whole
+        ' months while not past the end, so every month the range touches gets a label.
+        cloop = DateSerial(Year(cdt1), Month(cdt1), 1)
         cloopEnd = cdt2
         Do Until cloop > cloopEnd
             strMonth = Format(cloop, "MMM yy")
@@ -904,7 +903,7 @@ Partial Public Class PmsMGTReportNet4
             .Text = "|| Master Monthly [State / Area] Wise (Other Report) ||"
             .Show()
             ' The log entry takes at most 200 characters of the title.
-            WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), "", "")
+            WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
             pmsCloseProcess(icProc)
 
         End With

@@ -90,11 +90,11 @@ Partial Public Class PmsMGTReportNet4
         cols = "HQtr Name,HQtr No"
         Smode = "3000,1000"
 
-        monthcnt = cdt1
+        monthcnt = DateSerial(Year(cdt1), Month(cdt1), 1)
         monthend = cdt2
-        ' This builds the "MMM yy" labels offered in the month list. A month is listed only while
-        ' the date stepped by whole months from cdt1 is not after cdt2. Starting on the 20th and
-        ' ending on the 10th three months later lists three months, not four.
+        ' This builds the "MMM yy" labels offered in the month list, stepping by whole months from
+        ' the first day of cdt1's month while not after cdt2, so every month the range touches is
+        ' listed.
         Do Until monthcnt > monthend
             sMonth = Format(monthcnt, "MMM yy")
             If CrThis = "" Then
@@ -723,7 +723,7 @@ Partial Public Class PmsMGTReportNet4
             pmsCloseProcess(mypg1)
             .Show()
             ' Mid caps the logged caption at 200 characters.
-            WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), "", "")
+            WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
         End With
 
         Cn.Close()

@@ -300,11 +300,10 @@ Partial Public Class PmsMGTReportNet4
                     frc.MSHFlexGrid1.set_TextMatrix(j, 2, Format(Val(msrgift), "########0.00"))
 
                     nmonth = 12
-                    ' A month is listed only while com, which keeps the start day, is before cdt2.
-                    ' Example: 15/04/2019 to 31/03/2020 gives 12 rows. With an end of 10/03/2020,
-                    ' March is left out because 15/03/2020 is not before it.
+                    ' A month is listed up to and including the month of cdt2. Example: 15/04/2019
+                    ' to 31/03/2020 gives 12 rows, and so does an end of 10/03/2020.
                     com = cdt1
-                    Do While CDate(com) < cdt2
+                    Do While DateSerial(Year(CDate(com)), Month(CDate(com)), 1) <= cdt2
                         Dim msrg As Date
                         msrg = com
                         montho = msrg.ToString("MMM yy")
@@ -363,7 +362,7 @@ Partial Public Class PmsMGTReportNet4
                     frc.MSHFlexGrid1.set_TextMatrix(j, 2, Format(Val(msrgift), "########0.00"))
                     nmonth = 12
                     Dim mdt As Date = cdt1
-                    Do While mdt < cdt2
+                    Do While DateSerial(Year(mdt), Month(mdt), 1) <= cdt2
                         montho = mdt.ToString("MMM yy")
                         If crec.State = 1 Then
                             crec.Close()
@@ -462,7 +461,7 @@ Partial Public Class PmsMGTReportNet4
             frc.Show()
             Call pmsCloseProcess(n)
             ' Only the first 200 characters of the caption are written to the user log.
-            WriteUserlog(frc.Text, Mid(frc.Label3.Text, 1, 200), "", "")
+            WriteUserlog(frc.Text, Mid(frc.Label3.Text, 1, 200), constring, LoginOperator)
             frc = Nothing
 
         End If
