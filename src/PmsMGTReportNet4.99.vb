@@ -76,8 +76,8 @@ Partial Public Class PmsMGTReportNet4
         pkgname(7) = "T/S(%) PER"
         pkgname(8) = "COLLECTION"
         pkgname(9) = "STOCK HOLDING"
-        pkgname(10) = "TOTAL OUTSTANDING"
-        pkgname(11) = "DUE OUTSTANDING"
+        pkgname(10) = "DUE OUTSTANDING"
+        pkgname(11) = "OPEN OUTSTANDING"
 
 
         For i = 0 To 10
@@ -297,7 +297,7 @@ Partial Public Class PmsMGTReportNet4
                                 Dim DummyStr2 As String
                                 DummyStr1 = "select sale.pcode,sale.gross,sale.total,sale.prodwisediscount,sale.invdate from sale where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & cmsrno & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
                                 DummyStr2 = "select transferout.pcode,transferout.gross,transferout.total,transferout.prodwisediscount,transferout.invdate from transferout where (invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  postinginreport = true) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & cmsrno & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
-                                basequery = "" & DummyStr1 & " union " & DummyStr2
+                                basequery = "" & DummyStr1 & " union all " & DummyStr2
                             End If
 
                         End If
@@ -425,7 +425,7 @@ Partial Public Class PmsMGTReportNet4
                     End If
 
                     If IsDBNull(rs_target.Fields("gr1").Value) = False Then
-                        If ((((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100 > 0) And (mt1pl > 0)) Then
+                        If ((((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100 > 0) And (mt1pl > 0) And (mt1sv > 0)) Then
                             myform.MSHFlexGrid1.set_TextMatrix(LineNo, 6, Format(((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100, "########0.00"))
                             mtfc1 = mtfc1 + (((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100)
                         Else
@@ -546,7 +546,7 @@ Partial Public Class PmsMGTReportNet4
                             If P_RTYPE = 3 Then
                                 DueStr1 = "select sale.pcode,sale.lrdate,sale.gross,sale.paid,sale.invdate from sale where paid < gross and pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & cmsrno & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
                                 DueStr2 = "select transferout.pcode,transferout.lrdate,transferout.gross,transferout.paid,transferout.invdate from transferout where paid < gross and postinginreport = true and pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & cmsrno & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
-                                basequery = "" & DueStr1 & " union " & DueStr2 & " "
+                                basequery = "" & DueStr1 & " union all " & DueStr2 & " "
                             End If
                         End If
                     End If
@@ -637,10 +637,12 @@ Partial Public Class PmsMGTReportNet4
                 t1God = t1God + mt1
                 myform.MSHFlexGrid1.set_TextMatrix(LineNo, 3, Format(mtss1, "########0.00"))
                 t2God = t2God + mtss1
+                If mt1 > 0 Then mtlt1 = (mtss1 / mt1) * 100 Else mtlt1 = 0
                 myform.MSHFlexGrid1.set_TextMatrix(LineNo, 4, Format(mtlt1, "########0.00"))
                 t3God = t3God + mtlt1
                 myform.MSHFlexGrid1.set_TextMatrix(LineNo, 5, Format(mtsht1, "########0.00"))
                 t4God = t4God + mtsht1
+                If mt1 > 0 Then mtfc1 = (mtsht1 / mt1) * 100 Else mtfc1 = 0
                 myform.MSHFlexGrid1.set_TextMatrix(LineNo, 6, Format(mtfc1, "########0.00"))
                 t5God = t5God + mtfc1
                 myform.MSHFlexGrid1.set_TextMatrix(LineNo, 7, Format(mt1ms, "########0.00"))
@@ -713,8 +715,10 @@ Partial Public Class PmsMGTReportNet4
 
         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 2, Format(t1God, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 3, Format(t2God, "########0.00"))
+        If t1God > 0 Then t3God = (t2God / t1God) * 100 Else t3God = 0
         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 4, Format(t3God, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 5, Format(t4God, "########0.00"))
+        If t1God > 0 Then t5God = (t4God / t1God) * 100 Else t5God = 0
         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 6, Format(t5God, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 7, Format(g2, "########0.00"))
         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 8, Format(g1, "########0.00"))
