@@ -143,10 +143,30 @@ Public Class Reports01To10Tests
     End Sub
 
     <Fact>
+    Public Sub R5_BothTypesWithEqualMonthSums_CountTheSaleAndTheTransfer()
+        Dim cs As String = TradeDb()
+        Exec(cs,
+             "INSERT INTO transferout (invno, pcode, invdate, gross, total, prodwisediscount, postinginreport) VALUES (2, 12, #04/21/2019#, 70, 70, 0, true)",
+             "INSERT INTO transferoutdetail (invno, pno1, quantity, rate, discount, amount) VALUES (2, 1, 7, 10, 0, 70)")
+        Dim w As ReportWindow = Run("ContributionOverallVsParty_mAIN", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:*"))
+        Assert.Equal("|TOTAL SALE IN MONTH :|200.00|37.74|330.00|62.26", Row(w, "TOTAL SALE IN MONTH :"))
+        w = Run("ContributionOverallVsParty_mAIN_g190318", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:*"))
+        Assert.Equal("BETA PHARMA|PUNE|100.00|50.00|0.00|0.00", Row(w, "BETA PHARMA"))
+    End Sub
+
+    <Fact>
     Public Sub R6_ContributionOverallVsHeadQtr_ShowsEachHQsShare()
         Dim w As ReportWindow = Run("ContributionOverallVsHeadQtr_mAIN", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE"))
         Assert.Equal("|TOTAL SALE VALUE:|430.00|||", Row(w, "TOTAL SALE VALUE:"))
         Assert.Equal("PUNE|WEST MH|100.00|100.00|0.00|0.00", Row(w, "PUNE"))
+    End Sub
+
+    <Fact>
+    Public Sub R6_BothTypes_AddATransferEqualToTheSale()
+        Dim cs As String = TradeDb()
+        Exec(cs, "UPDATE transferoutdetail SET quantity = 10")
+        Dim w As ReportWindow = Run("ContributionOverallVsHeadQtr_mAIN", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:TRANSEROUT"))
+        Assert.StartsWith("PUNE|WEST MH|200.00|", Row(w, "PUNE"))
     End Sub
 
     <Fact>
@@ -157,9 +177,22 @@ Public Class Reports01To10Tests
     End Sub
 
     <Fact>
+    Public Sub R7_BothTypes_ASaleAndATransferOutOfTheSameTotalAreBothCounted()
+        Dim cs As String = TradeDb()
+        Exec(cs, "INSERT INTO transferout (invno, pcode, invdate, gross, total, prodwisediscount, postinginreport) VALUES (2, 11, #04/25/2019#, 70, 70, 0, true)",
+                 "INSERT INTO transferoutdetail (invno, pno1, quantity, rate, discount, amount) VALUES (2, 1, 7, 10, 0, 70)")
+        Dim w As ReportWindow = Run("ContributionOverallVsTarSaleColl_mAIN", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:*"))
+        Assert.Equal("PUNE|WEST MH|200.00|200.00|60.00|100|30|30", Row(w, "PUNE"))
+    End Sub
+
+    <Fact>
     Public Sub R7_g190318_ShowsEachHQsRatios()
         Dim w As ReportWindow = Run("ContributionOverallVsTarSaleColl_mAIN_g190318", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE"))
         Assert.Equal("PUNE|WEST MH|200.00|100.00|60.00|50.00|30.00|60.00", Row(w, "PUNE"))
+        Dim cs As String = TradeDb()
+        Exec(cs, "UPDATE transferoutdetail SET quantity = 10")
+        w = Run("ContributionOverallVsTarSaleColl_mAIN_g190318", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:*"))
+        Assert.Equal("PUNE|WEST MH|200.00|200.00|60.00|100.00|30.00|30.00", Row(w, "PUNE"))
     End Sub
 
     <Fact>

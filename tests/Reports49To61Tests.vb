@@ -61,8 +61,8 @@ Public Class Reports49To61Tests
         Dim w As ReportWindow = Run("SalesAnalysisAsm_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("MSR && ASM Wise Overall Analysis By RSM From : 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Equal("1|MSR ONE|400.00|225.00|56.25|185.00|46.25|60.00|40.00|125.00|100.00", Row(w, "MSR ONE"))
-        Assert.Equal("2|MSR TWO|200.00|205.00|102.50|0.00|102.50|0.00|0.00|125.00|80.00", Row(w, "MSR TWO"))
-        Assert.Equal("|G TOTAL : 2|600.00|430.00|158.75|185.00|148.75|60.00|40.00|250.00|180.00", Row(w, "G TOTAL : 2"))
+        Assert.Equal("2|MSR TWO|200.00|205.00|102.50|0.00|0.00|0.00|0.00|125.00|80.00", Row(w, "MSR TWO"))
+        Assert.Equal("|G TOTAL : 2|600.00|430.00|71.67|185.00|30.83|60.00|40.00|250.00|180.00", Row(w, "G TOTAL : 2"))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
     End Sub
 
@@ -86,7 +86,7 @@ Public Class Reports49To61Tests
         Dim w As ReportWindow = Run("SalesAnalysisRsm_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("MSR, ASM && RSM Wise Overall Analysis By DSM From 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Equal("1|MSR ONE|400.00|225.00|225.00|225.00|56.25|185.00|46.25|60.00|40.00|125.00|100.00", Row(w, "MSR ONE"))
-        Assert.Equal("|G TOTAL RSM : 2|600.00|430.00|430.00|430.00|158.75|185.00|148.75|60.00|40.00|250.00|180.00", Row(w, "G TOTAL RSM : 2"))
+        Assert.Equal("|G TOTAL RSM : 2|600.00|430.00|430.00|430.00|71.67|185.00|30.83|60.00|40.00|250.00|180.00", Row(w, "G TOTAL RSM : 2"))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
     End Sub
 
@@ -94,7 +94,7 @@ Public Class Reports49To61Tests
     Public Sub R50_TickedDsm_ShowsOnlyItsLine()
         Dim w As ReportWindow = Run("SalesAnalysisRsm_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick("2:DSM TWO"))
         Assert.DoesNotContain("DSM ONE", GridText(w))
-        Assert.Equal("|G TOTAL RSM : 1|200.00|205.00|205.00|205.00|102.50|0.00|102.50|0.00|0.00|125.00|80.00", Row(w, "G TOTAL RSM : 1"))
+        Assert.Equal("|G TOTAL RSM : 1|200.00|205.00|205.00|205.00|102.50|0.00|0.00|0.00|0.00|125.00|80.00", Row(w, "G TOTAL RSM : 1"))
     End Sub
 
     <Fact>
@@ -134,6 +134,16 @@ Public Class Reports49To61Tests
     End Sub
 
     <Fact>
+    Public Sub R52_BothInvoiceTypesWithEqualLines_CountEachLine()
+        Dim cs As String = ShareDb()
+        Exec(cs,
+             "INSERT INTO sale (invno, pcode, invdate, total, gross, prodwisediscount, paid) VALUES (4, 12, #04/22/2019#, 30, 30, 0, 0)",
+             "INSERT INTO saledetail (invno, pno1, quantity, rate, discount, amount) VALUES (4, 1, 3, 10, 0, 30)")
+        Dim w As ReportWindow = Run("SalesAnalysisMsrProduct_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:TRANSFEROUT", "2:MSR ONE"))
+        Assert.StartsWith("1|PARACIP|30|300.00|16|160.00|", Row(w, "PARACIP"))
+    End Sub
+
+    <Fact>
     Public Sub R54_StateProductWiseSale_ShowsProductsUnderStateAreaAndHQ()
         Dim w As ReportWindow = Run("SK_StateProductWiseSale_main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick())
         Dim grid As String = GridText(w)
@@ -149,6 +159,18 @@ Public Class Reports49To61Tests
         Dim w As ReportWindow = Run("SK_StateProductWiseSale_main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Reports01To10Tests.Untick("1:TRANSFEROUT", "2:MAHARASHTRA"))
         Assert.DoesNotContain("GUJARAT", GridText(w))
         Assert.Equal("PARACIP|3.0|0.0|0.0|30.00", Row(w, "PARACIP"))
+    End Sub
+
+    <Fact>
+    Public Sub R54_BothTypesWithEqualHqLines_AddBothOnceIntoTheTotals()
+        Dim cs As String = ShareDb()
+        Exec(cs,
+             "INSERT INTO transferout (invno, pcode, invdate, gross, total, prodwisediscount, postinginreport) VALUES (2, 13, #05/06/2019#, 250, 250, 0, true)",
+             "INSERT INTO transferoutdetail (invno, pno1, quantity, rate, discount, amount) VALUES (2, 2, 5, 50, 0, 250)")
+        Dim w As ReportWindow = Run("SK_StateProductWiseSale_main", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:*"))
+        Assert.Equal("COUGHEX|10.0|0.0|0.0|500.00", Row(w, "COUGHEX"))
+        Assert.Equal("AREA TOTAL|23.0|0.0|0.0|630.00", Row(w, "AREA TOTAL"))
+        Assert.Equal("GRAND TOTAL|27.0|0.0|0.0|710.00", Row(w, "GRAND TOTAL"))
     End Sub
 
     <Fact>
@@ -189,6 +211,12 @@ Public Class Reports49To61Tests
         Assert.Equal("HQtr TOTAL :|130.00|0.00|130.00", Row(w, "HQtr TOTAL :"))
         Assert.Equal("AREA TOTAL :|130.00|250.00|380.00", Row(w, "AREA TOTAL :"))
         Assert.Equal("GRAND TOTAL :|130.00|330.00|460.00", Row(w, "GRAND TOTAL :"))
+    End Sub
+
+    <Fact>
+    Public Sub R56_DetailOfSales_APartyWithoutASaleTypesSaleShowsNothingForIt()
+        Dim w As ReportWindow = Run("SK_SaletypesaletransferState_main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Detail())
+        Assert.Equal("ALPHA MEDICALS|100.00|0.00|100.00", Row(w, "ALPHA MEDICALS"))
     End Sub
 
     <Fact>
@@ -264,6 +292,22 @@ Public Class Reports49To61Tests
         Assert.EndsWith("|10|2|0|0|2|8", Row(w, "PARACIP"))
         Assert.EndsWith("|4|0|0|0|0|4", Row(w, "VITAMAX"))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
+    End Sub
+
+    <Fact>
+    Public Sub R61_EndDayBeforeTheStartDay_StillShowsTheLastMonth()
+        Dim cs As String = ShareDb()
+        Exec(cs, "UPDATE creditdetail SET status = 'F', discount = 0")
+        Dim w As ReportWindow = Run("SK_SaleCreditDetailMonthlyHQRWise_main", cs, Dates("15/04/2019", "10/05/2019"), Pick())
+        Assert.StartsWith("PARACIP|10|0|0|0|0|10|0|2|0|0|2|-2|", Row(w, "PARACIP"))
+    End Sub
+
+    <Fact>
+    Public Sub R61_TwoHQsOfOneName_EachShowsItsOwnProducts()
+        Dim cs As String = ShareDb()
+        Exec(cs, "UPDATE district SET districtname = 'PUNE' WHERE districtno = 3")
+        Dim w As ReportWindow = Run("SK_SaleCreditDetailMonthlyHQRWise_main", cs, Dates("01/04/2019", "31/05/2019"), Pick())
+        Assert.EndsWith("|4|0|0|0|0|4", Row(w, "VITAMAX"))
     End Sub
 
     ''' <summary>The selection dialog's answer with DETAIL ticked in the last grid instead of the pre-ticked SUMMARY.</summary>

@@ -96,6 +96,15 @@ Public Class Reports62To74Tests
     End Sub
 
     <Fact>
+    Public Sub R63_AnHQSellingAProductItIsNotTopFor_IsNotCountedBestForIt()
+        Dim cs As String = Db()
+        Exec(cs, "INSERT INTO sale (invno, pcode, invdate, total, gross, prodwisediscount) VALUES (4, 14, #05/20/2019#, 30, 30, 0)",
+                 "INSERT INTO saledetail (invno, pno1, quantity, rate, discount, amount, freequantity, repqty) VALUES (4, 1, 3, 10, 0, 30, 0, 0)")
+        Dim w As ReportWindow = Run("SK_HQRWiseGroupwiseProdSaleReport_MAIN", cs, Dates("01/04/2019", "30/06/2019"), Pick())
+        Assert.Contains("SURAT|BEST 1|", GridText(w))
+    End Sub
+
+    <Fact>
     Public Sub R64_PartyPerformance_ShowsEachStatesTargetAndTheTotal()
         Dim w As ReportWindow = Run("SK_TargetStateReport_main", Db(), Dates("01/04/2019", "30/06/2019"), Pick())
         Assert.Equal("PRODUCT NAME|GUJARAT (Q)|AMT|MAHARASHTRA (Q)|AMT|TOTAL(Q)|AMT", Row(w, "PRODUCT NAME"))
@@ -184,12 +193,27 @@ Public Class Reports62To74Tests
         Assert.Equal("PRODUCT NAME|Jun 19 (Q)|AMT", Row(w, "PRODUCT NAME"))
     End Sub
 
+    <Theory>
+    <InlineData("SK_TargetHQRReportMonthwise_main")>
+    <InlineData("SK_TargetHQRReportMonthwise_main_g25042019")>
+    Public Sub R68_MidMonthStart_KeepsTheEndsMonth(ByVal entry As String)
+        Dim w As ReportWindow = Run(entry, Db(), Dates("20/04/2019", "15/06/2019"), Pick())
+        Assert.Contains("|Jun 19 (Q)|AMT|TOTAL(Q)|AMT", GridText(w))
+        Assert.Contains("VITAMAX|0|0.00|0|0.00|6|120.00|6|120.00|", GridText(w))
+    End Sub
+
     <Fact>
     Public Sub R69_TargetAchievement_ShowsEachMonthsTargetSaleAndShare()
         Dim w As ReportWindow = Run("SK_TargetAchievementReport_main", Db(), Dates("01/04/2019", "30/06/2019"), Pick("1:SALE"))
         Assert.Equal("HQtr / PRODUCT NAME|Apr 19 (TGT)|SALE|ACH %|May 19 (TGT)|SALE|ACH %|Jun 19 (TGT)|SALE|ACH %|ACCU TGT(Q)|ACCU SALE(Q)|ACCU ACH %", Row(w, "HQtr / PRODUCT NAME"))
         Assert.Equal("VITAMAX|0|0|0.00|0|0|0.00|6|4|66.67|6|4|66.67", Row(w, "VITAMAX"))
         Assert.Equal("G TOTAL :|20|10|50.00|8|5|62.50|11|4|36.36|39|19|48.72", Row(w, "G TOTAL :"))
+    End Sub
+
+    <Fact>
+    Public Sub R69_MidMonthStart_KeepsTheEndsMonth()
+        Dim w As ReportWindow = Run("SK_TargetAchievementReport_main", Db(), Dates("20/04/2019", "15/06/2019"), Pick("1:SALE"))
+        Assert.Equal("VITAMAX|0|0|0.00|0|0|0.00|6|4|66.67|6|4|66.67", Row(w, "VITAMAX"))
     End Sub
 
     <Fact>
@@ -246,6 +270,19 @@ Public Class Reports62To74Tests
     End Sub
 
     <Fact>
+    Public Sub R71_ThreeLinesOfOneProduct_AddUpInItsCell()
+        Dim cs As String = TransferDb()
+        Exec(cs, "INSERT INTO saledetail (invno, pno1, quantity, rate, discount, amount, freequantity, repqty) VALUES (2, 2, 1, 50, 0, 50, 0, 0)",
+             "INSERT INTO saledetail (invno, pno1, quantity, rate, discount, amount, freequantity, repqty) VALUES (2, 2, 2, 50, 0, 100, 0, 0)")
+        Dim w As ReportWindow = Run("ProductLedgerByInvoice_main", cs, Dates("01/04/2019", "30/06/2019"), Pick("1:SALE"))
+        Assert.Equal("SALE-2|15/05/19|GAMMA STORES|NASHIK|400.00||8|", Row(w, "SALE-2"))
+        w = New ReportWindow
+        w.Show()
+        Call New PmsMGTReportNet4.PmsMGTReportNet4().ProductLedgerByInvoice_g170318(w, cs, "04/01/2019", "06/30/2019", #4/1/2019#, #6/30/2019#, 1, "ADMIN")
+        Assert.Equal("SALE-2|15/05/19|GAMMA STORES|NASHIK|400.00||8|", Row(w, "SALE-2"))
+    End Sub
+
+    <Fact>
     Public Sub R72_ProductLedgerByInvoiceForHQtr_ShowsTheTickedHQsInvoices()
         Dim w As ReportWindow = Run("ProductLedgerByInvoiceHead_MAIN", Db(), Dates("01/04/2019", "30/06/2019"), Pick("1:PUNE", "1:SURAT"))
         Assert.Equal("INV NO|INV DATE|PARTY NAME|AMT|1|3", Row(w, "INV NO"))
@@ -261,6 +298,17 @@ Public Class Reports62To74Tests
         Dim w As ReportWindow = Run(entry, Db(), Dates("01/04/2019", "30/06/2019"), Pick("1:PUNE", "2:BATCH WISE DETAIL"))
         Assert.Equal("Pno1|Product Name|Batch No|Qty|", Row(w, "Batch No"))
         Assert.Equal("1|PARACIP|B7|12|", Row(w, "B7"))
+    End Sub
+
+    <Theory>
+    <InlineData("ProductLedgerByInvoiceHead_MAIN", "SALE-4|05/05/19|BETA PHARMA|30.00|3")>
+    <InlineData("ProductLedgerByInvoiceHead_MAIN_g170318", "4|05/05/19|BETA PHARMA|30.00|3")>
+    Public Sub R72_AProductOnTwoInvoices_GetsOneColumn(ByVal entry As String, ByVal expected As String)
+        Dim cs As String = Db()
+        Exec(cs, "INSERT INTO sale (invno, pcode, invdate, total, gross, prodwisediscount) VALUES (4, 12, #05/05/2019#, 30, 30, 0)",
+             "INSERT INTO saledetail (invno, pno1, quantity, rate, discount, amount, freequantity, repqty) VALUES (4, 1, 3, 10, 0, 30, 0, 0)")
+        Dim w As ReportWindow = Run(entry, cs, Dates("01/04/2019", "30/06/2019"), Pick("1:PUNE"))
+        Assert.Equal(expected, Row(w, "BETA PHARMA"))
     End Sub
 
     <Fact>
@@ -284,6 +332,12 @@ Public Class Reports62To74Tests
         Dim w As ReportWindow = Run("CompProductWiseSaleReportParty_All_main", TransferDb(), Dates("01/04/2019", "30/06/2019"), Pick("1:TRANSEROUT"))
         Assert.Equal("BETA PHARMA, PUNE|PUNE|0.00|30.00|0.00|30.00", Row(w, "BETA PHARMA, PUNE"))
         Assert.Equal("TOTAL :||100.00|280.00|80.00|460.00", Row(w, "TOTAL :"))
+    End Sub
+
+    <Fact>
+    Public Sub R73_MidMonthStart_KeepsTheEndsMonth()
+        Dim w As ReportWindow = Run("CompProductWiseSaleReportParty_All_main", TransferDb(), Dates("20/04/2019", "15/06/2019"), Pick("1:SALE"))
+        Assert.Equal("TOTAL :||100.00|250.00|80.00|430.00", Row(w, "TOTAL :"))
     End Sub
 
     <Fact>

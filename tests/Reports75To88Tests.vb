@@ -96,11 +96,21 @@ Public Class Reports75To88Tests
     <Theory>
     <InlineData("MSR-ASM WISE", "MSR ONE|340|100|440", "GRAND TOTAL|440.00|100.00|540.00")>
     <InlineData("ASM", "PARACIP|40|400.00|0|0.00|40|400.00", "GRAND TOTAL||400.00||300.00||700.00")>
-    <InlineData("RSM", "VITAMAX|7|140.00|0.00|0.00|7|140.00", "RSM TOTAL|67.00|740.00|0.00|0.00|67.00|740.00")>
+    <InlineData("RSM", "VITAMAX|7|140.00|0|0.00|7|140.00", "RSM TOTAL|67.00|740.00|0.00|0.00|67.00|740.00")>
     Public Sub R75_OtherLevels_ShowTheirOwnTargets(ByVal level As String, ByVal row1 As String, ByVal total As String)
         Dim w As ReportWindow = Run("TargetListing_Main", TargetDb(), Reports01To10Tests.Untick("1:" & level), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal(row1, Row(w, row1.Split("|"c)(0)))
         Assert.Equal(total, Row(w, total.Split("|"c)(0)))
+    End Sub
+
+    <Theory>
+    <InlineData("MSR", "PARACIP|20|200.00|10|100.00|30|300.00")>
+    <InlineData("MSR-ASM WISE", "MSR ONE|340|100|440")>
+    <InlineData("ASM", "GRAND TOTAL||400.00||300.00||700.00")>
+    <InlineData("RSM", "RSM TOTAL|67.00|740.00|0.00|0.00|67.00|740.00")>
+    Public Sub R75_RangeEndingOnAnEarlierDayOfItsMonth_KeepsThatMonth(ByVal level As String, ByVal row1 As String)
+        Dim w As ReportWindow = Run("TargetListing_Main", TargetDb(), Reports01To10Tests.Untick("1:" & level), Dates("15/04/2019", "10/05/2019"), Pick())
+        Assert.Equal(row1, Row(w, row1.Split("|"c)(0)))
     End Sub
 
     <Fact>
@@ -137,9 +147,9 @@ Public Class Reports75To88Tests
     <Fact>
     Public Sub R77_ProductWiseOverallPerformanceOfRsm_ShowsTheRsmsMsrsFigures()
         Dim w As ReportWindow = Run("SalesAnalysisRsmProduct_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick())
-        Assert.Equal("1|PARACIP|30|6|1.2|2", Row(w, "PARACIP"))
+        Assert.Equal("1|PARACIP|30|6|1.2|2.4", Row(w, "PARACIP"))
         Assert.Equal("2|COUGHEX|3|5|0|0", Row(w, "COUGHEX"))
-        Assert.Equal("|Total|38|11|1.2|2", Row(w, "Total"))
+        Assert.Equal("|Total|38|11|1.2|2.4", Row(w, "Total"))
     End Sub
 
     <Fact>
@@ -195,6 +205,15 @@ Public Class Reports75To88Tests
         Assert.DoesNotContain("ASM:", GridText(w))
     End Sub
 
+    <Fact>
+    Public Sub R81_EndMonthCutShortAndALaterMsrWithoutParties_ShowTheEndMonthAndNoOtherMsrsExpense()
+        Dim cs As String = SalaryDb()
+        Exec(cs, "INSERT INTO msr (msrno, msrname, asmno, pcode) VALUES (3, 'MSR THREE', 1, 5)")
+        Dim w As ReportWindow = Run("Sk_MSRSALEXP_100210_Main", cs, Dates("15/04/2019", "10/05/2019"), Pick("1:MSR ONE", "1:MSR THREE", "2:SALARY"))
+        Assert.Equal("MAY 19|500.00|150.00|650.00", Row(w, "MAY 19"))
+        Assert.Contains(vbLf & "MSR THREE||||" & vbLf & "APR 19|0.00|0.00|0.00|" & vbLf & "MAY 19|0.00|0.00|0.00|", GridText(w))
+    End Sub
+
     ''' <summary>ShareDb with ALPHA and GAMMA shared only, and DELTA, owned by MSR TWO, buying 4 VITAMAX (80) in May.</summary>
     Private Function SaleCreditDb() As String
         Dim cs As String = ShareDb()
@@ -229,6 +248,15 @@ Public Class Reports75To88Tests
         Assert.Equal("GRAND TOTAL|430.00|0.00|20.00|0.00|20.00", Row(w, "GRAND TOTAL"))
     End Sub
 
+    <Theory>
+    <InlineData("Sk_MSRWiseSaleCredit_100210_Main")>
+    <InlineData("Sk_MSRWiseSaleCredit_100210_Main_g190318")>
+    Public Sub R82_PartyBothOwnedAndShared_CountsOnlyTheShareAndTheEndMonthCutShort(ByVal entry As String)
+        Dim w As ReportWindow = Run(entry, ShareDb(), Dates("15/04/2019", "10/05/2019"), Pick())
+        Assert.Equal("Apr 19|60.00|0.00|12.00|0.00|12.00", Row(w, "Apr 19"))
+        Assert.Equal("May 19|250.00|0.00|0.00|0.00|0.00", Row(w, "May 19"))
+    End Sub
+
     <Fact>
     Public Sub R84_AsmRsmDsmWiseNetSale_ShowsEachAsmsProductsNetOfCredit()
         Dim w As ReportWindow = Run("MR_SaleReportProductWise_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick(), Pick())
@@ -236,6 +264,19 @@ Public Class Reports75To88Tests
         Assert.Equal("PARACIP|10|0|0|100.00|0.00|100.00|2|20.00|8|80.00", Row(w, "PARACIP"))
         Assert.Contains("ASM TWO|", GridText(w))
         Assert.Equal("G TOTAL :|15.00|0.00|0.00|350.00|0.00|350.00|2.00|20.00|13|330.00", Row(w, "G TOTAL :"))
+    End Sub
+
+    <Fact>
+    Public Sub R84_ProductSoldUnderTwoAsmsOfAnRsm_CountsItsCreditOnce()
+        Dim cs As String = ShareDb()
+        Exec(cs, "INSERT INTO sale (invno, pcode, invdate, total) VALUES (3, 13, #04/15/2019#, 50)",
+             "INSERT INTO saledetail (invno, pno1, quantity, rate, amount, discount) VALUES (3, 1, 5, 10, 50, 0)")
+        Dim rsm As Action(Of Form) = Sub(f As Form)
+                                         CObj(f).MSHFlexGrid2.TextMatrix(1, 1) = "0"
+                                         Pick("2:RSM")(f)
+                                     End Sub
+        Dim w As ReportWindow = Run("MR_SaleReportProductWise_Main", cs, Dates("01/04/2019", "31/05/2019"), rsm, Pick())
+        Assert.Equal("PARACIP|15|0|0|150.00|0.00|150.00|2|20.00|13|130.00", Row(w, "PARACIP"))
     End Sub
 
     <Fact>
@@ -326,6 +367,16 @@ Public Class Reports75To88Tests
         Assert.Equal("MAY 19|70.00|220.00", Row(w, "MAY 19"))
         Assert.Contains(vbLf & total & "|30.00|30.00|", GridText(w))
         Assert.Equal("GRAND TOTAL|200.00|250.00", Row(w, "GRAND TOTAL"))
+    End Sub
+
+    <Theory>
+    <InlineData("Sk_MSRGiftDetails_100210")>
+    <InlineData("Sk_MSRGiftDetails_100210_g23072019")>
+    Public Sub R87_EndDayBeforeTheStartDay_StillShowsTheEndMonth(ByVal entry As String)
+        Dim w As ReportWindow = Run(entry, GiftDb(), Dates("15/04/2019", "10/05/2019"), Pick("1:MSR ONE"))
+        Assert.Equal("MAY 19|70.00|220.00", Row(w, "MAY 19"))
+        w = Run(entry, GiftDb(), Dates("15/04/2019", "10/05/2019"), Pick("1:MSR ONE", "2:MONTHLY BREAK-UP GIFT AMT"))
+        Assert.Equal("MAY 19|50.00|220.00", Row(w, "MAY 19"))
     End Sub
 
     <Theory>
