@@ -268,10 +268,10 @@ Partial Public Class PmsMGTReportNet4
                         "(select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
 
                         Dim strqr As String
-                        ' UNION drops rows that are identical in every selected column, so a
-                        ' sale and a transfer with the same party, amounts and dates are
-                        ' counted once.
-                        strqr = StrT1 & " union " & StrT2
+                        ' UNION ALL keeps rows that are identical in every selected column, so
+                        ' a sale and a transfer with the same party, amounts and dates are
+                        ' both counted.
+                        strqr = StrT1 & " union all " & StrT2
 
                         If strqr Is Nothing Then strqr = ""
                         StrT = strqr
@@ -482,7 +482,7 @@ Partial Public Class PmsMGTReportNet4
                         "(select partysharedetail.partycode from partysharedetail where msrno in (" & msrcode & ") and sno in " & _
                         "(select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
 
-                        StrC = StrK2 & " union " & StrK1 & " "
+                        StrC = StrK2 & " union all " & StrK1 & " "
 
                     End If
                     rs9.Open(StrC, mC, 3)

@@ -45,8 +45,8 @@ Partial Public Class PmsMGTReportNet4
         colw(9) = "T/SEC(%)"
         colw(10) = "COLLECTION"
         colw(11) = "STOCK HOLDING"
-        colw(12) = "TOTAL OUT"
-        colw(13) = "DUE OUT"
+        colw(12) = "DUE OUT"
+        colw(13) = "OPEN OUT"
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Text = "MSR, ASM & RSM Wise Overall Analysis By DSM"
         myform.Label3.Text = "MSR, ASM && RSM Wise Overall Analysis By DSM From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
@@ -568,7 +568,7 @@ Partial Public Class PmsMGTReportNet4
                             tql = "select sale.pcode,sale.gross,sale.paid,sale.lrdate,sale.invdate from sale where paid < gross and pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & msrno & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
                             tql1 = "select transferout.pcode,transferout.gross,transferout.paid,transferout.lrdate,transferout.invdate from transferout where paid < gross and pcode in (select partysharedetail.partycode from partysharedetail where msrno in (" & msrno & ") and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) order by [partycode]) order by [invdate]"
                             Dim templk As String
-                            templk = "" & tql & " union " & tql1 & ""
+                            templk = "" & tql & " union all " & tql1 & ""
                             TempCat = "" & templk & ""
                         End If
                         tempsf1 = Nothing

@@ -73,7 +73,7 @@ Partial Public Class PmsMGTReportNet4
                "FROM ((((sale LEFT JOIN saledetail ON saledetail.invno = sale.invno) LEFT JOIN product ON saledetail.pno1 =product.pno1) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=SALE.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO)left join msr  on msr.msrno=PARTYSHAREDETAIL.msrno " & _
                "where SALE.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & _
                 "# and  PARTYSHAREDETAIL.msrno in ( " & P_TPRODs & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(SALE.INVDaTE,'MMM yy') " & _
-                "group by msrname,product.pno1,product.pname union " & _
+                "group by msrname,product.pno1,product.pname union all " & _
                "SELECT msr.msrname,product.pno1,product.pname,sum(partysharedetail.msrper*transferoutdetail.quantity )/100 as qty,sum(partysharedetail.msrper*transferoutdetail.quantity *transferoutdetail.rate)/100 as amt " & _
                "FROM ((((transferout LEFT JOIN transferoutdetail ON transferoutdetail.invno = transferout.invno) LEFT JOIN product ON transferoutdetail.pno1 =product.pno1) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=transferout.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO)left join msr  on msr.msrno=PARTYSHAREDETAIL.msrno " & _
                "where transferout.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & _
