@@ -144,7 +144,11 @@ Partial Public Class PmsMGTReportNet4
 
                 mRs1 = Nothing
                 mRs1 = New ADODB.Recordset
-                mRs1.Open("Select * From District Where Districtname = '" & Replace(mRs.Fields("districtname").Value & "", "'", "''") & "'", cn, ADODB.CursorTypeEnum.adOpenStatic)
+                Dim distCmd As New ADODB.Command
+                distCmd.ActiveConnection = cn
+                distCmd.CommandText = "Select * From District Where Districtno = ?"
+                distCmd.Parameters.Append(distCmd.CreateParameter("", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(mRs.Fields("districtno").Value & "")))
+                mRs1.Open(distCmd, , ADODB.CursorTypeEnum.adOpenStatic)
                 If Not IsDBNull(mRs1.Fields("Districtno").Value) Then
                     curDist = mRs1.Fields("Districtno").Value
                 Else

@@ -69,7 +69,11 @@ Partial Public Class PmsMGTReportNet4
         Do While Not HQTRRs.EOF
             ADORs = Nothing
             ADORs = New ADODB.Recordset
-            ADORs.Open("Select * From District Where Districtname = '" & Replace("" & HQTRRs.Fields("DISTRICTNAME").Value, "'", "''") & "'", cn, ADODB.CursorTypeEnum.adOpenStatic)
+            Dim distCmd As New ADODB.Command
+            distCmd.ActiveConnection = cn
+            distCmd.CommandText = "Select * From District Where Districtno = ?"
+            distCmd.Parameters.Append(distCmd.CreateParameter("", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 0, Val("" & HQTRRs.Fields("DISTRICTNO").Value)))
+            ADORs.Open(distCmd, , ADODB.CursorTypeEnum.adOpenStatic)
             tmp = ADORs.Fields("Districtno").Value
             PrdRate(x) = tmp
             x = x + 1
