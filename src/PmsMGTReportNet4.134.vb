@@ -249,7 +249,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.Col = 0
 
         ' The log text is cut to the first 200 characters of the title.
-        Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
+        Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
 
         Call pmsCloseProcess(o)
         myform.Show()

@@ -245,7 +245,7 @@ labb1:
         myform.MSHFlexGrid1.Row = 1
         myform.MSHFlexGrid1.Col = 0
         myform.Show()
-        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), "", "")
+        WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
 
         pmsCloseProcess(funmgid)
 

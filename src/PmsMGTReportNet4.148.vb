@@ -392,7 +392,7 @@ Partial Public Class PmsMGTReportNet4
             .Label3.Text = "TARGET ACHIEVEMENT REPORT [ PRODUCT WISE ] FROM " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
             .Text = "TARGET ACHIEVEMENT REPORT"
             .Show()
-            WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), "", "")
+            WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
         End With
         Exit Sub
 
