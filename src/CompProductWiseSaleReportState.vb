@@ -27,7 +27,7 @@ Partial Public Class PmsMGTReportNet4
         Dim qty, amt, monthsale, totalsale As Double
         rssql.Open("select count(*) as pcount from product where saleable=true", con, ADODB.CursorTypeEnum.adOpenStatic)
         rssql1.Open("select product.* from product where saleable=true", con, ADODB.CursorTypeEnum.adOpenStatic)
-        date1 = cdt1
+        date1 = New Date(cdt1.Year, cdt1.Month, 1)
         date2 = cdt2
         y = 2
         mth1 = date1

@@ -35,7 +35,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.ColAlignmentFixed(L) = 1
 
         L = L + 1
-        VCDT1 = cdt1
+        VCDT1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         While VCDT1 <= cdt2
             myform.MSHFlexGrid1.Cols = myform.MSHFlexGrid1.Cols + 2
             myform.MSHFlexGrid1.TextMatrix(0, L) = Format(VCDT1, "MMM yy") & "(AMT)"
@@ -109,7 +109,7 @@ Partial Public Class PmsMGTReportNet4
         L = L + 1
         myform.MSHFlexGrid1.TextMatrix(L, 1) = "TOTAL SALE IN MONTH: "
         MR = 2
-        VCDT1 = cdt1
+        VCDT1 = DateSerial(Year(cdt1), Month(cdt1), 1)
 
         While VCDT1 <= cdt2
             If ALL_PARTY = 0 Then
@@ -174,7 +174,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.TextMatrix(L, 1) = RS3.Fields("districtname").Value
             P_CODE = RS3.Fields("pcode").Value
             MR = 2
-            VCDT1 = cdt1
+            VCDT1 = DateSerial(Year(cdt1), Month(cdt1), 1)
             While VCDT1 <= cdt2
                 If qtype = 1 Then
                     sqlstr = "SELECT   SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE sale.pcode in(" & P_CODE & ")" & " AND Format(SALE.INVDATE, 'yyMM')=Format('" & VCDT1 & "', 'yyMM')  AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"

@@ -73,7 +73,7 @@ Partial Public Class PmsMGTReportNet4
         ' From here on the period comes from the Module1 dates, not from the arguments.
         cddt1 = cdt1
         cddt2 = cdt2
-        ddt1 = cdt1
+        ddt1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         ddt2 = cdt2
         Dim daycount = 0
         ' This builds one "MMM yy" label per month. For example, 1st Apr to 31st Mar gives 12
@@ -84,7 +84,7 @@ Partial Public Class PmsMGTReportNet4
             Else
                 temp = temp & "," & Format(ddt1, "MMM yy")
             End If
-            ' Stepping keeps the start day, so a last month that ends before that day is left out.
+            ' Stepping starts on the first day of the start month, so the end month is always listed.
             ddt1 = DateAdd("M", 1, ddt1)
             daycount = daycount + 1
         End While

@@ -103,11 +103,11 @@ Partial Public Class PmsMGTReportNet4
 
         Dim sdate As Date
         Dim lastDate As Date
-        sdate = cdt1
+        sdate = DateSerial(Year(cdt1), Month(cdt1), 1)
         lastDate = cdt2
-        ' sdate keeps cdt1's day while stepping a month at a time, so a last month whose day falls
-        ' before that day is dropped. Example: from the 10th of one month to the 5th of the month
-        ' three later gives three labels, not four.
+        ' sdate steps a month at a time from the first day of cdt1's month, so every month the
+        ' range touches gets a label. Example: from the 10th of one month to the 5th of the month
+        ' three later gives four labels.
         Do While sdate <= lastDate
             If lbmonth = "" Then
                 lbmonth = Format(sdate, "MMM yy")

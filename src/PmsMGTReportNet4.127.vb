@@ -54,7 +54,7 @@ Partial Public Class PmsMGTReportNet4
         ' matches a month count, so no quarter closes inside the loops and one trailing quarter
         ' column holds every month.
         mtarget = InputBox("Please Enter No. Of Month For Quarter", "Quarterly Target", 3)
-        cdt3 = cdt1
+        cdt3 = DateSerial(Year(cdt1), Month(cdt1), 1)
         cdt4 = cdt2
 
         ' Counts the months from cdt1 to cdt2, stepping one month at a time, then lowers the count
@@ -72,7 +72,7 @@ Partial Public Class PmsMGTReportNet4
 
         ReDim tsubtotval(i)
         ReDim grandtotamt(i)
-        cdt3 = cdt1
+        cdt3 = DateSerial(Year(cdt1), Month(cdt1), 1)
         cdt4 = cdt2
         Dim jk As Integer = 0
         While cdt3 <= cdt4

@@ -66,7 +66,7 @@ Partial Public Class PmsMGTReportNet4
             ' falls inside the months, and the trailing block adds a single subtotal covering
             ' every month.
             mo1 = InputBox("Please Enter No. Of Month For Quarter", "Quarterly Target", 3)
-            mon = cdt1
+            mon = DateSerial(Year(cdt1), Month(cdt1), 1)
             mon2 = cdt2
             n = 0
             ' This counts whole-month steps from cdt1 up to cdt2, and n ends one below the count,
@@ -81,7 +81,7 @@ Partial Public Class PmsMGTReportNet4
             ' An array declared with (n) has n + 1 slots, one per month label.
             Dim cnvmonth(n) As Object
             Dim bal(n) As Object
-            mon = cdt1
+            mon = DateSerial(Year(cdt1), Month(cdt1), 1)
             mon2 = cdt2
             mon3 = 0
             Dim mntuple As String

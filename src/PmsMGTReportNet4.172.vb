@@ -35,12 +35,12 @@ Partial Public Class PmsMGTReportNet4
 		Dim rs As New ADODB.Recordset
 		rssql.Open("select count(*) as pcount from product where saleable=true", con, ADODB.CursorTypeEnum.adOpenStatic)
 		rssql1.Open("select product.* from product where saleable=true", con, ADODB.CursorTypeEnum.adOpenStatic)
-		date1 = cdt1
+		date1 = New Date(cdt1.Year, cdt1.Month, 1)
 		date2 = cdt2
 		Dim fyear, tyear As Date
 		Dim y As Integer = 2
 		Dim tmpdate As Date = date1
-		While tmpdate < date2
+		While tmpdate <= date2
 			y = y + 2
 			ReturnDate(tmpdate, fyear, tyear)
 			tmpdate = DateAdd("m", 1, tmpdate.AddDays(DateDiff(DateInterval.Day, endmth, startmth)))

@@ -60,7 +60,7 @@ Partial Public Class PmsMGTReportNet4
         ' each month.
         Rs_count.Open("select area.* from area", CN, 3)
 
-        DFROM = cdt1 : DTO = cdt2
+        DFROM = New Date(cdt1.Year, cdt1.Month, 1) : DTO = cdt2
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)
         myform.Text = "|| Monthly Comparison For All Area ||"
         myform.Label3.Text = "Monthly Comparison (All Area) From : " & Format(cdt1, "MMM yyyy") & " To " & Format(cdt2, "MMM yyyy")
@@ -70,7 +70,7 @@ Partial Public Class PmsMGTReportNet4
         ' Columns are counted as area and state plus one per month step, with the final +1 for
         ' TOTAL.
         C = 2
-        Do While tmpdate < DTO
+        Do While tmpdate <= DTO
             C = C + 1
             ReturnDate(tmpdate, firstdatetmp, lastdatetmp)
             tmpdate = DateAdd("d", 1, tmpdate.AddDays(DateDiff(DateInterval.Day, firstdatetmp, lastdatetmp)))

@@ -27,7 +27,7 @@ Partial Public Class PmsMGTReportNet4
         area = area + 4
         RS5.Close()
         RS5.Open("select area.* from area", scn, 3)
-        SD = cdt1
+        SD = New Date(cdt1.Year, cdt1.Month, 1)
         fd = cdt2
 
 
@@ -39,7 +39,7 @@ Partial Public Class PmsMGTReportNet4
         ed = fd
         ' Starts at 2 for the area and state columns, and each pass adds one month column.
         MonthCount = 2
-        Do While var < ed
+        Do While var <= ed
 
             MonthCount = MonthCount + 1
             ReturnDate(var, Nothing, Nothing)

@@ -69,7 +69,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColAlignment(cc1, 1)
         myform.MSHFlexGrid1.set_ColAlignmentFixed(cc1, 1)
         cc1 = cc1 + 1
-        cdt = cdt1
+        cdt = DateSerial(Year(cdt1), Month(cdt1), 1)
         Do Until cdt > cdt2
             myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols + 3)
             myform.MSHFlexGrid1.set_TextMatrix(0, cc1, Format(cdt, "MMM yy") & "(QTY)")
@@ -166,7 +166,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.set_TextMatrix(cc1, 1, "TOTAL SALE IN MONTH : ")
                 cc2 = 2
 
-                cdt = cdt1
+                cdt = DateSerial(Year(cdt1), Month(cdt1), 1)
                 Do Until cdt > cdt2
                     If qtype = 1 Then
                         sqlstring = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict in(" & distcode & ") AND Format(SALE.INVDATE, 'YYMM')=Format('" & cdt & "', 'YYMM')AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
@@ -234,7 +234,7 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.set_TextMatrix(cc1, 0, rp("PNO1").Value)
                         myform.MSHFlexGrid1.set_TextMatrix(cc1, 1, rp("pname").Value)
                         cc2 = 2
-                        cdt = cdt1
+                        cdt = DateSerial(Year(cdt1), Month(cdt1), 1)
                         Do Until cdt > cdt2
                             If qtype = 1 Then
                                 sqlstring = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict in(" & distcode & ") AND Format(SALE.INVDATE, 'yyMM')=Format('" & cdt & "', 'yyMM') AND SALEDETAIL.PNO1=" & rp.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
@@ -301,7 +301,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.Col = 1
                 myform.MSHFlexGrid1.CellFontBold = True
                 myform.MSHFlexGrid1.set_TextMatrix(cc1, 1, "HQtr TOTAL :")
-                cdt = cdt1
+                cdt = DateSerial(Year(cdt1), Month(cdt1), 1)
                 Do Until cdt > cdt2
                     myform.MSHFlexGrid1.Row = cc1
                     myform.MSHFlexGrid1.Col = cc2
@@ -342,7 +342,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.Col = 1
             myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
             myform.MSHFlexGrid1.set_TextMatrix(cc1, 1, "G TOTAL : ")
-            cdt = cdt1
+            cdt = DateSerial(Year(cdt1), Month(cdt1), 1)
             Do Until cdt > cdt2
                 myform.MSHFlexGrid1.Row = cc1
                 myform.MSHFlexGrid1.Col = cc2

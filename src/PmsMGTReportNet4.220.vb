@@ -44,7 +44,7 @@ Partial Public Class PmsMGTReportNet4
          .MSHFlexGrid1.set_ColWidth(0, 3000)
          .MSHFlexGrid1.set_ColAlignment(0, 1)
          .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
-         i = cdt1
+         i = DateSerial(Year(cdt1), Month(cdt1), 1)
          j = cdt2
          While i <= j
             ss = VB.Format(i, "MMM yy")

@@ -18,7 +18,7 @@ Partial Public Class PmsMGTReportNet4
         Dim TempMonthList As Object
 
         Dim DtTemp9 As Object
-        DtTemp9 = cdt1
+        DtTemp9 = DateSerial(Year(cdt1), Month(cdt1), 1)
         Dim DtTemp10 As Object
         DtTemp10 = cdt2
         Dim MnthTemp6 As Object

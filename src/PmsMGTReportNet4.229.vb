@@ -68,7 +68,7 @@ Partial Public Class PmsMGTReportNet4
         myform.Label3.Text = "Product Wise Msr Wise Sale Report From " & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy")
         Dim errd As Date
         Dim errc, curc As Int64
-        scnt = cdt1
+        scnt = New Date(cdt1.Year, cdt1.Month, 1)
         errd = cdt2
         counts = DateDiff(DateInterval.Month, scnt, errd)
         errc = counts

@@ -106,7 +106,7 @@ Partial Public Class PmsMGTReportNet4
                 I_PCODE = Local_pty_rs.Fields("pcode").Value
                 Call myform.MSHFlexGrid1.set_TextMatrix(SNo, 0, Str(Local_pty_rs.Fields("pcode").Value))
                 Call myform.MSHFlexGrid1.set_TextMatrix(SNo, 1, (Local_pty_rs.Fields("pname").Value))
-                dtm = cdt1
+                dtm = DateSerial(Year(cdt1), Month(cdt1), 1)
                 While dtm <= cdt2
                     SNo = SNo + 1
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1

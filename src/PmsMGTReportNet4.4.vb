@@ -52,7 +52,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColAlignmentFixed(iRow, 1)
         iRow = iRow + 1
         GDate = cdt1
-        While GDate <= cdt2
+        While Val(VB.Format(GDate, "yyMM")) <= Val(VB.Format(cdt2, "yyMM"))
             myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols() + 3)
             myform.MSHFlexGrid1.set_TextMatrix(0, iRow, VB.Format(GDate, "MMM yy") & "(QTY)")
             myform.MSHFlexGrid1.set_ColWidth(iRow, 1500)
@@ -139,7 +139,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.set_TextMatrix(iRow, 1, "TOTAL SALE IN MONTH: ")
                 iCol = 2
                 GDate = cdt1
-                While GDate <= cdt2
+                While Val(VB.Format(GDate, "yyMM")) <= Val(VB.Format(cdt2, "yyMM"))
                     If qtype = 1 Then
                         sSQL = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM (((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode)LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND Val(Format(SALE.INVDATE, 'yyMM'))=Format('" & GDate & "', 'yyMM')AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
                     ElseIf qtype = 2 Then
@@ -199,7 +199,7 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.set_TextMatrix(iRow, 1, M_Rs.Fields("pname").Value)
                         iCol = 2
                         GDate = cdt1
-                        While GDate <= cdt2
+                        While Val(VB.Format(GDate, "yyMM")) <= Val(VB.Format(cdt2, "yyMM"))
                             If qtype = 1 Then
                                 sSQL = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM (((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode)LEFT JOIN district ON district.districtno=party.partydistrict)WHERE district.areano in(" & m_areano & ") AND Val(Format(SALE.INVDATE, 'yyMM'))=Val(Format('" & GDate & "', 'yyMM'))" & " AND SALEDETAIL.PNO1=" & M_Rs.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
                             ElseIf qtype = 2 Then
@@ -289,7 +289,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
             myform.MSHFlexGrid1.set_TextMatrix(iRow, 1, "GRAND TOTAL : ")
             GDate = cdt1
-            While GDate <= cdt2
+            While Val(VB.Format(GDate, "yyMM")) <= Val(VB.Format(cdt2, "yyMM"))
                 myform.MSHFlexGrid1.Row = iRow
                 myform.MSHFlexGrid1.Col = iCol
                 myform.MSHFlexGrid1.CellBackColor = Color.Yellow

@@ -87,7 +87,7 @@ Partial Public Class PmsMGTReportNet4
         Dim STrfrom2 As String
         Dim Cols As Integer
 
-        CDate11 = cdt1
+        CDate11 = DateSerial(Year(cdt1), Month(cdt1), 1)
         CDate22 = cdt2
 
         Do While CDate11 <= CDate22

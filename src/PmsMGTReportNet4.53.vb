@@ -48,7 +48,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColAlignment(1, 1)
         myform.MSHFlexGrid1.set_ColAlignmentFixed(1, 1)
 
-        ftdt = cdt1
+        ftdt = DateSerial(Year(cdt1), Month(cdt1), 1)
         Do While ftdt <= cdt2
             K = myform.MSHFlexGrid1.get_Cols()
             myform.MSHFlexGrid1.set_Cols(K + 2)
@@ -155,7 +155,7 @@ Partial Public Class PmsMGTReportNet4
                     sno = sno + 1
                     myform.MSHFlexGrid1.set_TextMatrix(sno, 0, rsTable.Fields("Product").Value)
                     I = 2
-                    ftdt = cdt1
+                    ftdt = DateSerial(Year(cdt1), Month(cdt1), 1)
                     Do Until ftdt > cdt2
                         sql = "Select Sum(Saledetail.Quantity) As Qty From ((Saledetail left join sale on sale.invno=saledetail.invno)left join party on party.pcode=sale.pcode) where party.partydistrict in(" & CStr(f) & ") and saledetail.pno1 in(" & prdno1 & ") and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND Format(SALE.INVDATE, 'yyMM')=Format('" & CStr(ftdt) & "', 'yyMM')"
                         rssale = Nothing

@@ -32,7 +32,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColWidth(1, 3000)
         myform.MSHFlexGrid1.set_ColAlignment(1, flexAlignLeftCenter)
         myform.MSHFlexGrid1.set_ColAlignmentFixed(1, flexAlignLeftCenter)
-        dt = cdt1
+        dt = DateSerial(Year(cdt1), Month(cdt1), 1)
         While dt <= cdt2
             s1 = myform.MSHFlexGrid1.get_Cols()
             myform.MSHFlexGrid1.set_Cols(s1 + 2)
@@ -145,7 +145,7 @@ Partial Public Class PmsMGTReportNet4
                     ptr1 = ptr1 + 1
                     myform.MSHFlexGrid1.set_TextMatrix(ptr1, 0, rssq1.Fields("Product").Value)
                     ptr = 2
-                    dt = cdt1
+                    dt = DateSerial(Year(cdt1), Month(cdt1), 1)
                     While dt <= cdt2
                         strsql = ("Select Sum(Saledetail.Quantity) As Qty From " & _
                                   "((Saledetail left join sale on sale.invno=saledetail.invno)left join party on party.pcode=sale.pcode) " & _

@@ -47,7 +47,7 @@ Partial Public Class PmsMGTReportNet4
         If IsDate(cdt1) = False Then Exit Function
         If IsDate(cdt2) = False Then Exit Function
         Dim CDT11 As Date, cdt22 As Date, MonthCount As Double
-        CDT11 = cdt1
+        CDT11 = DateSerial(Year(cdt1), Month(cdt1), 1)
         cdt22 = cdt2
         ' Counts the months stepped from cdt1 until past cdt2. For example, the 1st of Jan to the
         ' 31st of Mar gives 3.
@@ -57,7 +57,7 @@ Partial Public Class PmsMGTReportNet4
         Loop
         Dim jj As Integer = 0, sm() As String, Count As Integer, SMM_Mmyy As String
         ReDim sm(MonthCount - 1)
-        CDT11 = cdt1
+        CDT11 = DateSerial(Year(cdt1), Month(cdt1), 1)
         cdt22 = cdt2
         jj = 0
         ' This walk must take the same steps as the counting loop so that sm fits its MonthCount

@@ -60,7 +60,7 @@ Partial Public Class PmsMGTReportNet4
 
         '----------find period difference
 
-        rstdate1 = cdt1
+        rstdate1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         rstdate2 = cdt2
         ' Counts the months from cdt1 up to cdt2, each start date included, so a 01/04/2023 to
         ' 31/03/2024 period gives rstcount = 12, one report column per month.
@@ -73,7 +73,7 @@ Partial Public Class PmsMGTReportNet4
 
         ReDim ColumnHead(rstcount - 1)
         n = 0
-        rstdate1 = cdt1
+        rstdate1 = DateSerial(Year(cdt1), Month(cdt1), 1)
         rstdate2 = cdt2
         While CDate(rstdate1) <= CDate(rstdate2)
             ColumnHead(n) = Format(rstdate1, "MMM yy")

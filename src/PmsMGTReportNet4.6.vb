@@ -66,9 +66,9 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColAlignmentFixed(Cl_No, 1)
         Cl_No = Cl_No + 1
         dt = cdt1
-        ' A month is added only while the date stepped from cdt1 is on or before cdt2. From 15 Jan
-        ' to 10 Mar, this gives Jan and Feb.
-        Do While dt <= cdt2
+        ' A month is added while its year and month are not past cdt2's. From 15 Jan to 10 Mar,
+        ' this gives Jan, Feb and Mar.
+        Do While Val(Format(dt, "yyMM")) <= Val(Format(cdt2, "yyMM"))
             ' Each month takes three columns: quantity, amount and percentage share.
             myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols + 3)
             myform.MSHFlexGrid1.set_TextMatrix(0, Cl_No, Format(dt, "MMM yy") & "(QTY)")
@@ -138,7 +138,7 @@ Partial Public Class PmsMGTReportNet4
         ' The first increment makes the month's amount land in column 3, its AMT column.
         PNO = 2
         dt = cdt1
-        Do While dt <= cdt2
+        Do While Val(Format(dt, "yyMM")) <= Val(Format(cdt2, "yyMM"))
             If qtype = 1 Then
                 query = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) WHERE Format(SALE.INVDATE, 'yyMM')=Format('" & dt & "', 'yyMM')AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
             ElseIf qtype = 2 Then

@@ -56,7 +56,7 @@ Dim CNF, DD, DD1 As Date
 Dim CDT5, CDT6 As Date
 Dim I, J, K, L, M As Integer
 Dim cntr As Double
-CDT5 = cdt1
+CDT5 = DateSerial(Year(cdt1), Month(cdt1), 1)
 CDT6 = cdt2
 ' Counts the months in the period, including the month of cdt2. A period from the 1st of one month
 ' to the last day of the 12th month gives cntr = 12.
@@ -69,7 +69,7 @@ Dim staff
 ReDim staff(cntr - 1)
 
 I = 0
-CDT5 = cdt1
+CDT5 = DateSerial(Year(cdt1), Month(cdt1), 1)
 CDT6 = cdt2
 While CDT5 <= CDT6
     staff(I) = Format(CDT5, "MMM yy")

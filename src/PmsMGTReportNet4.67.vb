@@ -65,7 +65,7 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
 
-        monthfrom = cdt1
+        monthfrom = DateSerial(Year(cdt1), Month(cdt1), 1)
         monthto = cdt2
 
 
@@ -82,7 +82,7 @@ Partial Public Class PmsMGTReportNet4
         ReDim MonYear(j - 1)
 
         MonLst = 0
-        monthfrom = cdt1
+        monthfrom = DateSerial(Year(cdt1), Month(cdt1), 1)
         monthto = cdt2
         Do Until CDate(monthfrom) > CDate(monthto)
             MonYear(MonLst) = Format(monthfrom, "MMM yy")

@@ -58,7 +58,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColAlignment(c1, 1)
         myform.MSHFlexGrid1.set_ColAlignmentFixed(c1, 1)
         c1 = c1 + 1
-        CDT = cdt1
+        CDT = DateSerial(Year(cdt1), Month(cdt1), 1)
         Do While CDT <= cdt2
             myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols + 2)
             myform.MSHFlexGrid1.set_TextMatrix(0, c1, Format(CDT, "MMM yy") & "(AMT)")
@@ -143,7 +143,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(c1, 1, "TOTAL SALE IN MONTH : ")
 
         c2 = 2
-        CDT = cdt1
+        CDT = DateSerial(Year(cdt1), Month(cdt1), 1)
         Do While CDT <= cdt2
             If ALL_PARTY = 0 Then
 
@@ -254,7 +254,7 @@ Partial Public Class PmsMGTReportNet4
             x = Rs.Fields("pcode").Value
 
             c2 = 2
-            CDT = cdt1
+            CDT = DateSerial(Year(cdt1), Month(cdt1), 1)
             Do While CDT <= cdt2
                 If qtype = 1 Then
                     strsql = "SELECT   SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT" & " FROM (saledetail LEFT JOIN sale ON sale.invno=saledetail.invno)  WHERE sale.pcode in(" & x & ") AND Format(SALE.INVDATE, 'yyMM')=Format('" & CDT & "', 'yyMM')  AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"

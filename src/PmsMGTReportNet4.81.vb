@@ -104,11 +104,10 @@ Partial Public Class PmsMGTReportNet4
 
         Sk = "select area.areaname,area.areano from area order by areaname"
         datecols = ""
-        TmpAreadt = cdt1
+        TmpAreadt = DateSerial(Year(cdt1), Month(cdt1), 1)
         Dim Coltot As Integer
-        ' Adds one "MMM yy" column per step of one calendar month from cdt1, keeping the day of
-        ' cdt1. A start on the 15th and an end on the 10th two months later gives two columns, not
-        ' three.
+        ' Adds one "MMM yy" column per step of one calendar month from the first day of cdt1's
+        ' month, so a start on the 15th and an end on the 10th two months later gives three columns.
         While TmpAreadt <= cdt2
             If datecols = "" Then
                 datecols = Format(TmpAreadt, "MMM yy")

@@ -175,7 +175,7 @@ Partial Public Class PmsMGTReportNet4
 		
 		
 		lCol = lCol + 1
-		aedate = cdt1
+		aedate = DateSerial(Year(cdt1), Month(cdt1), 1)
 		Do While aedate <= cdt2
 			myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols + 2)
 			myform.MSHFlexGrid1.set_TextMatrix(0, lCol, Format(aedate, "MMM yy") & "(QTY)")
@@ -267,7 +267,7 @@ Partial Public Class PmsMGTReportNet4
 						myform.MSHFlexGrid1.set_TextMatrix(lCol, 0, rsmyrec.Fields("PNO1").Value)
 						myform.MSHFlexGrid1.set_TextMatrix(lCol, 1, rsmyrec.Fields("pname").Value)
 						lCount = 2
-						aedate = cdt1
+						aedate = DateSerial(Year(cdt1), Month(cdt1), 1)
 						Do While aedate <= cdt2
 							If qtype = 1 Then 'sale
 								lstrSQL = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode) WHERE party.partydistrict in(" & dcode & ") AND Val(Format(SALE.INVDATE, 'YYMM'))=Val(Format('" & aedate & "', 'YYMM')) AND SALEDETAIL.PNO1=" & rsmyrec.Fields("PNO1").Value & " AND SALE.INVDATE between # " & P_Dt1 & "# and # " & P_Dt2 & "#"
@@ -332,7 +332,7 @@ Partial Public Class PmsMGTReportNet4
 				myform.MSHFlexGrid1.CellFontBold = True
 				myform.MSHFlexGrid1.set_TextMatrix(lCol, 1, "HQtr TOTAL :")
 				
-				aedate = cdt1
+				aedate = DateSerial(Year(cdt1), Month(cdt1), 1)
 				Do While aedate <= cdt2
 					myform.MSHFlexGrid1.Row = lCol
 					myform.MSHFlexGrid1.Col = lCount
@@ -374,7 +374,7 @@ Partial Public Class PmsMGTReportNet4
 			myform.MSHFlexGrid1.Col = 1
 			myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
 			myform.MSHFlexGrid1.set_TextMatrix(lCol, 1, "GRAND TOTAL :")
-			aedate = cdt1
+			aedate = DateSerial(Year(cdt1), Month(cdt1), 1)
 			Do While aedate <= cdt2
 				myform.MSHFlexGrid1.Row = lCol
 				myform.MSHFlexGrid1.Col = lCount

@@ -42,7 +42,7 @@ Partial Public Class PmsMGTReportNet4
         rs3 = Nothing
         rs3 = New ADODB.Recordset
         rs3.Open(ss, cn, ADODB.CursorTypeEnum.adOpenStatic)
-        dt1 = cdt1
+        dt1 = New Date(cdt1.Year, cdt1.Month, 1)
         dt2 = cdt2
         myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Text = "Monthly Comparison For All Head Quarter"
@@ -107,9 +107,8 @@ Partial Public Class PmsMGTReportNet4
             runningval1 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", runningstr1)
         End If
 
-        ' A month is included while its date, kept on cdt1's day, is not after cdt2. For example,
-        ' 15 Mar to 10 May gives Mar and Apr only, because 15 May is later. AddMonths clamps to
-        ' the month end, so 31 Jan becomes 28 Feb in a non-leap year.
+        ' A month is included while its first day is not after cdt2. For example, 15 Mar to 10 May
+        ' gives Mar, Apr and May.
         Do While Not dt1 > dt2
 
             ' These totals restart for each month and feed only that month's yellow TOTAL row.

@@ -118,7 +118,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.set_TextMatrix(i1, 0, Str(RS_SALE.Fields("pcode").Value))
                 myform.MSHFlexGrid1.set_TextMatrix(i1, 1, RS_SALE.Fields("pname").Value)
                 Dim cdt As Date
-                cdt = cdt1
+                cdt = DateSerial(Year(cdt1), Month(cdt1), 1)
                 Do While cdt <= cdt2
                     i1 = i1 + 1
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
