@@ -144,11 +144,7 @@ Partial Public Class PmsMGTReportNet4
 
                 mRs1 = Nothing
                 mRs1 = New ADODB.Recordset
-                Dim distCmd As New ADODB.Command
-                distCmd.ActiveConnection = cn
-                distCmd.CommandText = "Select * From District Where Districtno = ?"
-                distCmd.Parameters.Append(distCmd.CreateParameter("", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(mRs.Fields("districtno").Value & "")))
-                mRs1.Open(distCmd, , ADODB.CursorTypeEnum.adOpenStatic)
+                mRs1 = AsmOpenStaticRecordset(cn, "Select * From District Where Districtno = ?", New List(Of Object) From {Val(mRs.Fields("districtno").Value & "")})
                 If Not IsDBNull(mRs1.Fields("Districtno").Value) Then
                     curDist = mRs1.Fields("Districtno").Value
                 Else

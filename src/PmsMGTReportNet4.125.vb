@@ -252,11 +252,7 @@ Partial Public Class PmsMGTReportNet4
                 datT = New ADODB.Recordset
                 ' The district is looked up again by its number to get its Districtno. A Null
                 ' number becomes 0.
-                Dim distCmd As New ADODB.Command
-                distCmd.ActiveConnection = mstrConn
-                distCmd.CommandText = "Select * From District Where Districtno = ?"
-                distCmd.Parameters.Append(distCmd.CreateParameter("", DataTypeEnum.adInteger, ParameterDirectionEnum.adParamInput, 0, Val(datmain.Fields("Districtno").Value & "")))
-                datT.Open(distCmd, , CursorTypeEnum.adOpenStatic)
+                datT = AsmOpenStaticRecordset(mstrConn, "Select * From District Where Districtno = ?", New List(Of Object) From {Val(datmain.Fields("Districtno").Value & "")})
                 If IsDBNull(datT.Fields("Districtno").Value) = False Then
                     gdist = datT.Fields("Districtno").Value
                 Else

@@ -69,11 +69,7 @@ Partial Public Class PmsMGTReportNet4
         Do While Not HQTRRs.EOF
             ADORs = Nothing
             ADORs = New ADODB.Recordset
-            Dim distCmd As New ADODB.Command
-            distCmd.ActiveConnection = cn
-            distCmd.CommandText = "Select * From District Where Districtno = ?"
-            distCmd.Parameters.Append(distCmd.CreateParameter("", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 0, Val("" & HQTRRs.Fields("DISTRICTNO").Value)))
-            ADORs.Open(distCmd, , ADODB.CursorTypeEnum.adOpenStatic)
+            ADORs = AsmOpenStaticRecordset(cn, "Select * From District Where Districtno = ?", New List(Of Object) From {Val("" & HQTRRs.Fields("DISTRICTNO").Value)})
             tmp = ADORs.Fields("Districtno").Value
             PrdRate(x) = tmp
             x = x + 1

@@ -65,11 +65,7 @@ Partial Public Class PmsMGTReportNet4
         bh_strsql1 = "Select * From District Where DistrictnO in (" & P_TPROD1 & ") order by DISTRICTNAME"
         otemprs1_c.Open(bh_strsql1, ood, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
         Do While otemprs1_c.EOF = False
-            Dim distCmd As New ADODB.Command
-            distCmd.ActiveConnection = ood
-            distCmd.CommandText = "Select * From District Where Districtno = ?"
-            distCmd.Parameters.Append(distCmd.CreateParameter("", DataTypeEnum.adInteger, ParameterDirectionEnum.adParamInput, 0, Val(otemprs1_c.Fields("DISTRICTNO").Value & "")))
-            otemprs.Open(distCmd, , CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            otemprs = AsmOpenStaticRecordset(ood, "Select * From District Where Districtno = ?", New List(Of Object) From {Val(otemprs1_c.Fields("DISTRICTNO").Value & "")})
             distr1 = otemprs.Fields("Districtno").Value
             DistnoC(CntC2) = distr1
             CntC2 = CntC2 + 1

@@ -231,11 +231,7 @@ Partial Public Class PmsMGTReportNet4
             Rs1 = Nothing
             Rs1 = New ADODB.Recordset
             ' The district row is looked up again by its number.
-            Dim distCmd As New ADODB.Command
-            distCmd.ActiveConnection = mcn
-            distCmd.CommandText = "Select * From District Where Districtno = ?"
-            distCmd.Parameters.Append(distCmd.CreateParameter("", ADODB.DataTypeEnum.adInteger, ADODB.ParameterDirectionEnum.adParamInput, 0, Val(Rs.Fields("districtno").Value & "")))
-            Rs1.Open(distCmd, , ADODB.CursorTypeEnum.adOpenStatic)
+            Rs1 = AsmOpenStaticRecordset(mcn, "Select * From District Where Districtno = ?", New List(Of Object) From {Val(Rs.Fields("districtno").Value & "")})
 
             ' An empty district number becomes 0. The queries that follow then look for district
             ' 0.
