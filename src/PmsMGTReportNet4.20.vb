@@ -60,12 +60,14 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the function with no report and no stack entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
 
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -77,8 +79,10 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
         If Not IsDate(cdt1) Then
+            cn.Close()
             Exit Function
         ElseIf Not IsDate(cdt2) Then
+            cn.Close()
             Exit Function
         End If
         tst1 = "|SL|SALE, TRANSEROUT"
@@ -98,7 +102,7 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(tst1, 1, tst, tstWidth, tstFlag, 1, cn, 0, "", "", SqlStr, 0, tst2, tst2Width, tst2Flag, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, DisplayTitle, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
-
+            cn.Close()
         Else
 
 
@@ -121,6 +125,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' Only the header row means there are no districts to pick.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -155,7 +160,7 @@ Partial Public Class PmsMGTReportNet4
                 Next
             End If
             If xstr = "" Then
-
+                cn.Close()
                 Exit Function
 
             End If
