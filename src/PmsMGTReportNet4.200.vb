@@ -42,11 +42,13 @@ Partial Public Class PmsMGTReportNet4
             rssyn.Close()
             ' A dialog result of 5 ends the report without running it.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -103,9 +105,11 @@ Partial Public Class PmsMGTReportNet4
         Dim SK_Status As Integer
         ' A rejected picker runs nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            conn.Close()
         Else
             ' A grid with one row holds only its header, so there is nothing to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                conn.Close()
                 Exit Function
             End If
             ' Both or neither of the first two rows ticked gives status 3. Only row 1 gives 1, and
@@ -123,6 +127,7 @@ Partial Public Class PmsMGTReportNet4
             Dim Sk_Iv_Type As String
             Sk_Dispflag = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                conn.Close()
                 Exit Function
             End If
             ' Ticked rows (column 1 = 1) add their column 3 value. If no row is ticked, every row
@@ -151,6 +156,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             Sk_Dispflag = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                conn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -180,6 +186,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             ReDim Preserve Sk_Rep_AreaNo(Sk_Dispflag - 1)
             If Sk_Area = "" Then
+                conn.Close()
                 Exit Function
             End If
             conn.Close()
