@@ -74,20 +74,22 @@ Partial Public Class PmsMGTReportNet4
             ' A return of 5 from the date dialog ends without running the report or touching the
             ' history stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                VAR_CONSTRING.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    VAR_CONSTRING.Close()
                     Exit Function
                 End If
             End If
         End If
         ' Month-first text keeps the period bounds independent of the machine's regional date
         ' format.
-        frmdate = VB.Format(cdt1, "MM/dd/yyyy")
-        todate = VB.Format(cdt2, "MM/dd/yyyy")
+        frmdate = VB.Format(cdt1, "MM'/'dd'/'yyyy")
+        todate = VB.Format(cdt2, "MM'/'dd'/'yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -125,8 +127,10 @@ Partial Public Class PmsMGTReportNet4
       0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / District wise Report", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            VAR_CONSTRING.Close()
             Exit Function
         ElseIf SK_FrmCusparty.cbCheckReject.Checked = True Then
+            VAR_CONSTRING.Close()
             Exit Function
         Else
             ' Ticking both type rows, or neither, gives 3. Row 1 alone gives 1, and row 2 alone
@@ -146,6 +150,7 @@ Partial Public Class PmsMGTReportNet4
             ' A grid with only its header row has nothing to choose from, so the report is not
             ' run.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                VAR_CONSTRING.Close()
                 Exit Function
             End If
 
@@ -174,6 +179,7 @@ Partial Public Class PmsMGTReportNet4
 
             cnt_sale = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                VAR_CONSTRING.Close()
                 Exit Function
             End If
            
@@ -207,6 +213,7 @@ Partial Public Class PmsMGTReportNet4
             End If
 
             If selclmn = "" Then
+                VAR_CONSTRING.Close()
                 Exit Function
             End If
 
