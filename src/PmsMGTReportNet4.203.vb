@@ -208,7 +208,11 @@ Partial Public Class PmsMGTReportNet4
             Else
                 ' When the status call returns True, the sub returns at once. The rows built so
                 ' far stay in the grid, and no totals or log entry are written.
-                If SK_ModGlobal.pmsProcessStatus(lCnt, "") Then Exit Sub
+                If SK_ModGlobal.pmsProcessStatus(lCnt, "") Then
+                    If Rs.State = 1 Then Rs.Close()
+                    mcn.Close()
+                    Exit Sub
+                End If
             End If
             mprocess = "Gathering Information....."
 
@@ -282,7 +286,7 @@ Partial Public Class PmsMGTReportNet4
                 ' Jet reads #...# date literals as month/day/year, so the month-end date is built
                 ' in MM/dd/yyyy whatever the local date format is. For "Apr 24" this gives
                 ' #04/30/2024#.
-                pDate = Format(mDate3, "MM/dd/yyyy")
+                pDate = mDate3.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
                 ' The month text is compared with Format(...,'MMM yy') on the database side. Its
                 ' quotes are doubled because it goes inside a string literal.
@@ -337,6 +341,19 @@ Partial Public Class PmsMGTReportNet4
                     ' Credit lines with status "P" are left out of returns, both for the month and
                     ' for the cumulative figure.
                     pstatus = "P"
+                    Amount1 = 0
+                    Amount2 = 0
+                    Amount3 = 0
+                    tmpAmount2 = 0
+                    tmpAmount3 = 0
+                    tmpAmount5 = 0
+                    tmpAmount6 = 0
+                    tmpAmount8 = 0
+                    AccuAmount1 = 0
+                    AccuAmount2 = 0
+                    AccuAmount3 = 0
+                    AccuAmount7 = 0
+                    AccuAmount8 = 0
                     rw = myform.MSHFlexGrid1.Rows
                     myform.MSHFlexGrid1.Rows = rw + 1
                     ' The month label is shown in upper case as it was given, for example "APR
@@ -409,6 +426,10 @@ Partial Public Class PmsMGTReportNet4
                             tmpAmount3 = Format(Rs1.Fields("Amount").Value, "########0.00")
                         Else
                             tmpAmount3 = "0.00"
+                        End If
+                        If IsNothing(Rs1) = False Then
+                            If Rs1.State = 1 Then Rs1.Close()
+                            Rs1 = Nothing
                         End If
                         Rs1 = Nothing
                         Rs1 = New ADODB.Recordset
