@@ -39,10 +39,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             recco.Close()
             ' A dialog result of 5 ends the routine without producing a report or a history entry.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or (IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
             End If
         End If
         ' The report receives both dates as month/day/year text.
@@ -58,10 +58,12 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(SupportedParty, 1, label, cust_dist, list, 1, con, 0, "", "", "select msrname,msrno from msr ORDER BY msrname", 0, "MSR NAME,NO", "3000,1000", "1", 1, con, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type / MSR Wise Report", "", "", False)
         ' The reject box means the user cancelled the selection form.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            con.Close()
             Exit Function
         Else
             ' One row is only the header row, so there is nothing to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                con.Close()
                 Exit Function
             End If
             ' Ticking both sale-type rows or neither gives 3, meaning both types. Ticking only the
@@ -82,6 +84,7 @@ Partial Public Class PmsMGTReportNet4
             Dim checkboxselected As Integer, ij As Object, saddr As String, k As Integer
             checkboxselected = 0
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                con.Close()
                 Exit Function
             End If
             ' The column 3 values of ticked representatives are joined with commas, for example
