@@ -14,7 +14,7 @@ Partial Public Class PmsMGTReportNet4
 
         Dim fileno As Integer
         Dim i, j As Integer
-        Dim totalli As Integer
+        Dim totalli As Double
 
         Dim MyRsTemp As New ADODB.Recordset
         Dim MyRsTemp1 As New ADODB.Recordset
@@ -22,14 +22,14 @@ Partial Public Class PmsMGTReportNet4
 
         Dim SearchSTR As String
 
-        Dim msramt As Integer
+        Dim msramt As Double
         Dim ROWINDEX As Integer
         Dim headervalue() As String
-        Dim proddisc As Integer
-        Dim totalproddisc As Integer
-        Dim totalcashdisc As Integer
-        Dim cridt As Integer
-        Dim prodtot As Integer
+        Dim proddisc As Double
+        Dim totalproddisc As Double
+        Dim totalcashdisc As Double
+        Dim cridt As Double
+        Dim prodtot As Double
         Dim pcodeno As Integer
         ReDim headervalue(10)
         Dim bcnt As Long
@@ -44,9 +44,9 @@ Partial Public Class PmsMGTReportNet4
             SearchSTR = "SELECT type, invno, invdate, total, prodwisetax, prodwisediscount, cashdiscount, total, sale.pcode, party.pname, district.districtname FROM (((sale LEFT JOIN party ON party.pcode = sale.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=SALE.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where SALE.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(SALE.INVDaTE,'MMM yy')  union " & _
             "select type,invno,invdate,total,prodwisetax,prodwisediscount,cashdiscount,total,transferout.pcode,party.pname, district.districtname  from (((TRANSFEROUT LEFT JOIN party ON party.pcode = TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=TRANSFEROUT.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(TRANSFEROUT.INVDaTE,'MMM yy') order by invno,invdate"
         ElseIf P_RTYPE = 1 Then
-            SearchSTR = "SELECT type, invno, invdate, total, prodwisetax, prodwisediscount, cashdiscount, total, sale.pcode, party.pname, district.districtname FROM (((sale LEFT JOIN party ON party.pcode = sale.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=SALE.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where SALE.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(SALE.INVDaTE,'MMM yy') order by invno,invdate"
+            SearchSTR = "SELECT DISTINCT type, invno, invdate, total, prodwisetax, prodwisediscount, cashdiscount, total, sale.pcode, party.pname, district.districtname FROM (((sale LEFT JOIN party ON party.pcode = sale.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=SALE.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where SALE.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(SALE.INVDaTE,'MMM yy') order by invno,invdate"
         ElseIf P_RTYPE = 2 Then
-            SearchSTR = "select type,invno,invdate,total,prodwisetax,prodwisediscount,cashdiscount,total,transferout.pcode,party.pname, district.districtname  from  (((TRANSFEROUT LEFT JOIN party ON party.pcode = TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=TRANSFEROUT.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(TRANSFEROUT.INVDaTE,'MMM yy') order by invno,invdate"
+            SearchSTR = "select distinct type,invno,invdate,total,prodwisetax,prodwisediscount,cashdiscount,total,transferout.pcode,party.pname, district.districtname  from  (((TRANSFEROUT LEFT JOIN party ON party.pcode = TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=TRANSFEROUT.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(TRANSFEROUT.INVDaTE,'MMM yy') order by invno,invdate"
         End If
 
         MyRsTemp = Nothing
@@ -142,6 +142,10 @@ Partial Public Class PmsMGTReportNet4
                 If VB.Val(bcnt) = 1 Then
                     fileno = pmsSetProcess("Please Wait !!! Preparing Report.....", titlemessage1)
                 ElseIf pmsProcessStatus(fileno, "") Then
+                    If MyRsTemp1.State = 1 Then MyRsTemp1.Close()
+                    If MyRsTemp2.State = 1 Then MyRsTemp2.Close()
+                    If MyRsTemp.State = 1 Then MyRsTemp.Close()
+                    MyCn.Close()
                     Exit Sub
                 End If
                 strStatus = "Gathering Information....."
@@ -187,8 +191,9 @@ Partial Public Class PmsMGTReportNet4
             prodtot = MyRsTemp.Fields("total").Value - MyRsTemp.Fields("prodwisediscount").Value - MyRsTemp.Fields("cashdiscount").Value
             pcodeno = MyRsTemp.Fields("pcode").Value
 
-            SearchSTR = "select partysharedetail.* from partysharedetail where msrno in ( " & msrn & " ) and partycode in ( " & pcodeno & " ) and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# )"
+            SearchSTR = "select sum(msrper) as msrper from partysharedetail where msrno in ( " & msrn & " ) and partycode in ( " & pcodeno & " ) and sno in (select partyshare.sno from partyshare where format(sdate,'MMM yy') = '" & Format(MyRsTemp.Fields("invdate").Value, "MMM yy") & "' )"
 
+            If MyRsTemp1.State = 1 Then MyRsTemp1.Close()
             MyRsTemp1 = Nothing
             MyRsTemp1 = New ADODB.Recordset
             MyRsTemp1.Open(SearchSTR, MyCn, 3)
@@ -208,6 +213,10 @@ Partial Public Class PmsMGTReportNet4
 
             MyRsTemp.MoveNext()
         End While
+
+        If IsNothing(MyRsTemp1) = False Then
+            If MyRsTemp1.State = 1 Then MyRsTemp1.Close()
+        End If
 
         If IsNothing(MyRsTemp2) = False Then
             If MyRsTemp2.State = 1 Then MyRsTemp2.Close()
