@@ -24,9 +24,9 @@ Partial Public Class PmsMGTReportNet4
             "union " & _
             "select type,invno,invdate,total,prodwisetax,prodwisediscount,cashdiscount,total,transferout.pcode,party.pname, district.districtname  from (((TRANSFEROUT LEFT JOIN party ON party.pcode = TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=TRANSFEROUT.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(TRANSFEROUT.INVDaTE,'MMM yy') order by invno,invdate"
         ElseIf P_RTYPE = 1 Then
-            SQLQuery = "SELECT type, invno, invdate, total, prodwisetax, prodwisediscount, cashdiscount, total, sale.pcode, party.pname, district.districtname FROM (((sale LEFT JOIN party ON party.pcode = sale.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=SALE.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where SALE.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(SALE.INVDaTE,'MMM yy') order by invno,invdate"
+            SQLQuery = "SELECT DISTINCT type, invno, invdate, total, prodwisetax, prodwisediscount, cashdiscount, total, sale.pcode, party.pname, district.districtname FROM (((sale LEFT JOIN party ON party.pcode = sale.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=SALE.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where SALE.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(SALE.INVDaTE,'MMM yy') order by invno,invdate"
         ElseIf P_RTYPE = 2 Then
-            SQLQuery = "select type,invno,invdate,total,prodwisetax,prodwisediscount,cashdiscount,total,transferout.pcode,party.pname, district.districtname  from  (((TRANSFEROUT LEFT JOIN party ON party.pcode = TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=TRANSFEROUT.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(TRANSFEROUT.INVDaTE,'MMM yy') order by invno,invdate"
+            SQLQuery = "select distinct type,invno,invdate,total,prodwisetax,prodwisediscount,cashdiscount,total,transferout.pcode,party.pname, district.districtname  from  (((TRANSFEROUT LEFT JOIN party ON party.pcode = TRANSFEROUT.pcode) LEFT JOIN district ON district.districtno = party.partydistrict) LEFT JOIN PARTYSHAREDETAIL ON PARTYSHAREDETAIL.PARTYCODE=TRANSFEROUT.PCODE) LEFT JOIN PARTYSHARE ON PARTYSHARE.SNO=PARTYSHAREDETAIL.SNO where TRANSFEROUT.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and  PARTYSHAREDETAIL.msrno in ( " & msrn & " ) and FORMAT(partyshare.sdate,'MMM yy')=format(TRANSFEROUT.INVDaTE,'MMM yy') order by invno,invdate"
         End If
         rs.Open(SQLQuery, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         SQLQuery = "select salereportword, toutreportword from parameter"
@@ -107,7 +107,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(plg) = 1 Then
                     pID = pmsSetProcess("Please Wait !!! Preparing Report.....", pBstr)
                 Else
-                    If pmsProcessStatus(pID, "") Then Exit Sub
+                    If pmsProcessStatus(pID, "") Then cn.Close() : Exit Sub
                 End If
                 ms_Legend = "Gathering Information....."
             End If
@@ -130,7 +130,7 @@ Partial Public Class PmsMGTReportNet4
             Dim lNnet, lcode
             lNnet = rs("total").Value - rs("prodwisediscount").Value - rs("cashdiscount").Value
             lcode = rs("pcode").Value
-            SQLQuery = "select partysharedetail.* from partysharedetail where msrno in ( " & msrn & " ) and partycode in ( " & lcode & " ) and sno in (select partyshare.sno from partyshare where sdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# )"
+            SQLQuery = "select sum(msrper) as msrper from partysharedetail where msrno in ( " & msrn & " ) and partycode in ( " & lcode & " ) and sno in (select partyshare.sno from partyshare where format(sdate,'MMM yy') = '" & Format(rs("invdate").Value, "MMM yy") & "' )"
 
             rs2.Open(SQLQuery, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             myform.MSHFlexGrid1.set_TextMatrix(gRow, 8, Format(lNnet, "########0.00"))
@@ -160,6 +160,8 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(gRow, 9, Format(lNtotalshare, "########0.00"))
 
         Call pmsCloseProcess(pID)
+        rs5.Close()
+        cn.Close()
         Exit Sub
 Err_Sub:
         MsgBox(Err.Description + " " + CStr(Err.Number))
