@@ -44,10 +44,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             cmnrs1.Close()
             ' A dialog result of 5 ends here with nothing pushed onto the stack.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then CmnCon1.Close() : Exit Function
         Else
             If ((Not IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or ((Not IsDate(cdt2)) Or cdt2 = "12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then CmnCon1.Close() : Exit Function
             End If
         End If
         ' The format is fixed as MM/dd/yyyy whatever the culture, e.g. 04/01/2023.
@@ -70,6 +70,7 @@ Partial Public Class PmsMGTReportNet4
         RepName = "SELECT ASM Wise Report"
         Sk_LoadCusparty(msql, 0, TableColHead1, ColumnWidthList, DefaultValue, 1, CmnCon1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, RepName, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            CmnCon1.Close()
             Exit Function
         Else
             Dim UserSelect As String
@@ -79,6 +80,7 @@ Partial Public Class PmsMGTReportNet4
             ' If the grid holds only the header row, no managers exist and the report does not
             ' run.
             If SK_FrmCusparty.MshFlexGrid1.Rows = 1 Then
+                CmnCon1.Close()
                 Exit Function
             End If
             For k = 1 To SK_FrmCusparty.MshFlexGrid1.Rows - 1
