@@ -125,6 +125,9 @@ Partial Public Class PmsMGTReportNet4
                     i1 = pmsSetProcess("Please Wait !!! Preparing Report.....", vn_senddstr)
                 Else
                     If pmsProcessStatus(i1, "") Then
+                        If Not IsNothing(Rs) AndAlso Rs.State = 1 Then Rs.Close()
+                        If rs1.State = 1 Then rs1.Close()
+                        cnn.Close()
                         Exit Sub
                     End If
                 End If
@@ -145,8 +148,8 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
             myform.MSHFlexGrid1.CellFontBold = True
 
-            ' The ASM name and number are taken from the first representative row of Rs.
-            myform.MSHFlexGrid1.set_TextMatrix(z, 2, Rs("asmname").Value + ", " + LTrim(RTrim(Str(Rs("asmno").Value))))
+            ' The ASM name and number are taken from the current ASM row.
+            myform.MSHFlexGrid1.set_TextMatrix(z, 2, rs1("asmname").Value + ", " + LTrim(RTrim(Str(rs1("asmno").Value))))
             myform.MSHFlexGrid1.Row = z
             myform.MSHFlexGrid1.col = 2
             myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
