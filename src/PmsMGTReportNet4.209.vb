@@ -118,6 +118,8 @@ Partial Public Class PmsMGTReportNet4
                     'Abort the process if User has clicked on Abort button 
                     If (pmsProcessStatus(ProgressBarHandle, "") = True) Then
                         ' Returning here keeps the rows built so far in the grid.
+                        rsasm.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -136,9 +138,8 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.Col = 1
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
             myform.MSHFlexGrid1.CellFontBold = True
-            ' The ASM heading takes its name and number from the joined asm columns of the first
-            ' representative row, which MoveFirst has just positioned.
-            myform.MSHFlexGrid1.set_TextMatrix(rn, 2, rsmsr.Fields("asmname").Value + ", " + LTrim(RTrim(Str(rsmsr.Fields("asmno").Value))))
+            ' The ASM heading takes its name and number from the current asm row.
+            myform.MSHFlexGrid1.set_TextMatrix(rn, 2, rsasm.Fields("asmname").Value + ", " + LTrim(RTrim(Str(rsasm.Fields("asmno").Value))))
             myform.MSHFlexGrid1.Row = rn
             myform.MSHFlexGrid1.Col = 2
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
@@ -343,6 +344,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.CellFontBold = True
 
         pmsCloseProcess(ProgressBarHandle)
+        cn.Close()
     End Sub
 
     ''' <summary>
