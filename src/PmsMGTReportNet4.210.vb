@@ -81,12 +81,14 @@ Partial Public Class PmsMGTReportNet4
             rsMain.Close()
             ' A dialog result of 5 ends the function without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnAdoSK1.Close()
                 Exit Function
             End If
         Else
             ' With universal report dates, the dialog appears only when a date is unset.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnAdoSK1.Close()
                     Exit Function
                 End If
             End If
@@ -134,6 +136,7 @@ Partial Public Class PmsMGTReportNet4
         Call SK_LoadCusparty(sql, 0, Header1, backgroundvar, form, 1, cnAdoSK1, 0, "", "", Colheadstring, 1, report, Formula, form2, 2, cnAdoSK1, seleccmplt, 1, rptMValueWise, CopiesPrint, itmx, 1, cnAdoSK1, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, Label, "", "", False)
         ' A checked reject box ends the function without a report.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnAdoSK1.Close()
             Exit Function
         End If
 
@@ -145,6 +148,7 @@ Partial Public Class PmsMGTReportNet4
         inx = 0
         ' Row 0 is the header, so a single row means nothing to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnAdoSK1.Close()
             Exit Function
         End If
         For altx = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -174,6 +178,7 @@ Partial Public Class PmsMGTReportNet4
 
         inx = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cnAdoSK1.Close()
             Exit Function
         End If
         For altx = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
