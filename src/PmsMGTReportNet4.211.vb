@@ -28,11 +28,12 @@ Partial Public Class PmsMGTReportNet4
             mstartpos = cdt1 : mDateTo = cdt2
             mDIFFS = DateDiff("m", CDate(mstartpos), CDate(mDateTo))
             Dim monthname(mDIFFS), montvalues(mDIFFS)
+            Dim mMonths As Long = Val(mDIFFS) + 1
             mDIFFS = 0
 
-            vstr = "Select '1' As Type,district.districtname as district,Sum(Saledetail.Quantity/6) As Qty From ((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Party On Sale.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno Where district.districtno In (" & P_THQR & ") And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Saledetail.Quantity > (0) Group By district.districtname"
+            vstr = "Select '1' As Type,district.districtname as district,Sum(Saledetail.Quantity/" & mMonths & ") As Qty From ((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Party On Sale.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno Where district.districtno In (" & P_THQR & ") And Sale.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Saledetail.Quantity > (0) Group By district.districtname"
 
-            vsub1 = "Select '1' As Type,district.districtname as district,Sum(Transferoutdetail.Quantity/6) As Qty From ((Transferout INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Party On Transferout.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno Where district.districtno In (" & P_THQR & ") And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Transferoutdetail.Quantity > (0) Group By district.districtname"
+            vsub1 = "Select '1' As Type,district.districtname as district,Sum(Transferoutdetail.Quantity/" & mMonths & ") As Qty From ((Transferout INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Party On Transferout.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno Where district.districtno In (" & P_THQR & ") And Transferout.Invdate Between #" & p_Dt1 & "# And #" & p_Dt2 & "# And Transferoutdetail.Quantity > (0) Group By district.districtname"
 
             vstr1 = "Select '2' As Type,district.districtname as district,Sum(inventorydetail.Quantity) As Qty From ((inventory INNER JOIN inventorydetail On inventory.inventoryno = inventorydetail.inventoryno) INNER JOIN Party On inventory.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno Where district.districtno In (" & P_THQR & ") And Format(inventory.dateofinventory,'MMM YY') = '" & vInvMonth & "' Group By district.districtname"
 
@@ -42,7 +43,7 @@ Partial Public Class PmsMGTReportNet4
             ElseIf P_RTYPE = 2 Then
                 lquery = vsub1 & " UNION " & vstr1 & " Order By district"
             ElseIf P_RTYPE = 3 Then
-                lquery = vstr & " UNION " & vsub1 & " UNION " & vstr1 & " Order By district"
+                lquery = vstr & " UNION ALL " & vsub1 & " UNION ALL " & vstr1 & " Order By district"
             End If
 
             .MSHFlexGrid1.Clear()
@@ -87,7 +88,7 @@ Partial Public Class PmsMGTReportNet4
                         If Val(cntmain) = 1 Then
                             vheadmonth = pmsSetProcess("Please Wait !!! Preparing Report.....", pMess)
                         Else
-                            If pmsProcessStatus(vheadmonth, "") = True Then Exit Sub
+                            If pmsProcessStatus(vheadmonth, "") = True Then rs.Close() : cn.Close() : Exit Sub
                         End If
                         pMess = "Gathering Information....."
                     End If

@@ -112,14 +112,14 @@ Public Class Reports89To103Tests
     Public Sub R92_HQtrStockHolding_ShowsAverageSaleStockAndDays()
         Dim w As ReportWindow = Run("SK_HeadQtrStockHolding_mAIN", Db(), Dates("01/04/2019", "31/05/2019"), Pick("2:Apr 19"))
         Assert.Equal("HQtr Wise Stock Holding from : 01/04/19 To 31/05/19", w.Label3.Text)
-        Assert.Equal("PUNE|1.67|2|35.9", Row(w, "PUNE"))
-        Assert.Equal("GRAND TOTAL|3.17|2|18.9", Row(w, "GRAND TOTAL"))
+        Assert.Equal("PUNE|5|2|12", Row(w, "PUNE"))
+        Assert.Equal("GRAND TOTAL|9.5|2|6.3", Row(w, "GRAND TOTAL"))
     End Sub
 
     <Fact>
     Public Sub R92_BothTypes_AddTransfersToTheAverage()
         Dim w As ReportWindow = Run("SK_HeadQtrStockHolding_mAIN", Db(), Dates("01/04/2019", "31/05/2019"), Pick("2:Apr 19", "3:TRANSFEROUT"))
-        Assert.Equal("PUNE|2.17|2|27.6", Row(w, "PUNE"))
+        Assert.Equal("PUNE|6.5|2|9.2", Row(w, "PUNE"))
     End Sub
 
     <Fact>
