@@ -124,9 +124,9 @@ Partial Public Class PmsMGTReportNet4
             ' Column 1 is the tick flag; column 2 holds the area name.
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 1) = 1 Then
                 If SelectedAreas = "" Then
-                    SelectedAreas = "'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) + "'"
+                    SelectedAreas = "'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") + "'"
                 Else
-                    SelectedAreas = SelectedAreas + ",'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) + "'"
+                    SelectedAreas = SelectedAreas + ",'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") + "'"
                 End If
 
                 Isel = Isel + 1
@@ -139,9 +139,9 @@ Partial Public Class PmsMGTReportNet4
         If checkallcode = 0 Then
             For k = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SelectedAreas = "" Then
-                    SelectedAreas = "'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) + "'"
+                    SelectedAreas = "'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") + "'"
                 Else
-                    SelectedAreas = SelectedAreas + ",'" + SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2) + "'"
+                    SelectedAreas = SelectedAreas + ",'" + Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(k, 2), "'", "''") + "'"
                 End If
 
                 Isel = Isel + 1
@@ -184,6 +184,7 @@ ErrDesc:
 
 
 reject:
+        cn.Close()
         Exit Sub
     End Sub
 
