@@ -125,7 +125,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(ctr14) = 1 Then
                     ProcHnd = pmsSetProcess("Please Wait !!! Preparing Report.....", RepTitle1)
                 Else
-                    If pmsProcessStatus(ProcHnd, "") = True Then Exit Sub
+                    If pmsProcessStatus(ProcHnd, "") = True Then CN.Close() : Exit Sub
                 End If
                 MyString = "Gathering Information....."
             End If
@@ -232,7 +232,7 @@ Partial Public Class PmsMGTReportNet4
                                 Ctr = myFrm.MSHFlexGrid1.Rows
                                 myFrm.MSHFlexGrid1.Rows = Ctr + 1
 
-                            ElseIf Ctr > 3 Then
+                            ElseIf Ctr > 3 And Val(district1) > 0 Then
                                 ctr6 = 0
                                 ctr7 = 0
                                 ctr9 = 0
@@ -497,6 +497,7 @@ Partial Public Class PmsMGTReportNet4
         myFrm.Show()
         myFrm = Nothing
         Call pmsCloseProcess(ProcHnd)
+        CN.Close()
 
         Exit Sub
 
