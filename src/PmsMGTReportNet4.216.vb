@@ -126,7 +126,13 @@ Partial Public Class PmsMGTReportNet4
                 If Val(bcount) = 1 Then
                     ProgressId = pmsSetProcess("Please Wait !!! Preparing Report.....", msgstr)
                 Else
-                    If pmsProcessStatus(ProgressId, "") Then Exit Sub
+                    If pmsProcessStatus(ProgressId, "") Then
+                        If rs2.State = 1 Then rs2.Close()
+                        If rsmonth.State = 1 Then rsmonth.Close()
+                        If rs.State = 1 Then rs.Close()
+                        I2.Close()
+                        Exit Sub
+                    End If
                 End If
                 ProgressMsg = "Gathering Information....."
             End If
