@@ -104,12 +104,14 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mconn.Close()
                 Exit Function
             End If
         Else
             ' With the shared date, the dialog appears only when a date is missing.
             If IsDate(Module1.cdt1) = False Or Module1.cdt1 = "12:00:00 AM" Or IsDate(Module1.cdt2) = False Or Module1.cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mconn.Close()
                     Exit Function
                 End If
             End If
@@ -145,6 +147,7 @@ Partial Public Class PmsMGTReportNet4
         ' A single row is only the header, meaning no parties were listed.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
             'No records selected
+            mconn.Close()
             Exit Function
         End If
 
@@ -176,6 +179,7 @@ Partial Public Class PmsMGTReportNet4
 
         If pcstr = "" Then
             'No Party selected
+            mconn.Close()
             Exit Function
         End If
 
