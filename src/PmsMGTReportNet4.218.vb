@@ -419,6 +419,8 @@ Partial Public Class PmsMGTReportNet4
                         vFlg = pmsSetProcess("Please Wait !!! Preparing Report.....", vType)
                     Else
                         If pmsProcessStatus(vFlg, "") Then
+                            PartyDtl.Close()
+                            CN.Close()
                             Exit Sub
                         End If
                     End If
@@ -471,6 +473,8 @@ Partial Public Class PmsMGTReportNet4
             Call pmsCloseProcess(vFlg)
             Call WriteUserlog(.Text, Mid$(.Label3.Text, 1, 200), constring, LoginOperator)
         End With
+        PartyDtl.Close()
+        CN.Close()
     End Sub
 
 End Class
