@@ -23,8 +23,8 @@ Partial Public Class PmsMGTReportNet4
 
 
         Dim Sk_Str As String
-        Dim Sk_Weight_1 As Double
-        Dim Sk_Weight_2 As Double
+        Dim Sk_Weight_1 As String
+        Dim Sk_Weight_2 As String
         Dim Sk_Head_2 As Double
         Dim Sk_Head_3 As Double
         Dim Sk_Cri_1 As String
@@ -43,8 +43,8 @@ Partial Public Class PmsMGTReportNet4
         Dim Sk_Weight_4 As Double
         Dim Sk_Cri_13 As String
         Dim Sk_Weight As Double
-        Dim Sk_Weight_5 As Double
-        Dim Sk_Weight_6 As Double
+        Dim Sk_Weight_5 As String
+        Dim Sk_Weight_6 As String
         Dim Sk_head_4 As String
 
 
@@ -75,6 +75,7 @@ Partial Public Class PmsMGTReportNet4
             Sk_RsU1.Close()
             ' A dialog result of 5 ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Sk_Con1.Close()
                 Exit Function
             End If
 
@@ -82,6 +83,7 @@ Partial Public Class PmsMGTReportNet4
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Sk_Con1.Close()
                     Exit Function
                 End If
             End If
@@ -95,9 +97,11 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
         If Not IsDate(cdt1) Then
+            Sk_Con1.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then
+            Sk_Con1.Close()
             Exit Function
         End If
 
@@ -129,9 +133,11 @@ Partial Public Class PmsMGTReportNet4
         ' A ticked reject box or a grid with only its header row means the user chose nothing, so
         ' no report is run or stacked.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Sk_Con1.Close()
             Exit Function
         Else
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Sk_Con1.Close()
                 Exit Function
             End If
             ' Rows 1 to 5 of the first grid and of the third grid are read in a fixed order. A row
@@ -201,7 +207,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
             Next I
 
-            For I = 0 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+            For I = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If sk_cnt = 0 Or Val(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(I, 1)) = 1 Then
                     If Sk_Cri_11 = "" Then
                         ' Builds a quoted, comma-separated list from column 2, e.g. ticked rows
@@ -235,15 +241,16 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 13) = CStr(Sk_Cri_7)
 
             DispRecord(DispStack, 14) = CStr(Sk_Cri_8)
-            DispRecord(DispStack, 14) = CStr(Sk_Cri_9)
+            DispRecord(DispStack, 15) = CStr(Sk_Cri_9)
 
-            DispRecord(DispStack, 14) = CStr(Sk_Cri_10)
+            DispRecord(DispStack, 16) = CStr(Sk_Cri_10)
 
-            DispRecord(DispStack, 14) = Sk_Cri_11
+            DispRecord(DispStack, 17) = Sk_Cri_11
 
             Call Sk_MonthlyComparisonPartyWise_240310(myform, constring, cdt1, cdt2, Sk_StartDate, Sk_EndDate, Sk_Head_2, Sk_Weight_3, Sk_Weight_4, Sk_Head_3, Sk_Cri_6, Sk_Weight, Sk_Cri_7, Sk_Cri_8, Sk_Cri_9, Sk_Cri_10, Sk_Cri_11, LoginOperator)
 
             SK_FrmCusparty.Close()
+            Sk_Con1.Close()
             ' The caller gets the new stack depth under key "1" and the stack records under key
             ' "2".
             retval11.Add("1", DispStack)
