@@ -83,7 +83,7 @@ Partial Public Class PmsMGTReportNet4
             numofcusparties = 0
             ' A grid with only its header row has no territories, so the report does not run.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
-                Exit Function
+                GoTo jumpthru
             End If
             ' Column 3 of each ticked row is joined with commas, e.g. rows with 12 and 15 give
             ' "12,15".
@@ -113,7 +113,7 @@ Partial Public Class PmsMGTReportNet4
                 Next
             End If
 
-            If cusqhqtr = "" Then Exit Function
+            If cusqhqtr = "" Then GoTo jumpthru
         End If
         cnssr1.Close()
         DispStack = DispStack + 1
@@ -133,5 +133,6 @@ Partial Public Class PmsMGTReportNet4
         MsgBox(Err.Description & " " & Err.Number)
         Resume Next
 jumpthru:
+        cnssr1.Close()
     End Function
 End Class
