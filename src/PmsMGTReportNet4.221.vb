@@ -44,9 +44,11 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
         If Not IsDate(cdt1) Then
+            Sk_Connect.Close()
             Exit Sub
         End If
         If Not IsDate(cdt2) Then
+            Sk_Connect.Close()
             Exit Sub
         End If
         Dim Sk_Chk1, Sk_ChkCap1, Sk_Chk2, Sk_ChkCap2, Sk_Chk3, Sk_ChkCap3, Sk_Chk4, Sk_ChkCap4, Sk_Chk5, Sk_ChkCap5 As String
@@ -79,6 +81,7 @@ Partial Public Class PmsMGTReportNet4
         Else
             ' A single row means the grid holds no selections, so no report is run.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                Sk_Connect.Close()
                 Exit Sub
             Else
                 ' Rows 1 to 5 of the first and third grids are read in order into the five check
@@ -149,7 +152,7 @@ Partial Public Class PmsMGTReportNet4
                 ' Builds a comma-separated, single-quoted list from column 2 for use in SQL.
                 ' Embedded quotes are doubled, so A'B becomes 'A''B' and a list of two reads
                 ' 'X','A''B'.
-                For SLI = 0 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
+                For SLI = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                     If Sk_CheckFieldNo = 0 Or Val(SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(SLI, 1)) = 1 Then
                         ' Sk_Cmdtext starts as Nothing, which VB treats as equal to "", so the
                         ' first item gets no leading comma.
@@ -165,6 +168,7 @@ Partial Public Class PmsMGTReportNet4
                 SK_FrmCusparty.Close()
             End If
         End If
+        Sk_Connect.Close()
     End Sub
 
 End Class
