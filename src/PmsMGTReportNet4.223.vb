@@ -6,8 +6,8 @@ Imports System.Collections.Specialized
 
 Partial Public Class PmsMGTReportNet4
     Function ProductLedgerByInvoiceArea_MAIN(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any failing step is skipped silently and execution continues, so a failed open or query
-        ' does not stop the function.
+        ' A failed open ends the function; any other failing step is skipped silently and
+        ' execution continues.
         On Error Resume Next
         Dim errlog As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
@@ -16,6 +16,9 @@ Partial Public Class PmsMGTReportNet4
         Dim pcdt1 As Date
 
         cn.Open(constring)
+        If cn.State = ObjectStateEnum.adStateClosed Then
+            Exit Function
+        End If
 
         myform.MSHFlexGrid1.Rows = 0
         myform.MSHFlexGrid1.set_Cols(0)
@@ -43,11 +46,13 @@ Partial Public Class PmsMGTReportNet4
             Rs1.Close()
             ' A dialog result of 5 cancels the report before anything is pushed on the stack.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -72,9 +77,11 @@ Partial Public Class PmsMGTReportNet4
         Dim AreaCount As Integer
         ' Ticking reject in the picker cancels the whole report.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
         Dim chschk As Integer, i As Object
@@ -113,6 +120,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' An empty list ends here, leaving the stack unchanged.
         If AreaList = "" Then
+            cn.Close()
             Exit Function
         End If
         cn.Close()
