@@ -38,10 +38,11 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(STR, 0, arg1, mshwid, mshalg, 1, cn, 0, "", "", arg2, 1, arg3, arg4, arg5, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' When cbCheckReject is checked, nothing further runs.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Sub
             Dim TTY As Object = 0
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Sub
             Dim i As Object
             Dim temp, temp1 As Object
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -63,7 +64,7 @@ Partial Public Class PmsMGTReportNet4
             ' Tse is 1 when BATCH WISE DETAIL is ticked.
             If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(1, 1) = 1 Then Tse = 1 Else Tse = 0
             Dim arg6 As Object
-            If temp = "" Then Exit Sub
+            If temp = "" Then cn.Close() : Exit Sub
             cn.Close()
             ' Slots 0 to 8 of the new DispStack row hold what is needed to redisplay this report.
             DispStack = DispStack + 1
@@ -75,7 +76,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 5) = CStr(cdt1)
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = CStr(temp)
-            DispRecord(DispStack, 8) = CStr(arg6)
+            DispRecord(DispStack, 8) = CStr(Tse)
             ProductLedgerByInvoiceArea_g170318(myform, constring, D1, D2, cdt1, cdt2, temp, Tse, LoginOperator, RptMenuPath, RptLegend, 0)
             Exit Sub
 hell:
