@@ -75,11 +75,11 @@ Partial Public Class PmsMGTReportNet4
             End If
             rsCompany.Close()
             ' A result of 5 ends the function before any report is built.
-            v = Sk_CallDateDialog(constring, 0) : If v = 5 Then Exit Function
+            v = Sk_CallDateDialog(constring, 0) : If v = 5 Then dbcon.Close() : Exit Function
         Else
             'CHECK FOR CDT1 AND CDT2
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-                v = Sk_CallDateDialog(constring, 0) : If v = 5 Then Exit Function
+                v = Sk_CallDateDialog(constring, 0) : If v = 5 Then dbcon.Close() : Exit Function
             End If
         End If
 
@@ -89,8 +89,8 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
         'PUT VALIDATIONS FOR CDT1 AND CDT2
-        If IsDate(cdt1) = False Then Exit Function
-        If IsDate(cdt2) = False Then Exit Function
+        If IsDate(cdt1) = False Then dbcon.Close() : Exit Function
+        If IsDate(cdt2) = False Then dbcon.Close() : Exit Function
 
         'CONVERSION OF USER DATES TO VERSION OF DATES ON MONTHLY BASIS
         ashishes3 = Format(cdt1, "MM")
@@ -146,10 +146,11 @@ Partial Public Class PmsMGTReportNet4
 
         Sk_LoadCusparty(ashishes40, 0, ashishes41, ashishes42, ASHISHES43, 1, dbcon, 0, "", ASHISHES64, ashishes60, 1, ASHISHES61, ASHISHES62, ASHISHES63, 2, dbcon, ASHISHES121, 1, ASHISHES133, ASHISHES134, ASHISHES135, 1, dbcon)
 
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then dbcon.Close() : Exit Function
 
         ' A single row is the header only, meaning there is nothing to report on.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            dbcon.Close()
             Exit Function
         End If
         ashishes123 = 0
@@ -214,7 +215,7 @@ Partial Public Class PmsMGTReportNet4
             ashishes40 = "Select Sname,Sno From ProdLevel1 Order By Sname" : ashishes41 = "CATEGORY-LEVEL1,NO" : ashishes42 = "3000,1" : ashishes43 = "1,1"
 
             'SECOND LEVEL
-            ashishes60 = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname::2=1" : ASHISHES61 = "CATEGORY-LEVEL2,NO,Level1no" : ASHISHES62 = "3000,1,1" : ASHISHES43 = "1,1,1"
+            ashishes60 = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname::2=1" : ASHISHES61 = "CATEGORY-LEVEL2,NO,Level1no" : ASHISHES62 = "3000,1,1" : ASHISHES63 = "1,1,1"
 
             'THIRD LEVEL
             ASHISHES121 = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname::2=1" : ASHISHES133 = "CATEGORY-LEVEL3,NO,Level2no" : ASHISHES134 = "3000,1,1" : ASHISHES135 = "1,1,1"
@@ -226,23 +227,28 @@ Partial Public Class PmsMGTReportNet4
             Sk_LoadCusparty(ashishes40, 0, ashishes41, ashishes42, ASHISHES43, 1, dbcon, 0, "", "GROUP BY PRODUCT CATEGORY", ashishes60, 0, ASHISHES61, ASHISHES62, ASHISHES63, 1, dbcon, ASHISHES121, 0, ASHISHES133, ASHISHES134, ASHISHES135, 1, dbcon, ASHISHES136, 0, ASHISHES136A, ASHISHES136B, ASHISHES136C, 1, dbcon)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                dbcon.Close()
                 Exit Function
             End If
 
             ' All four level grids need at least one data row before the report can run.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                dbcon.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                dbcon.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                dbcon.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                dbcon.Close()
                 Exit Function
             End If
             ashishes123 = 0
@@ -274,6 +280,7 @@ Partial Public Class PmsMGTReportNet4
         End If
         ' The form is closed only after every grid value has been read from it.
         SK_FrmCusparty.Close()
+        dbcon.Close()
 
         DispStack = DispStack + 1
         ' Column 0 holds the report name, heading and id separated by pipes.
@@ -286,8 +293,8 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(op)
         DispRecord(DispStack, 7) = CStr(ASHISHES137)
         DispRecord(DispStack, 8) = CStr(rateColumn)
-        DispRecord(DispStack, 8) = CStr(ashishes98)
-        DispRecord(DispStack, 8) = CStr(ashishes124)
+        DispRecord(DispStack, 9) = CStr(ashishes98)
+        DispRecord(DispStack, 10) = CStr(ashishes124)
         ' Dates are passed both as Date values and as MM/dd/yyyy strings.
         Sk_PROJECTIONREPORT_100210(Form11, constring, cdt1, cdt2, ashishes2, op, ASHISHES137, rateColumn, ashishes98, ashishes124, LoginOperator)
         ' Key "1" holds the new stack depth and key "2" the updated array. The caller must read
