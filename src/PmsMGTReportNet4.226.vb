@@ -135,11 +135,12 @@ Partial Public Class PmsMGTReportNet4
             Next
         Next
 
-        ReDim aHdr(30)
+        ReDim aHdr((sche * 2) + 4)
 
         If RsPrd.RecordCount > 0 Then
             RsPrd.MoveFirst()
         Else
+            cn.Close()
             Exit Sub
         End If
         cqty = 0
@@ -164,7 +165,7 @@ Partial Public Class PmsMGTReportNet4
             C_I = C_I + 1
             RsMSR.MoveNext()
         End While
-        ' aHdr only goes up to index 30, so headers fit at most 13 MSRs (13*2+4 = 30).
+        ' aHdr goes up to index sche*2+4, so headers fit every MSR.
         aHdr(C_I) = "T Quantity"
         C_I = C_I + 1
         aHdr(C_I) = "T Amount"
@@ -201,9 +202,8 @@ Partial Public Class PmsMGTReportNet4
             If Rsslub.State = 1 Then
                 Rsslub.Close()
             End If
-            ' The Mid$ calls expect cdt1 and cdt2 to turn into text as dd/MM/yyyy, and rearrange
-            ' the pieces into month-day-year inside # delimiters.
-            Rsslub.Open("select partysharedetail.* from partysharedetail where (sdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) and (msrno =" & LTrim(RTrim(Str(msrno))) & ")", cn, ADODB.CursorTypeEnum.adOpenStatic)
+            ' cdt1 and cdt2 are formatted as month-day-year inside # delimiters.
+            Rsslub.Open("select partysharedetail.* from partysharedetail where (sdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (msrno =" & LTrim(RTrim(Str(msrno))) & ")", cn, ADODB.CursorTypeEnum.adOpenStatic)
 
             If Rsslub.RecordCount > 0 Then
                 Rsslub.MoveFirst()
@@ -218,7 +218,7 @@ Partial Public Class PmsMGTReportNet4
                     End If
                     ' This runs once per share row, so a party with several share rows in the
                     ' range is counted once per row, each time with that row's msrper.
-                    Rssale1.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where ((invdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) and pcode =" & LTrim(RTrim(Str(ptycd))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic)
+                    Rssale1.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and pcode =" & LTrim(RTrim(Str(ptycd))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic)
 
                     If Rssale1.RecordCount > 0 Then
                         Rssale1.MoveFirst()
@@ -240,7 +240,7 @@ Partial Public Class PmsMGTReportNet4
                     If RsMSRDet.State = 1 Then
                         RsMSRDet.Close()
                     End If
-                    RsMSRDet.Open("select transferoutdetail.* from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" & Mid$(cdt1, 4, 2) & "-" & Mid$(cdt1, 1, 2) & "-" & Mid$(cdt1, 7, 4) & "# and #" & Mid$(cdt2, 4, 2) & "-" & Mid$(cdt2, 1, 2) & "-" & Mid$(cdt2, 7, 4) & "#) and pcode =" & LTrim(RTrim(Str(ptycd))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic)
+                    RsMSRDet.Open("select transferoutdetail.* from transferoutdetail where invno in (select transferout.invno from transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and pcode =" & LTrim(RTrim(Str(ptycd))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic)
 
                     If RsMSRDet.RecordCount > 0 Then
                         RsMSRDet.MoveFirst()
@@ -301,11 +301,17 @@ Partial Public Class PmsMGTReportNet4
         cqty = 0
         csale = 0
         While (r <= pcodee)
-            myform.MSHFlexGrid1.set_TextMatrix(cnt, cmntcols, aProdvaldis(r))
-            cqty = cqty + aProdvaldis(r)
-            myform.MSHFlexGrid1.set_TextMatrix(cnt, cmntcols + 1, Format((aProdvaldis1(r)), "########0.00"))
-            csale = csale + aProdvaldis1(r)
-            cnt = cnt + 1
+            If RsPrd.State = 1 Then
+                RsPrd.Close()
+            End If
+            RsPrd.Open("select * from product where pno1 =" & r, cn, ADODB.CursorTypeEnum.adOpenStatic)
+            If RsPrd.RecordCount > 0 Then
+                myform.MSHFlexGrid1.set_TextMatrix(cnt, cmntcols, aProdvaldis(r))
+                cqty = cqty + aProdvaldis(r)
+                myform.MSHFlexGrid1.set_TextMatrix(cnt, cmntcols + 1, Format((aProdvaldis1(r)), "########0.00"))
+                csale = csale + aProdvaldis1(r)
+                cnt = cnt + 1
+            End If
             r = r + 1
         End While
         myform.MSHFlexGrid1.set_TextMatrix(cnt, cmntcols, cqty)
@@ -313,5 +319,6 @@ Partial Public Class PmsMGTReportNet4
         myform.Show()
         ' Only the first 200 characters of the caption are logged.
         Call WriteUserlog(myform.Text, Mid((myform.Label3.Text), 1, 200), constring, loginoperator)
+        cn.Close()
     End Sub
 End Class
