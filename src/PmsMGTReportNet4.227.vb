@@ -59,12 +59,14 @@ Partial Public Class PmsMGTReportNet4
             ' A dialog result of 5 ends the function without running the report, so nothing is
             ' returned.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                dbconn.Close()
                 Exit Function
             End If
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    dbconn.Close()
                     Exit Function
                 End If
             End If
@@ -82,9 +84,11 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
         If Not IsDate(cdt1) Then
+            dbconn.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then
+            dbconn.Close()
             Exit Function
         End If
 
@@ -96,12 +100,14 @@ Partial Public Class PmsMGTReportNet4
 
         If Not (SK_FrmCusparty.cbCheckReject.Checked) Then
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                dbconn.Close()
                 Exit Function
             End If
             ' Rows 1 and 2 hold the two invoice-type choices; column 1 is 1 when ticked. Neither
             ' ticked stops here.
             If (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0) Then
                 MsgBox("No Selection")
+                dbconn.Close()
                 Exit Function
             End If
 
@@ -173,19 +179,21 @@ Partial Public Class PmsMGTReportNet4
             retval11.Add("2", DispRecord)
             dbconn.Close()
             Return retval11
+        Else
+            dbconn.Close()
         End If
     End Function
 
     ''' <summary>
-    ''' Sets startmth and endmth to the first and last day of mth's month, built day first, for
-    ''' example February 2024 gives 01/2/2024 and 29/2/2024.
+    ''' Sets startmth and endmth to the first and last day of mth's month, for example
+    ''' February 2024 gives 1 February 2024 and 29 February 2024.
     ''' </summary>
     Function ReturnDate(ByVal mth As Date, Optional ByRef startmth As Date = Nothing, Optional ByRef endmth As Date = Nothing)
         On Error Resume Next
         Dim ObjPmsError As New clsPmsErrorLog
 
         Dim y As String
-        y = Month(CDate(Format(mth, "dd/MM/yyyy")))
+        y = Month(mth)
         Dim enddate As Double, yr As String
         yr = Year(mth)
         Select Case y
@@ -220,8 +228,8 @@ Partial Public Class PmsMGTReportNet4
             Case 12
                 enddate = 31
         End Select
-        startmth = "01/" + LTrim(RTrim(Str(y))) + "/" + LTrim(RTrim(Str(yr)))
-        endmth = LTrim(RTrim(Str(enddate))) + "/" + LTrim(RTrim(Str(y))) + "/" + LTrim(RTrim(Str(yr)))
+        startmth = New Date(CInt(yr), CInt(y), 1)
+        endmth = New Date(CInt(yr), CInt(y), CInt(enddate))
     End Function
 
     ''' <summary>
@@ -235,6 +243,7 @@ Partial Public Class PmsMGTReportNet4
         Dim count As Integer = 0
         Dim st As New ADODB.Recordset
         st.Open("select * from fyeardetail", con, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        SearchFdate = 0
         If IsDate(target) Then
             ' MoveFirst runs only when rows exist; an empty table leaves the count at 0.
             If st.EOF Then
@@ -250,6 +259,7 @@ Partial Public Class PmsMGTReportNet4
                     cdt2 = enddate
                     count = count + 1
                     SearchFdate = count
+                    st.Close()
                     Exit Function
                 End If
                 st.MoveNext()
@@ -257,6 +267,7 @@ Partial Public Class PmsMGTReportNet4
             SearchFdate = count
 
         End If
+        st.Close()
     End Function
 
 End Class
