@@ -45,11 +45,13 @@ Partial Public Class PmsMGTReportNet4
             rstemp.Close()
             ' A result of 5 ends the function without a report or a stack entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                co.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    co.Close()
                     Exit Function
                 End If
             End If
@@ -63,10 +65,12 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1 : cddt2 = cdt2
 
         If IsDate(cdt1) = False Then
+            co.Close()
             Exit Function
         End If
 
         If IsDate(cdt2) = False Then
+            co.Close()
             Exit Function
         End If
 
@@ -90,6 +94,7 @@ Partial Public Class PmsMGTReportNet4
         Else
             ' Only the header row is present, so there is nothing to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                co.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0 Then
@@ -181,6 +186,7 @@ Partial Public Class PmsMGTReportNet4
         co = New Connection
         ADOStrcnn = constring
         co.Open(constring)
+        If Err.Number <> 0 Then Exit Function
         cdt1 = cddt1
         cdt2 = cddt2
         If UseReportDateUniv = False Then
@@ -210,11 +216,13 @@ Partial Public Class PmsMGTReportNet4
 
             rstemp.Close()
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                co.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    co.Close()
                     Exit Function
                 End If
             End If
@@ -256,6 +264,7 @@ Partial Public Class PmsMGTReportNet4
             tmpcnt = 0
             ' A header-only rep grid ends the function before anything is recorded or run.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                co.Close()
                 Exit Function
             End If
             For z = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
