@@ -123,7 +123,7 @@ Partial Public Class PmsMGTReportNet4
                     If Val(Rcount) = 1 Then
                         rsMsg = pmsSetProcess("Please Wait !!! Preparing Report.....", rsRptProcess)
                     Else
-                        If pmsProcessStatus(rsMsg, "") = True Then Exit Sub
+                        If pmsProcessStatus(rsMsg, "") = True Then rsprod.Close() : rsprod_district.Close() : DbConnection.Close() : Exit Sub
                     End If
                     zzz999 = "Gathering Information....."
                 End If
@@ -449,6 +449,9 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         rno = rno + 1
         myform.MSHFlexGrid1.FixedCols = 2
+        rsprod.Close()
+        rsprod_district.Close()
+        DbConnection.Close()
         Exit Sub
 errHandle:
         MsgBox(Err.Description & " " & Err.Number)
