@@ -85,11 +85,13 @@ Partial Public Class PmsMGTReportNet4
             rsc.Close()
             ' A dialog result of 5 ends the run before any selection is made.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                myadoconn.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate(cdt1)) Or (cdt1 = "12:00:00 AM") Or (Not IsDate(cdt2)) Or (cdt2 = "12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    myadoconn.Close()
                     Exit Function
                 End If
             End If
@@ -137,12 +139,15 @@ Partial Public Class PmsMGTReportNet4
 
         ' Rows = 1 means only the header row is left, so there is nothing to report on.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            myadoconn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            myadoconn.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            myadoconn.Close()
             Exit Function
         End If
         ' Reads the first two invoice type rows. Only row 1 ticked gives 1, only row 2 gives 2,
@@ -210,7 +215,7 @@ Partial Public Class PmsMGTReportNet4
             cuspflds2 = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname::2=1"
             cuspflds3 = "CATEGORY-LEVEL2,NO,Level1no"
             cusptxts2 = "3000,1,1"
-            cuspflds1 = "1,1,1"
+            cuspsel2 = "1,1,1"
 
             cuspflds4 = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname::2=1"
             cuspwhere2 = "CATEGORY-LEVEL3,NO,Level2no"
@@ -227,18 +232,23 @@ Partial Public Class PmsMGTReportNet4
                     , "", 0, 0, 0, 0, 0, 0, 0, False, "Select Level Wise Report", "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                myadoconn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                myadoconn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                myadoconn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                myadoconn.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                myadoconn.Close()
                 Exit Function
             End If
             ' zone is reused here. After this block, it reflects the level-4 category ticks rather
