@@ -44,10 +44,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             rs0.Close()
             ' A dialog result of 5 ends the step with no report and a Nothing return.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         Dim strdate1 As String
@@ -56,8 +56,8 @@ Partial Public Class PmsMGTReportNet4
         strdate2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
-        If Not IsDate(cdt1) Then Exit Function
-        If Not IsDate(cdt2) Then Exit Function
+        If Not IsDate(cdt1) Then cn.Close() : Exit Function
+        If Not IsDate(cdt2) Then cn.Close() : Exit Function
         Dim monthfrom As String
         Dim monthto As String
         ' Both labels are one month before their dates: a range starting in January gives
@@ -70,11 +70,13 @@ Partial Public Class PmsMGTReportNet4
         sform = "Select Invoice Type /Company Wise Report "
         Sk_LoadCusparty("|SL|SALE, TRANSFEROUT", 1, "SELECT TYPE", "3000", "1", 1, cn, 0, "", "", qry, 0, "COMPANY NAME,COMPANY PCODE", "3000,2000", "1,1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, sform, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         Else
             ' One row means only the header, so there is no type to pick and no report.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 SK_FrmCusparty.Close()
+                cn.Close()
             Else
                 ' Both types ticked or neither ticked gives 3; only the first row gives 1,
                 ' only the second gives 2.
@@ -89,7 +91,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
                 Dim tmparr As Integer
                 tmparr = 0
-                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
                 Dim selectparty As String
                 Dim partycnt As Integer
                 Dim m As Object
