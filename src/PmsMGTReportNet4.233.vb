@@ -70,10 +70,10 @@ Partial Public Class PmsMGTReportNet4
                 End If
                 RsCompany.Close()
                 ' A return of 5 from SK_CallDateDialog ends the report before any grid is built.
-                If SK_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If SK_CallDateDialog(constring, 0) = 5 Then Rscon.Close() : Exit Sub
             Else
                 If Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or Not IsDate(cdt2) Or cdt2 = #12:00:00 AM# Then
-                    If SK_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                    If SK_CallDateDialog(constring, 0) = 5 Then Rscon.Close() : Exit Sub
                 End If
             End If
 
@@ -106,6 +106,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' Rejecting the picker exits before the grid is rebuilt.
             If SK_frmCusparty.cbCheckReject.Checked Then
+                Rscon.Close()
                 Exit Sub
             End If
 
@@ -300,6 +301,8 @@ Partial Public Class PmsMGTReportNet4
             ' Only the first 200 characters of Label3 are logged with the form caption.
             Call WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
         End With
+
+        Rscon.Close()
 
     End Sub
 	
