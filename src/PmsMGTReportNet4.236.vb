@@ -55,11 +55,17 @@ Partial Public Class PmsMGTReportNet4
             End If
             rsd.Close()
             '----------------------------------------------------
-            If Sk_CallDateDialog(constring, 0) = vbCancel Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then
+                connection1.Close()
+                Exit Function
+            End If
             '--------
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = vbCancel Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then
+                    connection1.Close()
+                    Exit Function
+                End If
             End If
         End If
         '----------------------------------------------------
@@ -78,6 +84,7 @@ Partial Public Class PmsMGTReportNet4
                                          "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, _
                                          SelectCaption, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            connection1.Close()
             Exit Function
         End If
         Dim clcount As Integer
@@ -85,7 +92,10 @@ Partial Public Class PmsMGTReportNet4
         Dim seldetail As String = ""
         clcount = 0
         ' A grid with a single row has only the header and no products to report.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            connection1.Close()
+            Exit Function
+        End If
         For tcount = 1 To (SK_FrmCusparty.MSHFlexGrid1.Rows - 1)
             ' A ticked row has 1 in column 1. The column 3 texts are joined, so "A" and "B" become
             ' "A, B".
