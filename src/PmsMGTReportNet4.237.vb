@@ -183,6 +183,8 @@ Partial Public Class PmsMGTReportNet4
                     hnd = pmsSetProcess("Please Wait !!! Preparing Report.....", myMessage)
 				Else
 					If pmsProcessStatus(hnd, "") Then
+						pmsADODBRS.Close()
+						mabSDescPO.Close()
 						Exit Sub
 					End If
 				End If
@@ -285,7 +287,7 @@ Partial Public Class PmsMGTReportNet4
                                     If pmsADODBRS.Fields.Item(p).Value.ToString <> "" Then
                                         'UPGRADE_ISSUE: Control set_TextMatrix was not upgraded. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="2EED02CB-5C0E-4DC1-AE94-4FAA3A30F51A"'
                                         'UPGRADE_WARNING: Couldn't resolve default property of object myForm1.MSHFlexGrid1.set_TextMatrix(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-                                        myForm1.MSHFlexGrid1.set_TextMatrix(maxRow, 0, pmsADODBRS.Fields.Item(p).Value.ToString)
+                                        myForm1.MSHFlexGrid1.set_TextMatrix(maxRow, 0, pmsADODBRS.Fields.Item(p).Name)
                                     End If
                                     'Discription/Text Not Blank
                                     If pmsADODBRS.Fields.Item(p).Value.ToString <> "" Then
@@ -297,7 +299,7 @@ Partial Public Class PmsMGTReportNet4
                                     excludeRow = 5
                                 End If
 							Else
-								If pmsADODBRS.Fields.Item(p).value <> "" Then
+								If pmsADODBRS.Fields.Item(p).value.ToString <> "" Then
 									'UPGRADE_WARNING: Couldn't resolve default property of object pmsADODBRS.Fields(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 									maxRow = myForm1.MSHFlexGrid1.Rows
 									myForm1.MSHFlexGrid1.Rows = maxRow + 1
@@ -311,7 +313,7 @@ Partial Public Class PmsMGTReportNet4
 									''TOPIC NAME NOT BLANK
 									If pmsADODBRS.Fields.Item(p).Value.ToString <> "" Then
 										'UPGRADE_WARNING: Couldn't resolve default property of object myForm1.MSHFlexGrid1.set_TextMatrix(). Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-										myForm1.MSHFlexGrid1.set_TextMatrix(maxRow, 0, pmsADODBRS.Fields.Item(p).Value.ToString)
+										myForm1.MSHFlexGrid1.set_TextMatrix(maxRow, 0, pmsADODBRS.Fields.Item(p).Name)
 										
 										
 									End If

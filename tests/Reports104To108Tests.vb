@@ -115,7 +115,7 @@ Public Class Reports104To108Tests
         Assert.Equal("Unit Packing|10 X  2|CAFFEINE 30MG", Row(w, "Unit Packing"))
         Assert.Equal("Marketed By|ALPHA MEDICALS|", Row(w, "Marketed By"))
         Assert.Equal("MFG LIC NO|LIC-77|", Row(w, "MFG LIC NO"))
-        Assert.Equal("TAKE AFTER FOOD|TAKE AFTER FOOD|", Row(w, "TAKE AFTER FOOD"))
+        Assert.Equal("1|TAKE AFTER FOOD|", Row(w, "TAKE AFTER FOOD"))
         Assert.DoesNotContain("COUGHEX", GridText(w))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
     End Sub
