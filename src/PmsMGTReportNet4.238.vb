@@ -52,13 +52,13 @@ Partial Public Class PmsMGTReportNet4
             rscom.Close()
 
             ' A dialog result of 5 ends the function before any record is pushed or report run.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then rsconst.Close() : Exit Function
         Else
 
             ' With report-wide dates the dialog is shown only when a period date is unset.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then rsconst.Close() : Exit Function
             End If
 
 
@@ -105,6 +105,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(cusmastr, 1, cuscaption, cusparam, filenam, 1, rsconst, 0, "", "", sqlofmsr, 0, colofmsr, lenofmsr, masofmsr, 2, rsconst, sqlofPname, 0, colofPname, lenofPname, masofPname, 1, rsconst, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, caption1, "", "", False)
         ' A checked reject box builds nothing, and the function returns Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            rsconst.Close()
         Else
             cuscopt = 1
             counter = 0
@@ -123,11 +124,12 @@ Partial Public Class PmsMGTReportNet4
             ' Zero also results when the ticked code is not numeric, because Val returns 0.
             If custcode = 0 Then
                 MsgBox("No MSR Selected, So Exiting!!")
+                rsconst.Close()
                 Exit Function
             End If
             msrcode = custcode
             If rsmsr.State = ADODB.ObjectStateEnum.adStateOpen Then rsmsr.Close()
-            rsmsr.Open("select * from msr where pcode = " & msrcode, rsconst, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rsmsr.Open("select * from msr where msrno = " & msrcode, rsconst, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             If Not rsmsr.EOF Then
                 ' msrname holds the pcode value, and stays 0 when no msr row matches.
                 msrname = rsmsr.Fields("pcode").Value
