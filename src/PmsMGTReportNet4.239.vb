@@ -27,6 +27,8 @@ Partial Public Class PmsMGTReportNet4
 		Dim MProcess As Integer
 
         Dim ptDt1, ptDt2 As Date
+        Dim pmsQDt1 As String = cdt1.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture)
+        Dim pmsQDt2 As String = cdt2.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture)
 
         Dim clsErrLogObj As New clsPmsErrorLog
 
@@ -51,9 +53,6 @@ Partial Public Class PmsMGTReportNet4
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)
         myform.Text = "Sales Exe Wise Sales Vs Expense Report (Detail)"
         myform.Label3.Text = "Sales Exe Wise Sales Vs Expense Report (Detail) From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-
-        p_Selection = 0
-        p_Selection2 = 0
 
         pmsBill = "select * from company"
 
@@ -126,8 +125,8 @@ Partial Public Class PmsMGTReportNet4
         If p_Selection = 1 Then
             pmsRsSaleNew = Nothing
             pmsRsSaleNew = New ADODB.Recordset
-            pmsRsSaleNew.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno=" & LTrim(RTrim(Str(head2))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            If pmsRsSaleNew.RecordCount > 0 Then
+            pmsRsSaleNew.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & pmsQDt1 & "# and #" & pmsQDt2 & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno=" & LTrim(RTrim(Str(head2))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If pmsRsSaleNew.State = 1 AndAlso pmsRsSaleNew.RecordCount > 0 Then
                 pmsRsSaleNew.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 2, "SALES (New Prg.) Information")
                 pmsRow = pmsRow + 1
@@ -156,8 +155,8 @@ Partial Public Class PmsMGTReportNet4
 
             pmsRsSaleNew = Nothing
             pmsRsSaleNew = New ADODB.Recordset
-            pmsRsSaleNew.Open("select sale.* from sale left join party on sale.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(head2))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            If pmsRsSaleNew.RecordCount > 0 Then
+            pmsRsSaleNew.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & pmsQDt1 & "# and #" & pmsQDt2 & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(head2))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If pmsRsSaleNew.State = 1 AndAlso pmsRsSaleNew.RecordCount > 0 Then
                 pmsRsSaleNew.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 2, "AMC (Life Time) Information")
                 pmsRow = pmsRow + 1
@@ -165,7 +164,7 @@ Partial Public Class PmsMGTReportNet4
                 Do While pmsRsSaleNew.EOF <> True
                     myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 0, pmsRsSaleNew.Fields("invno").Value)
                     myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 1, pmsRsSaleNew.Fields("invdate").Value)
-                    myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 2, pmsRsSaleLifeTime.Fields("pname").Value.ToString)
+                    myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 2, pmsRsSaleNew.Fields("pname").Value.ToString)
                     If Not IsDBNull(pmsrs1.Fields("city").Value) Then
                         myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 3, pmsrs1.Fields("city").Value)
                     End If
@@ -195,8 +194,8 @@ Partial Public Class PmsMGTReportNet4
 
             pmsRsSaleNew = Nothing
             pmsRsSaleNew = New ADODB.Recordset
-            pmsRsSaleNew.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno<>" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno=" & LTrim(RTrim(Str(head2))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            If pmsRsSaleNew.RecordCount > 0 Then
+            pmsRsSaleNew.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & pmsQDt1 & "# and #" & pmsQDt2 & "#) and (party.pcode in (select party.pcode from party where msrno<>" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno=" & LTrim(RTrim(Str(head2))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If pmsRsSaleNew.State = 1 AndAlso pmsRsSaleNew.RecordCount > 0 Then
                 pmsRsSaleNew.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 2, "OTHER SALES Information")
                 pmsRow = pmsRow + 1
@@ -227,8 +226,8 @@ Partial Public Class PmsMGTReportNet4
         If p_Selection2 = 2 Then
             pmsRsSaleNew = Nothing
             pmsRsSaleNew = New ADODB.Recordset
-            pmsRsSaleNew.Open("select TRANSFEROUT.*,party.pname from TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(head2))) & ") and (invno in (select TRANSFEROUTdetail.invno from TRANSFEROUTdetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-            If pmsRsSaleNew.RecordCount > 0 Then
+            pmsRsSaleNew.Open("select TRANSFEROUT.*,party.pname from TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode where (((invdate between #" & pmsQDt1 & "# and #" & pmsQDt2 & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(head2))) & ") and (invno in (select TRANSFEROUTdetail.invno from TRANSFEROUTdetail where pno1 in (" & P_TPROD1 & ")))) order by invdate", pmsConn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
+            If pmsRsSaleNew.State = 1 AndAlso pmsRsSaleNew.RecordCount > 0 Then
                 pmsRsSaleNew.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 0, "TransferOut Information")
                 pmsRow = pmsRow + 1
@@ -238,6 +237,7 @@ Partial Public Class PmsMGTReportNet4
                     myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 1, pmsRsSaleNew.Fields("invdate").Value)
                     myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 2, pmsRsSaleNew.Fields("pname").Value)
                     myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 3, pmsrs1.Fields("city").Value)
+                    myform.MSHFlexGrid1.set_TextMatrix(pmsRow, 4, pmsRsSaleNew.Fields("gross").Value)
                     pmsTotal2 = pmsTotal2 + pmsRsSaleNew.Fields("gross").Value
                     myform.MSHFlexGrid1.TextMatrix(pmsRow, 5) = pmsRsSaleNew.Fields("remarks").Value
                     pmsRow = pmsRow + 1
@@ -281,7 +281,7 @@ Partial Public Class PmsMGTReportNet4
 
         Dim chqcash1 As String
 
-        chqcash1 = "select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on money.mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where accounttype=1)) and ([money].mno in (select [money].mno from [money] where salespersonno=" & LTrim(RTrim(Str(head2))) & "))) order by [money].[mdate],[money].mno"
+        chqcash1 = "select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on money.mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & pmsQDt1 & "# and #" & pmsQDt2 & "#) and (party.pcode in (select party.pcode from party where accounttype=1)) and ([money].mno in (select [money].mno from [money] where salespersonno=" & LTrim(RTrim(Str(head2))) & "))) order by [money].[mdate],[money].mno"
 
 
         pmsrs = Nothing
@@ -334,7 +334,7 @@ Partial Public Class PmsMGTReportNet4
         chqcash3 = ""
 
 
-        chqcash3 = "select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on [money].mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and ([money].mno in (select [money].mno from [money] where salespersonno=" & head2 & ")) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) order by [money].[mdate],[money].mno"
+        chqcash3 = "select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on [money].mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & pmsQDt1 & "# and #" & pmsQDt2 & "#) and ([money].mno in (select [money].mno from [money] where salespersonno=" & head2 & ")) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(head1))) & "))) order by [money].[mdate],[money].mno"
 
         pmsrs2 = Nothing
         pmsrs2 = New ADODB.Recordset
