@@ -65,8 +65,8 @@ Partial Public Class PmsMGTReportNet4
         DateTo2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
-        If IsDate(cdt1) = False Then Exit Function
-        If IsDate(cdt2) = False Then Exit Function
+        If IsDate(cdt1) = False Then GoTo exitFunc
+        If IsDate(cdt2) = False Then GoTo exitFunc
 
         '----------------------------------------------------------
         Dim cuspart As String
@@ -96,7 +96,7 @@ Partial Public Class PmsMGTReportNet4
         '-----------------------------------------
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             ' A ticked reject box on the selection form ends the report here.
-            Exit Function
+            GoTo exitFunc
         End If
         Dim countInv As Integer
 
@@ -170,6 +170,7 @@ Partial Public Class PmsMGTReportNet4
         Return retval11
 
 exitFunc:
+        con.Close()
         Exit Function
 
     End Function
