@@ -104,12 +104,14 @@ Partial Public Class PmsMGTReportNet4
             ' A return of 5 from the date dialog ends the report before the selection dialog
             ' opens.
             If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                Db.Close()
                 Exit Sub
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or (IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM")) Then
 
                 If Sk_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    Db.Close()
                     Exit Sub
                 End If
 
@@ -139,6 +141,7 @@ Partial Public Class PmsMGTReportNet4
         ' All selection grids are read below, before SK_FrmCusparty.Close. A ticked reject box
         ' ends the report with the grid untouched.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Db.Close()
             Exit Sub
         End If
 
@@ -166,14 +169,15 @@ Partial Public Class PmsMGTReportNet4
         ' This is also reached when the ticked row's number reads as 0 through Val.
         If MSRNo = 0 Then
             MsgBox("No MSR Selected, So Exiting!!")
+            Db.Close()
             Exit Sub
         End If
 
-        ' ppList takes msr.pcode from the row whose pcode equals MSRNo, or 0 when there is none.
+        ' ppList takes msr.pcode from the row whose msrno equals MSRNo, or 0 when there is none.
         ' Every query compares salespersonno against it.
         PcodeNo = MSRNo
         If rsppsubp.State = 1 Then rsppsubp.Close()
-        rsppsubp.Open("select * from msr where pcode = " & PcodeNo, Db, ADODB.CursorTypeEnum.adOpenStatic)
+        rsppsubp.Open("select * from msr where msrno = " & LTrim(RTrim(Str(MSRNo))), Db, ADODB.CursorTypeEnum.adOpenStatic)
         If rsppsubp.EOF = False Then
             ppList = rsppsubp.Fields("pcode").Value
         Else
@@ -299,16 +303,15 @@ Partial Public Class PmsMGTReportNet4
         If cntsale = 1 Then
             If rssale.State = 1 Then rssale.Close()
 
-            ' The date literal is cut from the Date's text form by position: characters 4-5, then
-            ' 1-2, then 7-10. With text such as 05/03/2019 this yields #03-05-2019#, the
-            ' month-first #...# form. Every query below repeats this slicing, so all of them
-            ' depend on the dates converting to text as dd/MM/yyyy.
-            rssale.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno=" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
+            ' The date literal is written month first with the invariant culture, so 5 March 2019
+            ' yields #03-05-2019#, the month-first #...# form. Every query below builds it the
+            ' same way, whatever the machine's date settings.
+            rssale.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & cdt1.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# and #" & cdt2.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno=" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
 
             '*****************************************************************************************
             '                       For Sale (New Prg.) Detail Printing
             '*****************************************************************************************
-            If rssale.RecordCount > 0 Then
+            If rssale.State = 1 AndAlso rssale.RecordCount > 0 Then
                 rssale.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(setrow, 2, "SALES (New Prg.) Information")
                 setrow = setrow + 1
@@ -351,9 +354,9 @@ Partial Public Class PmsMGTReportNet4
             '============================================ AMC Charge Information===================================================
             '================================================================================================================
             If rssale.State = 1 Then rssale.Close()
-            rssale.Open("select sale.* from sale left join party on sale.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
+            rssale.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & cdt1.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# and #" & cdt2.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
 
-            If rssale.RecordCount > 0 Then
+            If rssale.State = 1 AndAlso rssale.RecordCount > 0 Then
                 rssale.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(setrow, 2, "AMC (Life Time) Information")
                 setrow = setrow + 1
@@ -361,7 +364,7 @@ Partial Public Class PmsMGTReportNet4
                 While rssale.EOF = False
                     myform.MSHFlexGrid1.set_TextMatrix(setrow, 0, rssale.Fields("invno").Value)
                     myform.MSHFlexGrid1.set_TextMatrix(setrow, 1, rssale.Fields("invdate").Value)
-                    myform.MSHFlexGrid1.set_TextMatrix(setrow, 2, rsppsubp.Fields("pname").Value.ToString)
+                    myform.MSHFlexGrid1.set_TextMatrix(setrow, 2, rssale.Fields("pname").Value.ToString)
                     If IsDBNull(RsCompany.Fields("city").Value) = False Then
                         myform.MSHFlexGrid1.set_TextMatrix(setrow, 3, RsCompany.Fields("city").Value)
                     End If
@@ -386,9 +389,9 @@ Partial Public Class PmsMGTReportNet4
             '============================================ Other Sales Information===================================================
             '================================================================================================================
             If rssale.State = 1 Then rssale.Close()
-            rssale.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno<>" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno=" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
+            rssale.Open("select sale.*,party.pname from sale left join party on sale.pcode=party.pcode where (((invdate between #" & cdt1.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# and #" & cdt2.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#) and (party.pcode in (select party.pcode from party where msrno<>" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno=" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select saledetail.invno from saledetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
 
-            If rssale.RecordCount > 0 Then
+            If rssale.State = 1 AndAlso rssale.RecordCount > 0 Then
                 rssale.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(setrow, 2, "OTHER SALES Information")
                 setrow = setrow + 1
@@ -426,9 +429,9 @@ Partial Public Class PmsMGTReportNet4
 
             ' Transfer out reads TRANSFEROUT and its detail table with the AMC tests: party.msrno
             ' = MSRNo and salespersonno different from ppList. Its total joins the Grand Total.
-            rssale.Open("select TRANSFEROUT.*,party.pname from TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select TRANSFEROUTdetail.invno from TRANSFEROUTdetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
+            rssale.Open("select TRANSFEROUT.*,party.pname from TRANSFEROUT left join party on TRANSFEROUT.pcode=party.pcode where (((invdate between #" & cdt1.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# and #" & cdt2.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) and (salespersonno<>" & LTrim(RTrim(Str(ppList))) & ") and (invno in (select TRANSFEROUTdetail.invno from TRANSFEROUTdetail where pno1 in (" & MSRNumberArr & ")))) order by invdate", Db, ADODB.CursorTypeEnum.adOpenStatic)
 
-            If rssale.RecordCount > 0 Then
+            If rssale.State = 1 AndAlso rssale.RecordCount > 0 Then
                 rssale.MoveFirst()
                 myform.MSHFlexGrid1.set_TextMatrix(setrow, 0, "TransferOut Information")
                 setrow = setrow + 1
@@ -478,11 +481,11 @@ Partial Public Class PmsMGTReportNet4
         ' Receipts on sales are filtered only by date, accounttype = 1 on the party and
         ' salespersonno = ppList on the receipt header. Neither the product list nor MSRNo applies
         ' here. The sort keeps the lines of one receipt together within a date.
-        strMoney = "select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on money.mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (party.pcode in (select party.pcode from party where accounttype=1)) and ([money].mno in (select [money].mno from [money] where salespersonno=" & LTrim(RTrim(Str(ppList))) & "))) order by [money].[mdate],[money].mno"
+        strMoney = "select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on money.mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & cdt1.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# and #" & cdt2.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#) and (party.pcode in (select party.pcode from party where accounttype=1)) and ([money].mno in (select [money].mno from [money] where salespersonno=" & LTrim(RTrim(Str(ppList))) & "))) order by [money].[mdate],[money].mno"
 
         rsMoney.Open(strMoney, Db, ADODB.CursorTypeEnum.adOpenStatic)
 
-        If rsMoney.RecordCount > 0 Then
+        If rsMoney.State = 1 AndAlso rsMoney.RecordCount > 0 Then
             rsMoney.MoveFirst()
             myform.MSHFlexGrid1.set_TextMatrix(setrow, 2, "Payment Received On Sales")
             setrow = setrow + 1
@@ -511,9 +514,9 @@ Partial Public Class PmsMGTReportNet4
         ' Receipts on AMC use the same date and salespersonno tests but require party.msrno =
         ' MSRNo instead of accounttype. A receipt line that meets both sets of tests is listed in
         ' both payment sections.
-        rsrcvd.Open("select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on [money].mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and ([money].mno in (select [money].mno from [money] where salespersonno=" & ppList & ")) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) order by [money].[mdate],[money].mno", Db, ADODB.CursorTypeEnum.adOpenStatic)
+        rsrcvd.Open("select [money].narration, moneydetail.*,party.pname from ([money] left join moneydetail on [money].mno=moneydetail.mno) left join party on moneydetail.pcode=party.pcode where (([money].mdate between #" & cdt1.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "# and #" & cdt2.ToString("MM-dd-yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#) and ([money].mno in (select [money].mno from [money] where salespersonno=" & ppList & ")) and (party.pcode in (select party.pcode from party where msrno=" & LTrim(RTrim(Str(MSRNo))) & "))) order by [money].[mdate],[money].mno", Db, ADODB.CursorTypeEnum.adOpenStatic)
 
-        If rsrcvd.RecordCount > 0 Then
+        If rsrcvd.State = 1 AndAlso rsrcvd.RecordCount > 0 Then
             rsrcvd.MoveFirst()
             myform.MSHFlexGrid1.set_TextMatrix(setrow, 2, "Payment Received On AMC")
             setrow = setrow + 1
@@ -540,6 +543,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         End If
 
+        Db.Close()
     End Sub
 
 End Class
