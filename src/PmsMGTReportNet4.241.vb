@@ -63,12 +63,14 @@ Partial Public Class PmsMGTReportNet4
             yearrec.Close()
             'call the master maintain dialog when report period is choozen as other and dates are changed
             If SK_CallDateDialog(constring, 0) = 5 Then
+                ConnPMS.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(stdt2) Or stdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
 
+                    ConnPMS.Close()
                     Exit Function
 
                 End If
@@ -89,11 +91,12 @@ Partial Public Class PmsMGTReportNet4
         SK_LoadCusparty(str, 0, "PARTY,CODE", "3000,1000", "1, 1", 2, ConnPMS, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Party Wise Report", "", "", False)
 
         ' If the party picker was rejected, the report is abandoned.
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then ConnPMS.Close() : Exit Function
         '-----------------------------------------------------------
 
         '----------------------------------------------------------
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            ConnPMS.Close()
             Exit Function
         End If
 
