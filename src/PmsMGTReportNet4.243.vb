@@ -49,11 +49,13 @@ Partial Public Class PmsMGTReportNet4
             bRs1.Close()
             ' A dialog result of 5 ends here and the function returns Nothing.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                Bconn1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    Bconn1.Close()
                     Exit Function
                 End If
             End If
@@ -69,10 +71,12 @@ Partial Public Class PmsMGTReportNet4
         orderType = "Select Target/Inventory/Sharing Party"
         Sk_ModCusparty.Sk_LoadCusparty(arlegend, 1, "SELECT TYPE", "2000", "1", 1, Bconn1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, orderType, "", "", False)
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked Then
+            Bconn1.Close()
             Exit Function
         End If
         ' Only the header row exists, so there is no type to choose.
         If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Bconn1.Close()
             Exit Function
         End If
 
