@@ -77,12 +77,12 @@ Partial Public Class PmsMGTReportNet4
                 rs = Nothing
                 rs = New ADODB.Recordset
 
-                ' Lists staff whose msrno has no target row with targetmonth in the range.
-                rs = OpenCheckListDateRange(conn, "select * from msr where msrno not  in (select target.msrno from target where (targetmonth between ? and ?))", P_Dt1, P_Dt2)
+                ' Lists staff whose msrno has no target row with targetmonth in the period.
+                rs = OpenCheckListDateRange(conn, "select * from msr where msrno not  in (select target.msrno from target where (targetmonth between ? and ?))", Format(ndt1, "MM/dd/yyyy"), Format(ndt2, "MM/dd/yyyy"))
 
                 ' A month is shown only when it has at least one row, so months with nothing
                 ' missing leave no label.
-                If rs.RecordCount > 0 Then
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs.RecordCount > 0 Then
                     ' Skips one row so that a blank line separates each month label from the rows
                     ' above it.
                     datacounter = datacounter + 2
@@ -100,7 +100,7 @@ Partial Public Class PmsMGTReportNet4
                         rs.MoveNext()
                         numdaysnewcycle = DateDiff("d", ndt1, ndt2, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                         startdtdaysnewcycle = sdtS.AddDays(numdaysnewcycle)
-                        sdtS = startdtdaysnewcycle.AddDays(1)
+                        startdtdaysnewcycle = startdtdaysnewcycle.AddDays(1)
 
                     End While
 
@@ -139,10 +139,10 @@ Partial Public Class PmsMGTReportNet4
                 rs = New ADODB.Recordset
 
                 ' Lists districts whose districtno has no target row with targetmonth in the
-                ' range.
-                rs = OpenCheckListDateRange(conn, "select * from district where districtno not in (select target.districtno from target where (targetmonth between ? and ?))", P_Dt1, P_Dt2)
+                ' period.
+                rs = OpenCheckListDateRange(conn, "select * from district where districtno not in (select target.districtno from target where (targetmonth between ? and ?))", Format(ndt1, "MM/dd/yyyy"), Format(ndt2, "MM/dd/yyyy"))
 
-                If rs.RecordCount > 0 Then
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs.RecordCount > 0 Then
                     datacounter = datacounter + 2
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
                     myform.MSHFlexGrid1.set_TextMatrix(datacounter, 0, Format(cdt1, "MMM yyyy") & ":")
@@ -158,7 +158,7 @@ Partial Public Class PmsMGTReportNet4
                         rs.MoveNext()
                         numdaysnewcycle = DateDiff("d", ndt1, ndt2, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                         startdtdaysnewcycle = sdtS.AddDays(numdaysnewcycle)
-                        sdtS = startdtdaysnewcycle.AddDays(1)
+                        startdtdaysnewcycle = startdtdaysnewcycle.AddDays(1)
                     End While
 
                 End If
@@ -193,10 +193,10 @@ Partial Public Class PmsMGTReportNet4
                 rs = New ADODB.Recordset
 
                 ' Lists party accounts of accounttype 1 that have no inventory entry dated within
-                ' the range.
-                rs = OpenCheckListDateRange(conn, "select * from PARTY where (PCODE not in (select INVENTORY.pcode from inventory where (dateofinventory between ? and ?)) and accounttype=1)", P_Dt1, P_Dt2)
+                ' the period.
+                rs = OpenCheckListDateRange(conn, "select * from PARTY where (PCODE not in (select INVENTORY.pcode from inventory where (dateofinventory between ? and ?)) and accounttype=1)", Format(ndt1, "MM/dd/yyyy"), Format(ndt2, "MM/dd/yyyy"))
 
-                If rs.RecordCount > 0 Then
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs.RecordCount > 0 Then
                     datacounter = datacounter + 2
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
                     myform.MSHFlexGrid1.set_TextMatrix(datacounter, 0, Format(cdt1, "MMM yyyy") & ":")
@@ -210,7 +210,7 @@ Partial Public Class PmsMGTReportNet4
                         Dim startdtdaysnewcycle As Date
                         numdaysnewcycle = DateDiff("d", ndt1, ndt2, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                         startdtdaysnewcycle = sdtS.AddDays(numdaysnewcycle)
-                        sdtS = startdtdaysnewcycle.AddDays(1)
+                        startdtdaysnewcycle = startdtdaysnewcycle.AddDays(1)
                     End While
 
                 End If
@@ -245,10 +245,10 @@ Partial Public Class PmsMGTReportNet4
                 rs = New ADODB.Recordset
 
                 ' Lists party accounts of accounttype 1 that have no partyshare entry dated within
-                ' the range.
-                rs = OpenCheckListDateRange(conn, "select * from PARTY where (PCODE not in (select partyshare.pcode from partyshare where (sdate between ? and ?)) and accounttype=1)", P_Dt1, P_Dt2)
+                ' the period.
+                rs = OpenCheckListDateRange(conn, "select * from PARTY where (PCODE not in (select partyshare.pcode from partyshare where (sdate between ? and ?)) and accounttype=1)", Format(ndt1, "MM/dd/yyyy"), Format(ndt2, "MM/dd/yyyy"))
 
-                If rs.RecordCount > 0 Then
+                If rs.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs.RecordCount > 0 Then
                     datacounter = datacounter + 2
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
                     myform.MSHFlexGrid1.set_TextMatrix(datacounter, 0, Format(cdt1, "MMM yyyy") & ":")
@@ -264,7 +264,7 @@ Partial Public Class PmsMGTReportNet4
                         rs.MoveNext()
                         numdaysnewcycle = DateDiff("d", ndt1, ndt2, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                         startdtdaysnewcycle = sdtS.AddDays(numdaysnewcycle)
-                        sdtS = startdtdaysnewcycle.AddDays(1)
+                        startdtdaysnewcycle = startdtdaysnewcycle.AddDays(1)
                     End While
 
                 End If
@@ -297,8 +297,8 @@ Partial Public Class PmsMGTReportNet4
         cmd.CommandType = ADODB.CommandTypeEnum.adCmdText
         cmd.CommandText = sql
         ' ADO rejects a variable-length parameter of size 0, so an empty date string is still
-        ' sized 1. The dates go in as text, so the database has to accept the format of P_Dt1 and
-        ' P_Dt2.
+        ' sized 1. The dates go in as text, so the database has to accept their MM/dd/yyyy
+        ' format.
         cmd.Parameters.Append(cmd.CreateParameter("pdt1", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(Len(dt1), 1), dt1))
         cmd.Parameters.Append(cmd.CreateParameter("pdt2", ADODB.DataTypeEnum.adVarWChar, ADODB.ParameterDirectionEnum.adParamInput, Math.Max(Len(dt2), 1), dt2))
         Dim result As New ADODB.Recordset

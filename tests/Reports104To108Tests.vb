@@ -184,10 +184,10 @@ Public Class Reports104To108Tests
     <Fact>
     Public Sub R107_CheckList_ListsWhatHasNoEntryInTheRangeForEachType()
         Dim expected As New Dictionary(Of String, String) From {
-            {"Target For MSR", "TARGET NOT GIVEN TO MSR :||Apr 2019:|MSR TWO||"},
-            {"Target For HQtr", "TARGET NOT GIVEN TO HQtr :||Apr 2019:|NASHIK|SURAT||"},
-            {"Inventory For Party", "INVENTORY FOR PARTY:||Apr 2019:|BETA PHARMA|GAMMA STORES|DELTA AGENCY||"},
-            {"Sharing Party For MSR", "SHARING FOR PARTY:||Apr 2019:|ALPHA MEDICALS|GAMMA STORES|DELTA AGENCY||"}}
+            {"Target For MSR", "TARGET NOT GIVEN TO MSR :||Apr 2019:|MSR TWO||May 2019:|MSR ONE|MSR TWO||"},
+            {"Target For HQtr", "TARGET NOT GIVEN TO HQtr :||Apr 2019:|NASHIK|SURAT||May 2019:|PUNE|NASHIK|SURAT||"},
+            {"Inventory For Party", "INVENTORY FOR PARTY:||Apr 2019:|ALPHA MEDICALS|BETA PHARMA|GAMMA STORES|DELTA AGENCY||May 2019:|BETA PHARMA|GAMMA STORES|DELTA AGENCY||"},
+            {"Sharing Party For MSR", "SHARING FOR PARTY:||Apr 2019:|ALPHA MEDICALS|GAMMA STORES|DELTA AGENCY||May 2019:|ALPHA MEDICALS|BETA PHARMA|GAMMA STORES|DELTA AGENCY||"}}
         For Each t As String In expected.Keys
             Dim w As ReportWindow = Run("CheckListMgt", CheckDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:" & t))
             Assert.Equal("Check List Report From : 01/04/19 To 31/05/19", w.Label3.Text)
