@@ -52,18 +52,20 @@ Partial Public Class PmsMGTReportNet4
             RsCo.Close()
             ' A result of 5 from the date dialog ends the routine with the grid left cleared.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnG.Close()
                 Exit Sub
             End If
         Else
             If Not IsDate(cdt1) = True Or (cdt1 = "12:00:00 AM") Or (Not IsDate(cdt2) = True Or (cdt2 = "12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnG.Close()
                     Exit Sub
                 End If
             End If
         End If
         ' The queries below use these month/day/year strings inside # date literals, for
-        ' example 5 April 2019 becomes 04/05/2019. They are set once from the whole range and
-        ' are not changed inside the period loops.
+        ' example 5 April 2019 becomes 04/05/2019. They are set here from the whole range and
+        ' each period loop resets them to its current period.
         t1 = Format(cdt1, "MM/dd/yyyy")
         t2 = Format(cdt2, "MM/dd/yyyy")
         cddt1 = cdt1 : cddt2 = cdt2
@@ -77,8 +79,8 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(calltitle, 1, "SELECT TYPE", dtype, Semi_Add_Less, 1, cnG, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, seltitle, "", "", False)
         Flag = 0
         ' A rejected dialog or a list with only its header row ends the routine.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cnG.Close() : Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cnG.Close() : Exit Sub
         ' Rows 1 to 4 map to the four types. The checks run in order, so if several are ticked
         ' the last one wins and only that section is built.
         If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 Then Flag = 1            'Target For MSR
@@ -153,10 +155,11 @@ Partial Public Class PmsMGTReportNet4
                     ' for example "Apr 2019:". After this loop it no longer holds the report
                     ' start.
                     cdt1 = fdate : cdt2 = tdate
+                    t1 = Format(fdate, "MM/dd/yyyy") : t2 = Format(tdate, "MM/dd/yyyy")
                 End If
                 rs1 = Nothing : rs1 = New ADODB.Recordset
                 rs1.Open("select * from msr where msrno not  in (select target.msrno from target where (targetmonth between #  " & t1 & "# and # " & t2 & " #))", cnG, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-                If rs1.RecordCount > 0 Then
+                If rs1.State = 1 AndAlso rs1.RecordCount > 0 Then
                     ' Skipping two rows leaves one blank row before each period caption.
                     tmprow = tmprow + 2
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
@@ -168,9 +171,6 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(tmprow, 0, rs1("msrname").Value.ToString)
                         rs1.MoveNext()
-                        Dim u As Integer = DateDiff("d", fdate, tdate)
-                        Dim g As Date = localfrm.AddDays(u)
-                        localfrm = g.AddDays(1)
                     Loop
                 End If
                 ' A State of 1 means open. The recordset is closed before it is released, and
@@ -197,10 +197,11 @@ Partial Public Class PmsMGTReportNet4
                     datedifference = DateDiff("d", fdate, tdate)
                     localfrm = localfrm.AddDays(datedifference + 1)
                     cdt1 = fdate : cdt2 = tdate
+                    t1 = Format(fdate, "MM/dd/yyyy") : t2 = Format(tdate, "MM/dd/yyyy")
                 End If
                 rs1 = Nothing : rs1 = New ADODB.Recordset
                 rs1.Open("select * from district where districtno not in (select target.districtno from target where (targetmonth between # " & t1 & "# and # " & t2 & " #))", cnG, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-                If rs1.RecordCount > 0 Then
+                If rs1.State = 1 AndAlso rs1.RecordCount > 0 Then
                     tmprow = tmprow + 2
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
                     myform.MSHFlexGrid1.set_TextMatrix(tmprow, 0, Format(cdt1, "MMM yyyy") & ":")
@@ -211,9 +212,6 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(tmprow, 0, rs1("districtname").Value.ToString)
                         rs1.MoveNext()
-                        Dim u As Integer = DateDiff("d", fdate, tdate)
-                        Dim g As Date = localfrm.AddDays(u)
-                        localfrm = g.AddDays(1)
                     Loop
                 End If
                 If IsNothing(rs1) = False Then
@@ -238,11 +236,12 @@ Partial Public Class PmsMGTReportNet4
                     datedifference = DateDiff("d", fdate, tdate)
                     localfrm = localfrm.AddDays(datedifference + 1)
                     cdt1 = fdate : cdt2 = tdate
+                    t1 = Format(fdate, "MM/dd/yyyy") : t2 = Format(tdate, "MM/dd/yyyy")
                 End If
                 rs1 = Nothing : rs1 = New ADODB.Recordset
                 ' Only parties with accounttype 1 are listed.
                 rs1.Open("select * from PARTY where (PCODE not in (select INVENTORY.pcode from inventory where (dateofinventory between # " & t1 & "# and # " & t2 & " #)) and accounttype=1)", cnG, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-                If rs1.RecordCount > 0 Then
+                If rs1.State = 1 AndAlso rs1.RecordCount > 0 Then
                     tmprow = tmprow + 2
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
                     myform.MSHFlexGrid1.set_TextMatrix(tmprow, 0, Format(cdt1, "MMM yyyy") & ":")
@@ -252,9 +251,6 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(tmprow, 0, rs1("pname").Value)
                         rs1.MoveNext()
-                        Dim u As Integer = DateDiff("d", fdate, tdate)
-                        Dim g As Date = localfrm.AddDays(u)
-                        localfrm = g.AddDays(1)
                     Loop
                 End If
                 If IsNothing(rs1) = False Then
@@ -277,10 +273,11 @@ Partial Public Class PmsMGTReportNet4
                     datedifference = DateDiff("d", fdate, tdate)
                     localfrm = localfrm.AddDays(datedifference + 1)
                     cdt1 = fdate : cdt2 = tdate
+                    t1 = Format(fdate, "MM/dd/yyyy") : t2 = Format(tdate, "MM/dd/yyyy")
                 End If
                 rs1 = Nothing : rs1 = New ADODB.Recordset
                 rs1.Open("select * from PARTY where (PCODE not in (select partyshare.pcode from partyshare where (sdate between # " & t1 & "# and # " & t2 & " #)) and accounttype=1)", cnG, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
-                If rs1.RecordCount > 0 Then
+                If rs1.State = 1 AndAlso rs1.RecordCount > 0 Then
                     tmprow = tmprow + 2
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 2
                     myform.MSHFlexGrid1.set_TextMatrix(tmprow, 0, Format(cdt1, "MMM yyyy") & ":")
@@ -291,9 +288,6 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                         myform.MSHFlexGrid1.set_TextMatrix(tmprow, 0, rs1("pname").Value)
                         rs1.MoveNext()
-                        Dim u As Integer = DateDiff("d", fdate, tdate)
-                        Dim g As Date = localfrm.AddDays(u)
-                        localfrm = g.AddDays(1)
                     Loop
                 End If
                 If IsNothing(rs1) = False Then

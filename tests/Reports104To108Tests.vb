@@ -202,10 +202,10 @@ Public Class Reports104To108Tests
             Dim w As ReportWindow = Run("CheckListMgt_g25042019", CheckDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:" & t))
             Dim grid As String = GridText(w).Replace(vbLf, "")
             Select Case t
-                Case "Target For MSR" : Assert.EndsWith("|Apr 2019:|MSR TWO||", grid)
-                Case "Target For Head Qtr." : Assert.EndsWith("HEAD QTR.:||Apr 2019:|NASHIK|SURAT||", grid)
-                Case "Inventory For Party" : Assert.EndsWith("|Apr 2019:|BETA PHARMA|GAMMA STORES|DELTA AGENCY||", grid)
-                Case Else : Assert.EndsWith("|Apr 2019:|ALPHA MEDICALS|GAMMA STORES|DELTA AGENCY||", grid)
+                Case "Target For MSR" : Assert.EndsWith("|Apr 2019:|MSR TWO||May 2019:|MSR ONE|MSR TWO||", grid)
+                Case "Target For Head Qtr." : Assert.EndsWith("HEAD QTR.:||Apr 2019:|NASHIK|SURAT||May 2019:|PUNE|NASHIK|SURAT||", grid)
+                Case "Inventory For Party" : Assert.EndsWith("|Apr 2019:|ALPHA MEDICALS|BETA PHARMA|GAMMA STORES|DELTA AGENCY||May 2019:|BETA PHARMA|GAMMA STORES|DELTA AGENCY||", grid)
+                Case Else : Assert.EndsWith("|Apr 2019:|ALPHA MEDICALS|GAMMA STORES|DELTA AGENCY||May 2019:|ALPHA MEDICALS|BETA PHARMA|GAMMA STORES|DELTA AGENCY||", grid)
             End Select
         Next
     End Sub
