@@ -32,12 +32,14 @@ Partial Public Class PmsMGTReportNet4
                     cdt2 = cdot2
                     cntcntcnt += 1
                     retval = cntcntcnt
+                    SrchRs.Close()
                     Return retval
 
                 End If
                 SrchRs.MoveNext()
             End While
             retval = cntcntcnt
+            SrchRs.Close()
         End If
         Return retval
     End Function
@@ -58,6 +60,7 @@ Partial Public Class PmsMGTReportNet4
         Const MyFormCaption1 = "PartyCusPartySelectionFrm"
 
         SQLRs3.Open(constring)
+        If Err.Number <> 0 Then Exit Function
        
         myform.mshflexgrid1.Rows = 0
         myform.mshflexgrid1.set_cols(0)
@@ -121,7 +124,9 @@ Partial Public Class PmsMGTReportNet4
         If UseReportDateUniv = False Then
             Dim OTGSQLRs4 As ADODB.Recordset = New ADODB.Recordset
             SQLString = "SELECT yearfrom, yearto,prefix From company"
+            Err.Clear()
             OTGSQLRs4.Open(SQLString, SQLRs3)
+            If Err.Number <> 0 Then SQLRs3.Close() : Exit Function
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 cdt1 = OTGSQLRs4.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
@@ -138,11 +143,11 @@ Partial Public Class PmsMGTReportNet4
 
             OTGSQLRs4.Close()
             ' A dialog result of 5 abandons the report before any selection is made.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then SQLRs3.Close() : Exit Function
         Else
 
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then SQLRs3.Close() : Exit Function
             End If
 
         End If
@@ -173,11 +178,12 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(SQLString, 0, stGroupCol, stDispwidth2, stDispalign2, 1, SQLRs3, 0, "", "", st2String, 0, stSumCol, stSumColWidth, stSumColAlign, 2, SQLRs3, stDisp2, 1, "Select", "2000", "1", 2, SQLRs3, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, lblfield, "", "", False)
         ' When the reject box is ticked, nothing is run and the function returns nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SQLRs3.Close()
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SQLRs3.Close() : Exit Function
             Dim cnt2GroupRec As Integer
             cnt2GroupRec = 0
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SQLRs3.Close() : Exit Function
             For cnt = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 ' A value of 1 in column 1 marks a ticked row, and column 3 holds the party code.
                 If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(cnt, 1) = 1 Then
@@ -202,7 +208,7 @@ Partial Public Class PmsMGTReportNet4
                 Next
             End If
             cnt2GroupRec = 0
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then SQLRs3.Close() : Exit Function
             For cnt = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(cnt, 1) = 1 Then
                     If selgroup = "" Then
@@ -220,6 +226,7 @@ Partial Public Class PmsMGTReportNet4
             ' Unlike parties, groups have no select-all default, so at least one must be ticked.
             If selgroup = "" Then
                 MsgBox("No Group Selected!!, Exiting")
+                SQLRs3.Close()
                 Exit Function
             End If
 
@@ -229,7 +236,7 @@ Partial Public Class PmsMGTReportNet4
             ' 2.
             If SK_FrmCusparty.MSHFlexGrid3.TextMatrix(1, 1) = 1 Then tag1 = 1 Else tag1 = 2
 
-            If selparty = "" Then Exit Function
+            If selparty = "" Then SQLRs3.Close() : Exit Function
             SK_FrmCusparty.Close()
             SQLRs3.Close()
 
