@@ -93,13 +93,15 @@ Partial Public Class PmsMGTReportNet4
                     status_p = pmsSetProcess("Please Wait !!! Preparing Report.....", status_dlg)
                 Else
                     If pmsProcessStatus(status_p, "") Then
+                        If ptr_rs.State = 1 Then ptr_rs.Close()
+                        NewCnnTmp.Close()
                         Exit Sub
                     End If
                 End If
                 status_msg = "Gathering Information....."
             End If
             S1 = "SELECT DISTINCT product.groupname FROM product INNER JOIN (targetdetail INNER JOIN target ON targetdetail.targetno = target.targetno) ON product.pno1 = targetdetail.pno  where targetmonth between # " & p_Dt1 & "# and # " & p_Dt2 & "# " &
-                 "and [target].msrno in(" & P_TPROD1 & ") and targetdetail.groupname in(" & M_ONTH & ") "
+                 "and [target].msrno in(" & ptr_rs.Fields("msrno").Value & ") and targetdetail.groupname in(" & M_ONTH & ") "
             cns_rs = Nothing
 
             cns_rs = New ADODB.Recordset
