@@ -45,7 +45,7 @@ Partial Public Class PmsMGTReportNet4
         Dim tempbltCollection As Double
         Dim tempOutstanding2, tempOutstandingAsOn As String
         Dim cnt11 As Integer
-        Dim RPS As Integer
+        Dim RPS As Double
         Dim d1, d2 As Date
         Dim tempfreeAmtCurrent As Double
         Dim tempSaleCaption As String
@@ -157,6 +157,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' Ticking cbCheckReject jumps to the end without building anything.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             GoTo Nextx
         End If
 
@@ -184,11 +185,12 @@ Partial Public Class PmsMGTReportNet4
         ' and the report ends without drawing.
         If xmsrno = 0 Then
             MsgBox("No MSR Selected, So Exiting!!")
+            cn.Close()
             GoTo Nextx
         End If
 
         Dim reportsale, ReportTransferOut As Integer
-        reportsale = 1
+        reportsale = 0
         ReportTransferOut = 0
 
         If Val(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 1 Then
@@ -202,8 +204,8 @@ Partial Public Class PmsMGTReportNet4
 
         Dim RSmsr As ADODB.Recordset = New ADODB.Recordset
         ' msrno picks the executive's parties through party.msrno. The pcode read here stands for
-        ' the same executive in salespersonno and in voucherdetail.pcode. An msrno with no msr row
-        ' leaves msrpcode at 0.
+        ' the same executive in salespersonno, voucherdetail.pcode and sample.pcode. An msrno
+        ' with no msr row leaves msrpcode at 0.
         i3 = xmsrno
         SearchStr = "Select * from msr where msrno=" & CStr(i3)
         If RSmsr.State = 1 Then RSmsr.Close()
@@ -253,10 +255,10 @@ Partial Public Class PmsMGTReportNet4
 
         cnt11 = 1
         ' Counts the columns. cnt11 starts at 1 for Description, gains one for each span stepped
-        ' while the start is still before the end date, and gains one more for Total. Three steps
+        ' while the start is on or before the end date, and gains one more for Total. Three steps
         ' give cnt11 = 5: Description, three period columns and Total, so the grid gets columns 0
         ' to 4.
-        While RptMonthYear < XMonthYear
+        While RptMonthYear <= XMonthYear
             cnt11 = cnt11 + 1
             ReturnDate(RptMonthYear, d1, d2)
             ' Each step jumps past the d1..d2 span that ReturnDate gives for the current date. If
@@ -632,9 +634,9 @@ Partial Public Class PmsMGTReportNet4
             'Sample Adjust
             '*****************************************************
             If rssample.State = 1 Then rssample.Close()
-            ' Sample/gift value is total less prodwisediscount for sample invoices dated in the
-            ' span.
-            rssample.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode = " & LTrim(RTrim(Str(xmsrno))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            ' Sample/gift value is total less prodwisediscount for the sample invoices of the
+            ' executive's own pcode dated in the span.
+            rssample.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode = " & LTrim(RTrim(Str(msrpcode))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             RP1 = 0
             If Not IsDBNull(rssample.Fields("m7111").Value) Then
                 RP1 = rssample.Fields("m7111").Value
