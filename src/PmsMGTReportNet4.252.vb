@@ -49,10 +49,10 @@ On Error Resume Next
             End If
             RstC.Close()
             ' A return of 5 from the date dialog cancels the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Conn5.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Conn5.Close() : Exit Function
             End If
         End If
 
@@ -127,6 +127,7 @@ On Error Resume Next
         ' figures; column 1 is 1 when ticked and column 2 holds the text.
         Sk_LoadCusparty(SelectStr, 1, FrmSelectStr, TableIndex, StrType, 1, Conn5, 0, "", "Show Head Qtr Total", BaseSql, 0, FrmSelectStr2, TableIndex, StrType, 1, Conn5, multistr, 1, StrType3, multistr3, multistr4, 1, Conn5, SelectStr5, 1, FrmSelectStr5, "2000", "1", 1, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            Conn5.Close()
             Exit Function
         End If
 
@@ -147,6 +148,7 @@ On Error Resume Next
         Character = 0
         ' With only the header row there is nothing to choose from.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            Conn5.Close()
             Exit Function
         End If
         ' Builds a quoted, comma-separated list of the ticked parties, e.g. 'P1','P2'. When none
@@ -188,6 +190,7 @@ On Error Resume Next
         myform.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
         ' Leaving here keeps only the name column in the grid.
         If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+            Conn5.Close()
             Exit Function
         End If
         ' The month text in column 2 is both the grid header and a quoted entry in Cstr2. Every
@@ -261,16 +264,16 @@ On Error Resume Next
 "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
 "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
 "Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ") And Party.Pcode = (0) GROUP BY Sale.Invdate, district.districtname, Party.Pname"
-        ' Grouping is by the full invoice date, so one party can return several rows with the same
-        ' sMonth. Sdate ("yyyyMM", e.g. "201902") sorts in date order, whereas sMonth does not.
+        ' Grouping is by invoice month, so one party returns one row per sMonth. Sdate ("yyyyMM",
+        ' e.g. "201902") sorts in date order, whereas sMonth does not.
         BaseSql = "SELECT '2' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth," & _
 "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
 "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+"Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
         SqlStr1 = "SELECT '3' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
 "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount " & _
 "FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Transferout.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+"Where Format(Transferout.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
         If BrkVar3 = 1 Then
             'master report
             Swaper = BaseSql
@@ -291,7 +294,7 @@ On Error Resume Next
         SqlStr4 = "SELECT '4' As Type3,'3' As Type1,'REPORT FOR CREDIT NOTE' As Type,'A' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth," & _
 "Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount " & _
 "FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Credit.Creditdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+"Where Format(Credit.Creditdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
         ' BaseSql, SqlStr, SqlStr1, SelectStr and SelectStr5 are reassigned several times below.
         ' Swaper, SqlStr4, Swaper5, Ans6 and ADDOUT capture each set before the next reassignment,
@@ -299,16 +302,16 @@ On Error Resume Next
         BaseSql = "SELECT '5' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth," & _
 "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
 "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+"Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
         SqlStr = "SELECT '6' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
 "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount " & _
 "FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Transferout.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+"Where Format(Transferout.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
         ' Within net sale, credit notes carry Type2 'B', apart from the 'A' sales rows.
         SelectStr = "SELECT '7' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth," & _
 "Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount " & _
 "FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Credit.Creditdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+"Where Format(Credit.Creditdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
         If BrkVar3 = 1 Then
             'master report
@@ -330,25 +333,25 @@ On Error Resume Next
         BaseSql = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth," & _
 "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
 "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+"Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
         SqlStr1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
 "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount " & _
 "FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Transferout.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+"Where Format(Transferout.Invdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
         SelectStr = "SELECT '10' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth," & _
 "Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount " & _
 "FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Credit.Creditdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+"Where Format(Credit.Creditdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
         ' Type 11 is the only part not filtered by the chosen months; it takes inventory dated in
         ' the month before the range start (UserDate2).
         SqlStr5 = "SELECT '11' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'C' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth," & _
 "Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount " & _
 "FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(inventory.dateofinventory,'MMM yy') = '" & UserDate2 & "'  GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+"Where Format(inventory.dateofinventory,'MMM yy') = '" & UserDate2 & "'  GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
         SqlStr = "SELECT '12' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'D' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth," & _
 "Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount " & _
 "FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(inventory.dateofinventory,'MMM yy') In (" & Cstr2 & ")  GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+"Where Format(inventory.dateofinventory,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
 
         If BrkVar3 = 1 Then
             'master report
@@ -369,24 +372,24 @@ On Error Resume Next
         SelectStr5 = "SELECT '13' As Type3,'6' As Type1,'REPORT FOR COLLECTION' As Type,'A' As Type2,Format(Moneydetail.mdate,'MMM yy') As sMonth," & _
 "Format(Moneydetail.mdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Moneydetail.Cramount) AS Amount " & _
 "FROM (Moneydetail LEFT JOIN Party On Moneydetail.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(Moneydetail.mdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Moneydetail.mdate, district.districtname, Party.Pname"
+"Where Format(Moneydetail.mdate,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(Moneydetail.mdate,'MMM yy'), Format(Moneydetail.mdate,'yyyyMM'), district.districtname, Party.Pname"
         SqlStr = "SELECT '14' As Type3,'7' As Type1,'REPORT FOR INVENTORY' As Type,'A' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth," & _
 "Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount " & _
 "FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
-"Where Format(inventory.dateofinventory,'MMM yy') In (" & Cstr2 & ")  GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+"Where Format(inventory.dateofinventory,'MMM yy') In (" & Cstr2 & ")  GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
         ' Only invoices still partly unpaid are counted, each for its unpaid part; e.g. Gross 1000
         ' and Paid 600 adds 400. Fully paid invoices give no row.
         SelectStr = "SELECT '15' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth," & _
 "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Sale.gross - Sale.Paid) AS Amount " & _
 "FROM (Sale LEFT JOIN Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
 "Where Format(Sale.Invdate,'MMM yy') In (" & Cstr2 & ") " & _
-" And Sale.Gross > Sale.Paid GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+" And Sale.Gross > Sale.Paid GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
         SqlStr1 = "SELECT '16' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
 "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferout.Gross - Transferout.Paid) AS Amount " & _
 "FROM (Transferout LEFT JOIN Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
 "Where Format(Transferout.Invdate,'MMM yy') In (" & Cstr2 & ") " & _
-" And Transferout.Gross > Transferout.Paid GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+" And Transferout.Gross > Transferout.Paid GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
         If BrkVar3 = 1 Then
             'master report
@@ -404,6 +407,7 @@ On Error Resume Next
         End If
         Character = 0
         If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+            Conn5.Close()
             Exit Function
         End If
         ' Row order in grid 4 matches the list passed in SelectStr5: 1 primary, 2 credit note, 3
