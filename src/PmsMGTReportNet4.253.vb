@@ -47,7 +47,7 @@ Partial Public Class PmsMGTReportNet4
                 Do Until .EOF
                     ' A true result ends the report at once, and the grid keeps the rows written
                     ' so far.
-                    If SK_ModGlobal.pmsProcessStatus(ProcessT1, "") = True Then Exit Sub
+                    If SK_ModGlobal.pmsProcessStatus(ProcessT1, "") = True Then cn.Close() : Exit Sub
                     Ltype = .Fields("Type").Value
 
                     ' On a section change, the area total and then the section total are closed
@@ -276,9 +276,10 @@ Partial Public Class PmsMGTReportNet4
                     lastsMonth = .Fields("sMonth").Value
 
                     If Not IsDBNull(.Fields("Amount").Value) Then
+                        amt = .Fields("Amount").Value
+                    Else
+                        amt = 0
                     End If
-
-                    amt = .Fields("Amount").Value
 
                     If d1 > 0 Then
                         'GET AMT CODE STARTS
