@@ -49,11 +49,13 @@ Partial Public Class PmsMGTReportNet4
 			' The date dialog is shown even when dates were filled in; a return of 5 ends the
 			' function with no report.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				cn.Close()
 				Exit Function
 			End If
 		Else
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					cn.Close()
 					Exit Function
 				End If
 			End If
@@ -79,6 +81,7 @@ Partial Public Class PmsMGTReportNet4
 		voucherleads = "5000,1000"
 		Sk_LoadCusparty(CompanyName, 1, PartyDetailsQueryString, ReportType, prefname, 1, cn, 0, "% LESS FOR SALE FIGURE", "INCLUDING FREE QUANTITY OR NOT", districtstring, 0, prefix, voucherleads, reporttypedefaultstring, 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			cn.Close()
 			Exit Function
 		End If
 		' And binds tighter than Or, so both rows ticked or both unticked give 3; only row 1 gives
@@ -100,7 +103,7 @@ Partial Public Class PmsMGTReportNet4
 		Dim lblhqtr As String
 		excludecnt = 0
 		' A grid with only its header row lists no districts, so there is nothing to report.
-		If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+		If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
 		' Ticked rows in column 1 add their column 3 value to a comma list, for example "4,7,12".
 		For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
 			If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
@@ -134,6 +137,7 @@ Partial Public Class PmsMGTReportNet4
 			chkletter1 = 0
 		End If
 		If Districts = "" Then
+			cn.Close()
 			Exit Function
 		End If
 		cn.Close()
@@ -206,11 +210,13 @@ Partial Public Class PmsMGTReportNet4
 			End If
 			rs.Close()
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				cn.Close()
 				Exit Function
 			End If
 		Else
 			If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					cn.Close()
 					Exit Function
 				End If
 			End If
@@ -237,6 +243,7 @@ Partial Public Class PmsMGTReportNet4
 		pr = "Select Invoice Type / Area Wise Report"
 		Sk_LoadCusparty(CompanyName, 1, ReportTypeQueryString, reporttypeQuery, defaultstring, 1, cn, 0, "% LESS FOR SALE FIGURE", "", AreaQuery, 0, ExtrafldQry, voucherleads, reporttypedefaultstring, 1, cn, chkfreeqty, 1, "SELECT TYPE", "3000", "1", 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, pr, "", "", False)
 		If SK_FrmCusparty.cbCheckReject.Checked = True Then
+			cn.Close()
 			Exit Function
 		End If
 		If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1 Or (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0) Then
@@ -257,7 +264,7 @@ Partial Public Class PmsMGTReportNet4
 		Dim chkpacktrans As String
 		Dim itemclosebal As Integer
 		excludecnt = 0
-		If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+		If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
 		For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
 			If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(i, 1) = 1 Then
 				If Areas = "" Then
@@ -280,6 +287,7 @@ Partial Public Class PmsMGTReportNet4
 			Next
 		End If
 		If Areas = "" Then
+			cn.Close()
 			Exit Function
 		End If
 		letterformat1 = 0
