@@ -56,11 +56,13 @@ Partial Public Class PmsMGTReportNet4
             RSCUST.Close()
             ' A return of 5 from the date dialog ends the function with no report and no result.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -74,9 +76,11 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
         If IsDate(cdt1) = False Then
+            cn.Close()
             Exit Function
         End If
         If IsDate(cdt2) = False Then
+            cn.Close()
             Exit Function
         End If
 
@@ -95,12 +99,14 @@ Partial Public Class PmsMGTReportNet4
         ' SK_FrmCusparty is still open after Sk_LoadCusparty returns, and its grid must be read
         ' before the form is closed below.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
         finrec = 0
         ' Row 0 is the heading row, so a single row means no states were listed.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -142,6 +148,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         If cusstr = "" Then
+            cn.Close()
             Exit Function
         End If
 
@@ -193,6 +200,7 @@ Partial Public Class PmsMGTReportNet4
         cn = New ADODB.Connection
 
         cn.Open(constring)
+        If cn.State <> 1 Then Exit Function
         cdt1 = cddt1
         cdt2 = cddt2
         If UseReportDateUniv = False Then
@@ -200,6 +208,10 @@ Partial Public Class PmsMGTReportNet4
             rss = New ADODB.Recordset
             year1 = "SELECT yearfrom, yearto,prefix From company"
             rss.Open(year1, cn, CursorTypeEnum.adOpenStatic)
+            If rss.State <> 1 Then
+                cn.Close()
+                Exit Function
+            End If
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 cdt1 = rss.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
@@ -214,11 +226,13 @@ Partial Public Class PmsMGTReportNet4
             rss.Close()
             ' A return of 5 from the date dialog ends the function with no report and no result.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -239,6 +253,8 @@ Partial Public Class PmsMGTReportNet4
 
         Sk_LoadCusparty(update1, 0, Field_Renamed, last_Renamed, Print_Renamed, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
+            SK_FrmCusparty.Close()
             Exit Function
         End If
 
@@ -246,6 +262,8 @@ Partial Public Class PmsMGTReportNet4
         cnt_sel = 0
         ' Row 0 is the heading row, so a single row means no states were listed.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
+            SK_FrmCusparty.Close()
             Exit Function
         End If
         statestr = ""
@@ -273,10 +291,13 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         If statestr = "" Then
+            cn.Close()
+            SK_FrmCusparty.Close()
             Exit Function
         End If
 
         cn.Close()
+        SK_FrmCusparty.Close()
         ' DispStack is passed by value, so the caller learns the new depth only through key "1" of
         ' the result.
         DispStack = DispStack + 1
