@@ -142,6 +142,7 @@ Partial Public Class PmsMGTReportNet4
                     ProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", Process)
                 Else
                     If pmsProcessStatus(ProcessNo, "") = True Then
+                        Concon.Close()
                         Exit Sub
                     End If
                 End If
@@ -237,6 +238,7 @@ Partial Public Class PmsMGTReportNet4
         ' The log text is cut to 200 characters.
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         Call pmsCloseProcess(ProcessNo)
+        Concon.Close()
     End Sub
 
     Private Function StateNumberList(ByVal list As Object) As String
