@@ -36,14 +36,14 @@ Partial Public Class PmsMGTReportNet4
             End If
             rsclsmgtrept.Close()
             ' A dialog result of 5 ends the function with no report and no stack entry.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then MN.Close() : Exit Function
 
             '----------------------------------------------------------------------------
             '                          Call Date from Report Date Universal
             '----------------------------------------------------------------------------
         Else
             If Not (IsDate(cdt1)) Or cdt1 = "12:00:00 AM" Or (Not (IsDate(cdt2)) Or cdt2 = "12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then MN.Close() : Exit Function
             End If
         End If
         Dim varxdt1 As String
@@ -89,6 +89,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' A ticked reject box means the selection was abandoned, so nothing is pushed or run.
         If sk_frmcusparty.cbCheckReject.Checked = True Then
+            MN.Close()
             Exit Function
         End If
 
@@ -108,6 +109,7 @@ Partial Public Class PmsMGTReportNet4
         ' Rows = 1 means the grid holds only its header row, so there are no districts to choose
         ' from.
         If sk_frmcusparty.MSHFlexGrid2.Rows = 1 Then
+            MN.Close()
             Exit Function
         Else
             ' Column 3 holds the district number. The ticked rows are joined with commas, e.g.
@@ -137,6 +139,7 @@ Partial Public Class PmsMGTReportNet4
             End If
 
             If varHDistrictCode = "" Then
+                MN.Close()
                 Exit Function
             End If
         End If
@@ -166,6 +169,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' Same rule for the party and layout selection.
         If sk_frmcusparty.cbCheckReject.Checked = True Then
+            MN.Close()
             Exit Function
         End If
         Dim varFrmtArray As Object
@@ -176,6 +180,7 @@ Partial Public Class PmsMGTReportNet4
         ReDim varFrmtArray(vartotrow)
         varChk = 0
         If sk_frmcusparty.MSHFlexGrid1.Rows = 1 Then
+            MN.Close()
             Exit Function
         Else
             For varCntr = 1 To (sk_frmcusparty.MSHFlexGrid1.Rows - 1)
