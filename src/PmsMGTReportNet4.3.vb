@@ -13,7 +13,7 @@ Partial Public Class PmsMGTReportNet4
     ''' run again.
     ''' </summary>
     Function PastBudgetingArea_mAIN(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Any failing step continues with the next line instead of aborting the function.
+        ' Apart from the connection and the company query, any failing step continues with the next line instead of aborting the function.
         On Error Resume Next
         Dim objerrlog As New clsPmsErrorLog
         Dim cnnx As New ADODB.Connection
@@ -23,6 +23,7 @@ Partial Public Class PmsMGTReportNet4
         Dim temp As String
         Dim temp9 As String
         cnnx.Open(constring)
+        If Err.Number <> 0 Then Exit Function
         myform.Label3.Text = ""
         myform.text = ""
         Dim sql As String
@@ -31,7 +32,12 @@ Partial Public Class PmsMGTReportNet4
         If UseReportDateUniv = False Then
             rs11 = New ADODB.Recordset
             sql = "SELECT yearfrom, yearto,prefix From company"
+            Err.Clear()
             rs11.Open(sql, cnnx, ADODB.CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then
+                cnnx.Close()
+                Exit Function
+            End If
             ' An unset Date equals midnight of the minimum date, so it counts as missing and the
             ' company financial year is used instead.
             If Not IsDate(cdt1) Or (cdt1 = "12:00:00 AM") Or (Not IsDate(cdt2)) Or (cdt2 = "12:00:00 AM") Then
@@ -50,11 +56,13 @@ Partial Public Class PmsMGTReportNet4
             rs11.Close()
             ' A dialog result of 5 ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnnx.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or (cdt1 = "12:00:00 AM") Or (Not IsDate(cdt2)) Or (cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnnx.Close()
                     Exit Function
                 End If
             End If
@@ -65,9 +73,11 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
         If Not IsDate(cdt1) Then
+            cnnx.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) Then
+            cnnx.Close()
             Exit Function
         End If
         temp = "|SL|SALE, TRANSEROUT"
@@ -83,6 +93,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(temp, 1, inst1, sizes1, headerone, 1, cnnx, 0, "", "", temp9, 0, inst2, sizes2, headerthree, 1, cnnx, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, title1, "", "", False)
         Dim TRANSFER As Integer
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnnx.Close()
             Exit Function
         Else
             ' Row 1 is SALE and row 2 is TRANSEROUT. Ticking both or neither gives 3 (all types),
@@ -100,6 +111,7 @@ Partial Public Class PmsMGTReportNet4
             Dim counterVv As Integer = 0
             ' A single row is only the header, so there are no areas to choose from.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cnnx.Close()
                 Exit Function
             End If
             ' Builds a comma list from column 3 of the ticked rows. For example, ticked areas 4
@@ -127,6 +139,7 @@ Partial Public Class PmsMGTReportNet4
                 Next
             End If
             If temp1 = "" Then
+                cnnx.Close()
                 Exit Function
             End If
 
