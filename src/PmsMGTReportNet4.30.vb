@@ -1,8 +1,8 @@
 Partial Public Class PmsMGTReportNet4
 
     Function SalesAnalysisAllArea_mAIN(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object(,), ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
-        ' Errors never stop this function; a failing step is skipped and the following lines still
-        ' run.
+        ' Apart from a failed connection or company query, errors do not stop this function; a
+        ' failing step is skipped and the following lines still run.
         On Error Resume Next
         Dim n As New clsPmsErrorLog
         Dim cn As New ADODB.Connection
@@ -15,7 +15,9 @@ Partial Public Class PmsMGTReportNet4
         myform.Text = ""
 
 
+        Err.Clear()
         cn.Open(constring)
+        If Err.Number <> 0 Then Exit Function
 
         cdt1 = cddt1
         cdt2 = cddt2
@@ -28,6 +30,7 @@ Partial Public Class PmsMGTReportNet4
             rs = New ADODB.Recordset
             SQL = "SELECT yearfrom, yearto,prefix From company"
             rs.Open(SQL, cn, ADODB.CursorTypeEnum.adOpenStatic)
+            If Err.Number <> 0 Then cn.Close() : Exit Function
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 cdt1 = rs.Fields("yearfrom").Value
@@ -44,11 +47,11 @@ Partial Public Class PmsMGTReportNet4
 
 
             ' A dialog result of 5 ends the function with no report and no return value.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -59,8 +62,8 @@ Partial Public Class PmsMGTReportNet4
 
         cddt1 = cdt1
         cddt2 = cdt2
-        If IsDate(cdt1) = False Then Exit Function
-        If IsDate(cdt2) = False Then Exit Function
+        If IsDate(cdt1) = False Then cn.Close() : Exit Function
+        If IsDate(cdt2) = False Then cn.Close() : Exit Function
 
         Dim x, chk, catnum, cname, DispSelCusPartyOut, filter As String
         x = "|SL|SALE, TRANSEROUT"
@@ -70,6 +73,7 @@ Partial Public Class PmsMGTReportNet4
         DispSelCusPartyOut = "Select Invoice Type Report"
         Call Sk_LoadCusparty(x, 1, catnum, cname, filter, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, DispSelCusPartyOut, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         Else
             ' And binds tighter than Or: both rows ticked or both unticked give 3, row 1 alone
