@@ -66,11 +66,11 @@ Partial Public Class PmsMGTReportNet4
             End If
             rrook.Close()
             ' A dialog result of 5 ends the function before any report runs.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then ctx.Close() : Exit Function
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then ctx.Close() : Exit Function
             End If
 
         End If
@@ -90,10 +90,10 @@ Partial Public Class PmsMGTReportNet4
         strcolwidth = "1,1"
         strcolsize = "3000,1000"
         Sk_LoadCusparty(CStr(sqlstmt), 0L, CStr(strcolheader), CStr(strcolsize), CStr(strcolwidth), 1L, ctx, 0L, "% Less For Sale Figure", "All The Party", "", 0L, "", "", "", 0L, Nothing, "", 0L, "", "", "", 0L, Nothing, "", 0L, "", "", "", 0L, Nothing, "", 0L, 0L, 0L, 0L, 0L, 0L, 0L, False, "Select The Range", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then ctx.Close() : Exit Function
         retval = 0
         ' A single row is only the header, so there are no parties to report on.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then ctx.Close() : Exit Function
         ' Row 0 is the grid header. A 1 in column 1 marks a ticked party, and column 3 holds its
         ' code.
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -144,8 +144,8 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(lessfigure)
-        DispRecord(DispStack, 7) = CStr(createcurr)
-        DispRecord(DispStack, 8) = sJewellerycode
+        DispRecord(DispStack, 8) = CStr(createcurr)
+        DispRecord(DispStack, 9) = sJewellerycode
 
         SalesAnalysisAllParty(myform, constring, CStr(cnstart), CStr(cnto1), cdt1, cdt2, lessfigure, createcurr, sJewellerycode, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Key "1" holds the stack depth and key "2" the record array.
