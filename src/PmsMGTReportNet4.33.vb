@@ -143,6 +143,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(TCnt) = 1 Then
                     z = pmsSetProcess("Please Wait !!! Preparing Report.....", arname)
                 ElseIf (pmsProcessStatus(z, "")) Then
+                    Mainstrcnn.Close()
                     Exit Sub
                 End If
                 procmsg = "Gathering Information....."
@@ -464,6 +465,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(rsvc1, 10, Format(gpop10, "########0.00"))
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         pmsCloseProcess(z)
+        Mainstrcnn.Close()
 
 
     End Sub
