@@ -60,12 +60,14 @@ Partial Public Class PmsMGTReportNet4
             rsprpData1.Close()
             ' A result of 5 from the date dialog ends the report without running it.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                connection.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate(cdt1) Or CDate(cdt1) = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or CDate(cdt2) = CDate("12:00:00 AM")) Then
             
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                    connection.Close()
                     Exit Function
                 End If
             End If
@@ -80,9 +82,11 @@ Partial Public Class PmsMGTReportNet4
         cddt2 = cdt2
 
         If Not IsDate(cdt1) = True Then
+            connection.Close()
             Exit Function
         End If
         If Not IsDate(cdt2) = True Then
+            connection.Close()
             Exit Function
         End If
 
@@ -104,6 +108,7 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(strsql, 0, supptitle, colsize, colstofill, 1, connection, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, parame10, "", "", False)
         ' The reject box being ticked means the selection was cancelled.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            connection.Close()
             Exit Function
         End If
         Dim shopstring As String
@@ -112,6 +117,7 @@ Partial Public Class PmsMGTReportNet4
         Dim checkcount As Integer = 0
         ' One row is only the header, so there are no districts to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            connection.Close()
             Exit Function
         End If
 
@@ -143,6 +149,7 @@ Partial Public Class PmsMGTReportNet4
 
         '---------------------------------------------------------------------------
         If shopstring = "" Then
+            connection.Close()
             Exit Function
         End If
 
