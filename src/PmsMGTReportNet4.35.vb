@@ -84,7 +84,12 @@ Partial Public Class PmsMGTReportNet4
                 If Val(W_RCNT) = 1 Then
                     W_BATCHNO = pmsSetProcess("Please Wait !!! Preparing Report.....", W_TITLE)
                 Else
-                    If pmsProcessStatus(W_BATCHNO, "") = True Then Exit Sub
+                    If pmsProcessStatus(W_BATCHNO, "") = True Then
+                        If Not IsNothing(Local_pty_rs) Then If Local_pty_rs.State = 1 Then Local_pty_rs.Close()
+                        If Local_dist_rs.State = 1 Then Local_dist_rs.Close()
+                        PmsCon.Close()
+                        Exit Sub
+                    End If
                 End If
                 W_STR = "Gathering Information....."
             End If
