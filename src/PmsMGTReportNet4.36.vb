@@ -6,8 +6,8 @@ Partial Public Class PmsMGTReportNet4
                                             ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", _
                                             Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
-        ' Any runtime error resumes at the next statement, so a failed query or dialog call does
-        ' not stop the routine.
+        ' Apart from a failed connection or company query, any runtime error resumes at the next
+        ' statement, so a failed query or dialog call does not stop the routine.
         On Error Resume Next
         'cr 140318
         Dim cyfrom As Date
@@ -17,6 +17,7 @@ Partial Public Class PmsMGTReportNet4
         Dim Crecsl, cnewusesql, CnewHeadq, i
         ADOStrcnn = constring
         T_CN2.Open(constring)
+        If T_CN2.State <> 1 Then Exit Sub
         'cr 140318
 
         cdt1 = cddt1
@@ -26,6 +27,7 @@ Partial Public Class PmsMGTReportNet4
             A_Rst2 = New ADODB.Recordset
             oSQLstring = "SELECT yearfrom, yearto,prefix From company"
             A_Rst2.Open(oSQLstring, T_CN2, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            If A_Rst2.State <> 1 Then T_CN2.Close() : Exit Sub
 
             ' A date equal to the zero time value counts as unset; unset dates fall back to the
             ' company's financial year.
@@ -43,6 +45,7 @@ Partial Public Class PmsMGTReportNet4
             A_Rst2.Close()
             ' A dialog result of 5 ends the routine without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                T_CN2.Close()
                 Exit Sub
             End If
         Else
@@ -50,6 +53,7 @@ Partial Public Class PmsMGTReportNet4
             If IsDate(cdt1) = False Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    T_CN2.Close()
                     Exit Sub
                 End If
             End If
@@ -78,10 +82,12 @@ Partial Public Class PmsMGTReportNet4
 
         ' When the reject box is ticked, no report is prepared.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            T_CN2.Close()
         Else
             Crecsl = 0
             ' One row means only the header row, so there are no districts to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                T_CN2.Close()
                 Exit Sub
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -110,6 +116,7 @@ Partial Public Class PmsMGTReportNet4
 
             End If
             If CnewHeadq = "" Then
+                T_CN2.Close()
                 Exit Sub
             End If
 
