@@ -43,10 +43,10 @@ Partial Public Class PmsMGTReportNet4
 			End If
 			rs.Close()
 			' A return of 5 from the date dialog ends the report with nothing recorded.
-			If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+			If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then db.Close() : Exit Function
 		Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then db.Close() : Exit Function
 
             End If
 		End If
@@ -56,8 +56,8 @@ Partial Public Class PmsMGTReportNet4
 		
         cddt1 = cdt1 : cddt2 = cdt2
 		
-        If IsDate(cdt1) = False Then Exit Function
-        If IsDate(cdt2) = False Then Exit Function
+        If IsDate(cdt1) = False Then db.Close() : Exit Function
+        If IsDate(cdt2) = False Then db.Close() : Exit Function
 
 
         Dim adocommand As String
@@ -71,7 +71,7 @@ Partial Public Class PmsMGTReportNet4
         SK_ModCusparty.Sk_LoadCusparty(source, 1, field, adocommand, need, 1, db, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select Invoice Type Report", "", "", False)
 
         ' If the pick form was rejected, leave before anything is pushed on the history stack.
-        If SK_FrmCusparty.cbCheckReject.Checked Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked Then db.Close() : Exit Function
         Dim Updated As Integer
         ' Both rows ticked or neither ticked gives 3; only row 1 gives 1, only row 2 gives 2.
         If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 1 Or (SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1) = 0) Then
