@@ -113,6 +113,8 @@ Partial Public Class PmsMGTReportNet4
                         st = pmsSetProcess("Please Wait !!! Preparing Report.....", tprod)
                     Else
                         If pmsProcessStatus(st, "") = True Then
+                            rs1.Close()
+                            Cn.Close()
                             Exit Sub
                         End If
                     End If
@@ -248,7 +250,7 @@ Partial Public Class PmsMGTReportNet4
                             rs = Nothing
                             rs = New ADODB.Recordset
                             rs.Open(sqlstring, Cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
-                            Dim MAXROW As Integer = 0
+                            Dim MAXROW As Double = 0
                             Dim MAXAMT1 As Double = 0
                             If Not IsDBNull(rs.Fields("QTY").Value) Then
                                 MAXROW = rs.Fields("QTY").Value
