@@ -18,14 +18,14 @@ Partial Public Class PmsMGTReportNet4
         Dim j As Integer
         Dim ts As Integer
         Dim m As Integer
-        Dim mtarget As Long, mactual As Long, mopstr As Integer, mopact As Double, mclstr As Double, mclact As Double
+        Dim mtarget As Long, mactual As Long, mopstr As Double, mopact As Double, mclstr As Double, mclact As Double
         Dim mbudgetq As String, mprev1q As String
         Dim mbudgeta As String, mprev1a As String
         Dim mbudgetq1 As Double, mprev1q1 As Double, mbudgeta1 As Double, mprev1a1 As Double
         Dim sqlqst As String, sqlqst1 As String, sqlrt As String, sqlrt1 As String
         Dim gridarr(500) As Double, b_arr(1500) As Double, c_arr(1500) As Double
         Dim mopqty1 As Double, mopamt1 As Double, mqty1 As Double, mamt1 As Double, mclqty1 As Double, mclamt1 As Double
-        Dim mopqty As Integer, mopamt As Double, mqty As Integer, mamt As Double, mclqty As Integer, mclamt As Double
+        Dim mopqty As Double, mopamt As Double, mqty As Double, mamt As Double, mclqty As Double, mclamt As Double
         Dim mopqty__1 As Double, mopamt__1 As Double, mqty__1 As Double, mamt__1 As Double, mclqty__1 As Double, mclamt__1 As Double
         Dim sqlq As Double, sqla As Double, dt111 As String, dt3111 As String
         Dim Bgrid As String
@@ -137,6 +137,9 @@ Partial Public Class PmsMGTReportNet4
                         ts = pmsSetProcess("Please Wait !!! Preparing Report.....", rptstring1)
                     Else
                         If pmsProcessStatus(ts, "") Then
+                            v_rs2.Close()
+                            v_rs3.Close()
+                            v_connect.Close()
                             Exit Sub
                         End If
                     End If
@@ -310,7 +313,7 @@ Partial Public Class PmsMGTReportNet4
                             mclamt = 0
                             mclstr = 0
                             mclact = 0
-                            dt11 = Format(cdt, "MM/dd/yyyy")
+                            dt11 = Format(DateAdd("d", 1, cdt), "MM/dd/yyyy")
                             cdt = DateAdd("M", 1, cdt)
                             dt111 = Format(cdt, "MM/dd/yyyy")
                         Loop
