@@ -114,6 +114,8 @@ Partial Public Class PmsMGTReportNet4
                     PmsProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", ReportTitleMsg)
                 Else
                     If pmsProcessStatus(PmsProcess, "") Then
+                        rs.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
