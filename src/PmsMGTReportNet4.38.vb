@@ -120,6 +120,8 @@ Partial Public Class PmsMGTReportNet4
                     ' From the second district on, a True status ends the sub at once. The grid is
                     ' left partly filled, and the total row and user log are skipped.
                     If pmsProcessStatus(ProcessNo, "") = True Then
+                        rs2.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
