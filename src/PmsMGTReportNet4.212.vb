@@ -37,10 +37,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             CompanyREC.Close()
             ' If the date dialog returns 5, the function ends without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then ADOCONN.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then ADOCONN.Close() : Exit Function
             End If
         End If
         Mdate1 = Format(cdt1, "MM/dd/yyyy")
@@ -91,11 +91,12 @@ Partial Public Class PmsMGTReportNet4
         Dim ii As Integer
         ' When the reject box is checked, the function returns Nothing and runs no report.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            ADOCONN.Close()
             GoTo label
         End If
         Dim xCheckAny As Integer = 0
         ' A grid with only its header row has no areas to offer.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then ADOCONN.Close() : Exit Function
         For ii = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds the tick flag, where 1 means selected, and column 2 holds the area
             ' name.
@@ -128,7 +129,7 @@ Partial Public Class PmsMGTReportNet4
         Else
             CustPartysForQuery = 0
         End If
-        If CustPartys = "" Then Exit Function
+        If CustPartys = "" Then ADOCONN.Close() : Exit Function
         ADOCONN.Close()
         SK_FrmCusparty.Close()
         If ADOCONN.State = 1 Then ADOCONN.Close()
