@@ -274,6 +274,9 @@ Partial Public Class PmsMGTReportNet4
                         Else
                            Opvar = 0
                         End If
+                        If rs.Fields("Type4").Value = "3" Or rs.Fields("Type4").Value = "4" Or rs.Fields("Type4").Value = "5" Then
+                           Opvar = 0 - Val(Opvar)
+                        End If
                         .MSHFlexGrid1.set_TextMatrix(rowtot, col2 + 2, Val(.MSHFlexGrid1.get_TextMatrix(rowtot, col2 + 2)) + Val(Opvar))
                         .MSHFlexGrid1.set_TextMatrix(rowtot, col2 + 2, Format(Val(.MSHFlexGrid1.get_TextMatrix(rowtot, col2 + 2)), "########0.00"))
                         tot_amt(col2 + 2) = Val(tot_amt(col2 + 2)) + Val(Opvar)
