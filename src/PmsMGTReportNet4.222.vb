@@ -359,6 +359,9 @@ Partial Public Class PmsMGTReportNet4
                             Else
                                 Gross1 = 0
                             End If
+                            If RepDtRs("Type4").Value = "3" Or RepDtRs("Type4").Value = "4" Or RepDtRs("Type4").Value = "5" Then
+                                Gross1 = 0 - Val(Gross1)
+                            End If
                             Form11.MSHFlexGrid1.set_TextMatrix(TRow, GotRow + 2, _
                                     Val(Form11.MSHFlexGrid1.get_TextMatrix(TRow, GotRow + 2)) + Val(Gross1))
                             Form11.MSHFlexGrid1.set_TextMatrix(TRow, GotRow + 2, _
