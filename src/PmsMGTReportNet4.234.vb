@@ -50,12 +50,14 @@ Partial Public Class PmsMGTReportNet4
             ' In this branch the date dialog is always shown. A result of 5 ends the report before
             ' anything is queried.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Sub
             End If
         Else
             ' Here the dialog appears only when a date is missing or unset.
             If Not IsDate(cdt1) = True Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) = True Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn1.Close()
                     Exit Sub
                 End If
             End If
@@ -65,8 +67,8 @@ Partial Public Class PmsMGTReportNet4
 
         ' The #...# date literals in the queries read the month first, so the dates are fixed to
         ' MM/dd/yyyy whatever the system locale.
-        e = Format(cdt1, "MM/dd/yyyy")
-        G = Format(cdt2, "MM/dd/yyyy")
+        e = Format(cdt1, "MM\/dd\/yyyy")
+        G = Format(cdt2, "MM\/dd\/yyyy")
         cddt1 = cdt1
         cddt2 = cdt2
 
@@ -102,10 +104,13 @@ Partial Public Class PmsMGTReportNet4
 
         ' Rows = 1 means the list has only its header row, so nothing can be reported.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
             Exit Sub
         ElseIf SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn1.Close()
             Exit Sub
         ElseIf SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn1.Close()
             Exit Sub
         End If
 
@@ -251,15 +256,15 @@ Partial Public Class PmsMGTReportNet4
             ' The party columns use the same branch choice as the data query, so the parties that
             ' can appear in the data get a column.
             If wy = 0 Then 'Without MSR
-                Wx = "Select Max(partysharedetail_1.Sdate) From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno And partysharedetail_1.Sdate <= Sale.Invdate"
-                Wz = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno And partysharedetail.Sdate <= Sale.Invdate"
+                Wx = "Select Format(Max(partysharedetail_1.Sdate),'MMM yy') From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno And partysharedetail_1.Sdate <= Sale.Invdate"
+                Wz = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno And Format(partysharedetail.Sdate,'MMM yy') = Format(Sale.Invdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno And partysharedetail.Sdate <= Sale.Invdate"
                 Md = "SELECT party.pname As Party FROM ((((sale INNER JOIN Party ON sale.Pcode = Party.Pcode) INNER JOIN partysharedetail ON sale.pcode = partysharedetail.partycode) INNER JOIN msr ON partysharedetail.msrno = msr.msrno) INNER JOIN adjustvalue ON Sale.Invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And Format(partysharedetail.Sdate,'MMM yy') = (" & Wx & ") GROUP BY party.pname" 'Sale
-                [Me] = "SELECT party.pname As Party FROM (((sale INNER JOIN party ON sale.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON sale.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And iif((" & Wz & ")<>null,(" & Wz & "),0) = (0) GROUP BY party.pname" 'Sale
+                [Me] = "SELECT party.pname As Party FROM (((sale INNER JOIN party ON sale.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON sale.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And (" & Wz & ") = (0) GROUP BY party.pname" 'Sale
 
-                W6 = "Select Max(partysharedetail_1.Sdate) From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno And partysharedetail_1.Sdate <= Transferout.Invdate"
-                W7 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno And partysharedetail.Sdate <= Transferout.Invdate"
+                W6 = "Select Format(Max(partysharedetail_1.Sdate),'MMM yy') From partysharedetail As partysharedetail_1 Where partysharedetail_1.msrno = Msr.Msrno And Format(partysharedetail_1.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail_1.msrno = Msr.Msrno And partysharedetail_1.Sdate <= Transferout.Invdate"
+                W7 = "Select Count(partysharedetail.Partycode) From partysharedetail Where partysharedetail.msrno = Msr.Msrno And Format(partysharedetail.Sdate,'MMM yy') = Format(Transferout.Invdate,'MMM yy') Or partysharedetail.msrno = Msr.Msrno And partysharedetail.Sdate <= Transferout.Invdate"
                 W4 = "SELECT party.pname As Party FROM ((((Transferout INNER JOIN Party ON Transferout.Pcode = Party.Pcode) INNER JOIN partysharedetail ON Transferout.pcode = partysharedetail.partycode) INNER JOIN msr ON partysharedetail.msrno = msr.msrno) INNER JOIN adjustvalue ON Transferout.Invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And Format(partysharedetail.Sdate,'MMM yy') = (" & W6 & ") GROUP BY party.pname"
-                W5 = "SELECT party.pname As Party FROM (((Transferout INNER JOIN party ON Transferout.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON Transferout.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And iif((" & W7 & ")<>null,(" & W7 & "),0) = (0) GROUP BY party.pname"
+                W5 = "SELECT party.pname As Party FROM (((Transferout INNER JOIN party ON Transferout.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON Transferout.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And (" & W7 & ") = (0) GROUP BY party.pname"
 
                 If A1 = 1 Then
                     vv = Md & " UNION " & [Me] & ""
@@ -270,7 +275,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
             Else 'With MSR
                 Md = "SELECT party.pname As Party FROM ((moneydetail INNER JOIN partysharedetail ON moneydetail.pcode = partysharedetail.partycode) INNER JOIN msr ON partysharedetail.msrno = msr.msrno) INNER JOIN Party on Moneydetail.Pcode = Party.Pcode Where moneydetail.cramount > (0) And moneydetail.mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And Format(Partysharedetail.Sdate,'MMM yy') = (" & K & ") GROUP BY party.pname" 'With MSR (MONEY) By Party
-                [Me] = "SELECT party.pname As Party FROM (moneydetail INNER JOIN party ON moneydetail.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno Where moneydetail.cramount > (0) And Moneydetail.mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And iif((" & L & ")<>null,(" & L & "),0) = (0) GROUP BY party.pname" 'Without MSR By Party
+                [Me] = "SELECT party.pname As Party FROM (moneydetail INNER JOIN party ON moneydetail.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno Where moneydetail.cramount > (0) And Moneydetail.mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And (" & L & ") = (0) GROUP BY party.pname" 'Without MSR By Party
 
                 vv = Md & " UNION " & [Me] & ""
             End If
@@ -336,9 +341,9 @@ Partial Public Class PmsMGTReportNet4
             ' one, transfer with one, transfer without. Coll sums the receipt amounts adjusted
             ' against each invoice, grouped so that each invoice gets one row per receipt date.
             W0 = "SELECT '1' As Type4,msr.msrname As MSR,party.pname As Party,Sale.Invno As Sno,Sale.Gross As Gross,[Money].mdate As Invdate,Format([Money].mdate,'MMM yy') As Smonth,partysharedetail.msrper As Per,Sum(Sale.prodwisetax) As Tax,Sum(adjustvalue.amount) As Coll FROM ((((sale INNER JOIN Party ON sale.Pcode = Party.Pcode) INNER JOIN partysharedetail ON sale.pcode = partysharedetail.partycode) INNER JOIN msr ON partysharedetail.msrno = msr.msrno) INNER JOIN adjustvalue ON Sale.Invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And Format(partysharedetail.Sdate,'MMM yy') = (" & Wx & ") GROUP BY msr.msrname,party.pname,[Money].mdate,partysharedetail.msrper,Sale.Invno,Sale.Gross" 'Sale
-            W1 = "SELECT '2' As Type4,msr.msrname As MSR,party.pname As Party,Sale.Invno As Sno,Sale.Gross As Gross,[Money].mdate As Invdate,Format([Money].mdate,'MMM yy') As Smonth,'0' As Per,Sum(Sale.prodwisetax) As Tax,Sum(adjustvalue.amount) As Coll FROM (((sale INNER JOIN party ON sale.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON sale.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And iif((" & Wz & ")<>null,(" & Wz & "),0) = (0) GROUP BY msr.msrname,party.pname,[Money].mdate,Sale.Invno,Sale.Gross" 'Sale
+            W1 = "SELECT '2' As Type4,msr.msrname As MSR,party.pname As Party,Sale.Invno As Sno,Sale.Gross As Gross,[Money].mdate As Invdate,Format([Money].mdate,'MMM yy') As Smonth,'0' As Per,Sum(Sale.prodwisetax) As Tax,Sum(adjustvalue.amount) As Coll FROM (((sale INNER JOIN party ON sale.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON sale.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And (" & Wz & ") = (0) GROUP BY msr.msrname,party.pname,[Money].mdate,Sale.Invno,Sale.Gross" 'Sale
             W2 = "SELECT '3' As Type4,msr.msrname As MSR,party.pname As Party,Transferout.Invno As Sno,Transferout.Gross As Gross,[Money].mdate As Invdate,Format([Money].mdate,'MMM yy') As Smonth,partysharedetail.msrper As Per,Sum(Transferout.prodwisetax) As Tax,Sum(adjustvalue.amount) As Coll FROM ((((Transferout INNER JOIN Party ON Transferout.Pcode = Party.Pcode) INNER JOIN partysharedetail ON Transferout.pcode = partysharedetail.partycode) INNER JOIN msr ON partysharedetail.msrno = msr.msrno) INNER JOIN adjustvalue ON Transferout.Invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And Format(partysharedetail.Sdate,'MMM yy') = (" & W6 & ") GROUP BY msr.msrname,party.pname,[Money].mdate,partysharedetail.msrper,Transferout.Invno,Transferout.Gross"
-            W3 = "SELECT '4' As Type4,msr.msrname As MSR,party.pname As Party,Transferout.Invno As Sno,Transferout.Gross As Gross,[Money].mdate As Invdate,Format([Money].mdate,'MMM yy') As Smonth,'0' As Per,Sum(Transferout.prodwisetax) As Tax,Sum(adjustvalue.amount) As Coll FROM (((Transferout INNER JOIN party ON Transferout.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON Transferout.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And iif((" & W7 & ")<>null,(" & W7 & "),0) = (0) GROUP BY msr.msrname,party.pname,[Money].mdate,Transferout.Invno,Transferout.Gross"
+            W3 = "SELECT '4' As Type4,msr.msrname As MSR,party.pname As Party,Transferout.Invno As Sno,Transferout.Gross As Gross,[Money].mdate As Invdate,Format([Money].mdate,'MMM yy') As Smonth,'0' As Per,Sum(Transferout.prodwisetax) As Tax,Sum(adjustvalue.amount) As Coll FROM (((Transferout INNER JOIN party ON Transferout.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno) INNER JOIN adjustvalue ON Transferout.invno = adjustvalue.tono) INNER JOIN [Money] On adjustvalue.fromno = [Money].mno Where [Money].mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And (" & W7 & ") = (0) GROUP BY msr.msrname,party.pname,[Money].mdate,Transferout.Invno,Transferout.Gross"
 
             If A1 = 1 Then
                 W8 = W0 & " UNION " & W1 & ""
@@ -351,7 +356,7 @@ Partial Public Class PmsMGTReportNet4
             ' Receipt rows carry Gross and Tax as '0', so the prorated tax is always 0. Only the
             ' LESS BY % option can give these rows a VAT amount.
             W0 = "SELECT '1' As Type4,msr.msrname As MSR,party.pname As Party,moneydetail.mno As Invno,'0' As Gross,moneydetail.mdate As Invdate,Format(moneydetail.mdate,'MMM yy') As Smonth,partysharedetail.msrper As Per,'0' As Tax, Sum(moneydetail.cramount) AS Coll FROM ((moneydetail INNER JOIN partysharedetail ON moneydetail.pcode = partysharedetail.partycode) INNER JOIN msr ON partysharedetail.msrno = msr.msrno) INNER JOIN Party on Moneydetail.Pcode = Party.Pcode Where moneydetail.cramount > (0) And moneydetail.mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And Format(Partysharedetail.Sdate,'MMM yy') = (" & K & ") GROUP BY msr.msrname,party.pname,moneydetail.mno,moneydetail.mdate,partysharedetail.msrper" 'Money
-            W1 = "SELECT '2' As Type4,msr.msrname As MSR,party.pname As Party,moneydetail.mno As Invno,'0' As Gross,moneydetail.mdate As Invdate,Format(moneydetail.mdate,'MMM yy') As Smonth,'0' As Per,'0' As Tax, Sum(moneydetail.cramount) AS Coll FROM (moneydetail INNER JOIN party ON moneydetail.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno Where moneydetail.cramount > (0) And moneydetail.mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And iif((" & L & ")<>null,(" & L & "),0) = (0) GROUP BY msr.msrname,party.pname,moneydetail.mno,moneydetail.mdate" 'Money
+            W1 = "SELECT '2' As Type4,msr.msrname As MSR,party.pname As Party,moneydetail.mno As Invno,'0' As Gross,moneydetail.mdate As Invdate,Format(moneydetail.mdate,'MMM yy') As Smonth,'0' As Per,'0' As Tax, Sum(moneydetail.cramount) AS Coll FROM (moneydetail INNER JOIN party ON moneydetail.pcode = Party.pcode) INNER JOIN msr ON Party.msrno = msr.msrno Where moneydetail.cramount > (0) And moneydetail.mdate Between #" & e & "# And #" & G & "# And Msr.msrname In (" & T1 & ") And (" & L & ") = (0) GROUP BY msr.msrname,party.pname,moneydetail.mno,moneydetail.mdate" 'Money
             W8 = W0 & " UNION " & W1 & ""
         End If
 
@@ -411,6 +416,7 @@ Partial Public Class PmsMGTReportNet4
                     If Val(yz) > 0 Then
                         ' The first matching ASM row is used, and a null name prints as an empty
                         ' label.
+                        L1 = ""
                         PartyRec1.Open("Select asm.asmname As ASM From msr INNER JOIN asm on msr.asmno = asm.asmno Where msr.msrname = '" & Replace(VR & "", "'", "''") & "'", cn1, ADODB.CursorTypeEnum.adOpenDynamic)
                         If Not PartyRec1.EOF = True Then
                             If Not IsDBNull(PartyRec1.Fields("ASM").Value) = True Then
@@ -433,6 +439,7 @@ Partial Public Class PmsMGTReportNet4
                         ' The first row read comes from the earliest share-date group. If that
                         ' district is blank, the district of the parties whose own msrno is this
                         ' MSR is used instead.
+                        Z7 = ""
                         PartyRec1.Open("SELECT Last(district.districtname) As HQR FROM (msr INNER JOIN partysharedetail ON msr.msrno = partysharedetail.msrno) INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON partysharedetail.partycode = party.pcode Where msr.msrname = '" & Replace(VR & "", "'", "''") & "' Group By partysharedetail.sdate Order By partysharedetail.sdate", cn1, ADODB.CursorTypeEnum.adOpenDynamic)
                         If Not PartyRec1.EOF = True Then
                             If Not IsDBNull(PartyRec1.Fields("HQR").Value) = True Then

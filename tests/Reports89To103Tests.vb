@@ -226,14 +226,14 @@ Public Class Reports89To103Tests
         Dim w As ReportWindow = Run("Sk_MSRPartyWiseColl_100210", Db(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("MONTH|ALPHA MEDICALS|TOTAL COLL|VAT AMT|NET COLL", Row(w, "MONTH"))
         Assert.Contains("|APR 19|24.00|24.00|0.00|24.00|", GridText(w).Replace(vbLf, "|"))
-        Assert.Equal("GRAND TOTAL|120.00|120.00|0.00|120.00", Row(w, "GRAND TOTAL"))
+        Assert.Equal("GRAND TOTAL|60.00|60.00|0.00|60.00", Row(w, "GRAND TOTAL"))
     End Sub
 
     <Fact>
     Public Sub R102_PartyInRow_PutsTheMonthsInColumns()
         Dim w As ReportWindow = Run("Sk_MSRPartyWiseColl_100210", Db(), Dates("01/04/2019", "31/05/2019"), Pick("3:PARTY IN ROW"))
         Assert.Equal("PARTY NAME|APR 19|MAY 19|TOTAL COLL|VAT AMT|NET COLL", Row(w, "PARTY NAME"))
-        Assert.Equal("GRAND TOTAL|120.00|0.00|120.00|0.00|120.00", Row(w, "GRAND TOTAL"))
+        Assert.Equal("GRAND TOTAL|60.00|0.00|60.00|0.00|60.00", Row(w, "GRAND TOTAL"))
     End Sub
 
     <Fact>
