@@ -66,10 +66,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             rsCmp.Close()
             ' A dialog result of 5 ends the routine before any report is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
         Else
             ' Here the dialog is shown only when a date is missing.
-            If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
         End If
         cDate1 = Format(cdt1, "MM/dd/yyyy")
         cDate2 = Format(cdt2, "MM/dd/yyyy")
@@ -108,7 +108,7 @@ Partial Public Class PmsMGTReportNet4
                              Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CmbName1, "", "", False)
 
         ' A checked cbCheckReject means the choice dialog was left without a report.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Sub
 
         ' Rows 1 and 2 of the dialog's first grid are the SALE and TRANSFEROUT flags. PrimaryCheck
         ' is 1 for Sale only, 2 for Transferout only, and 3 for both. Ticking neither counts as
@@ -131,6 +131,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' A grid with only its header row offers nothing to choose, so no report is built.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn.Close()
             Exit Sub
         End If
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -174,6 +175,7 @@ Partial Public Class PmsMGTReportNet4
             .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
             'For Party
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                cn.Close()
                 Exit Sub
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -265,13 +267,13 @@ Partial Public Class PmsMGTReportNet4
                                  "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
                                  "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                                  "Where Format(Sale.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                                 " GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+                                 " GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             tempRequest_String1 = "SELECT '3' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
                                  "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount " & _
                                  "FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                                  "Where Format(Transferout.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                                 " GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+                                 " GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             If PrimaryCheck = 1 Then
                 tempRequest_String = request_string2
@@ -287,20 +289,20 @@ Partial Public Class PmsMGTReportNet4
                               "Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount " & _
                               "FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                               "Where Format(Credit.Creditdate,'MMM yy') In (" & SCheckArr & ") " & _
-                              " GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+                              " GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
 
             request_string2 = "SELECT '5' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth," & _
                                "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
                                "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                                "Where Format(Sale.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                               " GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+                               " GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             tempRequest_String1 = "SELECT '6' As Type3,'4' As Type1,'REPORT FOR NET SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
                                "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount " & _
                                "FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                                "Where Format(Transferout.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                               " GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+                               " GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             ' Credit notes enter net sale as Type2 'B', so they are subtracted from the Sale and
             ' Transferout rows (Type2 'A'). For example, 10000.00 sold and 1500.00 credited in a
@@ -309,7 +311,7 @@ Partial Public Class PmsMGTReportNet4
                               "Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount " & _
                               "FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                               "Where Format(Credit.Creditdate,'MMM yy') In (" & SCheckArr & ") " & _
-                              " GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+                              " GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
 
             If PrimaryCheck = 1 Then
@@ -327,19 +329,19 @@ Partial Public Class PmsMGTReportNet4
                              "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
                              "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                              "Where Format(Sale.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                             " GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+                             " GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             tempRequest_String1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
                              "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount " & _
                              "FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                              "Where Format(Transferout.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                             " GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+                             " GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             classcds = "SELECT '10' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth," & _
                               "Format(Credit.Creditdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount " & _
                               "FROM ((Credit LEFT JOIN Creditdetail ON Credit.Creditno = Creditdetail.Creditno) Left Join Party On Credit.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                               "Where Format(Credit.Creditdate,'MMM yy') In (" & SCheckArr & ") " & _
-                              " GROUP BY Credit.Creditdate, district.districtname, Party.Pname"
+                              " GROUP BY Format(Credit.Creditdate,'MMM yy'), Format(Credit.Creditdate,'yyyyMM'), district.districtname, Party.Pname"
 
 
             ' Type2 'C' rows take inventory from the single month stdate1, the month before the
@@ -350,14 +352,14 @@ Partial Public Class PmsMGTReportNet4
                            "Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount " & _
                            "FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                            "Where Format(inventory.dateofinventory,'MMM yy') = '" & stdate1 & "' " & _
-                           " GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+                           " GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
 
 
             Dim InvRs4 As String = "SELECT '12' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'D' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth," & _
                  "Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount " & _
                  "FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                  "Where Format(inventory.dateofinventory,'MMM yy') In (" & SCheckArr & ") " & _
-                 " GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+                 " GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
 
 
             If PrimaryCheck = 1 Then
@@ -369,19 +371,19 @@ Partial Public Class PmsMGTReportNet4
             End If
 
 
-            ' Collection is the sum of Cramount per party per date, grouped by month label.
+            ' Collection is the sum of Cramount per party per month.
             Dim InvRs2 As String = "SELECT '13' As Type3,'6' As Type1,'REPORT FOR COLLECTION' As Type,'A' As Type2,Format(Moneydetail.mdate,'MMM yy') As sMonth," & _
                   "Format(Moneydetail.mdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Moneydetail.Cramount) AS Amount " & _
                   "FROM (Moneydetail LEFT JOIN Party On Moneydetail.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                   "Where Format(Moneydetail.mdate,'MMM yy') In (" & SCheckArr & ") " & _
-                  " GROUP BY Moneydetail.mdate, district.districtname, Party.Pname"
+                  " GROUP BY Format(Moneydetail.mdate,'MMM yy'), Format(Moneydetail.mdate,'yyyyMM'), district.districtname, Party.Pname"
 
 
             Dim InvRs7 As String = "SELECT '14' As Type3,'7' As Type1,'REPORT FOR INVENTORY' As Type,'A' As Type2,Format(inventory.dateofinventory,'MMM yy') As sMonth," & _
                   "Format(inventory.dateofinventory,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(inventorydetail.quantity*inventorydetail.rate) AS Amount " & _
                   "FROM ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno = inventorydetail.inventoryno) Left Join Party On inventory.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                   "Where Format(inventory.dateofinventory,'MMM yy') In (" & SCheckArr & ") " & _
-                  " GROUP BY inventory.dateofinventory, district.districtname, Party.Pname"
+                  " GROUP BY Format(inventory.dateofinventory,'MMM yy'), Format(inventory.dateofinventory,'yyyyMM'), district.districtname, Party.Pname"
 
             ' Only invoices with Gross above Paid are counted, and each contributes its unpaid
             ' balance. For example, Gross 5000 and Paid 3200 adds 1800.
@@ -389,13 +391,13 @@ Partial Public Class PmsMGTReportNet4
                   "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Sale.gross - Sale.Paid) AS Amount " & _
                   "FROM (Sale LEFT JOIN Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                   "Where Format(Sale.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                  " And Sale.Gross > Sale.Paid GROUP BY Sale.Invdate, district.districtname, Party.Pname"
+                  " And Sale.Gross > Sale.Paid GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             tempRequest_String1 = "SELECT '16' As Type3,'8' As Type1,'REPORT FOR OUTSTANDINGS' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
                   "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferout.Gross - Transferout.Paid) AS Amount " & _
                   "FROM (Transferout LEFT JOIN Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                   "Where Format(Transferout.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
-                  " And Transferout.Gross > Transferout.Paid GROUP BY Transferout.Invdate, district.districtname, Party.Pname"
+                  " And Transferout.Gross > Transferout.Paid GROUP BY Format(Transferout.Invdate,'MMM yy'), Format(Transferout.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
             If PrimaryCheck = 1 Then
                 tempRequest_String2 = request_string2
@@ -408,6 +410,7 @@ Partial Public Class PmsMGTReportNet4
 
             SCnt = 0
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                cn.Close()
                 Exit Sub
             End If
             ' Row position, not row text, picks the query. Rows 1 to 7 must stay in the order
@@ -529,7 +532,7 @@ Partial Public Class PmsMGTReportNet4
                 Do Until rs.EOF
                     ' When pmsProcessStatus returns true for ft, the routine stops and the grid is
                     ' left partly filled.
-                    If pmsProcessStatus(ft, "") Then Exit Sub
+                    If pmsProcessStatus(ft, "") Then rs.Close() : cn.Close() : Exit Sub
                     type1 = rs.Fields("Type").Value
                     If prevTyp <> type1 Then
                         '1st Total Row
@@ -736,7 +739,7 @@ Partial Public Class PmsMGTReportNet4
                         ' happens once per party.
                         If rs.Fields("Type1").Value = 5 Then
                             If TypeCheck = 0 Then
-                                cur_amount = Val(cur_amount) + Val(SecTotal)
+                                If rs.Fields("Type2").Value = "D" Then cur_amount = Val(cur_amount) - Val(SecTotal) Else cur_amount = Val(cur_amount) + Val(SecTotal)
                             End If
                             TypeCheck = 5
                             SecTotal = 0.0
