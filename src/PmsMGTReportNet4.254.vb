@@ -33,7 +33,7 @@ Partial Public Class PmsMGTReportNet4
         Dim TotCol1 As Integer
         Dim Xrow As Integer
         Dim colstk As Integer
-        Dim pMAmt As Integer
+        Dim pMAmt As Double
         Dim stitle1 As String
         Dim strMon As String
         Dim strMonth As String
@@ -56,8 +56,6 @@ Partial Public Class PmsMGTReportNet4
 
         Dim ErrLog As New clsPmsErrorLog
         Dim PmsGleCon As New ADODB.Connection
-        ' The connection is closed only near the end, so each Exit Function before that returns
-        ' with it still open.
         PmsGleCon.Open(constring)
 
         ' The grid is emptied before the dialogs, so any early exit leaves no previous output
@@ -89,10 +87,10 @@ Partial Public Class PmsMGTReportNet4
 
             rsTmp1.Close()
             ' A dialog result of 5 ends the report without output.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then PmsGleCon.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then PmsGleCon.Close() : Exit Function
             End If
         End If
 
@@ -149,7 +147,7 @@ Partial Public Class PmsMGTReportNet4
         ' sections, plus the "Show State Total" option. Its grids are read below.
         Call Sk_LoadCusparty(sSQLs, 1, sSQLT, sSQLsl, sSQLw, 1, PmsGleCon, 0, "", "Show State Total", sSQLs1, 0, sSQLw1, sSQLsl1, sSQLw, 1, PmsGleCon, sSQLs2, 1, sSQLw2, sSQLsl2, sSQLs3, 1, PmsGleCon, sSQLw3, 1, sSQLw4, sSQLsl4, sSQLw, 1, PmsGleCon, "", 0, 0, 0, 0, 0, 0, 0, True, AccBrief, "", "", False)
         ' The reject box ends the report with the grid left empty.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then PmsGleCon.Close() : Exit Function
 
         ' Grid rows 1 and 2 are the SALE and TRANSFEROUT choices. And binds tighter than Or, so
         ' both ticked or both clear give iType 3 (both sources). One ticked gives 1 or 2.
@@ -168,7 +166,7 @@ Partial Public Class PmsMGTReportNet4
         icol = 0
         ' With only the header row there are no areas to choose from, and the report ends without
         ' output.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then PmsGleCon.Close() : Exit Function
         For k = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(k, 1) = 1 Then
                 If A1 = "" Then
@@ -210,7 +208,7 @@ Partial Public Class PmsMGTReportNet4
             .MSHFlexGrid1.set_ColAlignment(0, 1)
             .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
 
-            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then PmsGleCon.Close() : Exit Function
             For k = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(k, 1) = 1 Then
 
@@ -274,7 +272,7 @@ Partial Public Class PmsMGTReportNet4
             Dim psMonth As String
             ' The month before the start feeds the opening inventory query below.
             psMonth = DateAdd("m", -1, cdt1)
-            smon = Format(psMonth, "MMM YY")
+            smon = Format(CDate(psMonth), "MMM yy")
 
             ' sSQL is given a value here so that each selected section below is joined to it with
             ' UNION. Its rows have Type1 '0', so they sort first. Their Type2 is 'M', which none
@@ -286,10 +284,10 @@ Partial Public Class PmsMGTReportNet4
                    "State.Stateno) ON target.districtno = district.districtno Where Format(target.targetmonth,'MMM YY') In (" & strMonth & ") And val(district.districtno) = '0' GROUP BY " & vbCr & vbCrLf & _
                    "target.targetmonth, State.Statename, Area.Areaname"
 
-            ' Every query returns the same nine columns in the same order, as UNION requires.
-            ' Type3 differs for each query so that rows from different sources with equal values
-            ' are not merged by UNION's duplicate removal. Type1 is the section number used for
-            ' sorting, and Type2 selects how the amount is applied.
+            ' Every query returns the same nine columns in the same order, as UNION ALL requires.
+            ' UNION ALL keeps equal rows, such as two days of one month with the same amount.
+            ' Type1 is the section number used for sorting, and Type2 selects how the amount is
+            ' applied.
             sSQL1 = "SELECT '1' As Type3,'1' As Type1,'REPORT FOR TARGET' As Type,'A' As Type2,Format(target.targetmonth,'MMM YY') As sMonth,Format" & vbCr & vbCrLf & _
                    "(target.targetmonth,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(targetdetail.quantity*targetdetail.rate) AS Amount FROM (target LEFT JOIN " & vbCr & vbCrLf & _
                    "targetdetail ON target.targetno = targetdetail.targetno) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = " & vbCr & vbCrLf & _
@@ -321,7 +319,7 @@ Partial Public Class PmsMGTReportNet4
                     sSQL4 = sSQL2
                 Else
                     If iType = 3 Then
-                        sSQL4 = sSQL3 & " UNION " & sSQL2 & ""
+                        sSQL4 = sSQL3 & " UNION ALL " & sSQL2 & ""
                     End If
                 End If
             End If
@@ -351,13 +349,13 @@ Partial Public Class PmsMGTReportNet4
                     "area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Credit.Creditdate,'MMM YY') In (" & strMonth & ") And Area.Areaname In (" & A1 & ") GROUP BY Credit.Creditdate, State.Statename, Area.Areaname"
 
             If iType = 1 Then
-                sSQL5 = "" & sSQL3 & " UNION " & sSQL7 & ""
+                sSQL5 = "" & sSQL3 & " UNION ALL " & sSQL7 & ""
             Else
                 If iType = 2 Then
-                    sSQL5 = "" & sSQL2 & " UNION " & sSQL7 & ""
+                    sSQL5 = "" & sSQL2 & " UNION ALL " & sSQL7 & ""
                 Else
                     If iType = 3 Then
-                        sSQL5 = "" & sSQL3 & " UNION " & sSQL2 & " UNION " & sSQL7 & ""
+                        sSQL5 = "" & sSQL3 & " UNION ALL " & sSQL2 & " UNION ALL " & sSQL7 & ""
                     End If
                 End If
             End If
@@ -396,13 +394,13 @@ Partial Public Class PmsMGTReportNet4
                     "(inventory.dateofinventory,'MMM YY') In (" & strMonth & ") And Area.Areaname In (" & A1 & ") GROUP BY inventory.dateofinventory, State.Statename, Area.Areaname"
 
             If iType = 1 Then
-                sSQLs6 = "" & sSQL3 & " UNION " & sSQL7 & " UNION " & sql & " UNION " & sSQL8 & ""
+                sSQLs6 = "" & sSQL3 & " UNION ALL " & sSQL7 & " UNION ALL " & sql & " UNION ALL " & sSQL8 & ""
             Else
                 If iType = 2 Then
-                    sSQLs6 = "" & sSQL2 & " UNION " & sSQL7 & " UNION " & sql & " UNION " & sSQL8 & ""
+                    sSQLs6 = "" & sSQL2 & " UNION ALL " & sSQL7 & " UNION ALL " & sql & " UNION ALL " & sSQL8 & ""
                 Else
                     If iType = 3 Then
-                        sSQLs6 = "" & sSQL3 & " UNION " & sSQL2 & " UNION " & sSQL7 & " UNION " & sql & " UNION " & sSQL8 & ""
+                        sSQLs6 = "" & sSQL3 & " UNION ALL " & sSQL2 & " UNION ALL " & sSQL7 & " UNION ALL " & sql & " UNION ALL " & sSQL8 & ""
                     End If
                 End If
             End If
@@ -439,7 +437,7 @@ Partial Public Class PmsMGTReportNet4
                     sSQL6 = sSQL2
                 Else
                     If iType = 3 Then
-                        sSQL6 = "" & sSQL3 & " UNION " & sSQL2 & ""
+                        sSQL6 = "" & sSQL3 & " UNION ALL " & sSQL2 & ""
                     End If
                 End If
             End If
@@ -464,56 +462,56 @@ Partial Public Class PmsMGTReportNet4
                         If sSQL = "" Then
                             sSQL = sSQL1
                         Else
-                            sSQL = sSQL & " UNION " & sSQL1 & ""
+                            sSQL = sSQL & " UNION ALL " & sSQL1 & ""
                         End If
                     Else
                         If k = 2 Then
                             If sSQL = "" Then
                                 sSQL = sSQL4
                             Else
-                                sSQL = sSQL & " UNION " & sSQL4 & ""
+                                sSQL = sSQL & " UNION ALL " & sSQL4 & ""
                             End If
                         Else
                             If k = 3 Then
                                 If sSQL = "" Then
                                     sSQL = sSQLs5
                                 Else
-                                    sSQL = sSQL & " UNION " & sSQLs5 & ""
+                                    sSQL = sSQL & " UNION ALL " & sSQLs5 & ""
                                 End If
                             Else
                                 If k = 4 Then
                                     If sSQL = "" Then
                                         sSQL = sSQL5
                                     Else
-                                        sSQL = sSQL & " UNION " & sSQL5 & ""
+                                        sSQL = sSQL & " UNION ALL " & sSQL5 & ""
                                     End If
                                 Else
                                     If k = 5 Then
                                         If sSQL = "" Then
                                             sSQL = sSQLs6
                                         Else
-                                            sSQL = sSQL & " UNION " & sSQLs6 & ""
+                                            sSQL = sSQL & " UNION ALL " & sSQLs6 & ""
                                         End If
                                     Else
                                         If k = 6 Then
                                             If sSQL = "" Then
                                                 sSQL = sSQLs7
                                             Else
-                                                sSQL = sSQL & " UNION " & sSQLs7 & ""
+                                                sSQL = sSQL & " UNION ALL " & sSQLs7 & ""
                                             End If
                                         Else
                                             If k = 7 Then
                                                 If sSQL = "" Then
                                                     sSQL = sSQLs8
                                                 Else
-                                                    sSQL = sSQL & " UNION " & sSQLs8 & ""
+                                                    sSQL = sSQL & " UNION ALL " & sSQLs8 & ""
                                                 End If
                                             Else
                                                 If k = 8 Then
                                                     If sSQL = "" Then
                                                         sSQL = sSQL6
                                                     Else
-                                                        sSQL = sSQL & " UNION " & sSQL6 & ""
+                                                        sSQL = sSQL & " UNION ALL " & sSQL6 & ""
                                                     End If
                                                 End If
                                             End If
@@ -566,7 +564,7 @@ Partial Public Class PmsMGTReportNet4
                     If Val(pmnolines) = 1 Then
                         icProc = pmsSetProcess("Please Wait !!! Preparing Report.....", stitle1)
                     Else
-                        If pmsProcessStatus(icProc, "") = True Then Exit Function
+                        If pmsProcessStatus(icProc, "") = True Then rst.Close() : PmsGleCon.Close() : Exit Function
                     End If
 
                     stitle = "Gathering Information....."
@@ -759,12 +757,12 @@ Partial Public Class PmsMGTReportNet4
 
                         ' Secondary sale is the only section with a carried amount. The first
                         ' in-range row of each area for section 5 takes the opening amount held in
-                        ' pMAmt into dblamt. The Type2 branch below then applies that row's sign
-                        ' to the sum. TotCol1 is reset only when a new area row starts, so this
-                        ' folding happens once per area.
+                        ' pMAmt into dblamt so that it is always taken off: added to a B row, which
+                        ' is subtracted, and taken from a D row, which is added. TotCol1 is reset
+                        ' only when a new area row starts, so this folding happens once per area.
                         If rst.Fields("Type1").Value = 5 Then
                             If TotCol1 = 0 Then
-                                dblamt = Val(dblamt) + Val(pMAmt)
+                                If rst.Fields("Type2").Value = "D" Then dblamt = Val(dblamt) - Val(pMAmt) Else dblamt = Val(dblamt) + Val(pMAmt)
                                 TotCol1 = 5
                                 pMAmt = 0
                             End If
@@ -824,10 +822,7 @@ Partial Public Class PmsMGTReportNet4
                                         maintot(ColTot1 - 1) = Val(maintot(ColTot1 - 1)) + Val(dblamt)
 
                                         ' Current-month inventory is shown in the column and also
-                                        ' added to pMAmt. pMAmt is an Integer, so each assignment
-                                        ' rounds to a whole number, e.g. 120.75 becomes 121. A sum
-                                        ' beyond 32,767 raises an overflow that On Error Resume
-                                        ' Next skips, which leaves the old value in place.
+                                        ' added to pMAmt.
                                         pMAmt = Val(pMAmt) + Val(dblamt)
 
                                         colstk = .MSHFlexGrid1.get_Cols() - 1
