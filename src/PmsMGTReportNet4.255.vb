@@ -24,7 +24,7 @@ Partial Public Class PmsMGTReportNet4
         Dim ColMonthTotal()
         Dim PrMonth1 As String
         Dim CPrcols As Integer, AreaName As String, ChkAreaName As String, HQtrname As String, ChkHQtrname As String
-        Dim ClDebit As Integer, ClCredit As Integer, CrCols As Integer, ClDebit1 As Integer
+        Dim ClDebit As Integer, ClCredit As Double, CrCols As Integer, ClDebit1 As Integer
         Dim CountRow As Integer, pcount1 As Integer, hqrttlcount As Integer
         Dim Primarymonth As String
         Dim MainString As String, ReportCaption As String, I1 As Double
@@ -67,11 +67,11 @@ Partial Public Class PmsMGTReportNet4
             CBlConnect.Close()
 
             ' A return of 5 from Sk_CallDateDialog ends the report before anything is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
 
         Else
             If IsDate(cdt1) = False Or (cdt1 = "12:00:00 AM") Or (IsDate(cdt2) = False Or (cdt2 = "12:00:00 AM")) Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Cn.Close() : Exit Function
             End If
         End If
 
@@ -119,7 +119,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         ' A ticked cbCheckReject ends the report here, before any query runs.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then Cn.Close() : Exit Function
 
         ' And binds tighter than Or, so ticking both or neither of the first two rows gives 3. Row
         ' 1 alone gives 1 and row 2 alone gives 2. Value 1 uses only the Sale queries, 2 only the
@@ -135,7 +135,7 @@ Partial Public Class PmsMGTReportNet4
         CheckAreaTotal = 0
 
         ' A grid with only its header row offers no districts, so there is nothing to report.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Cn.Close() : Exit Function
 
         ' In these grids column 1 holds the tick (1) and column 2 the name. Names are wrapped in
         ' single quotes with inner quotes doubled so they can sit inside an SQL IN list.
@@ -174,7 +174,7 @@ Partial Public Class PmsMGTReportNet4
             .MSHFlexGrid1.set_ColAlignment(0, 1)
             .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
             ' Returning here leaves the grid with only the AREA / HQtr column.
-            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Cn.Close() : Exit Function
             For I = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid3.get_TextMatrix(I, 1) = 1 Then
                     CPrcols = .MSHFlexGrid1.get_Cols
@@ -230,7 +230,7 @@ Partial Public Class PmsMGTReportNet4
             ' A cdt1 in April gives the March label, which is used only by the opening inventory
             ' query.
             PrMonth1 = DateAdd("M", -1, cdt1)
-            Primarymonth = Format(PrMonth1, "MMM yy")
+            Primarymonth = Format(CDate(PrMonth1), "MMM yy")
 
             ' MainString starts non-empty, holding a target query limited to districtno values of
             ' zero. Every chosen section is appended after it with UNION, so the combined SQL
@@ -256,16 +256,15 @@ Partial Public Class PmsMGTReportNet4
                             "= district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & PrMonth & ") And district.districtname In (" & SupplierName & ") GROUP BY Sale.Invdate, area.areaname, " & vbCr & vbCrLf & _
                             "district.districtname"
 
-            ' Type3 differs in every subquery. UNION drops duplicate rows, so without it a Sale
-            ' row and a Transferout row with the same date, area, HQ and amount would merge into
-            ' one and lose an amount.
+            ' The parts are joined with UNION ALL, which keeps equal rows, such as two days of one
+            ' month with the same HQ and amount.
             PrimaryString1 = "SELECT '3' As Type3,'2' As Type1,'REPORT FOR PRIMARY' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format" & vbCr & vbCrLf & _
                              "(Transferout.Invdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCr & vbCrLf & _
                              "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCr & vbCrLf & _
                              "Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format" & vbCr & vbCrLf & _
                              "(Transferout.Invdate,'MMM yy') In (" & PrMonth & ") And district.districtname In (" & SupplierName & ") GROUP BY Transferout.Invdate, area.areaname, district.districtname"
 
-            If CheckAreaHQTR = 1 Then PrimaryString2 = PrimaryString Else If CheckAreaHQTR = 2 Then PrimaryString2 = PrimaryString1 Else If CheckAreaHQTR = 3 Then PrimaryString2 = PrimaryString & " UNION " & PrimaryString1
+            If CheckAreaHQTR = 1 Then PrimaryString2 = PrimaryString Else If CheckAreaHQTR = 2 Then PrimaryString2 = PrimaryString1 Else If CheckAreaHQTR = 3 Then PrimaryString2 = PrimaryString & " UNION ALL " & PrimaryString1
 
             CreditString = "SELECT '4' As Type3,'3' As Type1,'REPORT FOR CREDIT NOTE' As Type,'A' As Type2,Format(Credit.Creditdate,'MMM yy') As sMonth,Format" & vbCr & vbCrLf & _
                            "(Credit.Creditdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Creditdetail.Amount-Creditdetail.discount) AS Amount FROM ((Credit LEFT " & vbCr & vbCrLf & _
@@ -293,7 +292,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' In NET SALE, credit notes carry Type2 B, so they are subtracted from the same
             ' month's sale and transfer-out amounts.
-            If CheckAreaHQTR = 1 Then NetSaleString2 = NetSaleString & " UNION " & NetSaleCrString Else If CheckAreaHQTR = 2 Then NetSaleString2 = NetSaleString1 & " UNION " & NetSaleCrString Else If CheckAreaHQTR = 3 Then NetSaleString2 = NetSaleString & " UNION " & NetSaleString1 & " UNION " & NetSaleCrString
+            If CheckAreaHQTR = 1 Then NetSaleString2 = NetSaleString & " UNION ALL " & NetSaleCrString Else If CheckAreaHQTR = 2 Then NetSaleString2 = NetSaleString1 & " UNION ALL " & NetSaleCrString Else If CheckAreaHQTR = 3 Then NetSaleString2 = NetSaleString & " UNION ALL " & NetSaleString1 & " UNION ALL " & NetSaleCrString
 
             SecondaryString = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCr & vbCrLf & _
                               "As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail " & vbCr & vbCrLf & _
@@ -331,9 +330,9 @@ Partial Public Class PmsMGTReportNet4
             ' In SEC SALE, the sale, transfer-out and credit rows all carry B and are subtracted.
             ' The month's own inventory (D) is added, and the previous month's inventory (C) is
             ' carried through ClCredit.
-            If CheckAreaHQTR = 1 Then SecondaryString2 = SecondaryString & " UNION " & SecondaryCrString & " UNION " & InventoryResultString & " UNION " & InventoryResultString1 _
-            Else If CheckAreaHQTR = 2 Then SecondaryString2 = SecondaryString1 & " UNION " & SecondaryCrString & " UNION " & InventoryResultString & " UNION " & InventoryResultString1 _
-            Else If CheckAreaHQTR = 3 Then SecondaryString2 = SecondaryString & " UNION " & SecondaryString1 & " UNION " & SecondaryCrString & " UNION " & InventoryResultString & " UNION " & InventoryResultString1
+            If CheckAreaHQTR = 1 Then SecondaryString2 = SecondaryString & " UNION ALL " & SecondaryCrString & " UNION ALL " & InventoryResultString & " UNION ALL " & InventoryResultString1 _
+            Else If CheckAreaHQTR = 2 Then SecondaryString2 = SecondaryString1 & " UNION ALL " & SecondaryCrString & " UNION ALL " & InventoryResultString & " UNION ALL " & InventoryResultString1 _
+            Else If CheckAreaHQTR = 3 Then SecondaryString2 = SecondaryString & " UNION ALL " & SecondaryString1 & " UNION ALL " & SecondaryCrString & " UNION ALL " & InventoryResultString & " UNION ALL " & InventoryResultString1
 
             ' Collections sum Moneydetail.Cramount by the month of mdate.
             Collectionstring = "SELECT '13' As Type3,'6' As Type1,'REPORT FOR COLLECTION' As Type,'A' As Type2,Format(Moneydetail.mdate,'MMM yy') As sMonth,Format" & vbCr & vbCrLf & _
@@ -360,7 +359,7 @@ Partial Public Class PmsMGTReportNet4
                                  "Where Format(Transferout.Invdate,'MMM yy') In (" & PrMonth & ") And district.districtname In (" & SupplierName & ") And Transferout.Gross > Transferout.Paid GROUP BY " & vbCr & vbCrLf & _
                                  "Transferout.Invdate, area.areaname, district.districtname"
 
-            If CheckAreaHQTR = 1 Then OutstandingString2 = OutstandingString Else If CheckAreaHQTR = 2 Then OutstandingString2 = OutstandingString1 Else If CheckAreaHQTR = 3 Then OutstandingString2 = OutstandingString & " UNION " & OutstandingString1
+            If CheckAreaHQTR = 1 Then OutstandingString2 = OutstandingString Else If CheckAreaHQTR = 2 Then OutstandingString2 = OutstandingString1 Else If CheckAreaHQTR = 3 Then OutstandingString2 = OutstandingString & " UNION ALL " & OutstandingString1
 
             ' CheckString becomes 5 when any section is ticked. If it stays 0, the next loop takes
             ' all eight sections.
@@ -376,21 +375,21 @@ Partial Public Class PmsMGTReportNet4
             For mt = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
                 If CheckString = 0 Or SK_FrmCusparty.MSHFlexGrid4.get_TextMatrix(mt, 1) = 1 Then
                     If mt = 1 Then
-                        If MainString = "" Then MainString = TargetString1 Else MainString = MainString & " UNION " & TargetString1
+                        If MainString = "" Then MainString = TargetString1 Else MainString = MainString & " UNION ALL " & TargetString1
                     ElseIf mt = 2 Then
-                        If MainString = "" Then MainString = PrimaryString2 Else MainString = MainString & " UNION " & PrimaryString2
+                        If MainString = "" Then MainString = PrimaryString2 Else MainString = MainString & " UNION ALL " & PrimaryString2
                     ElseIf mt = 3 Then
-                        If MainString = "" Then MainString = CreditString Else MainString = MainString & " UNION " & CreditString
+                        If MainString = "" Then MainString = CreditString Else MainString = MainString & " UNION ALL " & CreditString
                     ElseIf mt = 4 Then
-                        If MainString = "" Then MainString = NetSaleString2 Else MainString = MainString & " UNION " & NetSaleString2
+                        If MainString = "" Then MainString = NetSaleString2 Else MainString = MainString & " UNION ALL " & NetSaleString2
                     ElseIf mt = 5 Then
-                        If MainString = "" Then MainString = SecondaryString2 Else MainString = MainString & " UNION " & SecondaryString2
+                        If MainString = "" Then MainString = SecondaryString2 Else MainString = MainString & " UNION ALL " & SecondaryString2
                     ElseIf mt = 6 Then
-                        If MainString = "" Then MainString = Collectionstring Else MainString = MainString & " UNION " & Collectionstring
+                        If MainString = "" Then MainString = Collectionstring Else MainString = MainString & " UNION ALL " & Collectionstring
                     ElseIf mt = 7 Then
-                        If MainString = "" Then MainString = InventoryString Else MainString = MainString & " UNION " & InventoryString
+                        If MainString = "" Then MainString = InventoryString Else MainString = MainString & " UNION ALL " & InventoryString
                     ElseIf mt = 8 Then
-                        If MainString = "" Then MainString = OutstandingString2 Else MainString = MainString & " UNION " & OutstandingString2
+                        If MainString = "" Then MainString = OutstandingString2 Else MainString = MainString & " UNION ALL " & OutstandingString2
                     End If
                 End If
             Next
@@ -422,6 +421,8 @@ Partial Public Class PmsMGTReportNet4
                         mypg1 = pmsSetProcess("Please Wait !!! Preparing Report.....", ReportCaption)
                     Else
                         If pmsProcessStatus(mypg1, "") Then
+                            RSTemp.Close()
+                            Cn.Close()
                             Exit Function
                         End If
                     End If
@@ -589,14 +590,15 @@ Partial Public Class PmsMGTReportNet4
                     I1 = RSTemp.Fields("Amount").Value
 
                     ' Type1 5 is the SEC SALE section. The first row of this section for an HQ
-                    ' that lands on a month column adds the carried ClCredit into I1 and then
-                    ' follows its own Type2 rule. Setting CrCols to 5 stops a second fold for that
-                    ' HQ. For example, a carried 500 followed by a B row of 200 subtracts 700 from
-                    ' that month's cell.
+                    ' that lands on a month column adds the carried ClCredit into I1 (or takes it
+                    ' from a D row, which is added) and then follows its own Type2 rule, so the
+                    ' opening stock is always taken off. Setting CrCols to 5 stops a second fold
+                    ' for that HQ. For example, a carried 500 followed by a B row of 200 subtracts
+                    ' 700 from that month's cell.
                     If ClDebit > 0 Then
                         If RSTemp.Fields("Type1").Value = 5 Then
                             If CrCols = 0 Then
-                                I1 = Val(I1) + Val(ClCredit)
+                                If RSTemp.Fields("Type2").Value = "D" Then I1 = Val(I1) - Val(ClCredit) Else I1 = Val(I1) + Val(ClCredit)
                                 CrCols = 5
                                 ClCredit = 0
                             End If
@@ -634,8 +636,6 @@ Partial Public Class PmsMGTReportNet4
                                 ColMonthTotal(ClDebit1 - 1) = Val(ColMonthTotal(ClDebit1 - 1)) - Val(I1)
                             Else
                                 If RSTemp.Fields("Type2").Value = "C" Then
-                                    ' ClCredit is an Integer, so any amount carried through it
-                                    ' loses its fraction, for example 1234.56 is carried as 1235.
                                     ClCredit = Val(ClCredit) + Val(I1)
                                 Else
                                     If RSTemp.Fields("Type2").Value = "D" Then
