@@ -168,6 +168,29 @@ Public Class Reports109To113Tests
     End Sub
 
     <Fact>
+    Public Sub R111To113_EqualDayTotalsOfOneMonth_AreBothCounted()
+        Dim cs As String = MasterDb()
+        Exec(cs, "INSERT INTO sale (invno, pcode, invdate, gross, total, paid, prodwisediscount, salespersonno) VALUES (5, 11, #04/12/2019#, 100, 100, 100, 0, 1)",
+             "INSERT INTO saledetail (invno, pno1, quantity, rate, discount, freequantity) VALUES (5, 1, 10, 10, 0, 0)")
+        Assert.Equal("ALPHA MEDICALS|200.00|0.00|200.00", Row(Run("SK_MasterMonthlyReportParty", cs, Dates("01/04/2019", "31/05/2019"), Pick()), "ALPHA MEDICALS"))
+        Assert.Equal("ALPHA MEDICALS|200.00|0.00|200.00", Row(Run("SK_MasterMonthlyReportParty_g13022019", cs, Dates("01/04/2019", "31/05/2019"), Pick()), "ALPHA MEDICALS"))
+        Assert.Equal("WEST MH|200.00|330.00|530.00", Row(Run("SK_MasterMonthlyReportAREA_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:PRIMARY")), "WEST MH"))
+        Assert.Equal("PUNE|200.00|80.00|280.00", Row(Run("SK_MasterMonthlyReportHQR_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:PRIMARY")), "PUNE"))
+    End Sub
+
+    <Fact>
+    Public Sub R111To113_SecSale_TakesTheOpeningStockOffBeforeAStockRowToo()
+        Dim cs As String = MasterDb()
+        Exec(cs, "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (2, 14, #03/31/2019#, 30)",
+             "INSERT INTO inventorydetail (inventoryno, pno, quantity, rate) VALUES (2, 3, 3, 10)",
+             "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (3, 14, #04/30/2019#, 10)",
+             "INSERT INTO inventorydetail (inventoryno, pno, quantity, rate) VALUES (3, 3, 1, 10)")
+        Assert.Contains("DELTA AGENCY|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportParty", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
+        Assert.Contains("SOUTH GJ|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportAREA_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
+        Assert.Contains("SURAT|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportHQR_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
+    End Sub
+
+    <Fact>
     Public Sub R113_MasterMonthlyReportHQR_ShowsEachKindByAreaAndHQ()
         Dim w As ReportWindow = Run("SK_MasterMonthlyReportHQR_Main", MasterDb(), Dates("01/04/2019", "31/05/2019"), Pick())
         Dim grid As String = GridText(w)
