@@ -216,6 +216,7 @@ Public Class Reports104To108Tests
         Assert.Equal("Outlet Target Vs Achievement Report From : Apr 2019 To May 2019", w.Label3.Text)
         Assert.Equal("P11|ALPHA MEDICALS|TABLETS|200.00|90.00|110.00", Row(w, "ALPHA MEDICALS"))
         Assert.EndsWith("|400.00|240.00|160.00", Row(w, "GAMMA STORES"))
+        Assert.StartsWith("P13|GAMMA STORES|SYRUPS|", Row(w, "GAMMA STORES"))
         Assert.Equal("|TOTAL||600.00|330.00|270.00", Row(w, "TOTAL"))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
     End Sub

@@ -120,6 +120,16 @@ Public Class Reports109To113Tests
     End Sub
 
     <Fact>
+    Public Sub R110_g_TransferOutAloneLeavesOutTheSalesAndSamplesAreTheMsrsOwn()
+        Dim w As ReportWindow = Run("SalesExeSalesExpense_g", MasterDb(), Dates("01/04/2019", "01/05/2019"), Reports01To10Tests.Untick("1:Transferout", "2:MSR ONE"))
+        Assert.Equal("Sale (Current)|30.00|0.00|30.00", Row(w, "Sale (Current)"))
+        Dim cs As String = MasterDb()
+        Exec(cs, "INSERT INTO sample (invno, pcode, invdate, total, prodwisediscount) VALUES (2, 3, #05/01/2019#, 9, 0)")
+        w = Run("SalesExeSalesExpense_g", cs, Dates("01/04/2019", "31/05/2019"), Pick("2:MSR TWO"))
+        Assert.Equal("Sample/Gift Evaluation|0.00|9.00|9.00", Row(w, "Sample/Gift Evaluation"))
+    End Sub
+
+    <Fact>
     Public Sub R111_MasterMonthlyReportParty_ShowsEachPartysPrimaryByMonth()
         Dim w As ReportWindow = Run("SK_MasterMonthlyReportParty", MasterDb(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("HQtr Party Wise Master Monthly Report From : Apr 19 To May 19", w.Label3.Text)
