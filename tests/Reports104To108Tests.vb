@@ -116,6 +116,7 @@ Public Class Reports104To108Tests
         Assert.Equal("Marketed By|ALPHA MEDICALS|", Row(w, "Marketed By"))
         Assert.Equal("MFG LIC NO|LIC-77|", Row(w, "MFG LIC NO"))
         Assert.Equal("1|TAKE AFTER FOOD|", Row(w, "TAKE AFTER FOOD"))
+        Assert.DoesNotContain(vbLf & "2|||", GridText(w))
         Assert.DoesNotContain("COUGHEX", GridText(w))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
     End Sub
@@ -145,6 +146,17 @@ Public Class Reports104To108Tests
     End Sub
 
     <Fact>
+    Public Sub R105_SalesExeDetail_ListsTheMsrsSalesAndTransfersUnderHisSalesperson()
+        Dim cs As String = SaleMoneyDb()
+        Exec(cs, "UPDATE sale SET salespersonno = 3 WHERE invno = 2", "UPDATE transferout SET pcode = 13")
+        Dim w As ReportWindow = Run("SalesExeSalesExpenseDetail", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:Transferout", "2:MSR TWO"))
+        Dim grid As String = GridText(w)
+        Assert.Contains("||SALES (New Prg.) Information||||" & vbLf & "2|05/05/2019|GAMMA STORES|Pune|250|R2|", grid)
+        Assert.Contains("3|07/05/2019|DELTA AGENCY|Pune|80|R3|", grid)
+        Assert.Contains("1|20/04/2019|GAMMA STORES|Pune|30|T1|", grid)
+    End Sub
+
+    <Fact>
     Public Sub R105_g21062019_ListsSalesTransfersAndTheirGrandTotal()
         Dim w As ReportWindow = Run("SalesExeSalesExpenseDetail_g21062019", SaleMoneyDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:Transferout", "2:MSR ONE"))
         Dim grid As String = GridText(w)
@@ -160,6 +172,15 @@ Public Class Reports104To108Tests
         Dim w As ReportWindow = Run("SalesExeSalesExpenseDetail_g21062019", SaleMoneyDb(), Dates("01/04/2019", "31/05/2019"), Untick(1, "1:Transferout", "2:MSR ONE"))
         Assert.DoesNotContain("SALES (New Prg.)", GridText(w))
         Assert.Equal("||Grand Total :||30.00|", Row(w, "Grand Total :"))
+    End Sub
+
+    <Fact>
+    Public Sub R105_g21062019_TakesTheSalespersonOfTheTickedMsr()
+        Dim cs As String = SaleMoneyDb()
+        Exec(cs, "UPDATE sale SET salespersonno = 3 WHERE invno = 2")
+        Dim grid As String = GridText(Run("SalesExeSalesExpenseDetail_g21062019", cs, Dates("01/04/2019", "31/05/2019"), Pick("2:MSR TWO")))
+        Assert.Contains("||SALES (New Prg.) Information||||" & vbLf & "2|05/05/2019|GAMMA STORES|Pune|250|R2|", grid)
+        Assert.Contains("3|07/05/2019|DELTA AGENCY|Pune|80|R3|", grid)
     End Sub
 
     <Fact>
