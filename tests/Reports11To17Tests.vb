@@ -62,5 +62,8 @@ Public Class Reports11To17Tests
     Public Sub R17_AllTheParty_ListsPartiesWithoutASaleToo()
         Dim w As ReportWindow = Run("SalesAnalysisAllParty_mAIN", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("check1"))
         Assert.StartsWith("BETA PHARMA, PUNE|0.00|0.00|30.00|30.00|", Row(w, "BETA PHARMA, PUNE"))
+        ' The stack record keeps the less figure and the all-party flag in the report's argument order.
+        Dim rec As Object(,) = CType(LastResult, Collections.Specialized.ListDictionary)("2")
+        Assert.Equal("0|1", rec(1, 7) & "|" & rec(1, 8))
     End Sub
 End Class
