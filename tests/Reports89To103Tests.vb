@@ -93,6 +93,15 @@ Public Class Reports89To103Tests
     End Sub
 
     <Fact>
+    Public Sub R90_TwoMsrsOfOneParty_ListItsInvoiceOnceWithTheirSharesOfItsMonth()
+        Dim cs As String = Db()
+        Exec(cs, "UPDATE sale SET cashdiscount = 0.25 WHERE invno = 1",
+             "INSERT INTO partysharedetail (sno, sdate, partycode, msrno, msrper) VALUES (2, #05/14/2019#, 11, 1, 50)")
+        Dim w As ReportWindow = Run("MsrReport_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("2:MSR ONE", "2:MSR TWO"))
+        Assert.Equal("G TOTAL :|2|||350.00|0.00|0.00|0.25|349.75|349.75", Row(w, "G TOTAL :"))
+    End Sub
+
+    <Fact>
     Public Sub R91_BillWiseAsmSale_ShowsEachAsmsMsrsInvoices()
         Dim w As ReportWindow = Run("AsmReport_Main", Db(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("2|05/05/19|GAMMA STORES|NASHIK|250.00|0.00|0.00|0.00|250.00|250.00", Row(w, "GAMMA STORES"))
