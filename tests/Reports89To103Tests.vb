@@ -153,6 +153,14 @@ Public Class Reports89To103Tests
     End Sub
 
     <Fact>
+    Public Sub R93_g160318_AreaNameWithAQuote_IsStillReported()
+        Dim cs As String = Db()
+        Exec(cs, "UPDATE area SET areaname = 'WEST MH''S' WHERE areaname = 'WEST MH'")
+        Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN_g160318", cs, Dates("01/04/2019", "31/05/2019"), Pick())
+        Assert.Equal("AREA TOTAL||10|5|5|0|15|5|33.33", Row(w, "AREA TOTAL"))
+    End Sub
+
+    <Fact>
     Public Sub R94_MonthlyComparisonPartyWise_ShowsEachPartysMonths()
         Dim w As ReportWindow = Run("Sk_MonthlyComparisonPartyWise_240310_Main", Db(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("Party Wise Monthly Comparision From : 01/04/19 To 31/05/19", w.Label3.Text)
@@ -211,6 +219,14 @@ Public Class Reports89To103Tests
     Public Sub R97_NoTypeTicked_SumsSalesAndTransfers()
         Dim w As ReportWindow = Run("AsmSaleReportNew_Main", Db(), Dates("01/04/2019", "31/05/2019"), Untick("2:ASM ONE"))
         Assert.Equal("1|PARACIP|9|90.00|9|90.00", Row(w, "PARACIP"))
+    End Sub
+
+    <Fact>
+    Public Sub R97_ProductNumberGap_KeepsTheTotalsOnTheirProductsRows()
+        Dim cs As String = Db()
+        Exec(cs, "DELETE FROM product WHERE pno1 = 1")
+        Dim w As ReportWindow = Run("AsmSaleReportNew_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick())
+        Assert.Equal("2|COUGHEX|0|0.00|5|250.00|5|250.00", Row(w, "COUGHEX"))
     End Sub
 
     <Fact>
