@@ -142,13 +142,10 @@ Partial Public Class PmsMGTReportNet4
             pno = rs.Fields("pno1").Value
 
             'target
-            Dim targetsql As String = "select sum(quantity) as tqty from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and msrno in(select msr.msrno from msr where asmno=" & VB.LTrim(VB.RTrim(Str(asmn))) & "))) and pno=" & VB.LTrim(VB.RTrim(Str(pno))) & " group by pno"
+            Dim targetsql As String = "select sum(quantity) as tqty from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "# and msrno in(select msr.msrno from msr where asmno=" & VB.LTrim(VB.RTrim(Str(asmn))) & "))) and pno=" & VB.LTrim(VB.RTrim(Str(pno))) & " group by pno"
             rs1 = Nothing
             rs1 = New ADODB.Recordset
-            ' The date literals rebuild cdt1 and cdt2 from their string form. Characters 4-5 are
-            ' taken as month, 1-2 as day and 7-10 as year, giving #MM-dd-yyyy#. This holds only
-            ' when the Date converts to dd/MM/yyyy text; any other format shifts the pieces and
-            ' filters a different range.
+            ' The date literals are cdt1 and cdt2 formatted as #MM-dd-yyyy#.
             rs1.Open(targetsql, conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             myform.MSHFlexGrid1.set_TextMatrix(iRow, 0, rs.Fields("pno1").Value)
@@ -172,7 +169,7 @@ Partial Public Class PmsMGTReportNet4
 
             rs4 = Nothing
             rs4 = New ADODB.Recordset
-            rs4.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno = " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [partycode]) and pno1=" & VB.LTrim(VB.RTrim(Str(pno))) & " order by [invdate])", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rs4.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno = " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and sno in (select partyshare.sno from partyshare where sdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#) order by [partycode]) and pno1=" & VB.LTrim(VB.RTrim(Str(pno))) & " order by [invdate])", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             If rs4.RecordCount > 0 Then rs4.MoveFirst()
 
@@ -187,7 +184,7 @@ Partial Public Class PmsMGTReportNet4
 
                 rs3 = Nothing
                 rs3 = New ADODB.Recordset
-                rs3.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and partycode = " & VB.LTrim(VB.RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rs3.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and partycode = " & VB.LTrim(VB.RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#)", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
                 ' Each sold quantity counts at the team's share of that party, so msrper 40 on a
                 ' line of 25 units adds 10. Only the first share row returned is read. A party
@@ -217,7 +214,7 @@ Partial Public Class PmsMGTReportNet4
 
             rs4 = Nothing
             rs4 = New ADODB.Recordset
-            rs4.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [partycode]) and pno1=" & VB.LTrim(VB.RTrim(Str(pno))) & " order by [creditdate])", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rs4.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and sno in (select partyshare.sno from partyshare where sdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#) order by [partycode]) and pno1=" & VB.LTrim(VB.RTrim(Str(pno))) & " order by [creditdate])", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             If rs4.RecordCount > 0 Then rs4.MoveFirst()
 
@@ -236,7 +233,7 @@ Partial Public Class PmsMGTReportNet4
 
                 rs3 = Nothing
                 rs3 = New ADODB.Recordset
-                rs3.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and partycode = " & VB.LTrim(VB.RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rs3.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and partycode = " & VB.LTrim(VB.RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#)", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
                 ' Credit quantities are weighted like sales, by the party's msrper / 100.
@@ -268,7 +265,7 @@ Partial Public Class PmsMGTReportNet4
 
             rs4 = Nothing
             rs4 = New ADODB.Recordset
-            rs4.Open("select inventorydetail.* from inventorydetail where inventoryno in (select inventory.inventoryno from inventory where (dateofinventory between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [partycode]) and pno=" & VB.LTrim(VB.RTrim(Str(pno))) & " order by [dateofinventory])", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rs4.Open("select inventorydetail.* from inventorydetail where inventoryno in (select inventory.inventoryno from inventory where (dateofinventory between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and sno in (select partyshare.sno from partyshare where sdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#) order by [partycode]) and pno=" & VB.LTrim(VB.RTrim(Str(pno))) & " order by [dateofinventory])", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             If rs4.RecordCount > 0 Then rs4.MoveFirst()
 
@@ -284,7 +281,7 @@ Partial Public Class PmsMGTReportNet4
 
                 rs3 = Nothing
                 rs3 = New ADODB.Recordset
-                rs3.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and partycode = " & VB.LTrim(VB.RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rs3.Open("select partysharedetail.* from partysharedetail where msrno in(select msr.msrno from msr where asmno= " & VB.LTrim(VB.RTrim(Str(asmn))) & ") and partycode = " & VB.LTrim(VB.RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & VB.Format(cdt1, "MM-dd-yyyy") & "# and #" & VB.Format(cdt2, "MM-dd-yyyy") & "#)", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
 
                 ' Stock held is weighted like sales, by the party's msrper / 100.

@@ -252,10 +252,9 @@ Partial Public Class PmsMGTReportNet4
             pmsrs1 = Nothing
             pmsrs1 = New ADODB.Recordset
 
-            ' The Mid positions take day (1-2), month (4-5) and year (7-10) only when the date
-            ' converts to text as dd/MM/yyyy. The parts are rebuilt as a #MM-dd-yyyy# literal.
+            ' The date literals are cdt1 and cdt2 formatted as #MM-dd-yyyy#.
             ' Grouping by pno returns one row for this product, or none when it has no target.
-            pmsrs1.Open("select sum(quantity) as tqty,sum(amount) as tqtyamt from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "# and msrno =" & LTrim(RTrim(Str(msrn))) & ")) and pno=" & LTrim(RTrim(Str(pno))) & " group by pno", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+            pmsrs1.Open("select sum(quantity) as tqty,sum(amount) as tqtyamt from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "# and msrno =" & LTrim(RTrim(Str(msrn))) & ")) and pno=" & LTrim(RTrim(Str(pno))) & " group by pno", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
             ' These zeros stand when the query returns no row, because the failed Fields read on
             ' the next line is skipped. The product row then shows 0 and 0.00 instead of the
@@ -292,7 +291,7 @@ Partial Public Class PmsMGTReportNet4
             ' Sale lines for this product whose invoice date lies in the range. The invoice's
             ' customer must have a share row for this representative under a partyshare dated
             ' within the same range. Sales to customers without such a share are left out.
-            pmsrs4.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [invdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+            pmsrs4.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [invdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
             If pmsrs4.RecordCount > 0 Then pmsrs4.MoveFirst()
 
@@ -312,7 +311,7 @@ Partial Public Class PmsMGTReportNet4
 
                 ' The share row is looked up per line because the share differs by customer. If
                 ' several share rows match, only the first row's msrper is read.
-                pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+                pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
                 ' msrper is a percentage. For example, msrper 40, quantity 25 and msrrate 12.5 add
                 ' 10 to the quantity and 125 to the amount.
@@ -345,7 +344,7 @@ Partial Public Class PmsMGTReportNet4
             pmsrs4 = New ADODB.Recordset
 
             ' Same selection as the sales query, applied to credit notes and their credit dates.
-            pmsrs4.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [creditdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+            pmsrs4.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [creditdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
             If pmsrs4.RecordCount > 0 Then pmsrs4.MoveFirst()
 
@@ -363,7 +362,7 @@ Partial Public Class PmsMGTReportNet4
                 pmsrs2 = Nothing
                 pmsrs2 = New ADODB.Recordset
 
-                pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+                pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
 
                 ' Credits use the same share weighting and msrrate valuation as sales.
@@ -449,7 +448,7 @@ Partial Public Class PmsMGTReportNet4
 
                     ' Target quantity for this product in one period, added to the running
                     ' previous-period figures.
-                    pmsrs10.Open("select sum(quantity) as tqty,sum(amount) as tqtyamt from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "# and msrno =" & LTrim(RTrim(Str(msrn))) & ")) and pno=" & LTrim(RTrim(Str(pno))) & " group by pno", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+                    pmsrs10.Open("select sum(quantity) as tqty,sum(amount) as tqtyamt from targetdetail where targetno in (select target.targetno from target where (targetmonth between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "# and msrno =" & LTrim(RTrim(Str(msrn))) & ")) and pno=" & LTrim(RTrim(Str(pno))) & " group by pno", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
                     pstqty_r = pstqty_r + pmsrs10.Fields("tqty").Value
                     pstqty_amt_r = pstqty_amt_r + pmsrs10.Fields("tqtyamt").Value
@@ -459,7 +458,7 @@ Partial Public Class PmsMGTReportNet4
 
                     ' Same share-based sale selection as the current period, limited to this
                     ' period's dates.
-                    pmsrs6.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [invdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+                    pmsrs6.Open("select saledetail.* from saledetail where invno in (select sale.invno from sale where (invdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [invdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
                     If pmsrs6.RecordCount > 0 Then pmsrs6.MoveFirst()
 
@@ -477,7 +476,7 @@ Partial Public Class PmsMGTReportNet4
                         pmsrs2 = New ADODB.Recordset
 
 
-                        pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+                        pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
                         ' Weighted the same way as current sales: msrper 50 on 8 units adds 4.
                         pnqty_r1 = pnqty_r1 + ((pmsrs2.Fields("msrper").Value / 100) * pmsrs6.Fields("quantity").Value)
@@ -502,7 +501,7 @@ Partial Public Class PmsMGTReportNet4
 
                     ' Credits for this period, selected the same way as the current-period
                     ' credits.
-                    pmsrs7.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [creditdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+                    pmsrs7.Open("select creditdetail.* from creditdetail where creditno in (select credit.creditno from credit where (creditdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) and pcode in (select partysharedetail.partycode from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#) order by [partycode]) and pno1=" & LTrim(RTrim(Str(pno))) & " order by [creditdate])", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
                     If pmsrs7.RecordCount > 0 Then pmsrs7.MoveFirst()
 
@@ -520,7 +519,7 @@ Partial Public Class PmsMGTReportNet4
                         pmsrs2 = Nothing
                         pmsrs2 = New ADODB.Recordset
 
-                        pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Mid(dt1, 4, 2) & "-" & Mid(dt1, 1, 2) & "-" & Mid(dt1, 7, 4) & "# and #" & Mid(dt2, 4, 2) & "-" & Mid(dt2, 1, 2) & "-" & Mid(dt2, 7, 4) & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
+                        pmsrs2.Open("select partysharedetail.* from partysharedetail where msrno = " & LTrim(RTrim(Str(msrn))) & " and partycode = " & LTrim(RTrim(Str(pcode))) & " and sno in (select partyshare.sno from partyshare where sdate between #" & Format(dt1, "MM-dd-yyyy") & "# and #" & Format(dt2, "MM-dd-yyyy") & "#)", pmsconstr, ADODB.CursorTypeEnum.adOpenStatic)
 
                         ' Previous-period credits, weighted by share like the previous-period
                         ' sales.

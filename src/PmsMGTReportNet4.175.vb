@@ -137,10 +137,9 @@ Partial Public Class PmsMGTReportNet4
                 no = 0
                 If P_RTYPE = 1 Or P_RTYPE = 3 Then
                     If Rs_SAL.State = 1 Then Rs_SAL.Close()
-                    ' Mid assumes the date converts to a dd/MM/yyyy string and rearranges it to
-                    ' MM-dd-yyyy for the # literal.
+                    ' The dates are formatted as MM-dd-yyyy for the # literal.
                     Rs_SAL.Open("select sum((quantity*rate)-discount) as sss from saledetail where invno in (select sale.invno from sale " & _
-                                "where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(p))) & "))))", CN, 3)
+                                "where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(p))) & "))))", CN, 3)
                     ' SUM over no rows gives Null, which leaves no at 0.
                     If Not IsDBNull(Rs_SAL.Fields("SSS").Value) Then no = Rs_SAL.Fields("SSS").Value
                 End If
@@ -148,7 +147,7 @@ Partial Public Class PmsMGTReportNet4
                 If P_RTYPE = 2 Or P_RTYPE = 3 Then
                     If Rs_CrNote.State = 1 Then Rs_CrNote.Close()
                     Rs_CrNote.Open("select sum((quantity*rate)-discount) as sss from transferoutdetail where invno in (select transferout.invno from transferout " & _
-                                    "where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(p))) & "))))", CN, 3)
+                                    "where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from party where partydistrict in (select district.districtno from district where areano=" & LTrim(RTrim(Str(p))) & "))))", CN, 3)
                     If Not IsDBNull(Rs_CrNote.Fields("SSS").Value) Then no = no + Rs_CrNote.Fields("SSS").Value
                 End If
 

@@ -144,11 +144,10 @@ Partial Public Class PmsMGTReportNet4
 
         myRs22 = Nothing
         myRs22 = New ADODB.Recordset
-        ' The Mid positions take WDate and WDate1 as two-digit day, two-digit month and four-digit
-        ' year at offsets 1, 4 and 7. They are rearranged into month-day-year between # signs.
+        ' WDate and WDate1 are formatted as month-day-year between # signs.
         ' Cursor type 3 is a static cursor, which gives the RecordCount guards below a real count.
         myRs22.Open("select partysharedetail.* from partysharedetail where (msrno=" & LTrim(RTrim(Str(SMR))) & " and sdate between #" _
-            & Mid(WDate, 4, 2) & "-" & Mid(WDate, 1, 2) & "-" & Mid(WDate, 7, 4) & "# and #" & Mid(WDate1, 4, 2) & "-" & Mid(WDate1, 1, 2) & "-" & Mid(WDate1, 7, 4) & "#)", cn1, 3)
+            & Format(WDate, "MM-dd-yyyy") & "# and #" & Format(WDate1, "MM-dd-yyyy") & "#)", cn1, 3)
 
         ' MoveFirst raises an error on an empty recordset, hence the RecordCount guard.
         If myRs22.RecordCount > 0 Then

@@ -92,10 +92,8 @@ Partial Public Class PmsMGTReportNet4
             rsMain.Close()
         End If
 
-        ' The date parts come from the Date's string form by character position: characters 4-5,
-        ' then 1-2, then 7-10. A ten-character dd/MM/yyyy form therefore becomes MM-dd-yyyy, which
-        ' Jet reads month first inside # #. Any other short-date format yields a wrong range.
-        rsMain.Open("select partyshare.* from partyshare where (sdate between #" & Mid(prvdat1, 4, 2) & "-" & Mid(prvdat1, 1, 2) & "-" & Mid(prvdat1, 7, 4) & "# and #" & Mid(nxtdat1, 4, 2) & "-" & Mid(nxtdat1, 1, 2) & "-" & Mid(nxtdat1, 7, 4) & "#) order by sno", con_tran, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        ' The dates are formatted as MM-dd-yyyy, which Jet reads month first inside # #.
+        rsMain.Open("select partyshare.* from partyshare where (sdate between #" & Format(prvdat1, "MM-dd-yyyy") & "# and #" & Format(nxtdat1, "MM-dd-yyyy") & "#) order by sno", con_tran, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         If rsMain.RecordCount > 0 Then
             rsMain.MoveFirst()
@@ -119,7 +117,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' Any partyshare row already dated in the target month stops the copy, so a month is never
         ' forwarded twice.
-        rstransMain.Open("select partyshare.* from partyshare where (sdate between #" & Mid(tyrfrom, 4, 2) & "-" & Mid(tyrfrom, 1, 2) & "-" & Mid(tyrfrom, 7, 4) & "# and #" & Mid(tyrto, 4, 2) & "-" & Mid(tyrto, 1, 2) & "-" & Mid(tyrto, 7, 4) & "#) order by sno", con_tran, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        rstransMain.Open("select partyshare.* from partyshare where (sdate between #" & Format(tyrfrom, "MM-dd-yyyy") & "# and #" & Format(tyrto, "MM-dd-yyyy") & "#) order by sno", con_tran, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
         If rstransMain.RecordCount > 0 Then
             MsgBox("Partial Sharing Has Been Done For This Month. Please Check It.  !!!!!!!")

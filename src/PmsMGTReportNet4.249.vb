@@ -262,11 +262,8 @@ Partial Public Class PmsMGTReportNet4
             ' when tTransferformat is 2.
             If tMainformat = 1 Then
                 If rsMr.State = 1 Then rsMr.Close()
-                ' Builds #MM-dd-yyyy# date literals by cutting fixed positions out of the Date's
-                ' string form. This assumes the string is dd/MM/yyyy, e.g. "dd/MM/yyyy" becomes
-                ' #MM-dd-yyyy#. Any other culture format shifts the cut and gives wrong or invalid
-                ' dates.
-                rsMr.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salespersonno=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                ' Builds #MM-dd-yyyy# date literals from cdt1 and cdt2.
+                rsMr.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salespersonno=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 If IsDBNull(rsMr.Fields("mgross").Value) = False Then
                     mgross = rsMr.Fields("mgross").Value
                     mAmount = mgross
@@ -274,7 +271,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             If tTransferformat = 2 Then
                 If rsGrp.State = 1 Then rsGrp.Close()
-                rsGrp.Open("select sum(gross) as mgross from  transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salespersonno=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                rsGrp.Open("select sum(gross) as mgross from  transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salespersonno=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 If IsDBNull(rsGrp.Fields("mgross").Value) = False Then
                     mgross = mgross + rsGrp.Fields("mgross").Value
                     mAmount = mgross
@@ -287,7 +284,7 @@ Partial Public Class PmsMGTReportNet4
                 If rsNetSale.State = 1 Then rsNetSale.Close()
                 ' Row 3 covers invoices of every party whose msrno is head1, whoever booked them.
                 ' Row 2 is row 3 minus row 1.
-                rsNetSale.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                rsNetSale.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 If IsDBNull(rsNetSale.Fields("mgross").Value) = False Then
                     mTransAmt = rsNetSale.Fields("mgross").Value
                     mNamount = mTransAmt
@@ -296,7 +293,7 @@ Partial Public Class PmsMGTReportNet4
             If tTransferformat = 2 Then
                 If rsW.State = 1 Then rsW.Close()
                 ' Unlike row 1, transfers only count here when postinginreport is true.
-                rsW.Open("select sum(gross) as mgross from  transferout where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))) and postinginreport=true", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                rsW.Open("select sum(gross) as mgross from  transferout where (((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))) and postinginreport=true", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 If IsDBNull(rsW.Fields("mgross").Value) = False Then
                     mTransAmt = mTransAmt + rsW.Fields("mgross").Value
                     mNamount = mNamount + rsW.Fields("mgross").Value
@@ -317,7 +314,7 @@ Partial Public Class PmsMGTReportNet4
                 If rsgross.State = 1 Then rsgross.Close()
                 ' The row 5 net amount is summed per detail line as quantity × rate minus line
                 ' discount. mMrAmount keeps it for the credit-note and ratio rows.
-                rsgross.Open("select sum((quantity*rate)-discount) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                rsgross.Open("select sum((quantity*rate)-discount) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 mTransAmt = 0
                 If IsDBNull(rsgross.Fields("m711").Value) = False Then
                     mTransAmt = rsgross.Fields("m711").Value
@@ -326,7 +323,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             If tTransferformat = 2 Then
                 If rsExpense.State = 1 Then rsExpense.Close()
-                rsExpense.Open("select sum((quantity*rate)-discount) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                rsExpense.Open("select sum((quantity*rate)-discount) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 If IsDBNull(rsExpense.Fields("m711").Value) = False Then
                     mTransAmt = mTransAmt + rsExpense.Fields("m711").Value
                     mMrAmount = mMrAmount + rsExpense.Fields("m711").Value
@@ -337,7 +334,7 @@ Partial Public Class PmsMGTReportNet4
             If tMainformat = 1 Then
                 If rsExe.State = 1 Then rsExe.Close()
                 ' Free goods are valued at freequantity × rate. Row 7 is row 5 minus this.
-                rsExe.Open("select sum((freequantity*rate)) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                rsExe.Open("select sum((freequantity*rate)) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 mFreeMrVat = 0
                 If IsDBNull(rsExe.Fields("m711").Value) = False Then
                     mFreeMrVat = rsExe.Fields("m711").Value
@@ -346,7 +343,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             If tTransferformat = 2 Then
                 If rsLifeTimeCredit.State = 1 Then rsLifeTimeCredit.Close()
-                rsLifeTimeCredit.Open("select sum((freequantity*rate)) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+                rsLifeTimeCredit.Open("select sum((freequantity*rate)) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
                 If IsDBNull(rsLifeTimeCredit.Fields("m711").Value) = False Then
                     mFreeMrVat = mFreeMrVat + rsLifeTimeCredit.Fields("m711").Value
                     toamt = toamt + rsLifeTimeCredit.Fields("m711").Value
@@ -359,7 +356,7 @@ Partial Public Class PmsMGTReportNet4
             ' is closed after the collection query.
             rsTotalCredit = Nothing
             rsTotalCredit = New ADODB.Recordset
-            rsTotalCredit.Open("select sum(amount-lessdiscount) as m7 from  credit where ((creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+            rsTotalCredit.Open("select sum(amount-lessdiscount) as m7 from  credit where ((creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
             mTransAmt = 0
             If IsDBNull(rsTotalCredit.Fields("m7").Value) = False Then
                 mTransAmt = rsTotalCredit.Fields("m7").Value
@@ -378,7 +375,7 @@ Partial Public Class PmsMGTReportNet4
             If rsLifeTime.State = 1 Then rsLifeTime.Close()
             ' Collection against current sale: receipts dated in the period from parties that were
             ' invoiced by this salesperson in that same period.
-            rsLifeTime.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select distinct sale.pcode from  sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salespersonno=" & LTrim(RTrim(Str(tccode))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+            rsLifeTime.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select distinct sale.pcode from  sale where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salespersonno=" & LTrim(RTrim(Str(tccode))) & "))))", rst, ADODB.CursorTypeEnum.adOpenStatic)
             mTransAmt = 0
             If IsDBNull(rsLifeTime.Fields("m7").Value) = False Then
                 mTransAmt = rsLifeTime.Fields("m7").Value
@@ -391,7 +388,7 @@ Partial Public Class PmsMGTReportNet4
             ' salesperson. The current-sale part is removed only when the receipts are at least
             ' that large. Receipts 1000 with current 300 give 700, while receipts 200 with current
             ' 300 stay 200.
-            rsReceipt.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and mno in (select [money].mno from  [money] where salespersonno=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+            rsReceipt.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and mno in (select [money].mno from  [money] where salespersonno=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
             mTransAmt = 0
             If IsDBNull(rsReceipt.Fields("m7").Value) = False Then
                 If rsReceipt.Fields("m7").Value >= mLifeTime Then
@@ -407,7 +404,7 @@ Partial Public Class PmsMGTReportNet4
             rsTotalCredit = New ADODB.Recordset
             ' Total collection: all receipts in the period from parties whose msrno is head1,
             ' independent of the two collection rows above.
-            rsTotalCredit.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+            rsTotalCredit.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
             mTransAmt = 0
             If IsDBNull(rsTotalCredit.Fields("m7").Value) = False Then
                 mTransAmt = rsTotalCredit.Fields("m7").Value
@@ -452,7 +449,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.set_TextMatrix(16, mCol, Format((mTransAmt), "########0.00"))
             If rsSampleExpenseByMR.State = 1 Then rsSampleExpenseByMR.Close()
             ' Unlike the other party filters, samples are matched on pcode equal to head1 itself.
-            rsSampleExpenseByMR.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode = " & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+            rsSampleExpenseByMR.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode = " & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
             mTransAmt = 0
             If IsDBNull(rsSampleExpenseByMR.Fields("m7111").Value) = False Then
                 mTransAmt = rsSampleExpenseByMR.Fields("m7111").Value
@@ -467,7 +464,7 @@ Partial Public Class PmsMGTReportNet4
             rsExpHQ = New ADODB.Recordset
             ' HQ expense is the debit amount of voucher detail rows in the period whose pcode is
             ' tccode, summed row by row.
-            rsExpHQ.Open("select voucherdetail.*  from  voucherdetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+            rsExpHQ.Open("select voucherdetail.*  from  voucherdetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode=" & LTrim(RTrim(Str(tccode))) & "))", rst, ADODB.CursorTypeEnum.adOpenStatic)
             mTransAmt = 0
             If rsExpHQ.RecordCount > 0 Then
                 rsExpHQ.MoveFirst()

@@ -410,12 +410,9 @@ Partial Public Class PmsMGTReportNet4
             'Sale (Current) by the sales person
             If reportsale = 1 Then
                 If rssaleDis.State = 1 Then rssaleDis.Close()
-                ' The date literals are cut by position from the text form of cdt1 and cdt2. That
-                ' text must read day/month/year with a two-digit day and month, so characters 4-5
-                ' are the month, 1-2 the day and 7-10 the year. The #month-day-year# literal is
-                ' then read month first. A short date format in another order, or one without
-                ' leading zeros, puts the wrong parts into every query below.
-                rssaleDis.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                ' The date literals are cdt1 and cdt2 formatted as #month-day-year#, which is read
+                ' month first.
+                rssaleDis.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 If Not IsDBNull(rssaleDis.Fields("mgross").Value) Then
                     tempGrosssaleCurrent = rssaleDis.Fields("mgross").Value
                     tempGrossSale = tempGrosssaleCurrent
@@ -423,7 +420,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             If ReportTransferOut = 2 Then
                 If rstransferoutDis.State = 1 Then rstransferoutDis.Close()
-                rstransferoutDis.Open("select sum(gross) as mgross from  transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rstransferoutDis.Open("select sum(gross) as mgross from  transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 If Not IsDBNull(rstransferoutDis.Fields("mgross").Value) Then
                     tempGrosssaleCurrent = tempGrosssaleCurrent + rstransferoutDis.Fields("mgross").Value
                     tempGrossSale = tempGrosssaleCurrent
@@ -438,7 +435,7 @@ Partial Public Class PmsMGTReportNet4
             'Gross sale of the parties of the MSR
             If reportsale = 1 Then
                 If rssale.State = 1 Then rssale.Close()
-                rssale.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rssale.Open("select sum(gross) as mgross from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 If Not IsDBNull(rssale.Fields("mgross").Value) Then
                     RP1 = rssale.Fields("mgross").Value
                     tempGrosssaleBack = RP1
@@ -447,7 +444,7 @@ Partial Public Class PmsMGTReportNet4
             If ReportTransferOut = 2 Then
                 If rstransferout.State = 1 Then rstransferout.Close()
                 ' Only transfers with postinginreport true count toward row 3, unlike row 1.
-                rstransferout.Open("select sum(gross) as mgross from  transferout where (((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))) and postinginreport=true", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rstransferout.Open("select sum(gross) as mgross from  transferout where (((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))) and postinginreport=true", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 If Not IsDBNull(rstransferout.Fields("mgross").Value) Then
                     RP1 = RP1 + rstransferout.Fields("mgross").Value
                     tempGrosssaleBack = tempGrosssaleBack + rstransferout.Fields("mgross").Value
@@ -475,7 +472,7 @@ Partial Public Class PmsMGTReportNet4
                 If rssaleleDis.State = 1 Then rssaleleDis.Close()
                 ' Net sale is the line value quantity*rate less the line discount, over invoices
                 ' in the span for the executive's parties.
-                rssaleleDis.Open("select sum((quantity*rate)-discount) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rssaleleDis.Open("select sum((quantity*rate)-discount) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 RP1 = 0
 
                 If Not IsDBNull(rssaleleDis.Fields("m711").Value) Then
@@ -486,7 +483,7 @@ Partial Public Class PmsMGTReportNet4
 
             If ReportTransferOut = 2 Then
                 If rstransferoutleDis.State = 1 Then rstransferoutleDis.Close()
-                rstransferoutleDis.Open("select sum((quantity*rate)-discount) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rstransferoutleDis.Open("select sum((quantity*rate)-discount) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 If Not IsDBNull(rstransferoutleDis.Fields("m711").Value) Then
                     RP1 = RP1 + rstransferoutleDis.Fields("m711").Value
                     tempnetsaleCurrent = tempnetsaleCurrent + rstransferoutleDis.Fields("m711").Value
@@ -499,7 +496,7 @@ Partial Public Class PmsMGTReportNet4
             'Free Amt
             If reportsale = 1 Then
                 If rssaledetail.State = 1 Then rssaledetail.Close()
-                rssaledetail.Open("select sum((freequantity*rate)) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rssaledetail.Open("select sum((freequantity*rate)) as m711 from  saledetail where invno in (select sale.invno from  sale where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 tempfreeAmtCurrent = 0
 
                 If Not IsDBNull(rssaledetail.Fields("m711").Value) Then
@@ -510,7 +507,7 @@ Partial Public Class PmsMGTReportNet4
 
             If ReportTransferOut = 2 Then
                 If rstransferoutdetail.State = 1 Then rstransferoutdetail.Close()
-                rstransferoutdetail.Open("select sum((freequantity*rate)) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+                rstransferoutdetail.Open("select sum((freequantity*rate)) as m711 from  transferoutdetail where invno in (select transferout.invno from  transferout where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                 If Not IsDBNull(rstransferoutdetail.Fields("m711").Value) Then
                     tempfreeAmtCurrent = tempfreeAmtCurrent + rstransferoutdetail.Fields("m711").Value
                     RPS = RPS + rstransferoutdetail.Fields("m711").Value
@@ -526,7 +523,7 @@ Partial Public Class PmsMGTReportNet4
             'CreditNote
             rsmoney = Nothing
             rsmoney = New ADODB.Recordset
-            rsmoney.Open("select sum(amount-lessdiscount) as m7 from  credit where ((creditdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rsmoney.Open("select sum(amount-lessdiscount) as m7 from  credit where ((creditdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             RP1 = 0
 
             If Not IsDBNull(rsmoney.Fields("m7").Value) Then
@@ -548,7 +545,7 @@ Partial Public Class PmsMGTReportNet4
             ' Current-sale collection counts receipts in the span only from parties that had a
             ' sale invoice in the same span with this executive as salesperson. Invoices from
             ' other spans do not link a party here.
-            rsMoneyDetail.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select distinct sale.pcode from  sale where (invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rsMoneyDetail.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select distinct sale.pcode from  sale where (invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             RP1 = 0
             If Not IsDBNull(rsMoneyDetail.Fields("m7").Value) Then
                 RP1 = rsMoneyDetail.Fields("m7").Value
@@ -563,7 +560,7 @@ Partial Public Class PmsMGTReportNet4
             ' Receipts in the span on money vouchers entered under this executive. When they are
             ' at least the current-sale collection, that part is taken out: 5000 against 2000
             ' current gives 3000, while 1500 against 2000 is shown whole as 1500.
-            rsmoneyx.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and mno in (select [money].mno from  [money] where salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rsmoneyx.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and mno in (select [money].mno from  [money] where salespersonno=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             RP1 = 0
             If Not IsDBNull(rsmoneyx.Fields("m7").Value) Then
                 If rsmoneyx.Fields("m7").Value >= tempCollectionCurrent Then
@@ -586,7 +583,7 @@ Partial Public Class PmsMGTReportNet4
             rsmoney = New ADODB.Recordset
             ' Total collection covers every receipt in the span from parties with this msrno,
             ' whichever voucher or salesperson it came through.
-            rsmoney.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rsmoney.Open("select sum(cramount) as m7 from  moneydetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode in (select party.pcode from  party where msrno=" & LTrim(RTrim(Str(xmsrno))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
             RP1 = 0
             If Not IsDBNull(rsmoney.Fields("m7").Value) Then
@@ -636,7 +633,7 @@ Partial Public Class PmsMGTReportNet4
             If rssample.State = 1 Then rssample.Close()
             ' Sample/gift value is total less prodwisediscount for the sample invoices of the
             ' executive's own pcode dated in the span.
-            rssample.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode = " & LTrim(RTrim(Str(msrpcode))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rssample.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode = " & LTrim(RTrim(Str(msrpcode))) & ")))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             RP1 = 0
             If Not IsDBNull(rssample.Fields("m7111").Value) Then
                 RP1 = rssample.Fields("m7111").Value
@@ -652,7 +649,7 @@ Partial Public Class PmsMGTReportNet4
             rsvoucherdetail = New ADODB.Recordset
             ' Expense is the sum of dramount over voucherdetail rows in the span posted to the
             ' executive's pcode.
-            rsvoucherdetail.Open("select voucherdetail.*  from  voucherdetail where ((mdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and (pcode=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+            rsvoucherdetail.Open("select voucherdetail.*  from  voucherdetail where ((mdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode=" & LTrim(RTrim(Str(msrpcode))) & "))", cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
             RP1 = 0
             If rsvoucherdetail.RecordCount > 0 Then
                 rsvoucherdetail.MoveFirst()
