@@ -470,7 +470,7 @@ Public Module SK_ModGlobal
     Public Function ReturnDate(mth As DateTime, Optional ByRef startmth As Date = #12:00:00 AM#, Optional ByRef endmth As Date = #12:00:00 AM#)
         On Error Resume Next
         Dim fodmonth, todmonth, ryear
-        fodmonth = Month(CDate((Format(mth, "dd/MM/yyyy"))))
+        fodmonth = Month(mth)
         ryear = Year(mth)
         Select Case fodmonth
             Case 1
@@ -504,10 +504,8 @@ Public Module SK_ModGlobal
             Case 12
                 todmonth = 31
         End Select
-        ' The text is built as day/month/year, so CDate reads it correctly only under a day-first
-        ' short date setting.
-        startmth = CDate("01" + "/" + LTrim(RTrim(Str(fodmonth))) + "/" + LTrim(RTrim(Str(ryear))))
-        endmth = CDate(LTrim(RTrim(Str(todmonth))) + "/" + LTrim(RTrim(Str(fodmonth))) + "/" + LTrim(RTrim(Str(ryear))))
+        startmth = New Date(CInt(ryear), CInt(fodmonth), 1)
+        endmth = New Date(CInt(ryear), CInt(fodmonth), CInt(todmonth))
     End Function
     Public Function ReturnBalance(acc As Int32, cdtt As Date, Optional Con1 As Connection = Nothing, Optional ByVal constring As String = "")
 
