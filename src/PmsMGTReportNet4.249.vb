@@ -448,8 +448,8 @@ Partial Public Class PmsMGTReportNet4
 
             myform.MSHFlexGrid1.set_TextMatrix(16, mCol, Format((mTransAmt), "########0.00"))
             If rsSampleExpenseByMR.State = 1 Then rsSampleExpenseByMR.Close()
-            ' Unlike the other party filters, samples are matched on pcode equal to head1 itself.
-            rsSampleExpenseByMR.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode = " & LTrim(RTrim(Str(head1))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
+            ' Samples are matched on the executive's own pcode, tccode.
+            rsSampleExpenseByMR.Open("select sum(total-prodwisediscount) as m7111 from  sample where invno in (select sample.invno from  sample where ((invdate between #" & Format(cdt1, "MM-dd-yyyy") & "# and #" & Format(cdt2, "MM-dd-yyyy") & "#) and (pcode = " & LTrim(RTrim(Str(tccode))) & ")))", rst, ADODB.CursorTypeEnum.adOpenStatic)
             mTransAmt = 0
             If IsDBNull(rsSampleExpenseByMR.Fields("m7111").Value) = False Then
                 mTransAmt = rsSampleExpenseByMR.Fields("m7111").Value

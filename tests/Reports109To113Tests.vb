@@ -111,6 +111,14 @@ Public Class Reports109To113Tests
     End Sub
 
     <Fact>
+    Public Sub R110_SamplesAreTheMsrsOwn()
+        Dim cs As String = MasterDb()
+        Exec(cs, "INSERT INTO sample (invno, pcode, invdate, total, prodwisediscount) VALUES (2, 3, #05/01/2019#, 9, 0)")
+        Dim w As ReportWindow = Run("SalesExeSalesExpense", cs, Dates("01/04/2019", "31/05/2019"), Pick("2:MSR TWO"))
+        Assert.Equal("Sample/Gift Evaluation|0.00|9.00|9.00", Row(w, "Sample/Gift Evaluation"))
+    End Sub
+
+    <Fact>
     Public Sub R110_g_ShowsTheSameFiguresWithTransfers()
         Dim w As ReportWindow = Run("SalesExeSalesExpense_g", MasterDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:Transferout", "2:MSR ONE"))
         Assert.Equal("Sale (Current)|130.00|0.00|130.00", Row(w, "Sale (Current)"))
