@@ -132,7 +132,7 @@ Partial Public Class PmsMGTReportNet4
         ' fd past the period ReturnDate gives (TD2 - TD1 + 1 days). Three periods give mTotCols =
         ' 5.
         mTotCols = 1
-        Do While fd < td
+        Do While fd <= td
             mTotCols = mTotCols + 1
             ReturnDate(fd, TD1, TD2)
             fd = fd.AddDays(DateDiff("d", TD1, TD2) + 1)

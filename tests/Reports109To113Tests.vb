@@ -119,6 +119,12 @@ Public Class Reports109To113Tests
     End Sub
 
     <Fact>
+    Public Sub R110_EndOnTheFirstOfAMonth_GetsThatMonthAndTheTotal()
+        Dim w As ReportWindow = Run("SalesExeSalesExpense", MasterDb(), Dates("01/04/2019", "01/05/2019"), Pick("2:MSR ONE"))
+        Assert.Equal("Sale (Current)|100.00|0.00|100.00", Row(w, "Sale (Current)"))
+    End Sub
+
+    <Fact>
     Public Sub R110_g_ShowsTheSameFiguresWithTransfers()
         Dim w As ReportWindow = Run("SalesExeSalesExpense_g", MasterDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:Transferout", "2:MSR ONE"))
         Assert.Equal("Sale (Current)|130.00|0.00|130.00", Row(w, "Sale (Current)"))
