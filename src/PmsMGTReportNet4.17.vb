@@ -127,7 +127,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 4) = w2
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
-        DispRecord(DispStack, 6) = selstring
+        DispRecord(DispStack, 7) = selstring
         PastBudgetingProduct(myform, constring, w1, w2, cdt1, cdt2, selstring, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
         ' Key "1" holds the new stack depth and key "2" the record array.
