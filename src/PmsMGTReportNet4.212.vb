@@ -102,9 +102,9 @@ Partial Public Class PmsMGTReportNet4
             ' name.
             If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 1)) = 1 Then
                 If CustPartys = "" Then
-                    CustPartys = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2) & "'"
+                    CustPartys = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2), "'", "''") & "'"
                 Else
-                    CustPartys = CustPartys & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2) & "'"
+                    CustPartys = CustPartys & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2), "'", "''") & "'"
                 End If
                 PartyCount = PartyCount + 1
                 xCheckAny += 1
@@ -115,9 +115,9 @@ Partial Public Class PmsMGTReportNet4
         If xCheckAny = 0 Then
             For ii = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If CustPartys = "" Then
-                    CustPartys = "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2) & "'"
+                    CustPartys = "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2), "'", "''") & "'"
                 Else
-                    CustPartys = CustPartys & "," & "'" & SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2) & "'"
+                    CustPartys = CustPartys & "," & "'" & Replace(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(ii, 2), "'", "''") & "'"
                 End If
                 PartyCount = PartyCount + 1
             Next ' ii

@@ -146,6 +146,14 @@ Public Class Reports89To103Tests
     End Sub
 
     <Fact>
+    Public Sub R93_AreaNameWithAQuote_IsStillReported()
+        Dim cs As String = Db()
+        Exec(cs, "UPDATE area SET areaname = 'WEST MH''S' WHERE areaname = 'WEST MH'")
+        Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:WEST MH'S"))
+        Assert.Equal("PARACIP|PARACIP|10|5|0||10|5|50.00", Row(w, "PARACIP"))
+    End Sub
+
+    <Fact>
     Public Sub R93_g160318_ShowsAreaAndGrandTotals()
         Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN_g160318", Db(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("AREA TOTAL||10|5|5|0|15|5|33.33", Row(w, "AREA TOTAL"))
