@@ -729,7 +729,11 @@ Partial Public Class PmsMGTReportNet4
                         Next
                     End If
                     sLineBreaKCmnt2 = rs.Fields("sMonth").Value
-                    cur_amount = rs.Fields("Amount").Value
+                    If Not IsDBNull(rs.Fields("Amount").Value) Then
+                        cur_amount = rs.Fields("Amount").Value
+                    Else
+                        cur_amount = 0
+                    End If
 
                     If Matdate > 0 Then
                         ' Type1 5 is the secondary-sale block. The first such row that reaches a

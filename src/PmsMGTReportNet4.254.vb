@@ -751,7 +751,11 @@ Partial Public Class PmsMGTReportNet4
                     End If
 
                     stmpMonth = rst.Fields("sMonth").Value
-                    dblamt = rst.Fields("Amount").Value
+                    If Not IsDBNull(rst.Fields("Amount").Value) Then
+                        dblamt = rst.Fields("Amount").Value
+                    Else
+                        dblamt = 0
+                    End If
 
                     If ColTot1 > 0 Then
 

@@ -587,7 +587,11 @@ Partial Public Class PmsMGTReportNet4
                     End If
 
                     EMonth = RSTemp.Fields("sMonth").Value
-                    I1 = RSTemp.Fields("Amount").Value
+                    If Not IsDBNull(RSTemp.Fields("Amount").Value) Then
+                        I1 = RSTemp.Fields("Amount").Value
+                    Else
+                        I1 = 0
+                    End If
 
                     ' Type1 5 is the SEC SALE section. The first row of this section for an HQ
                     ' that lands on a month column adds the carried ClCredit into I1 (or takes it

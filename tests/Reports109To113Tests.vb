@@ -203,6 +203,16 @@ Public Class Reports109To113Tests
     End Sub
 
     <Fact>
+    Public Sub R111To113_ASaleWithNoDiscount_KeepsNoAmountOfTheRowBefore()
+        Dim cs As String = MasterDb()
+        Exec(cs, "INSERT INTO sale (invno, pcode, invdate, gross, total, paid, prodwisediscount, salespersonno) VALUES (5, 14, #04/12/2019#, 0, 0, 0, 0, 3)",
+             "INSERT INTO saledetail (invno, pno1, quantity, rate, freequantity) VALUES (5, 3, 1, 20, 0)")
+        Assert.Equal("DELTA AGENCY|0.00|40.00|40.00", Row(Run("SK_MasterMonthlyReportParty", cs, Dates("01/04/2019", "31/05/2019"), Pick()), "DELTA AGENCY"))
+        Assert.Equal("SOUTH GJ|0.00|40.00|40.00", Row(Run("SK_MasterMonthlyReportAREA_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick()), "SOUTH GJ"))
+        Assert.Equal("SURAT|0.00|40.00|40.00", Row(Run("SK_MasterMonthlyReportHQR_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick()), "SURAT"))
+    End Sub
+
+    <Fact>
     Public Sub R111To113_SecSale_TakesTheOpeningStockOffBeforeAStockRowToo()
         Dim cs As String = MasterDb()
         Exec(cs, "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (2, 14, #03/31/2019#, 30)",
