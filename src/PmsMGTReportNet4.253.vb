@@ -286,7 +286,7 @@ Partial Public Class PmsMGTReportNet4
 
                         If .Fields("Type1").Value = 5 Then
                             If d2 = 0 Then
-                                amt = Val(amt) + Val(d)
+                                If .Fields("Type2").Value = "D" Then amt = Val(amt) - Val(d) Else amt = Val(amt) + Val(d)
                             End If
 
                             d2 = 5

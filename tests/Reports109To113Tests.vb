@@ -220,6 +220,7 @@ Public Class Reports109To113Tests
              "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (3, 14, #04/30/2019#, 10)",
              "INSERT INTO inventorydetail (inventoryno, pno, quantity, rate) VALUES (3, 3, 1, 10)")
         Assert.Contains("DELTA AGENCY|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportParty", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
+        Assert.Contains("DELTA AGENCY|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportParty_g13022019", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
         Assert.Contains("SOUTH GJ|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportAREA_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
         Assert.Contains("SURAT|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportHQR_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
     End Sub
