@@ -15,7 +15,7 @@ Partial Public Class PmsMGTReportNet4
         Dim Qty_Idx As Integer
         Dim queryStr1 As Object
         Dim queryStr2 As Object
-        Dim OpQty As Integer, PryQty As Integer, InvQty As Integer
+        Dim OpQty As Double, PryQty As Double, InvQty As Double
         Dim OpAmt As Double, PryAmt As Double, InvAmt As Double
         Dim sdt As Date
         Dim ObjClsCalStock As New clsPmsErrorLog
@@ -158,7 +158,7 @@ Partial Public Class PmsMGTReportNet4
                             If IsDBNull(rssale.Fields("QTY").Value) = False Then
                                 g_qty = rssale.Fields("QTY").Value
                                 G_AMT = rssale.Fields("AMT").Value
-                                OpQty = CInt(rssale.Fields("QTY").Value) : OpAmt = CDbl(rssale.Fields("AMT").Value)
+                                OpQty = CDbl(rssale.Fields("QTY").Value) : OpAmt = CDbl(rssale.Fields("AMT").Value)
                             Else
                                 g_qty = 0 : G_AMT = 0
                             End If
@@ -207,7 +207,7 @@ Partial Public Class PmsMGTReportNet4
                                 g_qty = rssale.Fields("QTY").Value
                                 G_AMT = rssale.Fields("AMT").Value
                                 'PRYME QTY
-                                PryQty = CInt(rssale.Fields("QTY").Value) : PryAmt = CDbl(rssale.Fields("AMT").Value)
+                                PryQty = CDbl(rssale.Fields("QTY").Value) : PryAmt = CDbl(rssale.Fields("AMT").Value)
                             Else
                                 g_qty = 0 : G_AMT = 0
                             End If
@@ -252,7 +252,7 @@ Partial Public Class PmsMGTReportNet4
                             If IsDBNull(rssale.Fields("QTY").Value) = False Then
                                 g_qty = rssale.Fields("QTY").Value
                                 G_AMT = rssale.Fields("AMT").Value
-                                InvQty = CInt(rssale.Fields("QTY").Value) : InvAmt = CDbl(rssale.Fields("AMT").Value)
+                                InvQty = CDbl(rssale.Fields("QTY").Value) : InvAmt = CDbl(rssale.Fields("AMT").Value)
                             Else
                                 g_qty = 0 : G_AMT = 0
                             End If
