@@ -274,7 +274,7 @@ Partial Public Class PmsMGTReportNet4
                             PryQty = 0 : PryAmt = 0
                             InvQty = 0 : InvAmt = 0
                             monqty = 0 : monamt = 0
-                            F_India = Format(sdt, "MM/dd/yyyy")
+                            F_India = Format(DateAdd("d", 1, sdt), "MM/dd/yyyy")
                             sdt = DateAdd("M", 1, sdt)
                             t_India = Format(sdt, "MM/dd/yyyy")
                         Loop

@@ -229,6 +229,17 @@ Public Class Reports01To10Tests
     End Sub
 
     <Fact>
+    Public Sub R9_G140318_StockOfTheFirstDay_OpensOneMonthOnly_AndKeepsItsFraction()
+        Dim cs As String = TradeDb()
+        Exec(cs, "INSERT INTO inventory (inventoryno, pcode, dateofinventory) VALUES (1, 11, #04/01/2019#)",
+             "INSERT INTO inventorydetail (inventoryno, pno, quantity, rate) VALUES (1, 1, 2.5, 10)",
+             "INSERT INTO inventory (inventoryno, pcode, dateofinventory) VALUES (2, 11, #04/30/2019#)",
+             "INSERT INTO inventorydetail (inventoryno, pno, quantity, rate) VALUES (2, 1, 1.5, 10)")
+        Dim w As ReportWindow = Run("TerritoryPerHeadQtr_mAIN_G140318", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:PUNE"))
+        Assert.StartsWith("1|PARACIP|2.5|25.00|20.0|200.00|10.0|100.00|0.0|0.00|4.0|40.00|8.5|85.00|1.5|15.00|", Row(w, "PARACIP"))
+    End Sub
+
+    <Fact>
     Public Sub R10_TerritoryPerformanceOfArea_ShowsEveryTickedArea()
         Dim w As ReportWindow = Run("TerritoryPerArea_mAIN", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:*"))
         Dim grid As String = GridText(w)
