@@ -3,7 +3,7 @@ Partial Public Class PmsMGTReportNet4
 
     ''' <summary>
     ''' Area-wise stock holding, the area level of SK_HeadQtrStockHolding: per area in P_TAREA the
-    ''' average primary sale (quantity / 6) in the period, the stock counted in the months of
+    ''' average primary sale (quantity / months) in the period, the stock counted in the months of
     ''' P_TPROD1 and the number of days that stock lasts. P_RTYPE 1 takes sales, 2 transfers out,
     ''' 3 both.
     ''' </summary>
@@ -29,14 +29,17 @@ Partial Public Class PmsMGTReportNet4
         myform.Label3.Text = "Area Wise Stock Holding from : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy") & ""
         With myform
             Dim lquery As String = ""
+            Dim vMonths As Double = DateDiff("m", cdt1, cdt2) + 1
             If P_RTYPE = 1 Or P_RTYPE = 3 Then
-                vstr = "Select '1' As Type,area.areaname as area,Sum(Saledetail.Quantity/6) As Qty From (((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Party On Sale.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno) INNER JOIN area On district.areano = area.areano Where area.areano In (" & AsmInListPlaceholders(P_TAREA, values) & ") And Sale.Invdate Between ? And ? And Saledetail.Quantity > (0) Group By area.areaname"
+                values.Add(vMonths)
+                vstr = "Select '1' As Type,area.areaname as area,Sum(Saledetail.Quantity/?) As Qty From (((Sale INNER JOIN Saledetail On Sale.Invno = Saledetail.Invno) INNER JOIN Party On Sale.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno) INNER JOIN area On district.areano = area.areano Where area.areano In (" & AsmInListPlaceholders(P_TAREA, values) & ") And Sale.Invdate Between ? And ? And Saledetail.Quantity > (0) Group By area.areaname"
                 values.Add(AsmParseQueryDate(p_Dt1))
                 values.Add(AsmParseQueryDate(p_Dt2))
                 lquery = vstr & " UNION ALL "
             End If
             If P_RTYPE = 2 Or P_RTYPE = 3 Then
-                vsub1 = "Select '1' As Type,area.areaname as area,Sum(Transferoutdetail.Quantity/6) As Qty From (((Transferout INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Party On Transferout.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno) INNER JOIN area On district.areano = area.areano Where area.areano In (" & AsmInListPlaceholders(P_TAREA, values) & ") And Transferout.Invdate Between ? And ? And Transferoutdetail.Quantity > (0) Group By area.areaname"
+                values.Add(vMonths)
+                vsub1 = "Select '1' As Type,area.areaname as area,Sum(Transferoutdetail.Quantity/?) As Qty From (((Transferout INNER JOIN Transferoutdetail On Transferout.Invno = Transferoutdetail.Invno) INNER JOIN Party On Transferout.Pcode = Party.Pcode) INNER JOIN district On Party.Partydistrict = district.districtno) INNER JOIN area On district.areano = area.areano Where area.areano In (" & AsmInListPlaceholders(P_TAREA, values) & ") And Transferout.Invdate Between ? And ? And Transferoutdetail.Quantity > (0) Group By area.areaname"
                 values.Add(AsmParseQueryDate(p_Dt1))
                 values.Add(AsmParseQueryDate(p_Dt2))
                 lquery = lquery & vsub1 & " UNION ALL "

@@ -122,13 +122,13 @@ Public Class LevelSalesStockTests
 
     <Fact>
     Public Sub AreaStockHoldingGivesDaysOfStockPerArea()
-        ' PUNE AREA sells 22 in April (22 / 6 = 3.67) and holds 6: 30 / 3.67 * 6 = 49 days.
+        ' PUNE AREA sells 22 in April, its one month, and holds 6: 30 / 22 * 6 = 8.2 days.
         Dim w = Harness.Run("SK_AreaWiseStockHolding_mAIN", Db(), Harness.Dates("01/04/2019", "30/04/2019"),
                             Harness.Pick("1:PUNE AREA", "1:NASIK AREA", "2:Apr 19", "3:SALE"))
         Assert.Equal("Area Wise Stock Holding", w.Text)
-        Assert.Equal({"PUNE AREA", "3.67", "6", "49"}, Harness.RowOf(w, "PUNE AREA"))
-        Assert.Equal({"NASIK AREA", "0.5", "2", "120"}, Harness.RowOf(w, "NASIK AREA"))
-        Assert.Equal({"GRAND TOTAL", "4.17", "8", "57.6"}, Harness.RowOf(w, "GRAND TOTAL"))
+        Assert.Equal({"PUNE AREA", "22", "6", "8.2"}, Harness.RowOf(w, "PUNE AREA"))
+        Assert.Equal({"NASIK AREA", "3", "2", "20"}, Harness.RowOf(w, "NASIK AREA"))
+        Assert.Equal({"GRAND TOTAL", "25", "8", "9.6"}, Harness.RowOf(w, "GRAND TOTAL"))
     End Sub
 
     <Fact>
