@@ -379,7 +379,7 @@ Partial Public Class PmsMGTReportNet4
                                    " INNER JOIN rsm ON asm.rsmno = rsm.rsmno)" & _
                                    " INNER JOIN dsm ON rsm.dsmno = dsm.dsmno" & _
                                    " Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" & _
-                                   " And " & StrMsrNo & " And iif((" & SStr8Rx & ")<>null,(" & SStr8Rx & "),0) = (0)")
+                                   " And " & StrMsrNo & " And iif((" & SStr8Rx & ") Is Null,0,(" & SStr8Rx & ")) = (0)")
 
                 StrMsrSummary22 = ("SELECT '21' As Type1,'10' As Type,msr.msrname As MSR, asm.asmname As ASM, rsm.rsmname As RSM, dsm.dsmname As DSM, MSRTOMSR.Sdate As Invdate,Format(MSRTOMSR.Sdate,'MMM yy') As Smonth, (MSRTOMSR.SaleAmt) AS Amt,'0' As Per,'F' As Status,'' As PCategory" & _
                                    " FROM (((MSRTOMSR INNER JOIN msr ON MSRTOMSR.Frommsrno = msr.msrno)" & _
@@ -387,7 +387,7 @@ Partial Public Class PmsMGTReportNet4
                                    " INNER JOIN rsm ON asm.rsmno = rsm.rsmno)" & _
                                    " INNER JOIN dsm ON rsm.dsmno = dsm.dsmno" & _
                                    " Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" & _
-                                   " And " & StrMsrNo & " And iif((" & SStr8Rx & ")<>null,(" & SStr8Rx & "),0) = (0)")
+                                   " And " & StrMsrNo & " And iif((" & SStr8Rx & ") Is Null,0,(" & SStr8Rx & ")) = (0)")
 
                 StrMsrSummary1120 = ("SELECT '20' As Type1,'11' As Type,msr.msrname As MSR, asm.asmname As ASM, rsm.rsmname As RSM, dsm.dsmname As DSM, MSRTOMSR.Sdate As Invdate,Format(MSRTOMSR.Sdate,'MMM yy') As Smonth, (MSRTOMSR.CreditAmt) AS Amt,'0' As Per,'F' As Status,'' As PCategory" & _
                                      " FROM (((MSRTOMSR INNER JOIN msr ON MSRTOMSR.Tomsrno = msr.msrno)" & _
@@ -395,7 +395,7 @@ Partial Public Class PmsMGTReportNet4
                                      " INNER JOIN rsm ON asm.rsmno = rsm.rsmno)" & _
                                      " INNER JOIN dsm ON rsm.dsmno = dsm.dsmno" & _
                                      " Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" & _
-                                     " And " & StrMsrNo & " And iif((" & SStr8Rx & ")<>null,(" & SStr8Rx & "),0) = (0)")
+                                     " And " & StrMsrNo & " And iif((" & SStr8Rx & ") Is Null,0,(" & SStr8Rx & ")) = (0)")
 
                 StrMsrSummary1220 = ("SELECT '22' As Type1,'12' As Type,msr.msrname As MSR, asm.asmname As ASM, rsm.rsmname As RSM, dsm.dsmname As DSM, MSRTOMSR.Sdate As Invdate,Format(MSRTOMSR.Sdate,'MMM yy') As Smonth, (MSRTOMSR.CreditAmt) AS Amt,'0' As Per,'F' As Status,'' As PCategory" & _
                                      " FROM (((MSRTOMSR INNER JOIN msr ON MSRTOMSR.Frommsrno = msr.msrno)" & _
@@ -403,7 +403,7 @@ Partial Public Class PmsMGTReportNet4
                                      " INNER JOIN rsm ON asm.rsmno = rsm.rsmno)" & _
                                      " INNER JOIN dsm ON rsm.dsmno = dsm.dsmno" & _
                                      " Where Format(MSRTOMSR.Sdate,'MMM yy') In (" & P_TMonth & ")" & _
-                                     " And " & StrMsrNo & " And iif((" & SStr8Rx & ")<>null,(" & SStr8Rx & "),0) = (0)")
+                                     " And " & StrMsrNo & " And iif((" & SStr8Rx & ") Is Null,0,(" & SStr8Rx & ")) = (0)")
 
                 TStr1 = ("" & StrMsrSummary21 & " UNION " & StrMsrSummary211 & " UNION " & StrMsrSummary10 & " UNION " & StrMsrSummary12 & " UNION " & StrMsrSummary20 & " UNION " & StrMsrSummary22 & " UNION " & StrMsrSummary1120 & " UNION " & StrMsrSummary1220 & "")
 

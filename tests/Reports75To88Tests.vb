@@ -257,6 +257,18 @@ Public Class Reports75To88Tests
         Assert.Equal("May 19|250.00|0.00|0.00|0.00|0.00", Row(w, "May 19"))
     End Sub
 
+    <Theory>
+    <InlineData("Sk_MSRWiseSaleCredit_100210_Main")>
+    <InlineData("Sk_MSRWiseSaleCredit_100210_Main_g190318")>
+    Public Sub R82_MsrToMsrWithProductLines_CountsTheLinesNotAlsoTheTotal(ByVal entry As String)
+        Dim cs As String = SaleCreditDb()
+        Exec(cs, "INSERT INTO msrtomsr (sno, sdate, frommsrno, tomsrno, saleamt, creditamt) VALUES (1, #05/10/2019#, 2, 1, 30, 0)",
+             "INSERT INTO msrtomsrdetail (sno, pno1, saleamt, creditamt) VALUES (1, 1, 10, 0)",
+             "INSERT INTO msrtomsrdetail (sno, pno1, saleamt, creditamt) VALUES (1, 2, 20, 0)")
+        Dim w As ReportWindow = Run(entry, cs, Dates("01/04/2019", "31/05/2019"), Pick("3:USE MSR-TO-MSR CONVERSION"))
+        Assert.Equal("May 19|30.00|0.00|0.00|0.00|0.00", Row(w, "May 19"))
+    End Sub
+
     <Fact>
     Public Sub R84_AsmRsmDsmWiseNetSale_ShowsEachAsmsProductsNetOfCredit()
         Dim w As ReportWindow = Run("MR_SaleReportProductWise_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick(), Pick())
