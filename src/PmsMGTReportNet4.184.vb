@@ -550,6 +550,7 @@ Partial Public Class PmsMGTReportNet4
                             .MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
                         End If
                         If P_HRt = 1 Then
+                            MSR_HQR = ""
                             rsmsr.Open("SELECT Last(district.districtname) As HQR FROM (msr INNER JOIN partysharedetail ON msr.msrno = partysharedetail.msrno) INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON partysharedetail.partycode = party.pcode Where msr.msrname = '" & Replace(MsrSrNo & "", "'", "''") & "' Group By partysharedetail.sdate Order By partysharedetail.sdate", cn, OpenType2)
                             If Not rsmsr.EOF Then
                                 If Not IsDBNull(rsmsr.Fields("HQR").Value) Then
@@ -559,7 +560,7 @@ Partial Public Class PmsMGTReportNet4
                                 End If
                             End If
                             rsmsr.Close()
-                            If LTrim(RTrim(MSR_HQR)) <> "" Then
+                            If LTrim(RTrim(MSR_HQR)) = "" Then
                                 rsmsr.Open("SELECT Last(district.districtname) As HQR FROM msr INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON msr.msrno = party.msrno Where msr.msrname = '" & Replace(MsrSrNo & "", "'", "''") & "'", cn, OpenType2)
                                 If Not rsmsr.EOF Then
                                     If Not IsDBNull(rsmsr.Fields("HQR").Value) Then

@@ -112,6 +112,7 @@ Partial Public Class PmsMGTReportNet4
                 .MSHFlexGrid1.CellBackColor = Color.Yellow
                 If Val(sel) > 0 Then
                     rs = Nothing
+                    str = ""
                     rs = New ADODB.Recordset
                     ' Single quotes are doubled so a name containing an apostrophe stays inside
                     ' the SQL string literal.

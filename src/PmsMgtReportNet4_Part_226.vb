@@ -215,6 +215,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(cshowhqr) > 0 Then
                     ' Quotes in the name are doubled so it stays inside the SQL string literal.
                     ' The lookup is by name, not by number.
+                    msrasm = ""
                     rs1.Open("Select asm.asmname As ASM From msr INNER JOIN asm on msr.asmno = asm.asmno Where msr.msrname = '" & Replace(msrname, "'", "''") & "'", cn10, ADODB.CursorTypeEnum.adOpenStatic)
                     If Not IsDBNull(rs1.Fields("ASM").Value) Then
                         msrasm = rs1.Fields("ASM").Value
@@ -233,6 +234,7 @@ Partial Public Class PmsMGTReportNet4
 
                 '******HQR ******start
                 If cHideHQR = 1 Then
+                    partyhqr = ""
                     ' Only the first record is read. With the ordering by sdate, that is the Last
                     ' district of the earliest share date.
                     rs1.Open("SELECT Last(district.districtname) As HQR FROM (msr INNER JOIN partysharedetail ON msr.msrno = partysharedetail.msrno) INNER JOIN (party INNER JOIN district ON party.partydistrict = district.districtno) ON partysharedetail.partycode = party.pcode Where msr.msrname = '" & Replace(msrname, "'", "''") & "' Group By partysharedetail.sdate Order By partysharedetail.sdate", cn10, ADODB.CursorTypeEnum.adOpenDynamic)

@@ -403,6 +403,16 @@ Public Class Reports75To88Tests
         Assert.DoesNotContain("MSR TWO", GridText(w))
     End Sub
 
+    <Theory>
+    <InlineData("Sk_MSRGiftDetails_100210", "HQtr : SURAT")>
+    <InlineData("Sk_MSRGiftDetails_100210_g23072019", "HQR : SURAT")>
+    Public Sub R87_MsrWithNoAsmAndNoShares_GetsNoAsmAndItsOwnPartiesHQ(ByVal entry As String, ByVal hq As String)
+        Dim cs As String = GiftDb()
+        Exec(cs, "UPDATE msr SET asmno = NULL WHERE msrno = 2", "DELETE FROM partysharedetail WHERE msrno = 2")
+        Dim w As ReportWindow = Run(entry, cs, Dates("01/04/2019", "31/05/2019"), Pick("2:PRINT ASM NAME", "2:PRINT HQR NAME"))
+        Assert.Contains("MSR TWO|||" & vbLf & "ASM :|||" & vbLf & hq & "||0.00|", GridText(w))
+    End Sub
+
     <Fact>
     Public Sub R87_g23072019_OnlyTheTickedMsrAfterTheFirst()
         Dim w As ReportWindow = Run("Sk_MSRGiftDetails_100210_g23072019", GiftDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:MSR TWO"))
