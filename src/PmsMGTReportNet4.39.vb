@@ -28,7 +28,7 @@ Partial Public Class PmsMGTReportNet4
         purteers.Open(cmd, Con1, ADODB.CursorTypeEnum.adOpenStatic)
         ' For an unknown party code the function exits before assigning a result, so the
         ' caller gets Nothing rather than 0.
-        If purteers.RecordCount = 0 Then Exit Function
+        If purteers.RecordCount = 0 Then purteers.Close() : Exit Function
 
         accountype = purteers.Fields("accounttype").Value
 
@@ -60,6 +60,7 @@ Partial Public Class PmsMGTReportNet4
                 ' into a number when added. For example, 1234.567 becomes 1234.57.
                 stock = stock + (Format((_rs.Fields("ss2").Value), "#########0.00"))
             End If
+            _rs.Close()
         End If
 
         ' When the year starts on or after cdtt there is no period to sum, and the opening
@@ -67,6 +68,7 @@ Partial Public Class PmsMGTReportNet4
         If cdt1 >= cdtt Then
             tot1 = stock
             ReturnBalance = tot1
+            purteers.Close()
             Exit Function
         End If
 
@@ -128,6 +130,7 @@ Partial Public Class PmsMGTReportNet4
 
         End If
 
+        purteers.Close()
         asret = 0.0
         asret1 = 0.0
 
@@ -144,6 +147,7 @@ Partial Public Class PmsMGTReportNet4
             If Not IsDBNull(puraccrs.Fields("puractot").Value) Then
                 asret = Format(puraccrs.Fields("puractot").Value, "#########0.00")
             End If
+            puraccrs.Close()
 
             transferinrs = New ADODB.Recordset
             cmd = "select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between # " & frdate & "# and # " & ptdate & "# and postinginaccount = true "
@@ -152,6 +156,7 @@ Partial Public Class PmsMGTReportNet4
                 asret1111 = Format(transferinrs.Fields("puractot").Value, "#########0.00")
 
             End If
+            transferinrs.Close()
 
 
         Else
@@ -164,6 +169,7 @@ Partial Public Class PmsMGTReportNet4
                 If Not IsDBNull(debitrs.Fields("puractot").Value) Then
                     asret111 = Format(debitrs.Fields("puractot").Value, "#########0.00")
                 End If
+                debitrs.Close()
                 debitrs = Nothing
                 debitrs = New ADODB.Recordset
                 cmd = "select sum(purchase.otheradj) as puractot from purchase where sdate between # " & frdate & "# and # " & ptdate & "# "
@@ -171,12 +177,13 @@ Partial Public Class PmsMGTReportNet4
                 If Not IsDBNull(debitrs.Fields("puractot").Value) Then
                     ' The amount is stored without its sign, so a sum of -75 is kept as 75.
                     If debitrs.Fields("puractot").Value > 0 Then
-                        asret111 = Format(debitrs.Fields("puractot").Value, "#########0.00")
+                        asret111 = asret111 + Format(debitrs.Fields("puractot").Value, "#########0.00")
                     Else
-                        asret111 = Format(debitrs.Fields("puractot").Value * -1, "#########0.00")
+                        asret111 = asret111 + Format(debitrs.Fields("puractot").Value * -1, "#########0.00")
                     End If
 
                 End If
+                debitrs.Close()
 
             Else
 
@@ -189,6 +196,7 @@ Partial Public Class PmsMGTReportNet4
                     If Not IsDBNull(creditrs.Fields("saleactot").Value) Then
                         asret11 = Format(creditrs.Fields("saleactot").Value, "#########0.00")
                     End If
+                    creditrs.Close()
 
                 Else
 
@@ -200,6 +208,7 @@ Partial Public Class PmsMGTReportNet4
                         If Not IsDBNull(salesrs.Fields("saleactot").Value) Then
                             asret1 = Format(salesrs.Fields("saleactot").Value, "#########0.00")
                         End If
+                        salesrs.Close()
 
                         transferoutrs = New ADODB.Recordset
                         cmd = "select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between # " & frdate & "# and # " & ptdate & "# and postinginaccount = true "
@@ -207,6 +216,7 @@ Partial Public Class PmsMGTReportNet4
                         If Not IsDBNull(transferoutrs.Fields("saleactot").Value) Then
                             asret1112 = Format(transferoutrs.Fields("saleactot").Value, "#########0.00")
                         End If
+                        transferoutrs.Close()
 
                     End If
                 End If
@@ -319,6 +329,7 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog result of 5 ends the sub before any filter is shown.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Con.Close()
                 Exit Sub
             End If
         Else
@@ -327,6 +338,7 @@ Partial Public Class PmsMGTReportNet4
             If (Not IsDate(cdt1)) Or cdt1 = CDate("12:00:00 AM") Or ((Not IsDate(cdt2)) Or cdt2 = CDate("12:00:00 AM")) Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Con.Close()
                     Exit Sub
                 End If
 
@@ -386,6 +398,8 @@ Partial Public Class PmsMGTReportNet4
 
             MsgBox(Err.Description & " " & Err.Number)
             Resume Next
+        Else
+            Con.Close()
         End If
     End Sub
 
