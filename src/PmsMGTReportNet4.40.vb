@@ -52,6 +52,7 @@ Partial Public Class PmsMGTReportNet4
             rvCDD = Sk_CallDateDialog(constring, 0)
             ' When the date dialog returns 5 the function stops here and returns Nothing.
             If rvCDD = 5 Then
+                rsReport.Close()
                 Exit Function
             End If
         Else
@@ -59,6 +60,7 @@ Partial Public Class PmsMGTReportNet4
                 Dim rvCDD As Object
                 rvCDD = Sk_CallDateDialog(constring, 0)
                 If rvCDD = 5 Then
+                    rsReport.Close()
                     Exit Function
                 End If
             End If
@@ -112,6 +114,7 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(sSql, 1, PartySql, PartyParidi, PartyCondSQl, 1, rsReport, 0, "", "", Custsql, 0, ItemSql, CusParidi, ItemCondSql, 1, rsReport, "|SL|HQtr/PARTY/PRODUCT WISE,HQtr/PRODUCT WISE,PARTY/PRODUCT WISE", 1, PartySql, PartyParidi, PartyCondSQl, 2, rsReport, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SubtitleData11, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            rsReport.Close()
         Else
 
             p_sk = SK_FrmCusparty.MSHFlexGrid2.Rows
@@ -138,6 +141,7 @@ Partial Public Class PmsMGTReportNet4
             chkbr = 0
             ' A grid with only its header row has no headquarters to pick.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                rsReport.Close()
                 Exit Function
             End If
 
@@ -182,6 +186,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             '***Issue No = Apr16_3 Comments
             If sk_groupcode = "" Then
+                rsReport.Close()
                 Exit Function
             End If
             rsReport.Close()
