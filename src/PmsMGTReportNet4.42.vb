@@ -52,11 +52,11 @@ Partial Public Class PmsMGTReportNet4
             rs11.Close()
             ' A result of 5 from the date dialog ends the routine before any region is chosen or
             ' recorded.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
 
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -74,11 +74,13 @@ Partial Public Class PmsMGTReportNet4
 
         Call Sk_ModCusparty.Sk_LoadCusparty(sqls, 0, qh1, cch, ch, 1, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, mymsgstr, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Exit Function
         End If
         cnt = 0
         ' One row means only the header, so there are no regions to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
 
             ' A 1 in column 1 marks a ticked row; its column 3 value joins the comma list.
@@ -104,7 +106,7 @@ Partial Public Class PmsMGTReportNet4
                 ccnt = ccnt + 1
             Next i
         End If
-        If cusparty = "" Then Exit Function
+        If cusparty = "" Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
         SK_FrmCusparty.Close()
 
 
