@@ -100,7 +100,12 @@ Partial Public Class PmsMGTReportNet4
                 If Val(progcountercentral) = 1 Then
                     setdt = pmsSetProcess("Please Wait !!! Preparing Report.....", uname)
                 Else
-                    If pmsProcessStatus(setdt, "") Then Exit Sub
+                    If pmsProcessStatus(setdt, "") Then
+                        If RsP1.State = 1 Then RsP1.Close()
+                        If Rsd.State = 1 Then Rsd.Close()
+                        mConn.Close()
+                        Exit Sub
+                    End If
                 End If
 
                 pprint = "Gathering Information....."
