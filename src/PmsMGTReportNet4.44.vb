@@ -112,7 +112,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(PROGRESS1) = 1 Then
                     sta = pmsSetProcess("Please Wait !!! Preparing Report.....", headqname)
                 Else
-                    If pmsProcessStatus(sta, "") = True Then Exit Sub
+                    If pmsProcessStatus(sta, "") = True Then rscustomer.Close() : book.Close() : Exit Sub
                 End If
 
                 PROIND = "Gathering Information....."
@@ -333,6 +333,8 @@ Partial Public Class PmsMGTReportNet4
 
 
         pmsCloseProcess(sta)
+        rscustomer.Close()
+        book.Close()
     End Sub
 
 
