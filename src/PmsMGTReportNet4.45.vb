@@ -63,11 +63,11 @@ Partial Public Class PmsMGTReportNet4
         vardefault = "5000,1000"
         Sk_LoadCusparty(cmstr, 0, vartitle, vardefault, varlength, 1, cnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A rejected selection ends here without running the report.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cnn.Close() : Exit Sub
         Dim nn, mm, pp, partyy As Object
         mm = 0
         ' Only the header row is left, so there is nothing to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub             'Quit if user hits <CANCEL>
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cnn.Close() : Exit Sub             'Quit if user hits <CANCEL>
         ' Column 1 = 1 marks a ticked row. Column 3 values are joined with commas, e.g. rows 2 and
         ' 5 give "value2,value5".
         For nn = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -93,8 +93,8 @@ Partial Public Class PmsMGTReportNet4
             Next nn
         End If
 
-        If partyy = "" Then Exit Sub
         cnn.Close()
+        If partyy = "" Then Exit Sub
 
         DispStack = DispStack + 1
         ' DispRecord needs a row at DispStack + 1 and at least eight columns for these slots.
