@@ -228,6 +228,8 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
             myform.MSHFlexGrid1.set_TextMatrix(mcnt, i, Format$(totalarray(i), "##########0.00"))
         Next i
+        myRs1.Close()
+        myCon.Close()
         SK_ModGlobal.pmsCloseProcess(pchk)
         Exit Sub
 ErrorHandler:
