@@ -45,6 +45,7 @@ Partial Public Class PmsMGTReportNet4
 			' On this path the dialog is always shown. A return of 5 ends the method before
 			' anything is pushed or reported.
 			If Sk_CallDateDialog(constring, 0) = 5 Then
+				mydb1.Close()
 				Exit Function
 			End If
 			
@@ -52,6 +53,7 @@ Partial Public Class PmsMGTReportNet4
 			' Here the dialog is shown only when either date is unset.
 			If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
 				If Sk_CallDateDialog(constring, 0) = 5 Then
+					mydb1.Close()
 					Exit Function
 				End If
 			End If
@@ -87,6 +89,7 @@ Partial Public Class PmsMGTReportNet4
 		Dim GridArr() As Object
 		Dim GridArr1() As Object
 		If (SK_FrmCusparty.cbCheckReject.Checked) = True Then
+			mydb1.Close()
 			Exit Function
 		End If
 		Grid2Row = SK_FrmCusparty.MSHFlexGrid2.Rows
@@ -111,6 +114,7 @@ Partial Public Class PmsMGTReportNet4
 		Dim selectedvalues As Integer = 0
 		' A single row is only the header, so there is no headquarters to choose from.
 		If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+			mydb1.Close()
 			Exit Function
 		Else
 			For GridRow = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -155,6 +159,7 @@ Partial Public Class PmsMGTReportNet4
 		End If
 		
 		If myReportGroup = "" Then
+			mydb1.Close()
 			Exit Function
 		End If
 		
