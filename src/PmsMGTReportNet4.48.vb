@@ -43,11 +43,13 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog result of 5 ends without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -71,6 +73,7 @@ Partial Public Class PmsMGTReportNet4
         Dim icnt As String, cnt, checkinactive, hqtrno As Integer, hqtrstring, party As String
         ' The reject box ticked means the user declined the selection.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Function
         End If
 
@@ -91,7 +94,7 @@ Partial Public Class PmsMGTReportNet4
         Dim m As Integer, n As Integer
         n = 0
         ' A grid with only its header row offers nothing to choose, so no report is run.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         For m = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(m, 1) = 1 Then
                 ' Column 2 values are joined with "$"; ticking rows holding 4 and 7 gives "4$7".
@@ -107,12 +110,14 @@ Partial Public Class PmsMGTReportNet4
                 If party = "" Then party = SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(m, 2) Else party = party & "$" & SK_FrmCusparty.MSHFlexGrid2.get_TextMatrix(m, 2)
             Next m
         End If
-        If party = "" Then Exit Function
+        If party = "" Then cn.Close() : Exit Function
         cn.Close()
         SK_FrmCusparty.Close()
         ' A State of 1 is adStateOpen, so this closes the connection only if it is still open.
         If cn.State = 1 Then cn.Close()
         ' Slots 0 to 9 of this stack entry hold what is needed to run this report again.
+        hqtrno = cnt
+        hqtrstring = party
         DispStack = DispStack + 1
         DispRecord(DispStack, 0) = "Hqr/Party Wise Inventory Report|PMS|" & Sk_ListBoxId.Sk_reports
         DispRecord(DispStack, 1) = myform
