@@ -165,8 +165,8 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 4) = CStr(sD2)
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
-        DispRecord(DispStack, 7) = CStr(PartyNos)
-        DispRecord(DispStack, 8) = CStr(selectStyle) : DispRecord(DispStack, 9) = CStr(Operators)
+        DispRecord(DispStack, 7) = CStr(tempdistrict)
+        DispRecord(DispStack, 8) = CStr(selectStyle) : DispRecord(DispStack, 9) = CStr(LoginOperator)
 
 
         SK_CommonReport_g160318(myform, constring, sD1, sD2, cdt1, cdt2, selectStyle, tempdistrict, LoginOperator, RptMenuPath, RptLegend, 0)
@@ -177,5 +177,6 @@ ErrHand:
 ' Both labels end the sub with no output.
 PrintingProcedure:
 ExitPoint:
+        rec1.Close()
     End Sub
 End Class
