@@ -59,12 +59,14 @@ Partial Public Class PmsMGTReportNet4
             gReportdate.Close()
             ' A dialog result of 5 ends the function without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                gconCompany.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    gconCompany.Close()
                     Exit Function
                 End If
             End If
@@ -106,11 +108,13 @@ Partial Public Class PmsMGTReportNet4
 
         ' A ticked reject box means the user backed out.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            gconCompany.Close()
             Exit Function
         Else
             cnt = 0
             ' A single row is only the header, so there is nothing to choose.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                gconCompany.Close()
                 Exit Function
             End If
             For ctr = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -142,6 +146,8 @@ Partial Public Class PmsMGTReportNet4
 
             If sql = "" Then
                 MsgBox("No data...")
+                SK_FrmCusparty.Close()
+                gconCompany.Close()
             Else
 
                 SK_FrmCusparty.Close()
