@@ -79,9 +79,9 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColWidth(K + 2, 1800)
         myform.MSHFlexGrid1.set_ColAlignment(K + 2, 7)
         myform.MSHFlexGrid1.set_ColAlignmentFixed(K + 2, 1)
-        Dim tot_sale(30) As Double
-        Dim tot_sample(30) As Double
-        Dim grtot_sale(30) As Double
+        Dim tot_sale(K + 3) As Double
+        Dim tot_sample(K + 3) As Double
+        Dim grtot_sale(K + 3) As Double
         sql = "Select Distinct District.Districtname As HQR,district.districtno From District WHERE DISTRICT.DISTRICTNO IN(" & P_TPROD1 & ") "
         rsreport = Nothing
         rsreport = New ADODB.Recordset
@@ -97,7 +97,11 @@ Partial Public Class PmsMGTReportNet4
                 If Val(i2) = 1 Then
                     L = pmsSetProcess("Please Wait !!! Preparing Report.....", msg1)
                 Else
-                    If pmsProcessStatus(L, "") = True Then Exit Sub
+                    If pmsProcessStatus(L, "") = True Then
+                        If rsreport.State = 1 Then rsreport.Close()
+                        PmsCnn.Close()
+                        Exit Sub
+                    End If
                     msg2 = "Gathering Information....."
                 End If
                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
@@ -132,6 +136,7 @@ Partial Public Class PmsMGTReportNet4
                             myform.MSHFlexGrid1.cellfontbold = True
                             myform.MSHFlexGrid1.set_TextMatrix(sno, 1, "TOTAL :")
                             For I = 2 To stop_sample
+                                If I < stop_sample - 1 Then myform.MSHFlexGrid1.set_TextMatrix(sno, I, Format(grtot_sale(I), "#######0.00"))
                                 grtot_sale(I) = 0
                             Next
                         End If
@@ -176,7 +181,6 @@ Partial Public Class PmsMGTReportNet4
                         End If
                         I = I + 1
                         If J = 0 Then
-                            J = 1
                             sql = "Select Sum(Sampledetail.Quantity) As Qty From (Sampledetail left join [sample] on [sample].invno=sampledetail.invno) where sampledetail.pno1 in(" & sampno & ") and [sample].headqtr in(" & CStr(f) & ") and [sample].invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and Format([SAMPLE].INVDATE, 'yyMM')=Format('" & CStr(ftdt) & "', 'yyMM') "
                             rssample = Nothing
                             rssample = New ADODB.Recordset
@@ -198,6 +202,7 @@ Partial Public Class PmsMGTReportNet4
                         I = I + 1
                         ftdt = DateAdd("M", 1, ftdt)
                     Loop
+                    J = 1
                     tableflag = tableflag + 1
                     grtot_sale(I) = grtot_sale(I) + mtotal_sale
                     myform.MSHFlexGrid1.set_TextMatrix(sno, I, Format(mtotal_sale, "#######0.00"))
@@ -212,7 +217,7 @@ Partial Public Class PmsMGTReportNet4
 
                     I = I + 1
 
-                    myform.MSHFlexGrid1.set_TextMatrix(sno, I, Format((mtotal_sample / mtotal_sale * 100), "#######0.00"))
+                    If mtotal_sale <> 0 Then myform.MSHFlexGrid1.set_TextMatrix(sno, I, Format((mtotal_sample / mtotal_sale * 100), "#######0.00"))
 
                     I = I + 1
                     mtotal_sale = 0
@@ -229,6 +234,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.cellfontbold = True
                 myform.MSHFlexGrid1.set_TextMatrix(sno, 1, "HQtr TOTAL : ")
                 For I = 2 To stop_sample
+                    If I < stop_sample - 1 Then myform.MSHFlexGrid1.set_TextMatrix(sno, I, Format(tot_sale(I), "#######0.00"))
                     tot_sale(I) = 0
                 Next
                 If IsNothing(rsTable) = False Then
@@ -246,6 +252,7 @@ Partial Public Class PmsMGTReportNet4
 
             myform.MSHFlexGrid1.set_TextMatrix(sno, 1, "G TOTAL : ")
             For I = 2 To stop_sample
+                If I < stop_sample - 1 Then myform.MSHFlexGrid1.set_TextMatrix(sno, I, Format(tot_sample(I), "#######0.00"))
                 myform.MSHFlexGrid1.Row = sno
                 myform.MSHFlexGrid1.CellBackColor = Color.Yellow
             Next
