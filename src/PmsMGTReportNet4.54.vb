@@ -17,7 +17,7 @@ Partial Public Class PmsMGTReportNet4
         Dim dpno As Double
         Dim strsale, strsample, prdname, samp, prevsampno As String
         Dim asample, asale, grasample As Double
-        Dim brdcriteria As String
+        Dim brdcriteria As Double
         '************MSHFLEX************
         myform.Label3.Font = New Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Label3.Text = "SALE VS SAMPLE REPORT HEAD QUARTER WISE"
@@ -97,7 +97,7 @@ Partial Public Class PmsMGTReportNet4
                          "Product.saleableno As Sampno,Product.sampleconvfactor As Conv From " & _
                          "(((Product RIGHT JOIN saledetail ON saledetail.pno1=product.pno1)RIGHT JOIN sale " & _
                          "ON SALE.invno=saledetail.invno)RIGHT JOIN party ON party.pcode=SALE.pcode)" & _
-                           "WHERE party.partydistrict IN(" & dpno & ") And Val(Product.saleableno) > '" & brdcriteria & "' And Product.saleable = true AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  ")
+                           "WHERE party.partydistrict IN(" & dpno & ") And Val(Product.saleableno) > " & brdcriteria & " And Product.saleable = true AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  ")
                 strsample = ("Select Distinct Product.Pname As Product , Product.Pno1 As Prdno,Product.saleableno As Sampno," & _
                                   "Product.sampleconvfactor As Conv From " & _
                                   "((Product RIGHT JOIN sampledetail ON Sampledetail.Pno1 = Product.saleableno)" & _
@@ -151,7 +151,7 @@ Partial Public Class PmsMGTReportNet4
                                   "((Saledetail left join sale on sale.invno=saledetail.invno)left join party on party.pcode=sale.pcode) " & _
                                    "where party.partydistrict in(" & dpno & ") and saledetail.pno1 in(" & prdname & ")" & _
                                   " and sale.invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# " & _
-                                  "AND Format(SALE.INVDATE, 'yyMM')=Format('" & dt & "', 'yyMM')")
+                                  "AND Format(SALE.INVDATE, 'yyMM')='" & Format(dt, "yyMM") & "'")
                         rsqty.Open(strsql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                         rsqty.MoveFirst()
                         If rsqty.RecordCount > 0 Then
@@ -176,12 +176,11 @@ Partial Public Class PmsMGTReportNet4
                         rsqty.Close()
                         ptr = ptr + 1
                         If asample = 0 Then
-                            asample = 1
 
                             strsql = ("Select Sum(Sampledetail.Quantity) As Qty From " & _
                                      "(Sampledetail left join [sample] on [sample].invno=sampledetail.invno) " & _
                                      "where sampledetail.pno1 in(" & samp & ") and [sample].headqtr in(" & dpno & ") " & _
-                                     "and [sample].invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and Format([SAMPLE].INVDATE, 'yyMM')=Format('" & dt & "', 'yyMM') ")
+                                     "and [sample].invdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# and Format([SAMPLE].INVDATE, 'yyMM')='" & Format(dt, "yyMM") & "' ")
                             rsqty.Open(strsql, cn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                             rsqty.MoveFirst()
                             If rsqty.RecordCount > 0 Then
@@ -208,6 +207,7 @@ Partial Public Class PmsMGTReportNet4
                         ptr = ptr + 1
                         dt = DateAdd("M", 1, dt)
                     End While
+                    asample = 1
                     ctr1 = ctr1 + 1
                     rowtotal(ptr) = rowtotal(ptr) + asale
                     myform.MSHFlexGrid1.set_TextMatrix(ptr1, ptr, Format(asale, "#######0.00"))
@@ -219,7 +219,9 @@ Partial Public Class PmsMGTReportNet4
                     gtrasale(ptr) = gtrasale(ptr) + grasample
                     gtrsample(ptr) = gtrsample(ptr) + grasample
                     ptr = ptr + 1
-                    myform.MSHFlexGrid1.set_TextMatrix(ptr1, ptr, Format((grasample / asale * 100), "#######0.00"))
+                    If asale <> 0 Then
+                        myform.MSHFlexGrid1.set_TextMatrix(ptr1, ptr, Format((grasample / asale * 100), "#######0.00"))
+                    End If
                     ptr = ptr + 1
                     asale = 0
                     grasample = 0
@@ -258,6 +260,8 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         myform.Show()
+        rssq.Close()
+        cn.Close()
         Exit Sub
         MsgBox(Err.Description & " " & Err.Number)
         Resume Next

@@ -200,8 +200,8 @@ Public Class Reports18To30Tests
         Dim w As New ReportWindow
         w.Show()
         Call New PmsMGTReportNet4.PmsMGTReportNet4().SK_SaleVsSampleReport_g(w, Db(), "04/01/2019", "05/31/2019", #4/1/2019#, #5/31/2019#, "1,2", #4/1/2019#, "ADMIN")
-        Assert.Contains("|HQTR TOTAL :|10.00|6.00|0.00|0.00|10.00|6.00|0.00|", GridText(w))
-        Assert.Contains("|GRAND TOTAL :|11.00|6.00|0.00|0.00|11.00|6.00|0.00|", GridText(w))
+        Assert.Contains("|HQTR TOTAL :|10.00|6.00|4.00|0.00|14.00|6.00|0.00|", GridText(w))
+        Assert.Contains("|GRAND TOTAL :|11.00|6.00|4.00|4.00|15.00|10.00|0.00|", GridText(w))
     End Sub
 
     <Fact>
