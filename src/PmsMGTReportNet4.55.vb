@@ -33,10 +33,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             rs.Close()
             ' A dialog result of 5 ends the function without a report.
-            If Sk_CallDateDialog(constring) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring) = 5 Then cn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring) = 5 Then cn.Close() : Exit Function
             End If
         End If
         Dim FromDateText As String, ToDateText As String
@@ -91,11 +91,11 @@ Partial Public Class PmsMGTReportNet4
         paraWidth = "3000,2000"
         ' The check box labelled here is read back as Check1 below.
         Call Sk_LoadCusparty(report, 0, SqlString, paraWidth, paraCond, 1, cn, 0, "", "Use Conversion Factor", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : Exit Function
         Dim State As String, StateCount As Integer
         StateCount = 0
         ' A single row is only the header, meaning no state had data in the range.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         For jj = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds the tick flag and column 2 holds the state name.
             If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(jj, 1) = 1 Then
