@@ -111,6 +111,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' The reject box ends the request without running the report.
             If .cbCheckReject.Checked = True Then
+                cn.Close()
                 Exit Sub
 
             End If
@@ -119,6 +120,7 @@ Partial Public Class PmsMGTReportNet4
             ss = 0
             ' Only the header row means no state had sales or samples in the period.
             If .MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Sub
             End If
 
@@ -164,6 +166,7 @@ Partial Public Class PmsMGTReportNet4
             End If
 
             If Party = "" Then
+                cn.Close()
                 Exit Sub
 
             End If
