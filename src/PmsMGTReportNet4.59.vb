@@ -45,10 +45,10 @@ Partial Public Class PmsMGTReportNet4
 
             rs.Close()
             ' A dialog result of 5 ends the report before any account list is shown.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Sub
             End If
         End If
         Fromdate = Format(cdt1, "MM/dd/yyyy")
@@ -67,13 +67,14 @@ Partial Public Class PmsMGTReportNet4
                                     Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range")
         ' Rejecting the picker ends the report without recording it in history.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Sub
         End If
 
 
         mKK = 0
         ' A single row is only the header, so there are no accounts to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Sub
 
         ' Column 1 holds the tick flag and column 3 the value collected, joined with commas, e.g.
         ' "A1,B7".
@@ -102,7 +103,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         ' An empty list stops the report before anything is recorded in history.
-        If mAllParty = "" Then Exit Sub
+        If mAllParty = "" Then cn.Close() : Exit Sub
         cn.Close()
 
 
