@@ -124,6 +124,8 @@ Partial Public Class PmsMGTReportNet4
         Else
             myform.Hide()
         End If
+        RST7.Close()
+        Constr1.Close()
         Exit Sub
 Error1:
 
