@@ -14,7 +14,8 @@ Partial Public Class PmsMGTReportNet4
                                 ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, _
                                 Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
-        ' Errors do not stop the function; a failing step is passed over and the next one runs.
+        ' Errors do not stop the function, apart from a failed connection; any other failing step
+        ' is passed over and the next one runs.
         On Error Resume Next
 
         Dim i As Object
@@ -36,6 +37,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         UnivConnection.Open(constring)
+        If Err.Number <> 0 Then Exit Function
 
 
         Dim CurrCDT1 As Date
@@ -63,11 +65,13 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the function with no report shown.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                UnivConnection.Close()
                 Exit Function
             End If
         Else
             If IsDate(CDT1) = False Or CDT1 = "12:00:00 AM" Or IsDate(CDT2) = False Or CDT2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    UnivConnection.Close()
                     Exit Function
                 End If
             End If
@@ -96,10 +100,12 @@ Partial Public Class PmsMGTReportNet4
 
         ' A ticked reject box ends the function with no report.
         If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+            UnivConnection.Close()
             Exit Function
         Else
             ' A single row is the header alone, so there are no parties to pick.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                UnivConnection.Close()
                 Exit Function
             End If
 
@@ -134,7 +140,10 @@ Partial Public Class PmsMGTReportNet4
             End If
 
 
-            If RecordList = "" Then Exit Function
+            If RecordList = "" Then
+                UnivConnection.Close()
+                Exit Function
+            End If
             UnivConnection.Close()
             Call Sk_ModCusparty.SK_FrmCusparty.Close()
 
