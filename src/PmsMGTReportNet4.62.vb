@@ -136,6 +136,8 @@ Partial Public Class PmsMGTReportNet4
                 i = i + 1
             End If
             WriteUserlog(.Text, Mid(.Label3.Text, 1, 200), constring, LoginOperator)
+            rsprod.Close()
         End With
+        objcon.Close()
     End Sub
 End Class
