@@ -72,12 +72,14 @@ Partial Public Class PmsMGTReportNet4
 
         ' If the picker is rejected, no report opens.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             Exit Sub
         End If
         Dim Count_Check, c, CustList, i As Object
         Count_Check = 0
         ' One row is only the header, so there is nothing to choose.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Sub
         End If
 
@@ -114,6 +116,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' CustList starts as Nothing, which VB treats as equal to "".
         If CustList = "" Then
+            cn.Close()
             Exit Sub
         End If
 
