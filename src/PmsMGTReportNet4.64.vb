@@ -82,6 +82,8 @@ Partial Public Class PmsMGTReportNet4
                             frmaprcnt = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", partstr)
                         Else
                             If SK_ModGlobal.pmsProcessStatus(frmaprcnt, "") = True Then
+                                RsCoTyp.Close()
+                                conCoSec.Close()
                                 Exit Sub
                             End If
                         End If
@@ -165,6 +167,8 @@ Partial Public Class PmsMGTReportNet4
                 val_c1 = val_c1 + 1
             End If
             SK_ModGlobal.pmsCloseProcess(frmaprcnt)
+            RsCoTyp.Close()
+            conCoSec.Close()
         End With
     End Sub
 End Class
