@@ -91,12 +91,12 @@ COLWIDTH = "3000,2000"
 
 Call Sk_LoadCusparty(sql, 0, LOGINDB, COLWIDTH, TDATETO, 1, cn, 0, "", "Use Date Period", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 ' The user rejected the selection, so the function returns without a result.
-If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+If SK_FrmCusparty.cbCheckReject.Checked = True Then cn.Close() : SK_FrmCusparty.Close() : Exit Function
 Dim hqcodes As String
 Dim cc1 As Integer
 cc1 = 0
 ' Only the header row is present, meaning no state received samples in the period.
-If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : SK_FrmCusparty.Close() : Exit Function
 For I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
     If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(I, 1) = 1 Then
         If Headqtr = "" Then
@@ -126,7 +126,7 @@ If SK_FrmCusparty.Check1.Checked = True Then
 Else
     vinc = 0
 End If
-If Headqtr = "" Then Exit Function
+If Headqtr = "" Then cn.Close() : SK_FrmCusparty.Close() : Exit Function
 cn.Close()
 SK_FrmCusparty.Close()
 If cn.State = 1 Then
