@@ -72,6 +72,8 @@ Partial Public Class PmsMGTReportNet4
                     state_bachpor2 = pmsSetProcess("Please Wait !!! Preparing Report.....", Rptname)
                 Else
                     If pmsProcessStatus(state_bachpor2, "") Then
+                        TotalState.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
@@ -122,7 +124,7 @@ Partial Public Class PmsMGTReportNet4
                         Else
                             Prd1.Open("Select Sum(Sampledetail.Quantity) As Qty From Sampledetail , Sample , District,Area,State Where Sample.Invno = Sampledetail.Invno And Sample.headqtr = District.Districtno And District.Areano = Area.Areano And Area.Stateno = State.Stateno And Format(Sample.Invdate,'MMM yy') = '" & P_GMonth(p_m) & "' And Val(Sampledetail.Pno1) = '" & prdno2 & "' And VAl(State.Stateno) = '" & HQRCntStr & "'", cn, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                         End If
-                        If Prd1.Fields("Qty").Value <> "" Then
+                        If Not IsDBNull(Prd1.Fields("Qty").Value) Then
                             myform.MSHFlexGrid1.set_TextMatrix(rcnt1, PrdSam, Prd1.Fields("Qty").Value)
                         Else
                             myform.MSHFlexGrid1.set_TextMatrix(rcnt1, PrdSam, 0)
@@ -214,5 +216,7 @@ Partial Public Class PmsMGTReportNet4
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
         myform1 = Nothing
         pmsCloseProcess(state_bachpor2)
+        TotalState.Close()
+        cn.Close()
     End Sub
 End Class
