@@ -107,10 +107,10 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(SamPartyList, 0, headstr, ml, jk, 1, rptenv, 0, "", "Use Date Period", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         ' A rejected dialog ends the request before anything is pushed on the display stack.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then rptenv.Close() : Exit Sub
         Dim selecteditem
         selecteditem = 0
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then rptenv.Close() : Exit Sub
         For MonLst = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Row 0 is the header. Rows with 1 in column 1 are selected, and their column 2 value
             ' is quoted into the list.
@@ -141,6 +141,7 @@ Partial Public Class PmsMGTReportNet4
             onlyactive = 0
         End If
         If custnamelst = "" Then
+            rptenv.Close()
             Exit Sub
         End If
 
