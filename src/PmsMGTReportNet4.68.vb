@@ -163,7 +163,11 @@ Partial Public Class PmsMGTReportNet4
                 If Val(CGm) = 1 Then
                     tt = pmsSetProcess("Please Wait !!! Preparing Report.....", n_Stname)
                 Else
-                    If pmsProcessStatus(tt, "") Then Exit Sub
+                    If pmsProcessStatus(tt, "") Then
+                        order.Close()
+                        myconn.Close()
+                        Exit Sub
+                    End If
                 End If
                 ncnt = "Gathering Information....."
             End If
@@ -231,6 +235,8 @@ Partial Public Class PmsMGTReportNet4
             Rs.Close()
             order.MoveNext()
         Loop
+        order.Close()
+        myconn.Close()
         If Val(stcnt) > 1 Then
             int_col = 1
             int_row = auto_update.MSHFlexGrid1.Rows
