@@ -67,12 +67,12 @@ Partial Public Class PmsMGTReportNet4
             RsCompany.Close()
             ' A dialog result of 5 ends without a report.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
-                Exit Function
+                GoTo REPORTOK
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
-                    Exit Function
+                    GoTo REPORTOK
                 End If
             End If
         End If
@@ -115,7 +115,7 @@ Partial Public Class PmsMGTReportNet4
         reccount = 0
         ' A grid with one row has only its header, so there is nothing to report.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
-            Exit Function
+            GoTo REPORTOK
         End If
         ' Column 1 holds 1 for a ticked row. Group names from column 2 are quoted for an IN list,
         ' so ticking A and B gives 'A','B'.
@@ -143,7 +143,7 @@ Partial Public Class PmsMGTReportNet4
         End If
         cnt = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
-            Exit Function
+            GoTo REPORTOK
         End If
         ' Headquarters numbers from column 3 are left unquoted, so ticking 4 and 7 gives 4,7.
         For I = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -193,5 +193,6 @@ Partial Public Class PmsMGTReportNet4
         retval11.Add("2", DispRecord)
         Return (retval11)
 REPORTOK:
+        TEMPRDBMS.Close()
     End Function
 End Class
