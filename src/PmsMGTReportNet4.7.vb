@@ -60,11 +60,13 @@ Partial Public Class PmsMGTReportNet4
             ' The date dialog runs on both paths; a result of 5 ends here without producing a
             ' report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnat.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnat.Close()
                     Exit Function
                 End If
             End If
@@ -102,6 +104,7 @@ Partial Public Class PmsMGTReportNet4
         Dim aquery As String = ""
         ' A ticked reject box means the selection form was dismissed.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnat.Close()
             Exit Function
         Else
             ' Rows 1 and 2 of the first grid are the two invoice types. Both ticked or both
@@ -120,6 +123,7 @@ Partial Public Class PmsMGTReportNet4
             cnt1 = 0
             ' A grid holding only its header row has no parties to report.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cnat.Close()
                 Exit Function
             End If
             ' Column 1 holds 1 for a ticked party and column 3 holds its code. The codes are
@@ -147,6 +151,7 @@ Partial Public Class PmsMGTReportNet4
                 Next cnt
             End If
             If aquery = "" Then
+                cnat.Close()
                 Exit Function
             End If
             Dim chkoption As Integer
@@ -168,7 +173,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = CStr(flag)
             DispRecord(DispStack, 8) = aquery
-            Call ContributionOverallVsParty(myform, constring, pdatestrlocal, pdateendlocal, cdt1, cdt2, flag, aquery, chkoption, LoginOperator, RptMenuPath, RptLegend, 0)
+            Call ContributionOverallVsParty(myform, constring, pdatestrlocal, pdateendlocal, cdt1, cdt2, flag, aquery, chkoption, LoginOperator, RptMenuPath, RptLegend, letterformat)
             ' Key "1" carries the new stack depth and key "2" carries the stack itself.
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
