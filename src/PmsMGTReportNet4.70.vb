@@ -110,7 +110,11 @@ Partial Public Class PmsMGTReportNet4
                 If Val(current_k) = 1 Then
                     rsSet = pmsSetProcess("Please Wait !!! Preparing Report.....", desc)
                 Else
-                    If pmsProcessStatus(rsSet, "") = True Then Exit Sub
+                    If pmsProcessStatus(rsSet, "") = True Then
+                        rs1.Close()
+                        adodbcnn.Close()
+                        Exit Sub
+                    End If
                 End If
 
                 stsmsg = "Gathering Information....."
