@@ -50,21 +50,21 @@ Partial Public Class PmsMGTReportNet4
             pRecordsetyear.Close()
             ' A dialog result of 5 ends the report without output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
-
+                PConnection.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
-
+                    PConnection.Close()
                     Exit Function
                 End If
             End If
         End If
         ' The month-first text matches the #...# date literals in the query, e.g. 1 April 2023
         ' becomes 04/01/2023.
-        Rsdatefrom = Format(cdt1, "MM/dd/yyyy")
-        Rsdateto = Format(cdt2, "MM/dd/yyyy")
+        Rsdatefrom = Format(cdt1, "MM'/'dd'/'yyyy")
+        Rsdateto = Format(cdt2, "MM'/'dd'/'yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -82,6 +82,7 @@ Partial Public Class PmsMGTReportNet4
 
         Sk_LoadCusparty(strsql, 0, strHead, strcolw, strcoltype, 1, PConnection, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, 0, "Select The Range", "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            PConnection.Close()
             Exit Function
         Else
 
@@ -89,6 +90,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' A grid holding only its header row means no district had activity in the range.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                PConnection.Close()
                 Exit Function
             End If
 
@@ -120,6 +122,7 @@ Partial Public Class PmsMGTReportNet4
                 Next
             End If
             If wwhere = "" Then
+                PConnection.Close()
                 Exit Function
             End If
             SK_FrmCusparty.Close()
