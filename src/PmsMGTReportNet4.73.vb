@@ -56,20 +56,22 @@ Partial Public Class PmsMGTReportNet4
             ' Without the universal report date the period dialog is always shown; a result of 5
             ' ends here with no report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
         Else
             ' With the universal report date the dialog appears only when a date is missing.
             If Not IsDate(Module1.cdt1) Or Module1.cdt1 = "12:00:00 AM" Or Not IsDate(Module1.cdt2) Or Module1.cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
         End If
         ' The MM/dd/yyyy form suits the # date literals in the query below, whatever the regional
         ' settings.
-        Sk_cdt1 = Format(Module1.cdt1, "MM/dd/yyyy")
-        Sk_cdt2 = Format(Module1.cdt2, "MM/dd/yyyy")
+        Sk_cdt1 = Format(Module1.cdt1, "MM\/dd\/yyyy")
+        Sk_cdt2 = Format(Module1.cdt2, "MM\/dd\/yyyy")
         cddt1 = Module1.cdt1
         cddt2 = Module1.cdt2
 
@@ -86,6 +88,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' With the reject box checked no report runs and nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn.Close()
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
                 Exit Function
             End If
@@ -93,6 +96,7 @@ Partial Public Class PmsMGTReportNet4
             Dim Counter1 As Integer = 0
             ' A grid of one row has only the header, so no district was listed.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -117,7 +121,10 @@ Partial Public Class PmsMGTReportNet4
                     Counter11 = Counter11 + 1
                 Next j
             End If
-            If TmpMkt = "" Then Exit Function
+            If TmpMkt = "" Then
+                cn.Close()
+                Exit Function
+            End If
             SK_FrmCusparty.Close()
             cn.Close()
             ' DispRecord is an array, so this entry reaches the caller; the new DispStack is
