@@ -41,18 +41,18 @@ Partial Public Class PmsMGTReportNet4
             rs1.Close()
             ' The date dialog is always shown on this path, with the company year as the default
             ' range; a result of 5 cancels the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Report1.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 ' On this path the dialog is shown only when a date is missing.
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Report1.Close() : Exit Function
             End If
         End If
 
         ' The # delimiters in the query below read dates as month/day/year, so this format has to
         ' stay fixed.
-        strfromdate = Format(cdt1, "MM/dd/yyyy")
-        strtodate = Format(cdt2, "MM/dd/yyyy")
+        strfromdate = Format(cdt1, "MM\/dd\/yyyy")
+        strtodate = Format(cdt2, "MM\/dd\/yyyy")
 
         cddt1 = cdt1
         cddt2 = cdt2
@@ -71,12 +71,12 @@ Partial Public Class PmsMGTReportNet4
         ColAlign = "3000,2000"
         Sk_LoadCusparty(sql, 0, selectstring, ColAlign, ColWidth, 1, Report1, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         'Exit if Rejected pressed
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_FrmCusparty.Close() : Report1.Close() : Exit Function
         'check if all is checked
         Dim ChkAll As Integer
         ChkAll = 0
         ' A single row is only the header, so there are no districts to pick.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then SK_FrmCusparty.Close() : Report1.Close() : Exit Function
         For J = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds 1 when a row is checked; column 3 holds the district number.
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(J, 1) = 1 Then
@@ -100,7 +100,7 @@ Partial Public Class PmsMGTReportNet4
                 K = K + 1
             Next
         End If
-        If CusAccCode = "" Then Exit Function
+        If CusAccCode = "" Then SK_FrmCusparty.Close() : Report1.Close() : Exit Function
         SK_FrmCusparty.Close()
         Report1.Close()
 
