@@ -99,6 +99,8 @@ Partial Public Class PmsMGTReportNet4
                     udt = pmsSetProcess("Please Wait !!! Preparing Report.....", tstr)
                 Else
                     If pmsProcessStatus(udt, "") = True Then
+                        rsd3.Close()
+                        m_con3.Close()
                         Exit Sub
                     End If
                 End If
@@ -206,6 +208,8 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.Col = 6
         myform.MSHFlexGrid1.CellBackColor = System.Drawing.Color.Yellow
         myform.MSHFlexGrid1.set_TextMatrix(i, 6, Format(grtot1, "########0.00"))
+        rsd3.Close()
+        m_con3.Close()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
 
     End Sub
