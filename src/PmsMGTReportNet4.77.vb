@@ -268,7 +268,7 @@ Partial Public Class PmsMGTReportNet4
                                 myform.MSHFlexGrid1.col = 0
                                 myform.MSHFlexGrid1.cellfontbold = True
                                 myform.MSHFlexGrid1.set_TextMatrix(y1month - 1, 0, "TOTAL : " & tcbal)
-                                If myform.MSHFlexGrid1.get_TextMatrix(0, colno = "Amount") Then
+                                If myform.MSHFlexGrid1.get_TextMatrix(0, colno) = "AMT" Then
                                     myform.MSHFlexGrid1.row = y1month - 1
                                     myform.MSHFlexGrid1.col = colno
                                     myform.MSHFlexGrid1.cellfontbold = True
@@ -534,7 +534,7 @@ Partial Public Class PmsMGTReportNet4
                                 myform.MSHFlexGrid1.row = y1month - 1
                                 myform.MSHFlexGrid1.col = colno
                                 myform.MSHFlexGrid1.cellfontbold = True
-                                If myform.MSHFlexGrid1.get_TextMatrix(0, colno = "Amount") Then
+                                If myform.MSHFlexGrid1.get_TextMatrix(0, colno) = "AMT" Then
                                     myform.MSHFlexGrid1.set_TextMatrix(y1month - 1, colno, Format(Val(gtot1), "########0.00"))
                                 Else
                                     myform.MSHFlexGrid1.set_TextMatrix(y1month - 1, colno, gtot1)

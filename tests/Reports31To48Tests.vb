@@ -176,7 +176,7 @@ Public Class Reports31To48Tests
     Public Sub R33_g24052019_ShowsEachHQtrsProductsByMonth()
         Dim w As ReportWindow = InventoryReport("SK_InventoryReport_g24052019", "1,2", 1)
         Assert.Equal("HQtr Product Wise Inventory Report From : 01/04/19 To 31/05/19", w.Label3.Text)
-        Assert.Equal("TOTAL : 3|11.00|150.00|5.00|100.00|16.00|250.00", Row(w, "TOTAL : 3"))
+        Assert.Equal("TOTAL : 3|11|150.00|5|100.00|16|250.00", Row(w, "TOTAL : 3"))
         Assert.Equal("G TOTAL :|11|150.00|9|140.00|20|290.00", Row(w, "G TOTAL :"))
     End Sub
 
