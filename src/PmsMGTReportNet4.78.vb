@@ -83,12 +83,12 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.set_ColAlignmentfixed(0, 0)
                     .MSHFlexGrid1.set_TextMatrix(0, i, smno & " (QTY)")
                     .MSHFlexGrid1.set_ColWidth(i, 1200)
-                    .MSHFlexGrid1.set_ColAlignment(0, i)
-                    .MSHFlexGrid1.set_ColAlignmentfixed(0, i)
+                    .MSHFlexGrid1.set_ColAlignment(i, 0)
+                    .MSHFlexGrid1.set_ColAlignmentfixed(i, 0)
                     .MSHFlexGrid1.set_TextMatrix(0, i + 1, "AMT")
                     .MSHFlexGrid1.set_ColWidth(i + 1, 1500)
-                    .MSHFlexGrid1.set_ColAlignment(0, i + 1)
-                    .MSHFlexGrid1.set_ColAlignmentfixed(0, i + 1)
+                    .MSHFlexGrid1.set_ColAlignment(i + 1, 0)
+                    .MSHFlexGrid1.set_ColAlignmentfixed(i + 1, 0)
                     r = .MSHFlexGrid1.Rows
                 End If
                 dt1 = DateAdd("d", 1, CDate(dt1))
@@ -99,12 +99,12 @@ Partial Public Class PmsMGTReportNet4
             .MSHFlexGrid1.set_Cols(.MSHFlexGrid1.get_Cols + 2)
             .MSHFlexGrid1.set_TextMatrix(0, i, "TOTAL (QTY)")
             .MSHFlexGrid1.set_ColWidth(i, 1200)
-            .MSHFlexGrid1.set_ColAlignment(0, i)
-            .MSHFlexGrid1.set_ColAlignmentfixed(0, i)
+            .MSHFlexGrid1.set_ColAlignment(i, 0)
+            .MSHFlexGrid1.set_ColAlignmentfixed(i, 0)
             .MSHFlexGrid1.set_TextMatrix(0, i + 1, "AMT")
             .MSHFlexGrid1.set_ColWidth(i + 1, 1500)
-            .MSHFlexGrid1.set_ColAlignment(0, i + 1)
-            .MSHFlexGrid1.set_ColAlignmentfixed(0, i + 1)
+            .MSHFlexGrid1.set_ColAlignment(i + 1, 0)
+            .MSHFlexGrid1.set_ColAlignmentfixed(i + 1, 0)
             ' smno is reused below as the current month token, so it starts empty for each split.
             smno = ""
             If qtype = 1 Then
@@ -145,7 +145,7 @@ Partial Public Class PmsMGTReportNet4
                         ' in the chosen months, as a quoted list for the IN clauses that follow.
                         rs2.Open("Select Distinct inventory.Pcode As Pcode From Inventory INNER JOIN Party on inventory.Pcode = Party.Pcode Where Val(Party.Partydistrict) = '" & rsw.Fields("DISTRICTNO").Value & "' And Format(inventory.dateofinventory,'MMMyy') In(" & MonthYear & ")", CN, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
                         selproduct = ""
-                        Do While Not rs2.EOF
+                        Do While rs2.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs2.EOF
                             If selproduct = "" Then
                                 selproduct = "'" & rs2.Fields("Pcode").Value & "'"
                             Else
@@ -271,7 +271,7 @@ Partial Public Class PmsMGTReportNet4
                                     .MSHFlexGrid1.col = 0
                                     .MSHFlexGrid1.cellfontbold = True
                                     .MSHFlexGrid1.set_TextMatrix(r - 1, 0, "Total : " & tot)
-                                    If .MSHFlexGrid1.get_TextMatrix(0, icol = "Amount") Then
+                                    If .MSHFlexGrid1.get_TextMatrix(0, icol) = "AMT" Then
                                         .MSHFlexGrid1.row = r - 1
                                         .MSHFlexGrid1.col = icol
                                         .MSHFlexGrid1.cellfontbold = True
@@ -393,7 +393,7 @@ Partial Public Class PmsMGTReportNet4
                             If Val(cproductno) = 1 Then
                                 cprocess = pmsSetProcess("Please Wait !!! Preparing Report.....", ssdt1)
                             Else
-                                If pmsProcessStatus(cprocess, "") Then Exit Sub
+                                If pmsProcessStatus(cprocess, "") Then rsw.Close() : CN.Close() : Exit Sub
                             End If
                             ssdt2 = "Gathering Information....."
                         End If
@@ -498,7 +498,7 @@ Partial Public Class PmsMGTReportNet4
                                     .MSHFlexGrid1.col = 0
                                     .MSHFlexGrid1.cellfontbold = True
                                     .MSHFlexGrid1.set_TextMatrix(r - 1, 0, "Total : " & tot)
-                                    If .MSHFlexGrid1.get_TextMatrix(0, icol = "Amount") Then
+                                    If .MSHFlexGrid1.get_TextMatrix(0, icol) = "AMT" Then
                                         .MSHFlexGrid1.row = r - 1
                                         .MSHFlexGrid1.col = icol
                                         .MSHFlexGrid1.cellfontbold = True
@@ -602,6 +602,8 @@ Partial Public Class PmsMGTReportNet4
             ' cprocess is set only when letterformat is 0 and records were found; otherwise an
             ' unset value is passed.
             Call pmsCloseProcess(cprocess)
+            rsw.Close()
+            CN.Close()
         End With
     End Sub
 

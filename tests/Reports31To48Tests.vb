@@ -159,7 +159,7 @@ Public Class Reports31To48Tests
         Assert.Equal("HQtr Product Wise Inventory Report From : 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Equal("HQtr / PARTY [PRODUCT]|Apr 19 (QTY)|AMT|May 19 (QTY)|AMT|TOTAL (QTY)|AMT", Row(w, "HQtr / PARTY [PRODUCT]"))
         Assert.Equal("PARACIP|0|0.00|4|40.00|4|40.00", Row(w, "PARACIP"))
-        Assert.Equal("Total : 3|11.00|150.00|5.00|100.00|16.00|250.00", Row(w, "Total : 3"))
+        Assert.Equal("Total : 3|11|150.00|5|100.00|16|250.00", Row(w, "Total : 3"))
         Assert.Equal("Grand Total :|11|150.00|9|140.00|20|290.00", Row(w, "Grand Total :"))
     End Sub
 
@@ -168,7 +168,7 @@ Public Class Reports31To48Tests
         Dim w As ReportWindow = InventoryReport("SK_InventoryReport", "11,12,13", 2)
         Assert.Equal("Party Product Wise Inventory Report From 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Contains("ALPHA MEDICALS|||||||" & Environment.NewLine & "PARACIP|10|100.00|0|0.00|10|100.00|", GridText(w))
-        Assert.Equal("Total : 2|11.00|150.00|0.00|0.00|11.00|150.00", Row(w, "Total : 2"))
+        Assert.Equal("Total : 2|11|150.00|0|0.00|11|150.00", Row(w, "Total : 2"))
         Assert.Equal("Grand Total :|11|150.00|9|140.00|20|290.00", Row(w, "Grand Total :"))
     End Sub
 
