@@ -66,11 +66,13 @@ Partial Public Class PmsMGTReportNet4
             '        '******GETTING DATE*******
             If Sk_CallDateDialog(constring, 0) = 5 Then
                 ' A dialog result of 5 ends the routine with no report and a return of Nothing.
+                gstr29.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    gstr29.Close()
                     Exit Function
                 End If
             End If
@@ -100,6 +102,7 @@ Partial Public Class PmsMGTReportNet4
         ' A ticked reject box on the type picker skips the whole report, and the function returns
         ' Nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            gstr29.Close()
         Else
             ' And binds tighter than Or, so both types ticked or neither ticked gives 3 (sales and
             ' transfers). Only row 1 ticked gives 1 (sales), and only row 2 ticked gives 2
@@ -119,16 +122,16 @@ Partial Public Class PmsMGTReportNet4
 
             If invTrans = 1 Then
                 '            '****HQR
-                cmdCustomerHQR = "Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From sale INNER Join  (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On sale.pcode = Party.Pcode Where sale.invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By District.Districtname"
+                cmdCustomerHQR = "Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From sale INNER Join  (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On sale.pcode = Party.Pcode Where sale.invdate between #" & strStartDt & "# And #" & strEndDt & "# Order By District.Districtname"
                 '*****SELECTing product
-                cmdProduct = "Select Distinct Product.Pname As Product,PRODUCT.PNO1 From sale INNER Join " & " (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On sale.Invno = Saledetail.Invno Where sale.invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By Product.Pname"
+                cmdProduct = "Select Distinct Product.Pname As Product,PRODUCT.PNO1 From sale INNER Join " & " (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On sale.Invno = Saledetail.Invno Where sale.invdate between #" & strStartDt & "# And #" & strEndDt & "# Order By Product.Pname"
             Else
 
                 If invTrans = 2 Then
                     '                '****HQR
-                    cmdCustomerHQR = "Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From transferout INNER Join (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On transferout.pcode = Party.Pcode Where transferout.invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By District.Districtname"
+                    cmdCustomerHQR = "Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From transferout INNER Join (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On transferout.pcode = Party.Pcode Where transferout.invdate between #" & strStartDt & "# And #" & strEndDt & "# Order By District.Districtname"
                     '*****SELECTing product
-                    cmdProduct = "Select Distinct Product.Pname As Product,PRODUCT.PNO1 From Transferout INNER Join " & " (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Transferout.invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By Product.Pname"
+                    cmdProduct = "Select Distinct Product.Pname As Product,PRODUCT.PNO1 From Transferout INNER Join " & " (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Transferout.invdate between #" & strStartDt & "# And #" & strEndDt & "# Order By Product.Pname"
 
                 Else
                     ' An ORDER BY after a UNION sorts the combined result, so it names the output
@@ -136,9 +139,9 @@ Partial Public Class PmsMGTReportNet4
                     ' transfer results.
                     If invTrans = 3 Then
                         '            '****HQR
-                        cmdCustomerHQR = "Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From sale INNER Join  (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On sale.pcode = Party.Pcode Where sale.invdate between #" & cdt1 & "# And #" & cdt2 & "# Union Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From transferout INNER Join (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On transferout.pcode = Party.Pcode Where transferout.invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By HQR"
+                        cmdCustomerHQR = "Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From sale INNER Join  (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On sale.pcode = Party.Pcode Where sale.invdate between #" & strStartDt & "# And #" & strEndDt & "# Union Select Distinct District.Districtname As HQR,DISTRICT.DISTRICTNO" & " From transferout INNER Join (Party INNER JOIN District On Party.Partydistrict = District.Districtno) On transferout.pcode = Party.Pcode Where transferout.invdate between #" & strStartDt & "# And #" & strEndDt & "# Order By HQR"
                         '*****SELECTing product
-                        cmdProduct = "Select Distinct Product.Pname As Product,PRODUCT.PNO1 From sale INNER Join " & " (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On sale.Invno = Saledetail.Invno Where sale.invdate between #" & cdt1 & "# And #" & cdt2 & "# Union Select Distinct Product.Pname As Product,PRODUCT.PNO1 From Transferout INNER Join " & " (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Transferout.invdate between #" & cdt1 & "# And #" & cdt2 & "# Order By Product"
+                        cmdProduct = "Select Distinct Product.Pname As Product,PRODUCT.PNO1 From sale INNER Join " & " (Saledetail INNER JOIN Product On Saledetail.Pno1 = Product.Pno1) On sale.Invno = Saledetail.Invno Where sale.invdate between #" & strStartDt & "# And #" & strEndDt & "# Union Select Distinct Product.Pname As Product,PRODUCT.PNO1 From Transferout INNER Join " & " (Transferoutdetail INNER JOIN Product On Transferoutdetail.Pno1 = Product.Pno1) On Transferout.Invno = Transferoutdetail.Invno Where Transferout.invdate between #" & strStartDt & "# And #" & strEndDt & "# Order By Product"
                     End If
                 End If
             End If
@@ -158,6 +161,7 @@ Partial Public Class PmsMGTReportNet4
 
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                gstr29.Close()
                 Exit Function
             End If
 
@@ -170,6 +174,7 @@ Partial Public Class PmsMGTReportNet4
                 ReDim product_list(rsCompany.RecordCount)
 
             Else
+                gstr29.Close()
                 Exit Function
             End If
 
@@ -177,6 +182,7 @@ Partial Public Class PmsMGTReportNet4
             codeword = 0
             ' A grid with one row holds only the header, so there is nothing to choose from.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                gstr29.Close()
                 Exit Function
             End If
 
@@ -219,6 +225,7 @@ Partial Public Class PmsMGTReportNet4
             codeword = 0
             '*****ROW******
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                gstr29.Close()
                 Exit Function
             End If
 
@@ -254,6 +261,7 @@ Partial Public Class PmsMGTReportNet4
             MinMonths = CInt(Val(SK_FrmCusparty.Text1.Text))
 
             If (list_Qtrcusparty = "") Then
+                gstr29.Close()
                 Exit Function
 
             End If
