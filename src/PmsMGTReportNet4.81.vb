@@ -73,11 +73,13 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog result of 5 ends the call before any selection form is shown.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Cnn.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Cnn.Close()
                     Exit Function
                 End If
             End If
@@ -141,6 +143,7 @@ Partial Public Class PmsMGTReportNet4
         tmpcnt = 0
         ' A single row is only the header, so there is nothing to select.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            Cnn.Close()
             Exit Function
         End If
         For Rw = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -169,6 +172,7 @@ Partial Public Class PmsMGTReportNet4
 
         tmpcnt = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            Cnn.Close()
             Exit Function
         End If
         Dim tempDeltype As String
@@ -230,6 +234,7 @@ Partial Public Class PmsMGTReportNet4
         retval11.Add("2", DispRecord)
         Return retval11
 Label1:
+        Cnn.Close()
         Exit Function
     End Function
 End Class
