@@ -42,12 +42,12 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' The date dialog is still shown after the defaulting above; a result of 5 ends the
             ' call without running the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Return myexit
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Return myexit
         Else
             ' Here the dialog appears only when a date is unset; otherwise the given dates are
             ' used as they are.
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Return myexit
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn.Close() : Return myexit
             End If
         End If
         Dim d1, d2 As String
@@ -59,9 +59,11 @@ Partial Public Class PmsMGTReportNet4
         cddt1 = cdt1
         cddt2 = cdt2
         If Not IsDate(cdt1) Then
+            cn.Close()
             Return myexit
         End If
         If Not IsDate(cdt2) Then
+            cn.Close()
             Return myexit
         End If
 
@@ -91,7 +93,7 @@ Partial Public Class PmsMGTReportNet4
 
         Sk_LoadCusparty(msg, 1, msg1, msg5, msg3, 1, cn, 0, "", "", msg9, 0, msg2, msg6, msg4, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, msg7, "", "", False)
         With SK_FrmCusparty
-            If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+            If SK_FrmCusparty.cbCheckReject.Checked = True Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
             ' Both rows ticked or both unticked gives 3; only row 1 gives 1; only row 2 gives 2.
             If (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1) Or (SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0) Then
                 cacode = 3
@@ -103,7 +105,7 @@ Partial Public Class PmsMGTReportNet4
             Dim cntr As Integer
             Dim i As Integer
             cntr = 0
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then SK_FrmCusparty.Close() : cn.Close() : Exit Function
             ' Column 1 holds the tick and column 3 the district number; ticked numbers are joined
             ' as in "4,7,12".
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -130,6 +132,8 @@ Partial Public Class PmsMGTReportNet4
             End If
         End With
         If Mypcodestring = "" Then
+            SK_FrmCusparty.Close()
+            cn.Close()
             Return myexit
         End If
         SK_FrmCusparty.Close()
