@@ -6,7 +6,7 @@ Imports ADODB
 Partial Public Class PmsMGTReportNet4
 	Public Sub CompProductWiseSaleReportDistrict(ByVal myform As Object, ByVal constring As String, ByVal P_Dt1 As String, ByVal P_Dt2 As String, ByVal cdt1 As Date, ByVal cdt2 As Date, ByVal qtype As Object, ByVal P_TPROD1 As Object, ByVal h_cdt1 As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 		
-		On Error Resume Next
+		On Error GoTo ErrHandler
 		
 		Dim olog As New clsPmsErrorLog
 		Dim SSQL As String
@@ -227,6 +227,8 @@ Partial Public Class PmsMGTReportNet4
 						PrgId = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", strTitle)
 					Else
 						If pmsProcessStatus(PrgId, "") = True Then
+							If rsmygrp.State = 1 Then rsmygrp.Close()
+							adoCon_my.Close()
 							Exit Sub
 						End If
 					End If
@@ -408,6 +410,15 @@ Partial Public Class PmsMGTReportNet4
 		rsmy_qty = Nothing
 		rsmygrp = Nothing
 		GC.Collect()
+		Exit Sub
+		
+ErrHandler:
+		MsgBox(Err.Description)
+		If Not IsNothing(rsmy_qty) AndAlso rsmy_qty.State = 1 Then rsmy_qty.Close()
+		If Not IsNothing(rsmyrec) AndAlso rsmyrec.State = 1 Then rsmyrec.Close()
+		If Not IsNothing(rsmygrp) AndAlso rsmygrp.State = 1 Then rsmygrp.Close()
+		If adoCon_my.State = 1 Then adoCon_my.Close()
+		Call SK_ModGlobal.pmsCloseProcess(PrgId)
 		
 	End Sub
 End Class
