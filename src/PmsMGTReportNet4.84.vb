@@ -44,11 +44,13 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the report without output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                con.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    con.Close()
                     Exit Function
                 End If
             End If
@@ -79,6 +81,7 @@ Partial Public Class PmsMGTReportNet4
         CustQuery = "Select MSR Name / Month Wise Report"
         Sk_LoadCusparty(SQ, 0, Label, ColWidth, ColAlignment, 1, con, 0, "", "", SQ1, 0, CustLabelh, CustWidth, CustAlignment, 1, con, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, CustQuery, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            con.Close()
             Exit Function
         End If
         Dim selprodno, selcustnos, selGBs, selCBs As String
@@ -86,6 +89,7 @@ Partial Public Class PmsMGTReportNet4
         ct = 0
         ' A single row is only the header, so there is nothing to choose from.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            con.Close()
             Exit Function
         End If
         For rowno = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -114,6 +118,7 @@ Partial Public Class PmsMGTReportNet4
 
         ct = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            con.Close()
             Exit Function
         End If
         For rowno = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -140,6 +145,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         If selprodno = "" Then
+            con.Close()
             Exit Function
         End If
         ' The report gets the connection string, not this connection.
