@@ -114,6 +114,9 @@ Partial Public Class PmsMGTReportNet4
                         Ser1 = pmsSetProcess("Please Wait !!! Preparing Report.....", Tr1)
                     Else
                         If pmsProcessStatus(Ser1, "") = True Then
+                            rs.Close()
+                            rs2.Close()
+                            DaConn.Close()
                             Exit Sub
                         End If
                     End If
