@@ -92,6 +92,9 @@ Partial Public Class PmsMGTReportNet4
                     sSetProcess = pmsSetProcess("Please Wait !!! Preparing Report.....", ProcessName)
                 Else
                     If pmsProcessStatus(sSetProcess, "") = True Then
+                        adoCustomer.Close()
+                        adoCustomer = Nothing
+                        adoCity.Close()
                         Exit Sub
                     End If
                 End If
