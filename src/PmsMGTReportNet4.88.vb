@@ -47,12 +47,14 @@ Partial Public Class PmsMGTReportNet4
                 rsReport.Close()
                 ' A return of 5 ends here, before any stack entry or report.
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             Else '' here date should come from dispstk;s back colum
                 ' Here the dialog opens only when either date is unset.
                 If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                     If Sk_CallDateDialog(constring, 0) = 5 Then
+                        cn.Close()
                         Exit Function
                     End If
                 End If
@@ -77,6 +79,7 @@ Partial Public Class PmsMGTReportNet4
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
             ' Leaving here adds no stack entry.
+            cn.Close()
             Exit Function
         End If
         Dim reporttype ' declaration of the order
