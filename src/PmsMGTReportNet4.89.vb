@@ -43,6 +43,7 @@ Partial Public Class PmsMGTReportNet4
             ' In this branch the date dialog is always shown. A return of 5 ends the function
             ' without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                adocn.Close()
                 Exit Function
             End If
 
@@ -51,6 +52,7 @@ Partial Public Class PmsMGTReportNet4
             ' Here the dialog appears only when a date is missing.
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    adocn.Close()
                     Exit Function
                 End If
             End If
@@ -67,12 +69,14 @@ Partial Public Class PmsMGTReportNet4
         Dim I As Object
         Dim K As Object
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            adocn.Close()
             Exit Function
         End If
 
         K = 0
         ' A single row is the header alone, meaning there are no managers to pick.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            adocn.Close()
             Exit Function
         End If
         Dim J As Object
