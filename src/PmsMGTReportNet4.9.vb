@@ -38,10 +38,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             adoreclo.Close()
             ' A result of 5 from the date dialog stops the report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then Adocnn.Close() : Exit Function
         Else
             If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then Adocnn.Close() : Exit Function
             End If
         End If
         ' Dates are written month-first because the queries wrap them in # as date literals.
@@ -62,6 +62,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(sqlstring, 1, sqlstring11, sqlstring3, sqlstring13, 1, Adocnn, 0, "", "ALL PARTY", sqlstring10, 0, sqlstring12, sqlstring4, sqlstring14, 1, Adocnn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         With SK_FrmCusparty
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                Adocnn.Close()
                 Exit Function
             End If
             ' Rows 1 and 2 of the first grid are the two type flags; both ticked or both clear
@@ -75,7 +76,7 @@ Partial Public Class PmsMGTReportNet4
             End If
             cuscount = 0
             ' A row count of 1 means only the header row, so no party bought in the range.
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Adocnn.Close() : Exit Function
             ' Ticked rows (column 1 = 1) add their code from column 3, comma-joined, e.g. "P1,P7".
             For k = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid2.TextMatrix(k, 1) = 1 Then
@@ -99,7 +100,7 @@ Partial Public Class PmsMGTReportNet4
                     i = i + 1
                 Next
             End If
-            If pcodes = "" Then Exit Function
+            If pcodes = "" Then Adocnn.Close() : Exit Function
             If SK_FrmCusparty.Check1.Checked = True Then
                 whereFlg = 1
             Else
@@ -120,7 +121,9 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = pcodes
         DispRecord(DispStack, 8) = CStr(ptype)
         ContributionOverallVsParty_g190318(myform, constring, fdt1, ldt2, cdt1, cdt2, ptype, pcodes, whereFlg, LoginOperator, RptMenuPath, RptLegend, 0)
-        Exit Function
+        retval11.Add("1", DispStack)
+        retval11.Add("2", DispRecord)
+        Return retval11
         MsgBox(Err.Description & " " & Err.Number)
         Resume Next
     End Function
