@@ -16,9 +16,9 @@ Partial Public Class PmsMGTReportNet4
         cn.Open(constring)
         Dim i1, i2 As Integer, r As Object, massage As Object
         Dim mRsFdt, mRsSsm As New ADODB.Recordset, mRsPrt As New ADODB.Recordset, mRsSale As New ADODB.Recordset, mRsProduct As New ADODB.Recordset
-        mysql = " select count(pno1) as pno  from product"
+        mysql = " select max(pno1) as pno  from product"
         mRsFdt.Open(mysql, cn, CursorTypeEnum.adOpenStatic)
-        massage = mRsFdt.Fields("pno").Value
+        massage = Val(mRsFdt.Fields("pno").Value & "")
         Dim itot(massage + 10), sale(massage + 10) As Double
         Dim mheading(4) As String
         Dim ts As Double
@@ -67,7 +67,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(selno) = 1 Then
                     procid = pmsSetProcess("Please Wait !!! Preparing Report.....", fn_nme)
                 Else
-                    If pmsProcessStatus(procid, "") Then Exit Sub
+                    If pmsProcessStatus(procid, "") Then cn.Close() : Exit Sub
                 End If
                 mst = "Gathering Information....."
             End If
@@ -105,6 +105,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(r + 2, 0, "G TOTAL")
         myform.MSHFlexGrid1.set_TextMatrix(r + 2, 1, r - 1) : myform.MSHFlexGrid1.set_TextMatrix(r + 2, 2, Str(ts))
         myform.MSHFlexGrid1.set_TextMatrix(r + 2, 3, Format(gtotal, "########0.00"))
+        cn.Close()
 
         If letterformat = 0 Then
             myform.Show()
