@@ -47,6 +47,7 @@ Partial Public Class PmsMGTReportNet4
             rs1.MoveNext()
         Loop
         ReDim qt(2 * y + 4)
+        ReDim tn(2 * y + 4)
         n1 = 0.0#
         cc1 = 1
         tn(cc1) = "P No"
@@ -83,7 +84,7 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.ColAlignmentFixed(cc) = 7
             myform.MSHFlexGrid1.ColAlignment(cc + 1) = 7
             myform.MSHFlexGrid1.ColAlignmentFixed(cc + 1) = 7
-            cc = cc + 2
+            cc = cc + 1
         Next
         myform.MSHFlexGrid1.ColAlignment(0) = 1
         myform.MSHFlexGrid1.ColAlignmentFixed(0) = 1
@@ -119,6 +120,8 @@ Partial Public Class PmsMGTReportNet4
                 If (Val((n)) = 1) Then
                     i2 = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", Mystr)
                 ElseIf SK_ModGlobal.pmsProcessStatus(i2, "") = True Then
+                    If Rst.State = 1 Then Rst.Close()
+                    cn.Close()
                     Exit Sub
                 End If
                 findrecord = "Gathering Information....."
