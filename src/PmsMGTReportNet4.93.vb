@@ -5,8 +5,8 @@ Partial Public Class PmsMGTReportNet4
 
 #Region "MGT DSMSALE REPORT MAIN"
     Public Function DsmSaleReportNew_Main(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0) As Object
-        ' Any failing step, even the connection open, falls through to the next line, so a failed
-        ' step can end in an empty or partial report instead of an error.
+        ' A connection or company-year query that fails to open ends the function with no report;
+        ' any other failing step falls through to the next line.
         On Error Resume Next
         Dim str As String
         Dim fld3 As String
@@ -17,6 +17,7 @@ Partial Public Class PmsMGTReportNet4
         Dim User_Con As Connection
         User_Con = New Connection
         User_Con.Open(constring)
+        If User_Con.State <> ADODB.ObjectStateEnum.adStateOpen Then Exit Function
 
         myform.mshflexgrid1.Rows = 0
         myform.mshflexgrid1.set_cols(0)
@@ -45,6 +46,10 @@ Partial Public Class PmsMGTReportNet4
             lst = New ADODB.Recordset
 
             lst.Open(ssql, User_Con, 3, -1)
+            If lst.State <> ADODB.ObjectStateEnum.adStateOpen Then
+                User_Con.Close()
+                Exit Function
+            End If
 
             If Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or Not IsDate(cdt2) Or cdt2 = #12:00:00 AM# Then
 
@@ -69,12 +74,14 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 abandons the report and the function returns Nothing.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                User_Con.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = #12:00:00 AM# Or Not IsDate(cdt2) Or cdt2 = #12:00:00 AM# Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    User_Con.Close()
                     Exit Function
                 End If
             End If
@@ -95,13 +102,17 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(str, 0, p1, fld4, fld3, 1, User_Con, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, mname, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            User_Con.Close()
             Exit Function
         End If
         Dim i1 As Integer
         Dim g As Object
         i1 = 0
         ' A single row is only the header, so no representatives are listed.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            User_Con.Close()
+            Exit Function
+        End If
         For g = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds the tick flag and column 3 the DSM number. Ticked numbers are joined
             ' with commas, e.g. "12,15".
