@@ -64,6 +64,7 @@ Partial Public Class PmsMGTReportNet4
             rsm1.MoveNext()
         Loop
         ReDim GSum(dbkdcol2 * 2 + 4)
+        ReDim headcols(dbkdcol2 * 2 + 4)
 
         dbkdcol1 = 1
         headcols(dbkdcol1) = "P NO"
@@ -138,6 +139,8 @@ Partial Public Class PmsMGTReportNet4
                     pmsprocesscount = pmsSetProcess("Please Wait !!! Preparing Report.....", pmsprocessdesc)
                 Else
                     If pmsProcessStatus(pmsprocesscount, "") = True Then
+                        If dbkd.State = 1 Then dbkd.Close()
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
