@@ -45,13 +45,13 @@ Partial Public Class PmsMGTReportNet4
             Dim iChoice As Short
             ' Without the universal report date, the range dialog is always shown. A result of
             ' 5 ends the function with no report.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 Dim iChoice As Short
                 ' With the universal report date, the dialog appears only when a date is
                 ' unset.
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
             End If
         End If
         Dim ReprtHdr4 As String
@@ -64,7 +64,7 @@ Partial Public Class PmsMGTReportNet4
         Dim ReprtHdr12 As String = "SELECT SALE TYPE", lbltext As String = "MSR NAME,NO", strs1 As String = "SELECT msrname,msrno from msr"
         Dim ReprtHdr13 As String = "3000,1000", IgnoreFieldName As String = "", SetFormCaption As String = "Select Invoice  Type / MSR Wise Report", SetFormTop = 0, SetFormLeft = 0, TblName210 As String = ""
         Call SK_LoadCusparty(selstr1, 1, ReprtHdr12, Lvlwisitm, Lvl, 1, con, 0, "", "", strs1, 0, lbltext, ReprtHdr13, Lvl, 1, con, IgnoreFieldName, 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SetFormCaption, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then con.Close() : Exit Function
         Dim Str1Qty As Integer
         ' And binds tighter than Or, so this reads as both rows ticked, or both unticked. For
         ' example, 1 and 1 gives 3, 0 and 0 gives 3, 1 and 0 gives 1, and 0 and 1 gives 2. Any
@@ -85,7 +85,7 @@ Partial Public Class PmsMGTReportNet4
         Dim tmpstr2 As String
         tmpctr1 = 0
         ' A grid holding only its header row has no representatives to choose from.
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then con.Close() : Exit Function
         ' Joins column 3 of each ticked row with commas. Ticked rows holding 12 and 15 give
         ' "12,15".
         For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -167,11 +167,11 @@ Partial Public Class PmsMGTReportNet4
             End If
             rssqlmain.Close()
             Dim iChoice As Short
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 Dim iChoice As Short
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
             End If
         End If
         Dim ReprtHdr4 As String
@@ -185,14 +185,14 @@ Partial Public Class PmsMGTReportNet4
         Dim lbltext As String = "ASM NAME,NO", ReprtHdr12 As String = "3000,1000"
         Dim IgnoreFieldName As String = "", SetFormCaption As String = "Select ASM Name", SetFormTop = 0, SetFormLeft = 0, TblName210 As String = ""
         Call SK_LoadCusparty(strs1, 0, lbltext, ReprtHdr12, ReprtHdr13, 1, con, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SetFormCaption, "", "", False)
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Function
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then con.Close() : Exit Function
         Dim i As Object, tmpctr As Integer
         Dim tmpctr1 As Integer
         Dim tmpstr1 As String
         tmpctr1 = 0
         ' The choices are read from MSHFlexGrid1 of the selection form, not MSHFlexGrid2 as in
         ' the sales-representative report.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then con.Close() : Exit Function
         For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             If SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(i, 1) = 1 Then
                 If tmpstr1 = "" Then
