@@ -53,11 +53,13 @@ Partial Public Class PmsMGTReportNet4
             adorscompany.Close()
             ' A dialog result of 5 ends without a report or a history entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                adoconnection.Close()
                 Exit Function
             End If
         Else
             If (Not IsDate((cdt1))) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2)) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    adoconnection.Close()
                     Exit Function
                 End If
             End If
@@ -106,6 +108,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(SaleName, 1, SaleString, SaleStringWidth, SaleWidth, 1, adoconnection, 0, "% Less For Sales Figure", "", PartyString, 0, PartyTitle, PartyCriteria, PartyType, 1, adoconnection, GrossSaleType, 1, GrossSaleString, GrossSaleStringWidth, GrossSaleWidth, 2, adoconnection, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, SQTTITLE, "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            adoconnection.Close()
             Exit Function
         End If
 
@@ -135,6 +138,7 @@ Partial Public Class PmsMGTReportNet4
         cnt = 0
         ' One row means the grid has only its header and no representatives to choose.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            adoconnection.Close()
             Exit Function
         Else
             For j = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
