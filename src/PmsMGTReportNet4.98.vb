@@ -43,12 +43,14 @@ Partial Public Class PmsMGTReportNet4
             rssql.Close()
             ' A dialog result of 5 ends the function before any report runs.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -117,7 +119,7 @@ Partial Public Class PmsMGTReportNet4
             Dim flag As Integer
             flag = 0
             ' With no RSM rows under the header, the function returns without running the report.
-            If .MSHFlexGrid2.Rows = 1 Then Exit Function
+            If .MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
             Dim cmp As Integer
             cmp = 0
             For k = 1 To .MSHFlexGrid2.Rows - 1
@@ -195,6 +197,7 @@ Partial Public Class PmsMGTReportNet4
             Return retval11
 
 ending:
+            cn.Close()
         End With
     End Function
 End Class
