@@ -88,11 +88,13 @@ Partial Public Class PmsMGTReportNet4
 
             ' A return of 5 from the dialog ends the function without building a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cnreport.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnreport.Close()
                     Exit Function
                 End If
             End If
@@ -211,6 +213,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' Key "1" holds the stack depth and key "2" holds the record array. Slots 0 to 8 hold the
         ' title, form, connection string, formatted dates, raw dates, type code and district list.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 
@@ -219,6 +222,7 @@ Partial Public Class PmsMGTReportNet4
         PastBudgetingHeadQtr_mAIN = retval11
         Exit Function
 gen_error:
+        cnreport.Close()
 
 
 
