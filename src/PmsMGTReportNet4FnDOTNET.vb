@@ -52,12 +52,14 @@ Partial Public Class PmsMGTReportNet4
 
             ' A dialog result of 5 ends the function without running the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mdbconn.Close()
                 Exit Function
             End If
 
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mdbconn.Close()
                     Exit Function
                 End If
             End If
@@ -104,6 +106,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_LoadCusparty(cvalue, 1, cotable, cdrange, cfield1, 1, mdbconn, 0, "", "", Catsql, 0, cdist, cdist1, cbroker, 1, mdbconn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            mdbconn.Close()
             Exit Function
         End If
 
@@ -129,6 +132,7 @@ Partial Public Class PmsMGTReportNet4
         ' A grid holding only its header row offers no work areas, so no report is run and nothing
         ' is pushed on the stack.
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            mdbconn.Close()
             Exit Function
         End If
         For CtCount = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -160,6 +164,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         If cparty = "" Then
+            mdbconn.Close()
             Exit Function
         End If
 
