@@ -122,9 +122,9 @@ Partial Public Class PmsMGTReportNet4
             If rs3.RecordCount > 0 Then
                 rs3.MoveFirst()
             Else
-                ' With no districts, the sub returns on the first month and none of the closing
-                ' steps below run.
-                Exit Sub
+                ' With no districts, the month loop ends on the first month and the closing
+                ' steps below still run.
+                Exit Do
             End If
 
             m7 = 0
