@@ -87,10 +87,12 @@ cdt2 = "12:00:00 AM" Then
         ' anything.
         If IsDate(cdt1) = False Then
 
+            cn1.Close()
             Exit Function
         End If
 
         If IsDate(cdt2) = False Then
+            cn1.Close()
             Exit Function
         End If
 
@@ -100,6 +102,7 @@ cdt2 = "12:00:00 AM" Then
         Call Sk_LoadCusparty(cmd1, 1, cmd2, "2000", "1", 2, cn1, 0, "", "", "select asmname,asmno from asm order by asmname", 0, "ASMNAME,ASMNO", "2500,1200", "1,1", _
             1, cn1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", _
             0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+        cn1.Close()
 
         ' When the reject box is ticked, nothing is recorded and Nothing is returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
