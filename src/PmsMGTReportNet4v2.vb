@@ -85,7 +85,11 @@ Partial Public Class PmsMGTReportNet4
                 If Val(I_COUNT) = 1 Then
                     processHandle = pmsSetProcess("Please Wait !!! Preparing Report.....", processTitle)
                 Else
-                    If pmsProcessStatus(processHandle, "") Then Exit Sub
+                    If pmsProcessStatus(processHandle, "") Then
+                        RS_DISTRICT.Close()
+                        con.Close()
+                        Exit Sub
+                    End If
                 End If
                 statusText = "Gathering Information....."
             End If
@@ -137,7 +141,7 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.set_TextMatrix(i1, 2, Format(zeroValue, "########0.00"))
                     End If
                     monthStock = 0
-                    strSql = "select sum(amount) as m3 from inventory where ((dateofinventory between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode =" & LTrim(RTrim(Str(partyCode))) & ")AND Val(Format(dateofinventory, 'yyMM'))=Format('" & cdt & "', 'yyMM')"
+                    strSql = "select sum(amount) as m3 from inventory where ((dateofinventory between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode =" & LTrim(RTrim(Str(partyCode))) & ")AND Val(Format(dateofinventory, 'yyMM'))=Val(Format('" & cdt & "', 'yyMM'))"
                     rs4.Open(strSql, con, CursorTypeEnum.adOpenStatic, LockTypeEnum.adLockUnspecified)
                     fieldAmount = 0
                     If IsDBNull(rs4.Fields("m3").Value) = False Then
@@ -274,6 +278,8 @@ Partial Public Class PmsMGTReportNet4
             myform.MSHFlexGrid1.set_TextMatrix(i1, J, Format(G_TOTAL(J), "##########0.00"))
         Next J
         pmsCloseProcess(processHandle)
+        RS_DISTRICT.Close()
+        con.Close()
         Exit Sub
         MsgBox(Err.Description & " " & Err.Number)
         Resume Next
