@@ -95,12 +95,18 @@ Partial Public Class PmsMGTReportNet4
         tempHq = Nothing
         tempHq = New ADODB.Recordset
         tempHq.Open(strDisplay, myConn, ADODB.CursorTypeEnum.adOpenStatic)
-        Do While Not tempHq.EOF
+        Do While tempHq.State = 1 AndAlso Not tempHq.EOF
             If letterformat = 0 Then
                 Rectn = tempHq.AbsolutePosition
                 TempRecordCount = Rectn
                 NowProcessing = "TARGET DETAIL REPORT [PRODUCT WISE] FROM : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
-                If Val(TempRecordCount) = 1 Then p = pmsSetProcess("Please Wait !!! Preparing Report.....", NowProcessing) Else If pmsProcessStatus(p, "") = True Then Exit Sub
+                If Val(TempRecordCount) = 1 Then
+                    p = pmsSetProcess("Please Wait !!! Preparing Report.....", NowProcessing)
+                ElseIf pmsProcessStatus(p, "") = True Then
+                    tempHq.Close()
+                    myConn.Close()
+                    Exit Sub
+                End If
                 CurrentRec = "Gathering Information....."
             End If
 
@@ -128,7 +134,7 @@ Partial Public Class PmsMGTReportNet4
                 tempRec2 = New ADODB.Recordset
 
                 tempRec2.Open("Select Distinct Product.Pname As Product , Product.Pno1 As Prdno,Product.Groupname As Groupname From Target INNER JOIN (Targetdetail INNER JOIN Product On Targetdetail.Pno = Product.Pno1) on Targetdetail.targetno = Target.targetno Where Format(Target.targetmonth,'MMM yy') In(" & P_Pmnth & ") And Target.districtno = " & tempHq.Fields("districtno").Value & " Group By Product.pname , Product.Pno1,Product.Groupname Order By Product.Groupname,Product.pname , Product.Pno1", myConn, ADODB.CursorTypeEnum.adOpenStatic)
-                Do While Not tempRec2.EOF
+                Do While tempRec2.State = 1 AndAlso Not tempRec2.EOF
                     rowcnt = myform.MSHFlexGrid1.Rows
                     myform.MSHFlexGrid1.Rows = rowcnt + 1
 
