@@ -304,10 +304,10 @@ Public Module SK_ModGlobal
     ''' </summary>
     Public Function Sk_CallDateDialog(ByVal constr As String, ByVal Optional CheckFinYear As Integer = 0)
 
-        G_con = New Connection
-        If G_con.State = 1 Then
+        If G_con IsNot Nothing AndAlso G_con.State = 1 Then
             G_con.Close()
         End If
+        G_con = New Connection
         G_con.ConnectionString = constr
         G_con.Open()
 
@@ -341,6 +341,7 @@ Public Module SK_ModGlobal
         ' Nothing.
         If Not SK_FrmDateDialog.AccessibleDescription Is Nothing Then
             If SK_FrmDateDialog.AccessibleDescription = "1" Then
+                SK_FrmDateDialog.Dispose()
                 Return 5
             End If
         End If
@@ -413,7 +414,7 @@ Public Module SK_ModGlobal
             If LoginOperator.Trim = "" Then LoginOperator = "NA"
             ' Date and time go into the SQL as literals. Only the five ? values are parameters.
             stQuery = "INSERT INTO USERLOG(Username , Udate , Utime , Rtype , Recno, Cname,ValueText)VALUES(" & "?" _
-            & ",#" & Format(Date.Now, "dd/MM/yyyy") & _
+            & ",#" & Format(Date.Now, "MM/dd/yyyy") & _
             "#,#" & Format(Date.Now, "hh:mm:ss tt") & _
             "#,?,?,?,?)"
             rtnVal = 0
@@ -526,6 +527,7 @@ Public Module SK_ModGlobal
         ' An account code not found in party gives 0. The static cursor makes RecordCount the real
         ' row count.
         If rstotal.RecordCount = 0 Then
+            rstotal.Close()
             Return e
         End If
         Dim actp As Object = rstotal.Fields("accounttype").Value
@@ -552,12 +554,14 @@ Public Module SK_ModGlobal
             If IsNumeric(rsfaopen.Fields("ss2").Value) Then
                 opbal += Format(rsfaopen.Fields("ss2").Value, "#########0.00")
             End If
+            rsfaopen.Close()
         End If
 
         ' When the financial year starts on or after cdtt there is no day to sum, so only the
         ' opening figure is returned.
         If cdt22 >= cdtt Then
             sc1 = opbal
+            rstotal.Close()
             Return sc1
         End If
 
@@ -624,6 +628,7 @@ Public Module SK_ModGlobal
             Else
                 ss1 = Format(prppu.Fields("puractot").Value, "#########0.00")
             End If
+            prppu.Close()
             Dim rsptre1 As New Recordset
             st = "select sum(transferin.total+transferin.exciseamt+transferin.kotamt-transferin.proddis) as puractot from transferin where sdate between # " & stcdt & "# and # " & endcdt & "# and postinginaccount = true "
             rsptre1.Open(st, Con1, adOpenStatic)
@@ -631,6 +636,7 @@ Public Module SK_ModGlobal
             Else
                 ss2 = Format(rsptre1.Fields("puractot").Value, "#########0.00")
             End If
+            rsptre1.Close()
         Else
             If acc = 6 Then
                 Dim rsfct1 As New Recordset
@@ -640,6 +646,7 @@ Public Module SK_ModGlobal
                 Else
                     adjamt = Format(rsfct1.Fields("puractot").Value, "#########0.00")
                 End If
+                rsfct1.Close()
                 rsfct1 = Nothing
                 Dim fsct As New Recordset
                 st = "select sum(purchase.otheradj) as puractot from purchase where sdate between # " & stcdt & "# and # " & endcdt & "# "
@@ -649,11 +656,12 @@ Public Module SK_ModGlobal
                     ' The adjustment total is used as a positive amount whatever its sign, so -250
                     ' becomes 250.
                     If fsct.Fields("puractot").Value > 0 Then
-                        adjamt = Format(fsct.Fields("puractot").Value, "#########0.00")
+                        adjamt += Format(fsct.Fields("puractot").Value, "#########0.00")
                     Else
-                        adjamt = Format(fsct.Fields("puractot").Value * -1, "#########0.00")
+                        adjamt += Format(fsct.Fields("puractot").Value * -1, "#########0.00")
                     End If
                 End If
+                fsct.Close()
             Else
                 If acc = 7 Then
                     Dim rssac1 As New Recordset
@@ -663,6 +671,7 @@ Public Module SK_ModGlobal
                     Else
                         st2 = Format(rssac1.Fields("saleactot").Value, "#########0.00")
                     End If
+                    rssac1.Close()
                 Else
                     If acc = 3 Then
                         Dim rssalac As New Recordset
@@ -672,6 +681,7 @@ Public Module SK_ModGlobal
                         Else
                             sal = Format(rssalac.Fields("saleactot").Value, "#########0.00")
                         End If
+                        rssalac.Close()
                         Dim rstra As New Recordset
                         st = "select sum(transferout.total-prodwisediscount) as saleactot from transferout where invdate between # " & stcdt & "# and # " & endcdt & "# and postinginaccount = true "
                         rstra.Open(st, Con1, adOpenStatic)
@@ -679,6 +689,7 @@ Public Module SK_ModGlobal
                         Else
                             st1 = Format(rstra.Fields("saleactot").Value, "#########0.00")
                         End If
+                        rstra.Close()
                     End If
                 End If
             End If
@@ -727,6 +738,7 @@ Public Module SK_ModGlobal
         ' purchases 100, gives 1000 + 500 + 200 - 300 - 100 = 1300.
         sc1 = Val(g) + Val(sc2) + Val(ss1) + Val(ss2) + Val(st2) + Val(opbal) _
        - (Val(h) + Val(purtot) + Val(st1) + Val(sal) + Val(pt2) + Val(adjamt))
+        rstotal.Close()
 
         Return sc1
 
