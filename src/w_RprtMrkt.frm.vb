@@ -126,7 +126,12 @@ Partial Public Class PmsMGTReportNet4
 				If Val(nData) = 1 Then
 					mProcessno = pmsSetProcess("Please Wait !!! Preparing Report.....", ctl)
 				Else
-					If pmsProcessStatus(mProcessno, "") Then Return
+					If pmsProcessStatus(mProcessno, "") Then
+						rstarget.Close()
+						rsmr.Close()
+						cnproductms.Close()
+						Return
+					End If
 				End If
 
 
