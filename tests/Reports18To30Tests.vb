@@ -300,6 +300,13 @@ Public Class Reports18To30Tests
     End Sub
 
     <Fact>
+    Public Sub R28_MonthWithoutSamples_ShowsZero()
+        Dim w As ReportWindow = Run("SK_StatewiseSampReport_mAIN", Db(), April(), Pick("1:MAHARASHTRA"))
+        Assert.Contains("PARACIP SMP|6|0|6|", GridText(w))
+        Assert.Contains("COUGHEX SMP|0|4|4|", GridText(w))
+    End Sub
+
+    <Fact>
     Public Sub R29_HQRWiseSample_ShowsAColumnPerHQtr()
         Dim w As ReportWindow = Run("SK_SampleReportHqrWise_mAIN", Db(), April(), Pick())
         Dim grid As String = GridText(w)
