@@ -71,13 +71,13 @@ Partial Public Class PmsMGTReportNet4
 
                 myform.MSHFlexGrid1.set_TextMatrix(0, y1month, r1month1 & " (QTY)")
                 myform.MSHFlexGrid1.set_ColWidth(y1month, 1000)
-                myform.MSHFlexGrid1.set_ColAlignment(0, y1month)
-                myform.MSHFlexGrid1.set_ColAlignmentfixed(0, y1month)
+                myform.MSHFlexGrid1.set_ColAlignment(y1month, 0)
+                myform.MSHFlexGrid1.set_ColAlignmentfixed(y1month, 0)
 
                 myform.MSHFlexGrid1.set_TextMatrix(0, y1month + 1, "AMT")
                 myform.MSHFlexGrid1.set_ColWidth(y1month + 1, 1500)
-                myform.MSHFlexGrid1.set_ColAlignment(0, y1month + 1)
-                myform.MSHFlexGrid1.set_ColAlignmentfixed(0, y1month + 1)
+                myform.MSHFlexGrid1.set_ColAlignment(y1month + 1, 0)
+                myform.MSHFlexGrid1.set_ColAlignmentfixed(y1month + 1, 0)
 
                 cnopen = myform.MSHFlexGrid1.Rows
             End If
@@ -90,13 +90,13 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_Cols(myform.MSHFlexGrid1.get_Cols() + 2)
         myform.MSHFlexGrid1.set_TextMatrix(0, y1month, "TOTAL (QTY)")
         myform.MSHFlexGrid1.set_ColWidth(y1month, 1000)
-        myform.MSHFlexGrid1.set_ColAlignment(0, y1month)
-        myform.MSHFlexGrid1.set_ColAlignmentfixed(0, y1month)
+        myform.MSHFlexGrid1.set_ColAlignment(y1month, 0)
+        myform.MSHFlexGrid1.set_ColAlignmentfixed(y1month, 0)
 
         myform.MSHFlexGrid1.set_TextMatrix(0, y1month + 1, "AMT")
         myform.MSHFlexGrid1.set_ColWidth(y1month + 1, 1500)
-        myform.MSHFlexGrid1.set_ColAlignment(0, y1month + 1)
-        myform.MSHFlexGrid1.set_ColAlignmentfixed(0, y1month + 1)
+        myform.MSHFlexGrid1.set_ColAlignment(y1month + 1, 0)
+        myform.MSHFlexGrid1.set_ColAlignmentfixed(y1month + 1, 0)
 
         r1month1 = ""
 
