@@ -124,7 +124,7 @@ Partial Public Class PmsMGTReportNet4
                     rs1.Open("Select Distinct inventory.Pcode As Pcode From Inventory INNER JOIN Party on inventory.Pcode = Party.Pcode Where Val(Party.Partydistrict) = '" & SK_InvSqlLiteral(rs.Fields("DISTRICTNO").Value) & "' And Format(inventory.dateofinventory,'MMMyy') In(" & TNO & ")", dbSalesSqlServer, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
 
                     PCODE = ""
-                    Do While rs1.EOF = False
+                    Do While rs1.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rs1.EOF = False
                         If PCODE = "" Then
                             PCODE = "'" & SK_InvSqlLiteral(rs1.Fields("Pcode").Value) & "'"
                         Else
