@@ -89,6 +89,8 @@ Partial Public Class PmsMGTReportNet4
                         ProcessNo = pmsSetProcess("Please Wait !!! Preparing Report.....", QQ2)
                     Else
                         If pmsProcessStatus(ProcessNo, "") Then
+                            If B_Rs.State = 1 Then B_Rs.Close()
+                            UtilityCn.Close()
                             Exit Sub
                         End If
                     End If
