@@ -273,6 +273,8 @@ Partial Public Class PmsMGTReportNet4
                         process_id = pmsSetProcess("Please Wait !!! Preparing Report.....", sqlstring)
                     Else
                         If pmsProcessStatus(process_id, "") Then
+                            rs.Close()
+                            mcon.Close()
                             Exit Sub
                         End If
                     End If
@@ -419,6 +421,7 @@ Partial Public Class PmsMGTReportNet4
 
                         If P_Grt = 3 Then
                             myform.MSHFlexGrid1.CellBackColor = Color.Yellow
+                            HtpStore = HtpStore + 1
                         Else
                             myform.MSHFlexGrid1.CellFontBold = True
                         End If
