@@ -46,11 +46,13 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A dialog result of 5 ends the function without showing the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                mi_conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    mi_conn.Close()
                     Exit Function
                 End If
             End If
@@ -81,6 +83,7 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(ct0, 1, sql2, surtn, itn, 1, mi_conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, tyrtn, "", "", False)
         ' Rejecting the type dialog ends here, before the display stack is touched.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            mi_conn.Close()
             Exit Function
         End If
         ' Grid rows 1 and 2 are the two invoice types. Both ticked or both unticked gives 3,
