@@ -133,7 +133,7 @@ Partial Public Class PmsMGTReportNet4
 
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         Cl_No = Cl_No + 1
-        myform.MSHFlexGrid1.set_TextMatrix(2, 1, "Total Sale In Month :")
+        myform.MSHFlexGrid1.set_TextMatrix(Cl_No, 1, "Total Sale In Month :")
 
         ' The first increment makes the month's amount land in column 3, its AMT column.
         PNO = 2
@@ -219,6 +219,8 @@ Partial Public Class PmsMGTReportNet4
                         ProgCurrent = pmsSetProcess("Please Wait !!! Preparing Report.....", tmp)
                     Else
                         If pmsProcessStatus(ProgCurrent, "") = True Then
+                            MR.Close()
+                            adcn.Close()
                             Exit Sub
                         End If
                     End If

@@ -117,7 +117,7 @@ Public Class Reports01To10Tests
     <Fact>
     Public Sub R4_ContributionOverallVsProduct_ShowsEachProductsShareOfTheMonth()
         Dim w As ReportWindow = Run("ContributionOverallVsProduct_mAIN", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE"))
-        Assert.Equal("|Total Sale In Month :|430.00|||||", Row(w, "Total Sale In Month :"))
+        Assert.Equal("|Total Sale In Month :||100.00|23.26||330.00|76.74", Row(w, "Total Sale In Month :"))
         Assert.Equal("2|COUGHEX|0.0|0.00|0.00|5.0|250.00|75.76", Row(w, "COUGHEX"))
     End Sub
 
