@@ -240,7 +240,11 @@ Partial Public Class PmsMGTReportNet4
                 If Val(plng1) = 1 Then
                     Procid1 = pmsSetProcess("Please Wait !!! Preparing Report.....", str7)
                 Else
-                    If pmsProcessStatus(Procid1, "") Then Exit Sub
+                    If pmsProcessStatus(Procid1, "") Then
+                        Rs.Close()
+                        cnn2.Close()
+                        Exit Sub
+                    End If
                 End If
                 str8 = "Gathering Information....."
             End If
