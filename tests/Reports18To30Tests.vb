@@ -134,6 +134,7 @@ Public Class Reports18To30Tests
         Assert.StartsWith("Party Wise Inventory Report", w.Label3.Text)
         Assert.DoesNotContain("PUNE", GridText(w))
         Assert.Contains("GAMMA STORES|", GridText(w))
+        Assert.Contains("GRAND TOTAL :|0.0|0.00|11.0|150.00|", GridText(w))
     End Sub
 
     <Fact>
