@@ -94,7 +94,7 @@ Partial Public Class PmsMGTReportNet4
                 If rsProd.AbsolutePosition = 1 Then
                     ProgressId = pmsSetProcess("Please Wait !!! Preparing Report.....", myform.Label3.Text)
                 Else
-                    If pmsProcessStatus(ProgressId, "") Then Exit Sub
+                    If pmsProcessStatus(ProgressId, "") Then cn.Close() : Exit Sub
                 End If
             End If
             pno = rsProd.Fields("pno1").Value

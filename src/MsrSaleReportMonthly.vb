@@ -94,7 +94,7 @@ Partial Public Class PmsMGTReportNet4
                 If RsReport.AbsolutePosition = 1 Then
                     ProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", myform.Label3.Text)
                 Else
-                    If pmsProcessStatus(ProcessId) Then Exit Sub
+                    If pmsProcessStatus(ProcessId) Then Mycn.Close() : Exit Sub
                 End If
             End If
 

@@ -71,11 +71,13 @@ Partial Public Class PmsMGTReportNet4
             Rs.Close()
             ' A return of 5 ends the routine without a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                Connection1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    Connection1.Close()
                     Exit Function
                 End If
             End If

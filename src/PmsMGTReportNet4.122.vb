@@ -140,6 +140,7 @@ Partial Public Class PmsMGTReportNet4
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
         Else
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                Pmsconn.Close()
                 Exit Function
             End If
             ' If rows 1 and 2 are both ticked or both unticked, the value is 3. If only row 1 is
@@ -156,6 +157,7 @@ Partial Public Class PmsMGTReportNet4
             ' A grid with one row holds only its header, so there is nothing to choose and no
             ' report is built.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                Pmsconn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
@@ -184,6 +186,7 @@ Partial Public Class PmsMGTReportNet4
 
             SubShow = 0
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                Pmsconn.Close()
                 Exit Function
             End If
             For i = 1 To SK_FrmCusparty.MSHFlexGrid3.Rows - 1
@@ -215,6 +218,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' Without any name the report is not built.
             If sv_cuspartyname = "" Then
+                Pmsconn.Close()
                 Exit Function
             End If
             ' The report call receives the connection string, not this connection.

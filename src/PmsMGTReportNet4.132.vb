@@ -130,6 +130,7 @@ Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = 
                             incr = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", pname)
                         Else
                             If SK_ModGlobal.pmsProcessStatus(incr, "") Then
+                                cn1.Close()
                                 Exit Sub
                             End If
                         End If

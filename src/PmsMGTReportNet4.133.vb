@@ -120,6 +120,7 @@ On Error Resume Next
         If cityno = "" Then
             ' This stops the report when no state numbers were collected, for example when column
             ' 3 is blank in every row.
+            adocn.Close()
             Exit Sub
         End If
 

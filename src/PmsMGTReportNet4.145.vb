@@ -56,10 +56,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             rssk.Close()
             ' A result of 5 from the date dialog ends the function without a report.
-            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then ConnADO.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then ConnADO.Close() : Exit Function
             End If
         End If
 
@@ -103,14 +103,17 @@ Partial Public Class PmsMGTReportNet4
                     0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
         ' A checked reject box ends the function without a report.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            ConnADO.Close()
             Exit Function
         End If
         ' A grid with only its header row has nothing to pick, so nothing is reported.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            ConnADO.Close()
             Exit Function
         End If
         Dim ccount As Integer = 0
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            ConnADO.Close()
             Exit Function
         End If
         ' Rows with 1 in column 1 are ticked. Their column 3 values are joined with commas.
@@ -139,6 +142,7 @@ Partial Public Class PmsMGTReportNet4
 
         ccount = 0
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            ConnADO.Close()
             Exit Function
         End If
         ' Column 2 values are quoted for an SQL IN list, for example 'A','B'.
@@ -170,6 +174,7 @@ Partial Public Class PmsMGTReportNet4
         ReDim Preserve retval(ccount - 1)
         ' An empty selection from the first grid ends the function without a report.
         If ajk_main = "" Then
+            ConnADO.Close()
             Exit Function
         End If
 

@@ -97,11 +97,11 @@ Partial Public Class PmsMGTReportNet4
 
             ' The date dialog is always shown on this path. A return of 5 cancels the whole
             ' report.
-            If SK_ModGlobal.Sk_CallDateDialog((constring), 0) = 5 Then Exit Function
+            If SK_ModGlobal.Sk_CallDateDialog((constring), 0) = 5 Then cn.Close() : Exit Function
         Else
             ' With the universal report date, the dialog appears only when a date is unset.
             If Not IsDate(CDate(Module1.cdt1)) Or CDate(Module1.cdt1) = "12:00:00 AM" Or (Not IsDate(CDate(Module1.cdt2)) Or CDate(Module1.cdt2) = "12:00:00 AM") Then
-                If SK_ModGlobal.Sk_CallDateDialog((constring), 0) = 5 Then Exit Function
+                If SK_ModGlobal.Sk_CallDateDialog((constring), 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
 
@@ -178,11 +178,13 @@ Partial Public Class PmsMGTReportNet4
             ' One row is only the header, meaning nothing could be picked, so the report is
             ' abandoned.
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
 
             If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -325,22 +327,27 @@ Partial Public Class PmsMGTReportNet4
 
 
                 If Sk_ModCusparty.SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    cn.Close()
                     Exit Function
                 End If
 
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
 
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
 
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
 
                 If Sk_ModCusparty.SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                    cn.Close()
                     Exit Function
                 End If
 

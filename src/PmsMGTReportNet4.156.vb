@@ -134,6 +134,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         If cpm1 = "" Then
+            cABL.Close()
             Exit Sub
         End If
 

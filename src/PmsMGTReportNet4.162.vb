@@ -57,11 +57,11 @@ Partial Public Class PmsMGTReportNet4
             End If
             Cmpnyrs.Close()
 
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then marketcon.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
 
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then marketcon.Close() : Exit Sub
             End If
         End If
 
@@ -105,6 +105,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' A ticked cbCheckReject ends the report before any grid is built.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            marketcon.Close()
             Exit Sub
         Else
             ' A tick cell of 1 marks a chosen row, and column 2 holds the name. Quotes are doubled
@@ -171,10 +172,12 @@ Partial Public Class PmsMGTReportNet4
 
 
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    marketcon.Close()
                     Exit Sub
                 Else
                     ' A grid with one row has only its header, so there is nothing to choose from.
                     If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                        marketcon.Close()
                         Exit Sub
                     End If
 

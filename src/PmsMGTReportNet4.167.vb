@@ -64,7 +64,7 @@ Partial Public Class PmsMGTReportNet4
         rs5.Open("select * from product", conrpt, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
         ' With an empty product table the method returns before any grid setup, progress bar or
         ' log entry.
-        If rs5.RecordCount > 0 Then rs5.MoveFirst() Else Exit Sub
+        If rs5.RecordCount > 0 Then rs5.MoveFirst() Else conrpt.Close() : Exit Sub
 
         gq1 = 0
         gq2 = 0
@@ -198,7 +198,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' A True return from JK_ReSetProgressbar ends the method at once. The grid is left
             ' partly filled, with no totals row and no user log entry.
-            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
             gq2 = gq2 + party_msr_per
 
@@ -208,7 +208,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.set_TextMatrix(iRow, 3, 0)
             End If
 
-            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
             total_amount = 0
 
@@ -222,7 +222,7 @@ Partial Public Class PmsMGTReportNet4
 
             While (rs4.EOF = False)
 
-                If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
 
                 creditrs = Nothing
@@ -243,7 +243,7 @@ Partial Public Class PmsMGTReportNet4
                 rs4.MoveNext()
             End While
 
-            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
             If IsNothing(rs4) = False Then
                 If rs4.State = 1 Then rs4.Close()
@@ -259,7 +259,7 @@ Partial Public Class PmsMGTReportNet4
 
             End If
 
-            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
             fq4 = 0
 
@@ -271,7 +271,7 @@ Partial Public Class PmsMGTReportNet4
 
             While (rs4.EOF = False)
 
-                If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
                 inventorymas = Nothing
                 inventorymas = New ADODB.Recordset
@@ -291,7 +291,7 @@ Partial Public Class PmsMGTReportNet4
                 rs4.MoveNext()
             End While
 
-            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
 
             If IsNothing(inventorymas) = False Then
@@ -318,7 +318,7 @@ Partial Public Class PmsMGTReportNet4
             rs.MoveNext()
         End While
 
-        If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+        If JK_ReSetProgressbar("MSR Performance for Monthly Report", "Preparing...", 0, 0, "", -1) = True Then conrpt.Close() : Exit Sub
 
         JK_CloseProgressbar()
         If IsNothing(rs1) = False Then

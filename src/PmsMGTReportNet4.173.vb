@@ -53,11 +53,13 @@ Partial Public Class PmsMGTReportNet4
 
             ' A return value of 5 ends the function before anything is pushed or run.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                conn.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM") Or Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    conn.Close()
                     Exit Function
                 End If
             End If
@@ -83,11 +85,12 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(sql, 0, gridCaption, columnWidths, columnFlags, 1, conn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            conn.Close()
             Exit Function
         End If
 
         ' A grid holding only its header row means there are no representatives to pick from.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then conn.Close() : Exit Function
         selectedCount = 0
 
         ' A 1 in column 1 marks a ticked row, and column 3 supplies the value joined into msrList;

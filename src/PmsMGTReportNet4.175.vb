@@ -125,7 +125,7 @@ Partial Public Class PmsMGTReportNet4
             End If
 
             ' An empty area table ends the report here.
-            If Rs_count.RecordCount > 0 Then Rs_count.MoveFirst() Else Exit Sub
+            If Rs_count.RecordCount > 0 Then Rs_count.MoveFirst() Else CN.Close() : Exit Sub
             Dim TSA, TAA As Double
             TSA = 0 : TAA = 0
             ' j is the grid row. Areas come back in the same order each month, so an area keeps

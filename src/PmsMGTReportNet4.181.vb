@@ -88,11 +88,13 @@ Partial Public Class PmsMGTReportNet4
             rs.Close()
             ' A return of 5 from the date dialog ends the report with no output.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn1.Close()
                 Exit Function
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn1.Close()
                     Exit Function
                 End If
             End If
@@ -153,14 +155,17 @@ Partial Public Class PmsMGTReportNet4
 
         'To exit if cancel button is pressed
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn1.Close()
             Exit Function
         End If
 
         ' A grid with only its header row offers nothing to pick, so the report stops.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn1.Close()
             Exit Function
         End If
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn1.Close()
             Exit Function
         End If
         ' Row 1 ticked alone gives 1, row 2 ticked alone gives 2, and both or neither give 3.
@@ -250,19 +255,24 @@ Partial Public Class PmsMGTReportNet4
             Call Sk_LoadCusparty(y, 0, cmdstr, str1, str2, 1, cn1, 0, "", "GROUP BY PRODUCT CATEGORY", qry6, 0, str3, qry7, qry10, 1, cn1, qry9, 0, qry8, qry14, qry15, 1, cn1, qry18, 0, qry21, qry16, qry17, 1, cn1, "", 0, 0, 0, 0, 0, 0, 0, False, strconfigpath, "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                cn1.Close()
                 Exit Function
 
             End If
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                cn1.Close()
                 Exit Function
             End If
             CHK2 = 0

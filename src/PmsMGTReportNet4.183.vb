@@ -90,8 +90,8 @@ PROC_100210_3:
         Else
 
             ' A grid with only its header row has nothing to choose, so the report is not run.
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
-            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Sub
 
 ZEP:
             ' Both sales types ticked gives 3, only the first gives 1 and only the second gives 2.
@@ -181,13 +181,14 @@ ZPREPROD:
                 Sk_LoadCusparty(grid1Source, 0, grid1Captions, grid1Widths, grid1Flags, 1, cn, 0, "", "GROUP BY PRODUCT CATEGORY", grid2Source, 0, grid2Captions, grid2Widths, grid2Flags, 1, cn, grid3Source, 0, grid3Captions, grid3Widths, grid3Flags, 1, cn, grid4Source, 0, grid4Captions, grid4Widths, grid4Flags, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    cn.Close()
                     Exit Sub
                 End If
 
-                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
-                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Sub
-                If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then Exit Sub
-                If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then Exit Sub
+                If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Sub
+                If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Sub
+                If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then cn.Close() : Exit Sub
+                If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then cn.Close() : Exit Sub
 
 ZAREA:
                 h_arng = 0
@@ -238,6 +239,7 @@ ZAREA:
 
             Sk_MSRWiseSaleCredit_100210_g190318(Form11, constring, monthList, cdt1, cdt2, fromDate, toDate, categoryList, msrList, h_rprc, h_round, h_asm, h_hqr, h_conv, LoginOperator)
         End If
+        cn.Close()
 
 
     End Sub

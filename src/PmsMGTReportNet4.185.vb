@@ -83,12 +83,14 @@ Partial Public Class PmsMGTReportNet4
             ' A dialog result of 5 means the user cancelled, so no report opens and nothing is
             ' returned.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Function
             End If
 
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Function
                 End If
             End If
@@ -178,14 +180,17 @@ Partial Public Class PmsMGTReportNet4
         ' Rejecting the form, or a grid holding only its header row, ends the function with
         ' nothing returned and no stack entry added.
         If SK_FrmCusparty.cbCheckReject.Checked Then
+            cn.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
         If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+            cn.Close()
             Exit Function
         End If
 
@@ -298,22 +303,27 @@ Partial Public Class PmsMGTReportNet4
             Sk_LoadCusparty(ARepByMsg, 0, sSql, Orderqu, DescTX, 1, cn, 0, "", "GROUP BY PRODUCT CATEGORY", Sql1, 0, Sql2, OrderqueLabel, DescTXLabel, 1, cn, DescCD, 0, Table_Name_ases1, Ctrate1, condValue, 1, cn, DescCD1, 0, tableFields1, ConHeading1, Whereclause1, 1, cn, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
             If SK_FrmCusparty.cbCheckReject.Checked Then
+                cn.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid3.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
             If SK_FrmCusparty.MSHFlexGrid4.Rows = 1 Then
+                cn.Close()
                 Exit Function
             End If
 
@@ -384,6 +394,7 @@ Partial Public Class PmsMGTReportNet4
         ' The caller reads key "1" for the new stack depth and key "2" for the record array.
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
+        cn.Close()
         Return retval11
 
     End Function

@@ -152,10 +152,10 @@ Partial Public Class PmsMGTReportNet4
         "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         ' The picker was rejected, so nothing is built.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then Fromx.Close() : Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Fromx.Close() : Exit Sub
         ' Column 1 of each picker grid holds the selection flag; 1 means ticked.
-        If CDbl(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 0 And CDbl(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1)) = 0 Then MsgBox("No Selection") : Exit Sub
+        If CDbl(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(1, 1)) = 0 And CDbl(SK_FrmCusparty.MSHFlexGrid1.get_TextMatrix(2, 1)) = 0 Then MsgBox("No Selection") : Fromx.Close() : Exit Sub
         CycleMonths = Val(SK_FrmCusparty.Text1.Text)
         ' Row 1 of MSHFlexGrid3 is sale and row 2 is transfer out. Ticking both, or neither, gives
         ' 3, which adds the two amounts.
@@ -391,5 +391,6 @@ Partial Public Class PmsMGTReportNet4
         frm.Text = "Head Qtr. Wise Budget Planning"
         frm.Show()
         frm = Nothing
+        Fromx.Close()
     End Sub
 End Class

@@ -138,6 +138,7 @@ Partial Public Class PmsMGTReportNet4
                         s = pmsSetProcess("Please Wait !!! Preparing Report.....", pgTitle)
                     Else
                         If pmsProcessStatus(s, "") = True Then
+                            cn_1.Close()
                             Exit Sub
                         End If
                     End If

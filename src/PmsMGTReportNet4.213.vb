@@ -394,6 +394,7 @@ Partial Public Class PmsMGTReportNet4
         myform1 = Nothing
 
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+        cn.Close()
 
     End Sub
 End Class

@@ -117,6 +117,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' Only the header row exists, so there are no areas to choose.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Sub
         End If
 
@@ -158,6 +159,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         If SelectedAreas = "" Then
+            cn.Close()
             Exit Sub
         End If
         cn.Close()

@@ -80,6 +80,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(curc) = 1 Then
                     remarksDescription = pmsSetProcess("Please Wait !!! Preparing Report.....", errmsg)
                 ElseIf pmsProcessStatus(remarksDescription, "") = True Then
+                    ADOcn.Close()
                     Exit Sub
                 End If
 
@@ -216,5 +217,6 @@ Partial Public Class PmsMGTReportNet4
 
         Call pmsCloseProcess(remarksDescription)
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+        ADOcn.Close()
     End Sub
 End Class

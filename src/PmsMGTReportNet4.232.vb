@@ -146,7 +146,7 @@ Partial Public Class PmsMGTReportNet4
             rspro.MoveFirst()
             pc1 = 2
             Do While rspro.EOF = False
-                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Cn.Close() : Exit Sub
                 cmpnm = rspro.Fields("COMPANY").Value
                 If cmpnm <> cmpnm1 Then
                     If tplinv > 0 Then
@@ -162,7 +162,7 @@ Partial Public Class PmsMGTReportNet4
                         pc1 = pc1 + 1
                     End If
 
-                    If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                    If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Cn.Close() : Exit Sub
                     totev = totev + tplinv
                     gopamt = gopamt + topamt
                     gsaleamt = gsaleamt + tsaleamt
@@ -185,7 +185,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
                 cmpnm1 = rspro.Fields("COMPANY").Value
 
-                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Cn.Close() : Exit Sub
 
                 '***********************Opning Inventory Rs.********************
                 qry = "select sum(inventorydetail.quantity) as qty,sum(inventorydetail.rate*inventorydetail.quantity) as amt from (inventorydetail left join inventory on inventory.inventoryno=inventorydetail.inventoryno) where format(inventory.dateofinventory,'MMM-yy') =  '" & i_dt1 & "'  and inventorydetail.pno=" & rspro.Fields("pno1").Value
@@ -264,7 +264,7 @@ Partial Public Class PmsMGTReportNet4
                     If rsinv.State = 1 Then rsinv.Close()
                     rsinv = Nothing
                 End If
-                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Cn.Close() : Exit Sub
 
                 '...TRANSIT
                 qry = "select sum(inventorydetail.transitquantity) as qty,sum(inventorydetail.rate*inventorydetail.transitquantity) as amt from (inventorydetail left join inventory on inventory.inventoryno=inventorydetail.inventoryno) where inventory.dateofinventory between # " & P_Dt1 & "# and # " & P_Dt2 & "# and inventorydetail.pno=" & rspro.Fields("pno1").Value
@@ -279,7 +279,7 @@ Partial Public Class PmsMGTReportNet4
                     If rsinv.State = 1 Then rsinv.Close()
                     rsinv = Nothing
                 End If
-                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Cn.Close() : Exit Sub
                 i = 0
                 myform.MSHFlexGrid1.set_TextMatrix(pc1, i, rspro.Fields("pno1").Value) : i = i + 1
                 myform.MSHFlexGrid1.set_TextMatrix(pc1, i, rspro.Fields("pname").Value) : i = i + 1
@@ -325,7 +325,7 @@ Partial Public Class PmsMGTReportNet4
                 y1 = 0
                 rspro.MoveNext()
             Loop
-            If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Cn.Close() : Exit Sub
             If Not IsNothing(rspro) Then
                 If rspro.State = 1 Then rspro.Close()
                 rspro = Nothing
@@ -369,7 +369,7 @@ Partial Public Class PmsMGTReportNet4
                 pc1 = pc1 + 1
             End If
 
-            If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+            If JK_ReSetProgressbar("Company Wise Secondary sale Report", "Preparing...", 0, 0, "", -1) = True Then Cn.Close() : Exit Sub
 
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             totev = totev + tplinv

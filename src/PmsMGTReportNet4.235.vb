@@ -51,6 +51,7 @@ Partial Public Class PmsMGTReportNet4
 
 		Sk_LoadCusparty(("|SL|TARGET,SALE,CREDIT NOTE,NET SALE,COLLECTION,SAMPLE"), 1, "SELECT", "3000", "1", 2, cnn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 		If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+			cnn.Close()
 			Exit Sub
 		End If
 		' vcnt ends as the last ticked row of TARGET, SALE, CREDIT NOTE, NET SALE, COLLECTION,
@@ -99,11 +100,11 @@ Partial Public Class PmsMGTReportNet4
 			rs.Close()
 			' The date dialog is always shown on this path, and a return value of 5 ends the
 			' report without output.
-			If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+			If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
 		Else
 			' On this path the dialog appears only when a date is missing.
 			If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
-				If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+				If Sk_CallDateDialog(constring, 0) = 5 Then cnn.Close() : Exit Sub
 			End If
 		End If
 		st = Format(cdt1, "MM/dd/yyyy")
@@ -178,6 +179,7 @@ Partial Public Class PmsMGTReportNet4
 			SK_FrmCusparty.Close()
 			Sk_LoadCusparty(("|SL|DISTRIBUTION,Transferout"), 1, "SELECT", "3000", "1", 2, cnn, 0, "No. of Month For Sub Total", "Head Qtr In Row", monthrows, 0, "DISTRICT", "3000", "1", 1, cnn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 			If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+				cnn.Close()
 				Exit Sub
 			End If
 			' checkcount 1 means Sale invoices (DISTRIBUTION), 2 means Transferout invoices and 3
@@ -219,6 +221,7 @@ Partial Public Class PmsMGTReportNet4
 			End If
 
 			If district = "" Then
+				cnn.Close()
 				Exit Sub
 			End If
 			' qty is the number of months per subtotal. When the text is not a number, qty is not
@@ -298,6 +301,7 @@ Partial Public Class PmsMGTReportNet4
 					Next
 				End If
 				If district = "" Then
+					cnn.Close()
 					Exit Sub
 				End If
 				If IsNumeric(SK_FrmCusparty.Text1.Text) Then
@@ -315,6 +319,7 @@ Partial Public Class PmsMGTReportNet4
 				' itself comes back in MSHFlexGrid1.
 				Sk_LoadCusparty(monthrows, 0, "DISTRICT", "3000", "1", 1, cnn, 0, "No. of Month For Sub Total", "Head Qtr In Row", (""), 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 				If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+					cnn.Close()
 					Exit Sub
 				End If
 				dst1 = "0"
@@ -767,6 +772,7 @@ Partial Public Class PmsMGTReportNet4
 		' Logs the window title and at most the first 200 characters of the heading.
 		WriteUserlog(sdate.Text, Mid(sdate.Label3.Text, 1, 200), constring, LoginOperator)
 		sdate = Nothing
+		cnn.Close()
 	End Sub
 
 End Class

@@ -201,6 +201,7 @@ Partial Public Class PmsMGTReportNet4
             ' reached.
             If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
+                cn1.Close()
                 Exit Sub
 
             End If
@@ -244,6 +245,7 @@ Partial Public Class PmsMGTReportNet4
             If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                cn1.Close()
                 Exit Sub
 
             End If
@@ -318,6 +320,7 @@ Partial Public Class PmsMGTReportNet4
 
             If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
+                cn1.Close()
                 Exit Sub
 
             End If
@@ -386,6 +389,7 @@ Partial Public Class PmsMGTReportNet4
                 If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                    cn1.Close()
                     Exit Sub
 
                 End If
@@ -493,6 +497,7 @@ Partial Public Class PmsMGTReportNet4
                 If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                    cn1.Close()
                     Exit Sub
 
                 End If
@@ -507,6 +512,7 @@ Partial Public Class PmsMGTReportNet4
                     If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                        cn1.Close()
                         Exit Sub
 
                     End If
@@ -520,6 +526,7 @@ Partial Public Class PmsMGTReportNet4
                         If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                            cn1.Close()
                             Exit Sub
 
                         End If
@@ -578,6 +585,7 @@ Partial Public Class PmsMGTReportNet4
                     If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                        cn1.Close()
                         Exit Sub
                     End If
 
@@ -591,6 +599,7 @@ Partial Public Class PmsMGTReportNet4
                         If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                            cn1.Close()
                             Exit Sub
 
                         End If
@@ -645,6 +654,7 @@ Partial Public Class PmsMGTReportNet4
                     If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                        cn1.Close()
                         Exit Sub
 
                     End If
@@ -659,6 +669,7 @@ Partial Public Class PmsMGTReportNet4
                         If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                            cn1.Close()
                             Exit Sub
 
                         End If
@@ -708,6 +719,7 @@ Partial Public Class PmsMGTReportNet4
                         If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
 
 
+                            cn1.Close()
                             Exit Sub
 
                         End If
@@ -759,6 +771,7 @@ Partial Public Class PmsMGTReportNet4
 
 
                     If JK_ReSetProgressbar("MSR Wise Age Wise Outstanding Report", "Preparing...", 0, 0, "", -1) = True Then
+                        cn1.Close()
                         Exit Sub
                     End If
 

@@ -56,11 +56,13 @@ Partial Public Class PmsMGTReportNet4
             rsCompany.Close()
             ' A dialog result of 5 leaves before any partyshare row is read or written.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                con_tran.Close()
                 Exit Sub
             End If
         Else
             If Not (IsDate(cdt1) = True) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2) = True) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    con_tran.Close()
                     Exit Sub
                 End If
             End If
@@ -106,6 +108,7 @@ Partial Public Class PmsMGTReportNet4
 
         If Ans1 = vbNo Then
             MsgBox("No Forwarding Take Place")
+            con_tran.Close()
             Exit Sub
 
         End If
@@ -121,6 +124,7 @@ Partial Public Class PmsMGTReportNet4
 
         If rstransMain.RecordCount > 0 Then
             MsgBox("Partial Sharing Has Been Done For This Month. Please Check It.  !!!!!!!")
+            con_tran.Close()
             Exit Sub
         End If
         rsItax.Open("select partyshare.* from partyshare", con_tran, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
@@ -174,6 +178,7 @@ Partial Public Class PmsMGTReportNet4
         Loop
         MsgBox("Party Sharing 0f " & Format(cdt1, "MM/yyyy") & vbCr & " Has Been Carry Forward" & vbCr & "To Month " & Format(cdt2, "MM/yyyy"))
         SK_ModGlobal.WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+        con_tran.Close()
     End Sub
     ''' <summary>
     ''' Lets the user tick MSRs, records the run in DispRecord, then builds the sales-expense report
@@ -242,11 +247,13 @@ Partial Public Class PmsMGTReportNet4
             End If
             rsCompany.Close()
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                con_tran.Close()
                 Exit Function
             End If
         Else
             If Not (IsDate(cdt1) = True) Or cdt1 = "12:00:00 AM" Or Not (IsDate(cdt2) = True) Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    con_tran.Close()
                     Exit Function
                 End If
             End If

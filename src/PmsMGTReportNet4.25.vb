@@ -50,7 +50,7 @@ Partial Public Class PmsMGTReportNet4
         rsTAG2 = Nothing
         rsTAG2 = New ADODB.Recordset
         rsTAG2.Open(strsql, tcon, CursorTypeEnum.adOpenStatic)
-        If rsTAG2.RecordCount > 0 Then rsTAG2.MoveFirst() Else Exit Sub
+        If rsTAG2.RecordCount > 0 Then rsTAG2.MoveFirst() Else tcon.Close() : Exit Sub
 
         myform.MSHFlexGrid1.Rows = 3
         myform.MSHFlexGrid1.set_TextMatrix(0, rowno, "P NO")
@@ -128,14 +128,14 @@ Partial Public Class PmsMGTReportNet4
         rsArea = New ADODB.Recordset
         rsArea.Open(strsql, tcon, CursorTypeEnum.adOpenStatic)
 
-        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
         If rsArea.RecordCount > 0 Then
             rsArea.MoveFirst()
 
             itmno = rsArea.RecordCount
             Do While Not rsArea.EOF
-            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             rowno = rowno + 1
             myform.MSHFlexGrid1.Row = rowno
@@ -146,7 +146,7 @@ Partial Public Class PmsMGTReportNet4
             If rsTag.RecordCount > 0 Then
                 rsTag.MoveFirst()
                 Do While Not rsTag.EOF
-                    If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+                    If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
                     myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                     rowno = rowno + 1
                     myform.MSHFlexGrid1.set_TextMatrix(rowno, 0, rsTag.Fields("PNO1").Value)
@@ -156,7 +156,7 @@ Partial Public Class PmsMGTReportNet4
 
                     rsTAG2.MoveFirst()
                     Do While Not rsTAG2.EOF
-                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
                         invdate = rsTAG2.Fields("invdate").Value
                         strsql = "select sum(targetdetail.quantity) as QTY,sum(targetdetail.quantity*targetdetail.rate) as AMT from (targetdetail LEFT JOIN [target] ON [target].targetno=targetdetail.targetno) LEFT JOIN district ON district.districtno=[target].districtno WHERE district.areano IN(" & area & ") AND [target].targetmonth between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND targetdetail.pno IN(" & rsTag.Fields("PNO1").Value & ") AND FORMAT([target].targetmonth,'MMM-yy')='" & invdate & "' "
@@ -187,7 +187,7 @@ Partial Public Class PmsMGTReportNet4
                             If rs3.State = 1 Then rs3.Close()
                             rs3 = Nothing
                         End If
-                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
                         If qtype = 1 Then
                             strsql = "SELECT  SUM(saledetail.quantity) AS QTY, SUM(saledetail.quantity*saledetail.rate-saledetail.discount) AS AMT FROM ((saledetail LEFT JOIN sale ON sale.invno=saledetail.invno) LEFT JOIN party ON party.pcode=sale.pcode)LEFT JOIN district ON district.districtno=party.partydistrict WHERE district.areano in(" & area & ") AND FORMAT(SALE.INVDATE,'MMM-yy')='" & invdate & "' AND SALEDETAIL.PNO1=" & rsTag.Fields("PNO1").Value & " AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#"
@@ -228,7 +228,7 @@ Partial Public Class PmsMGTReportNet4
                             If rs3.State = 1 Then rs3.Close()
                             rs3 = Nothing
                         End If
-                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
                         strsql = "select sum(quantity) as QTY, sum(CREDITDETAIL.amount) as AMT from ((creditdetail LEFT JOIN credit ON credit.creditno=creditDETAIL.creditno) LEFT JOIN party ON party.pcode=credit.pcode)LEFT JOIN district ON district.districtno=party.partydistrict WHERE DISTRICT.AREANO IN(" & area & ") AND creditdetail.pno1 IN(" & rsTag.Fields("PNO1").Value & ") AND credit.creditdate between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND FORMAT(credit.creditdate,'MMM-yy')='" & invdate & "'"
 
@@ -259,7 +259,7 @@ Partial Public Class PmsMGTReportNet4
                             If rs3.State = 1 Then rs3.Close()
                             rs3 = Nothing
                         End If
-                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+                        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
                         strsql = "select sum(inventorydetail.quantity) as QTY, sum(inventorydetail.quantity*inventorydetail.rate) as AMT from ((inventory LEFT JOIN inventorydetail ON inventory.inventoryno=inventorydetail.inventoryno)LEFT JOIN party ON party.pcode=inventory.pcode)LEFT JOIN district ON district.districtno=party.partydistrict WHERE inventory.dateofinventory between # " & p_Dt1 & "# and # " & p_Dt2 & "# AND inventorydetail.PNO IN(" & rsTag.Fields("PNO1").Value & ") AND DISTRICT.AREANO IN(" & area & ") AND FORMAT(inventory.DATEofinventory,'MMM-yy')='" & invdate & "'"
 
@@ -300,7 +300,7 @@ Partial Public Class PmsMGTReportNet4
                 Loop
             End If
 
-            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             rowno = rowno + 1
@@ -314,7 +314,7 @@ Partial Public Class PmsMGTReportNet4
             curdate = cdt1
             rsTAG2.MoveFirst()
             Do While Not rsTAG2.EOF
-                If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+                If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
                 myform.MSHFlexGrid1.Row = rowno
                 myform.MSHFlexGrid1.Col = month1
                 myform.MSHFlexGrid1.CellFontBold = True
@@ -384,7 +384,7 @@ Partial Public Class PmsMGTReportNet4
                 rsTAG2.MoveNext()
             Loop
 
-            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
             myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
             rowno = rowno + 1
@@ -396,7 +396,7 @@ Partial Public Class PmsMGTReportNet4
             End If
         End If
 
-        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
         myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
         rowno = rowno + 1
@@ -407,7 +407,7 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_TextMatrix(rowno, 1, "GRAND TOTAL : ")
         rsTAG2.MoveFirst()
         Do While Not rsTAG2.EOF
-            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+            If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
             invdate = rsTAG2.Fields("invdate").Value
             myform.MSHFlexGrid1.Row = rowno
@@ -468,7 +468,7 @@ Partial Public Class PmsMGTReportNet4
             rsTAG2.MoveNext()
         Loop
 
-        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then Exit Sub
+        If JK_ReSetProgressbar(" Performance Analysis Of Area Report", "Preparing...") Then tcon.Close() : Exit Sub
 
         If Not IsNothing(rsTAG2) Then
             If rsTAG2.State = 1 Then rsTAG2.Close()

@@ -121,11 +121,13 @@ Partial Public Class PmsMGTReportNet4
             rs21.Close()
             ' A return of 5 from Sk_CallDateDialog ends the report before anything is drawn.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                cn.Close()
                 Exit Sub
             End If
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    cn.Close()
                     Exit Sub
                 End If
             End If
@@ -169,6 +171,7 @@ Partial Public Class PmsMGTReportNet4
         i3 = 0
         ' A selection grid with only its header row lists no invoice type, and the report ends.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cn.Close()
             Exit Sub
         End If
 

@@ -347,6 +347,7 @@ Partial Public Class PmsMGTReportNet4
 						pb_cnt = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", p_hdrname)
 					Else
 						If SK_ModGlobal.pmsProcessStatus(pb_cnt, "") Then
+							P_CON.Close()
 							Exit Sub
 						End If
 					End If

@@ -230,6 +230,7 @@ Partial Public Class PmsMGTReportNet4
                     Proc_window = pmsSetProcess("Please Wait !!! Preparing Report.....", pValue)
                 Else
                     If pmsProcessStatus(Proc_window, "") = True Then ' pmsProcessStatus() function to check the status whether user press cancel or not
+                        cDB.Close()
                         Exit Sub
                     End If
                 End If
@@ -544,6 +545,7 @@ Partial Public Class PmsMGTReportNet4
         mframe.Label3.Text = "Hqr/Party Wise Inventory Report From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         mframe = Nothing
         Call pmsCloseProcess(Proc_window)
+        cDB.Close()
         Exit Sub
 ErrorHandler_A:
         MsgBox(Err.Description & " " & Err.Number)

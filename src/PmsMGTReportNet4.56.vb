@@ -427,5 +427,6 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.FixedCols = 1
         myform.Show()
         WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+        rc.Close()
     End Sub
 End Class

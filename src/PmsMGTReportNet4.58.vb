@@ -145,6 +145,7 @@ Partial Public Class PmsMGTReportNet4
                         PROGBAR1 = pmsSetProcess("Please Wait !!! Preparing Report.....", myreportname)
                     Else
                         If pmsProcessStatus(PROGBAR1, "") Then
+                            DbCnt.Close()
                             Exit Sub
                         End If
                     End If
@@ -612,6 +613,7 @@ Partial Public Class PmsMGTReportNet4
         pmsCloseProcess(PROGBAR1)
 
 Exit_Sub:
+        DbCnt.Close()
         Exit Sub
 ErrTrap:
         MsgBox(Err.Description & " " & Err.Number)

@@ -167,7 +167,7 @@ Partial Public Class PmsMGTReportNet4
                     pid = pmsSetProcess("Please Wait !!! Preparing Report.....", msgid)
 
                 Else
-                    If pmsProcessStatus(pid, "") Then Exit Sub
+                    If pmsProcessStatus(pid, "") Then cntcon.Close() : Exit Sub
 
                 End If
 
@@ -414,6 +414,7 @@ Partial Public Class PmsMGTReportNet4
 
         End With
         Call WriteUserlog(myform.Text, Mid(myform.Label3.Text, 1, 200), constring, LoginOperator)
+        cntcon.Close()
 
     End Sub
 

@@ -241,6 +241,7 @@ Partial Public Class PmsMGTReportNet4
                     process = SK_ModGlobal.pmsSetProcess("Please Wait !!! Preparing Report.....", strmsg)
                 Else
                     If pmsProcessStatus(process, "") = True Then
+                        cn.Close()
                         Exit Sub
                     End If
                 End If

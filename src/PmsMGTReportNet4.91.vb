@@ -54,11 +54,13 @@ Partial Public Class PmsMGTReportNet4
             ' A dialog result of 5 ends the report before anything is recorded, and the function
             ' returns Nothing.
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cnt.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnt.Close()
                     Exit Function
                 End If
             End If
@@ -84,6 +86,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' When the picker's reject box is ticked, nothing is recorded or returned.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnt.Close()
             Exit Function
         End If
 
@@ -96,6 +99,7 @@ Partial Public Class PmsMGTReportNet4
         cc = 0
         ' Row 0 is the header, so a grid with one row has no managers to report on.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnt.Close()
             Exit Function
         End If
         For I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
@@ -194,11 +198,13 @@ Partial Public Class PmsMGTReportNet4
             End If
             rs1.Close()
             If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                cnt.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
+                    cnt.Close()
                     Exit Function
                 End If
             End If
@@ -222,6 +228,7 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(sqlstring, 0, rsmHiddencolm, rsmWidthofcolm, rsmSearchfield, 1, cnt, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cnt.Close()
             Exit Function
         End If
 
@@ -235,6 +242,7 @@ Partial Public Class PmsMGTReportNet4
         cc = 0
         ' A single row is only the header, so there is no DSM to report on.
         If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+            cnt.Close()
             Exit Function
         End If
         For I = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1

@@ -76,6 +76,7 @@ Partial Public Class PmsMGTReportNet4
         ' grid.
         Sk_LoadCusparty("|SL|TARGET,SALE,CREDIT NOTE,NET SALE,COLLECTION,SAMPLE", 1, "SELECT", "3000", "1", 2, xcn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, invtypetxt, "", "", False)
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            xcn.Close()
             Exit Sub
         End If
         ' A grid with only its header row gives nothing to choose, so the report ends without
@@ -121,12 +122,14 @@ Partial Public Class PmsMGTReportNet4
             ' In this mode the date dialog is always shown, even when valid dates were passed
             ' in. A return of 5 ends the report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                xcn.Close()
                 Exit Sub
             End If
         Else
             ' With UseReportDateUniv set, the dialog appears only when a date is missing.
             If (Not (IsDate(cdt1)) Or cdt1 = "12:00:00 AM") Or (Not (IsDate(cdt2)) Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    xcn.Close()
                     Exit Sub
                 End If
 
@@ -242,6 +245,7 @@ Partial Public Class PmsMGTReportNet4
             ' period.
             Sk_LoadCusparty("|SL|DISTRIBUTION,Transferout", 1, "SELECT", "3000", "1", 2, xcn, 0, "No of Month For Sub Total", "HQtr In Row", sdistrict, 0, "DISTRICT", "3000", "1", 1, xcn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, invtypetxt, "", "", False)
             If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                xcn.Close()
                 Exit Sub
             End If
             myform.List1.Items.Add("DISTRIBUTION") : myform.List1.Items.Add("Transferout")
@@ -277,6 +281,7 @@ Partial Public Class PmsMGTReportNet4
             ' The report ends when the selection is exactly this text, that is, a single
             ' district row carrying it.
             If qtrtxt = "HQtr Not available" Then
+                xcn.Close()
                 Exit Sub
             End If
 
@@ -303,6 +308,7 @@ Partial Public Class PmsMGTReportNet4
                 ' and P below.
                 Sk_LoadCusparty("|SL|SALES RETURN,BREAKAGE,EXPIRY,PRICE DIFF", 1, "SELECT", "3000", "1", 2, xcn, 0, "No of Month For Sub Total", "HQtr In Row", sdistrict, 0, "DISTRICT", "3000", "1", 1, xcn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, invtypetxt, "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    xcn.Close()
                     Exit Sub
                 End If
                 myform.List1.Items.Add("SALES RETURN") : myform.List1.Items.Add("BREAKAGE") : myform.List1.Items.Add("EXPIRY") : myform.List1.Items.Add("PRICE DIFF")
@@ -343,6 +349,7 @@ Partial Public Class PmsMGTReportNet4
                 End If
                 ' With no districts there is nothing to report.
                 If qtrtxt = "" Then
+                    xcn.Close()
                     Exit Sub
                 End If
 
@@ -357,6 +364,7 @@ Partial Public Class PmsMGTReportNet4
                 SK_FrmCusparty.Close()
                 Sk_LoadCusparty(sdistrict, 0, "DISTRICT", "3000", "1", 1, xcn, 0, "No of Month For Sub Total", "HQtr In Row", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, invtypetxt, "", "", False)
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
+                    xcn.Close()
                     Exit Sub
                 End If
                 If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then GoTo jj
@@ -501,6 +509,7 @@ Partial Public Class PmsMGTReportNet4
 
             Else
                 If pmsProcessStatus(procid, "") Then
+                    xcn.Close()
                     Exit Sub
                 End If
             End If

@@ -115,7 +115,7 @@ Partial Public Class PmsMGTReportNet4
                 If Val(xcount) = 1 Then
                     pbar = pmsSetProcess("Please Wait !!! Preparing Report.....", pstr)
                 Else
-                    If pmsProcessStatus(pbar, "") Then Exit Sub
+                    If pmsProcessStatus(pbar, "") Then mc_New_Con.Close() : Exit Sub
                 End If
                 pcmp = "Gathering Information....."
             End If
@@ -240,6 +240,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
         pmsCloseProcess(pbar)
+        mc_New_Con.Close()
 
 
     End Sub

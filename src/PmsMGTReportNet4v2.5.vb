@@ -82,11 +82,12 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_LoadCusparty(ColName, 1, CTitle, ColWidth, ColType, 1, db1, 0, "", "", txtIndent, 0, formulaflg, frmstr, cb, 1, db1, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
 
         ' The user cancelled the selection form.
-        If SK_FrmCusparty.cbCheckReject.Checked = True Then Exit Sub
+        If SK_FrmCusparty.cbCheckReject.Checked = True Then db1.Close() : Exit Sub
         ' Only the header row is present, so there is nothing to choose.
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then db1.Close() : Exit Sub
         If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0 Then
             MsgBox("No Selection")
+            db1.Close()
             Exit Sub
         ElseIf SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 1 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 1 Or SK_FrmCusparty.MSHFlexGrid1.TextMatrix(1, 1) = 0 And SK_FrmCusparty.MSHFlexGrid1.TextMatrix(2, 1) = 0 Then
             WriteStr = 3
@@ -122,6 +123,7 @@ Partial Public Class PmsMGTReportNet4
             Next Y
         End If
         CompProductWiseSaleReportArea_G270218(Form11, constring, cdt1, cdt2, FDate, TDate, WriteStr, omobj1, LoginOperator)
+        db1.Close()
 
     End Sub
 End Class

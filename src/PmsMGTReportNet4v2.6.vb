@@ -278,6 +278,7 @@ Partial Public Class PmsMGTReportNet4
         End If
 
 
+        mycn.Close()
         Exit Sub
 
 errorhandler:

@@ -39,10 +39,10 @@ Partial Public Class PmsMGTReportNet4
             End If
             rs.Close()
             ' A dialog result of 5 means the user cancelled, and nothing is built.
-            If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+            If Sk_CallDateDialog(constring, 0) = 5 Then cn10.Close() : Exit Sub
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or (Not IsDate(cdt2) Or cdt2 = "12:00:00 AM") Then
-                If Sk_CallDateDialog(constring, 0) = 5 Then Exit Sub
+                If Sk_CallDateDialog(constring, 0) = 5 Then cn10.Close() : Exit Sub
             End If
         End If
         Dim com As String
@@ -99,9 +99,10 @@ Partial Public Class PmsMGTReportNet4
         ' A checked reject box means the picker was cancelled. A grid with only its header row
         ' means no rep was listed.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            cn10.Close()
             Exit Sub
         Else
-            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Sub
+            If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn10.Close() : Exit Sub
             m1 = 0
             For i = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid1.TextMatrix(i, 1) = 1 Then
@@ -249,6 +250,7 @@ Partial Public Class PmsMGTReportNet4
                                 n = pmsSetProcess("Please Wait !!! Preparing Report.....", Ltxt)
                             Else
                                 If pmsProcessStatus(n, "") Then
+                                    cn10.Close()
                                     Exit Sub
                                 End If
                             End If

@@ -73,7 +73,7 @@ Partial Public Class PmsMGTReportNet4
                 If r = 1 Then
                     procid = pmsSetProcess("Please Wait !!! Preparing Report.....", title & cdt1 & " To " & cdt2)
                 Else
-                    If pmsProcessStatus(procid, "") Then Exit Sub
+                    If pmsProcessStatus(procid, "") Then cn.Close() : Exit Sub
                 End If
             End If
             myform.MSHFlexGrid1.set_TextMatrix(r, 0, mRsSale.Fields("pno1").Value)

@@ -84,7 +84,7 @@ Partial Public Class PmsMGTReportNet4
                         If Val(cntmain) = 1 Then
                             vheadmonth = pmsSetProcess("Please Wait !!! Preparing Report.....", pMess)
                         Else
-                            If pmsProcessStatus(vheadmonth, "") = True Then Exit Sub
+                            If pmsProcessStatus(vheadmonth, "") = True Then cn.Close() : Exit Sub
                         End If
                     End If
 

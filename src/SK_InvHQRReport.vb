@@ -51,7 +51,7 @@ Partial Public Class PmsMGTReportNet4
             For loopi = LBound(keys) To UBound(keys)
                 If CStr(keys(loopi)) <> "" Then
                     If letterformat = 0 And HtpStore > 0 Then
-                        If pmsProcessStatus(process_id, "") Then Exit Sub
+                        If pmsProcessStatus(process_id, "") Then mcon.Close() : Exit Sub
                     End If
                     y2 = myform.MSHFlexGrid1.Rows
                     myform.MSHFlexGrid1.Rows = y2 + 1

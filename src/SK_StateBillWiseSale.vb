@@ -61,6 +61,7 @@ Partial Public Class PmsMGTReportNet4
                         pmsMessageRowCnt = pmsSetProcess("Please Wait !!! Preparing Report.....", myheader1)
                     Else
                         If pmsProcessStatus(pmsMessageRowCnt, "") Then
+                            mycn.Close()
                             Exit Sub
                         End If
                     End If
