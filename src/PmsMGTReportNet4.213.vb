@@ -229,7 +229,7 @@ Partial Public Class PmsMGTReportNet4
                             Rs.Close()
                             If Val(Prd1) > 0 Then
                                 Rs.Open("Select Sum(Sampledetail.Quantity) As Qty From Sampledetail , Sample Where Sample.Invno = Sampledetail.Invno And Format(Sample.Invdate,'MMM yy') = '" & Replace(CStr(P_GMonth(p_m)), "'", "''") & "' And Val(Sampledetail.Pno1) = '" & Prdname1 & "' And VAl(Sample.headqtr) = '" & Partfild & "'", cn, 3)
-                                If Rs.Fields("Qty").Value <> "" Then
+                                If Not IsDBNull(Rs.Fields("Qty").Value) Then
                                     myform1.MSHFlexGrid1.set_TextMatrix(K, F5 + 1, Rs.Fields("Qty").Value)
                                 Else
                                     myform1.MSHFlexGrid1.set_TextMatrix(K, F5 + 1, 0)

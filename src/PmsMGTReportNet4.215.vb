@@ -277,7 +277,7 @@ Partial Public Class PmsMGTReportNet4
                         For p_m = LBound(P_GMonth) To UBound(P_GMonth)
 
                             N.Open("Select Sum(Saledetail.Quantity) As Qty From Saledetail , Sale , Party Where Sale.Invno = Saledetail.Invno And Sale.Pcode = Party.Pcode And Format(Sale.Invdate,'MMM yy') = '" & P_GMonth(p_m) & "' And Val(Saledetail.Pno1) = '" & Prdno & "' And VAl(Party.Partydistrict) = '" & Districtno & "'", CN, CursorTypeEnum.adOpenStatic)
-                            If N.Fields("Qty").Value <> "" Then
+                            If Not IsDBNull(N.Fields("Qty").Value) Then
                                 Qty = N.Fields("Qty").Value   ' for sale
                             Else
                                 Qty = 0
@@ -300,7 +300,7 @@ Partial Public Class PmsMGTReportNet4
                             If Val(ctr4) > 0 Then
                                 N.Open("Select Sum(Sampledetail.Quantity) As Qty From Sampledetail , Sample Where Sample.Invno = Sampledetail.Invno And Format(Sample.Invdate,'MMM yy') = '" & P_GMonth(p_m) & "' And Val(Sampledetail.Pno1) = '" & Sampno & "' And VAl(Sample.headqtr) = '" & Districtno & "'", CN, CursorTypeEnum.adOpenStatic)
 
-                                If N.Fields("Qty").Value <> "" Then
+                                If Not IsDBNull(N.Fields("Qty").Value) Then
                                     myFrm.MSHFlexGrid1.TextMatrix(Ctr, ctr8 + 1) = N.Fields("Qty").Value ' sample
                                 Else
                                     myFrm.MSHFlexGrid1.TextMatrix(Ctr, ctr8 + 1) = 0

@@ -202,7 +202,7 @@ Partial Public Class PmsMGTReportNet4
                         Else
                             RsQty.Open("Select Sum(Sampledetail.Quantity) As Qty From Sampledetail , Sample , District,Area,State" & " Where Sample.Invno = Sampledetail.Invno" & " And Sample.headqtr = District.Districtno" & " And District.Areano = Area.Areano" & " And Area.Stateno = State.Stateno" & " And Format(Sample.Invdate,'MMM yy') = '" & P_GMonth(p_m) & "' And Val(Sampledetail.Pno1) = '" & S & "'" & " And VAl(State.Stateno) = '" & stname & "'", myconn, ADODB.CursorTypeEnum.adOpenStatic)
                         End If
-                        If RsQty.Fields("Qty").Value <> "" Then
+                        If Not IsDBNull(RsQty.Fields("Qty").Value) Then
                             auto_update.MSHFlexGrid1.set_TextMatrix(int_row, int_col, RsQty.Fields("Qty").Value)
                         Else
                             auto_update.MSHFlexGrid1.set_TextMatrix(int_row, int_col, 0)

@@ -296,7 +296,7 @@ Public Class Reports18To30Tests
     <Fact>
     Public Sub R28_g170318_TakesOnlyTheTickedState()
         Dim w As ReportWindow = Run("SK_StatewiseSampReport_mAIN_g170318", Db(), April(), Pick("1:GUJARAT"))
-        Assert.Contains("PARACIP SMP||2|2|", GridText(w))
+        Assert.Contains("PARACIP SMP|0|2|2|", GridText(w))
         Assert.DoesNotContain("MAHARASHTRA", GridText(w))
     End Sub
 

@@ -134,15 +134,15 @@ Public Class Reports89To103Tests
     <Fact>
     Public Sub R93_SaleVsSampleAreaWise_ShowsEachMonthsSaleAndSample()
         Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN", Db(), Dates("01/04/2019", "31/05/2019"), Pick("1:WEST MH"))
-        Assert.Equal("PARACIP|PARACIP|10|5|0||10|5|50.00", Row(w, "PARACIP"))
-        Assert.Equal("COUGHEX|COUGHEX|0||5||5|0|0.00", Row(w, "COUGHEX"))
+        Assert.Equal("PARACIP|PARACIP|10|5|0|0|10|5|50.00", Row(w, "PARACIP"))
+        Assert.Equal("COUGHEX|COUGHEX|0|0|5|0|5|0|0.00", Row(w, "COUGHEX"))
         Assert.DoesNotContain("SURAT", GridText(w))
     End Sub
 
     <Fact>
     Public Sub R93_ConversionFactor_ScalesTheSale()
         Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN", Db(), Dates("01/04/2019", "31/05/2019"), Pick("1:WEST MH", "check1"))
-        Assert.Equal("PARACIP|PARACIP|5|5|0||5|5|100.00", Row(w, "PARACIP"))
+        Assert.Equal("PARACIP|PARACIP|5|5|0|0|5|5|100.00", Row(w, "PARACIP"))
     End Sub
 
     <Fact>
@@ -150,7 +150,7 @@ Public Class Reports89To103Tests
         Dim cs As String = Db()
         Exec(cs, "UPDATE area SET areaname = 'WEST MH''S' WHERE areaname = 'WEST MH'")
         Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:WEST MH'S"))
-        Assert.Equal("PARACIP|PARACIP|10|5|0||10|5|50.00", Row(w, "PARACIP"))
+        Assert.Equal("PARACIP|PARACIP|10|5|0|0|10|5|50.00", Row(w, "PARACIP"))
     End Sub
 
     <Fact>
