@@ -276,6 +276,15 @@ Public Class Reports31To48Tests
     End Sub
 
     <Fact>
+    Public Sub R41_ProductNumberedPastTheProductCount_IsListed()
+        Dim cs As String = ShareDb()
+        Exec(cs, "INSERT INTO product (pno1, pname, groupname, salerate, mrp, pack1, saleable) VALUES (20, 'NEWPILL', 'TABLETS', 10, 15, 10, true)",
+             "INSERT INTO saledetail (invno, pno1, quantity, rate, discount) VALUES (1, 20, 5, 10, 0)")
+        Dim w As ReportWindow = Run("AsmSaleReportProd_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:ASM TWO"))
+        Assert.Equal("20|NEWPILL|2|20.00", Row(w, "NEWPILL"))
+    End Sub
+
+    <Fact>
     Public Sub R44_RsmSaleByAsm_ShowsAColumnPairPerAsmOfTheRsm()
         Dim w As ReportWindow = Run("RsmSaleReportNew_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:RSM ONE"))
         Assert.Equal("Comparison Of Sale Report Of ASM By RSM  From: 01/04/19 To 31/05/19", w.Label3.Text)
