@@ -307,6 +307,16 @@ Public Class Reports31To48Tests
     End Sub
 
     <Fact>
+    Public Sub R45_FourteenRsms_KeepTheTotalsHeaders()
+        Dim cs As String = ShareDb()
+        For r As Integer = 3 To 14
+            Exec(cs, "INSERT INTO rsm (rsmno, rsmname, dsmno) VALUES (" & r & ", 'RSM " & r & "', 1)")
+        Next
+        Dim w As ReportWindow = Run("DsmSaleReportNew_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:DSM ONE"))
+        Assert.EndsWith("|RSM 14|AMT|T QTY|T AMT", Row(w, "P NO"))
+    End Sub
+
+    <Fact>
     Public Sub R48_MsrOverallAnalysis_ShowsEachMsrsTargetSaleCollectionStockAndOutstanding()
         Dim w As ReportWindow = Run("SalesAnalysisMsr_Main", MsrDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:ASM ONE", "2:ASM TWO", "3:ON GROSS"))
         Assert.Equal("MSR Wise Overall Analysis By MSR From : 01/04/19 To 31/05/19", w.Label3.Text)
