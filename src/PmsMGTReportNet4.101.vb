@@ -187,6 +187,7 @@ Partial Public Class PmsMGTReportNet4
 		Call SalesAnalysisRsm(myform, constring, dt1str, dt2str, cdt1, cdt2, saletypetag, splax, sondispquery, NoOfSaletypeConsidered, LoginOperator, RptMenuPath, RptLegend, 0)
 		' The updated stack count and the record array go back under keys "1" and "2"; retval11
 		' must already exist.
+		retval11 = New System.Collections.Specialized.ListDictionary
 		retval11.Add("1", DispStack)
 		retval11.Add("2", DispRecord)
 		Return retval11

@@ -63,6 +63,7 @@ Partial Public Class PmsMGTReportNet4
         SalesAnalysis(myform, constring, dtfrom, dtto, cdt1, cdt2, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
         ' Callers read the new stack top under key "1" and the record table under "2".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -143,6 +143,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = rejewhere
         ' The connection is already closed, so the report receives only the connection string.
         SalesAnalysisMsrProduct(myform, constring, dt1, dt2, cdt1, cdt2, pcholdreport, rejewhere, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

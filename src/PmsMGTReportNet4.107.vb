@@ -194,6 +194,7 @@ Partial Public Class PmsMGTReportNet4
 
             SK_StateBillWiseSale(myform, constring, d1, dt1, cdt1, cdt2, flag, chk_str, LoginOperator, RptMenuPath, RptLegend, 0)
             ' Key "1" holds the stack depth and key "2" holds the record array.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

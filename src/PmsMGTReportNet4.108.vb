@@ -154,6 +154,7 @@ Partial Public Class PmsMGTReportNet4
 
         SK_StateProductWiseSale(myform, constring, SDate, EDate, cdt1, cdt2, myind, mystr, LoginOperator, RptMenuPath, RptLegend, 0)
         ' Key "1" carries the new stack depth and key "2" the request array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         SK_StateProductWiseSale_main = retval11

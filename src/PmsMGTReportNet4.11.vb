@@ -82,6 +82,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = CStr(retvalst)
 
         ContributionOverallVsHeadQtr(myform, constring, yrfrom, yrto, cdt1, cdt2, retvalst, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -162,6 +162,7 @@ Partial Public Class PmsMGTReportNet4
 
         Call SK_SaletypesaletransferState(myform, constring, sdt1, sdt2, cdt1, cdt2, grseltype, grhqty, grSelBreakRpt, LoginOperator, RptMenuPath, RptLegend, 0)
         ' The caller receives the new stack depth under key "1" and the records under key "2".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

@@ -167,6 +167,7 @@ Partial Public Class PmsMGTReportNet4
             SK_SaletypeCollection(myform, constring, sdt1, sdt2, cdt1, cdt2, soption, xtype, LoginOperator, RptMenuPath, RptLegend, 0)
 
             ' Key "1" carries the new stack depth and key "2" the history table.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -179,6 +179,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 9) = CStr(Resultpur)
 
         SK_Saletypeutstandings(myform, constring, cdtfr, cdtto, cdt1, cdt2, ReportTypeNo, mlistStr, Resultpur, LoginOperator, RptMenuPath, RptLegend, 0)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -206,6 +206,7 @@ Partial Public Class PmsMGTReportNet4
 
             Call SK_P4rimarySecSaleHQRWise(myform, constring, tmp_hdate1, tmp_hdate2, cdt1, cdt2, cutofftype, head24, head26, headprintflag, head28, El1, LoginOperator, RptMenuPath, RptLegend, letterformat)
             ' Key "1" holds the new stack depth and key "2" holds the records.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

@@ -247,6 +247,7 @@ Partial Public Class PmsMGTReportNet4
             SK_TargetNetSaleMonthlyStateWise(myform, constring, sv_FromDate, sv_ToDate, cdt1, cdt2, sv_cusparty, sv_cuspartyname, SV_Caption, SV_Total, sv_MonthList, sv_HearderMonth, LoginOperator, RptMenuPath, RptLegend, letterformat)
             ' Key "1" holds the new stack depth and key "2" the record array. ListDictionary.Add
             ' refuses a key already present.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -221,6 +221,7 @@ Partial Public Class PmsMGTReportNet4
 
         SK_SaleCreditDetailMonthlyHQRWise(myform, constring, fromdate, todate, cdt1, cdt2, RptOn, ProgTotalStr, CustPartystr, FilterType, FilStr, ArySubTotal, LoginOperator, RptMenuPath, RptLegend)
         ' Key "1" holds the new stack depth and key "2" the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         'End of Reporting in Multiple SalesMan Sale Detailbill Wise

@@ -96,6 +96,7 @@ getsignal1:
         DispRecord(DispStack, 6) = CStr(cdt2)
         SK_QuarterlyTargetReportsub(myform, constring, UseReportDateUniv, cddt1, cddt2, DispStack, DispRecord, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         cn.Close()

@@ -207,6 +207,7 @@ Partial Public Class PmsMGTReportNet4
             SK_HQRWiseGroupwiseProdSaleReport(myform, constring, cdtxt1, cdtxt2, cdt1, cdt2, type, districtList, prevselectdcount, LoginOperator, RptMenuPath, RptLegend, 0)
 
 
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

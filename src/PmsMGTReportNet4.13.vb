@@ -111,6 +111,7 @@ Partial Public Class PmsMGTReportNet4
         ContributionOverallVsTarSaleColl(myform, constring, cf1, ct2, cdt1, cdt2 _
             , cbcustomergrp, LoginOperator _
             , RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

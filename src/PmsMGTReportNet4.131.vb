@@ -127,6 +127,7 @@ Partial Public Class PmsMGTReportNet4
         SK_TargetStateReport(myform, constring, fdatefr, fdateto, cdt1, cdt2, targetno, State, vno, LoginOperator, RptMenuPath, RptLegend, 0) 'Load Report
         ' Key "1" returns the new stack depth and key "2" returns the record table; retval11 must
         ' already be created before this call.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

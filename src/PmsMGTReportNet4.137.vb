@@ -120,6 +120,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = ardefault
         DispRecord(DispStack, 8) = CStr(newtag)
         Call SK_TargetAreaReport(myform, constring, frm, dstr2, cdt1, cdt2, sno, ardefault, notwise, LoginOperator, RptMenuPath, RptLegend, 0)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         SK_TargetAreaReport_main = retval11

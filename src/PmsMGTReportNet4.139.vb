@@ -154,6 +154,7 @@ Partial Public Class PmsMGTReportNet4
         Call SK_TargetHQRReport(myform, constring, mdt1, mdt2, cdt1, cdt2, catg, mstr1, myrowmh, LoginOperator, RptMenuPath, RptLegend)
 
         ' retval11 must already be assigned before this runs.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         SK_TargetHQRReport_main = retval11

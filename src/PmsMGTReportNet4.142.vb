@@ -157,6 +157,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' DispStack is passed ByVal, so the new depth reaches the caller only through this
         ' dictionary.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return (retval11)

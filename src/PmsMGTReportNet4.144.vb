@@ -239,6 +239,7 @@ Partial Public Class PmsMGTReportNet4
                                      monthcounter, False, monthstring, hqr, LoginOperator, RptMenuPath, RptLegend, 0)
             ' retval11 is not created here. The new stack depth goes under "1" and the record
             ' array under "2"; ListDictionary.Add rejects a key already present.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -309,6 +309,7 @@ Partial Public Class PmsMGTReportNet4
                 SK_TargetAchievementReport(CObj(myform), constring, datestring1, datestring2, cdt1, cdt2, letterformfield, str1, str3, CObj(sm1), noaslist, intflag, LoginOperator, RptMenuPath, RptLegend, 0)
                 ' retval11 is not created here, so it must already hold a ListDictionary when this
                 ' runs. Key "1" carries the stack position and key "2" the history array.
+                retval11 = New System.Collections.Specialized.ListDictionary
                 retval11.Add("1", DispStack)
                 retval11.Add("2", DispRecord)
                 SK_TargetAchievementReport_main = retval11

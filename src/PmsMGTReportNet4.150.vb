@@ -412,6 +412,7 @@ Partial Public Class PmsMGTReportNet4
             ' retval11 is cleared here, not created, so the caller must have created it before
             ' this call.
             retval11.Clear()
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

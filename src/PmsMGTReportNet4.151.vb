@@ -106,6 +106,7 @@ nxp1:
 
         Call ProductLedgerByInvoice(myform, constring, dt1x, dt2x, cdt1, cdt2, ty1, LoginOperator, RptMenuPath, RptLegend, 0)
         ' ListDictionary.Add raises on a key that is already present.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

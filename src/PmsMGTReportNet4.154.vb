@@ -201,6 +201,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = cnt
 
         ProductLedgerByInvoiceHead(myform, constring, str11, enddate, cdt1, cdt2, SelectedDistrictList, chkall, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         ProductLedgerByInvoiceHead_MAIN = retval11

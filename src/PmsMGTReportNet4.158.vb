@@ -113,6 +113,7 @@ Partial Public Class PmsMGTReportNet4
 
         CompProductWiseSaleReportParty_All(myform, constring, PrimaryDate1, PrimaryDate2, cdt1, cdt2, SortFlag, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -85,6 +85,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(intType)
         CompProductWiseSaleReportHead_All(myform, constring, tmpstr, tmpstr1, cdt1, cdt2, intType, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        Me.retval11 = New System.Collections.Specialized.ListDictionary
         Me.retval11.Add("1", DispStack)
         Me.retval11.Add("2", DispRecord)
         Return retval11

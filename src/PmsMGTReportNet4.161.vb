@@ -105,6 +105,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' DispStack is passed ByVal, so the caller gets the new stack position only through key
         ' "1".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

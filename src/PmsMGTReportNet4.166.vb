@@ -129,6 +129,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         SalesAnalysisAsmProduct(myform, constring, frdate, todate, cdt1, cdt2, strasmcode, LoginOperator, RptMenuPath, RptLegend)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         con1.Close()

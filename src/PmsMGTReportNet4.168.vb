@@ -152,6 +152,7 @@ Partial Public Class PmsMGTReportNet4
 
         SalesAnalysisRsmProduct(myform, constring, CDT1, CDT2, RF1, RF2, strs, LoginOperator)
 
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

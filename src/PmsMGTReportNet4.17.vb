@@ -131,6 +131,7 @@ Partial Public Class PmsMGTReportNet4
         PastBudgetingProduct(myform, constring, w1, w2, cdt1, cdt2, selstring, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
         ' Key "1" holds the new stack depth and key "2" the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

@@ -128,6 +128,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' ListDictionary.Add rejects a key that is already present, so retval11 must not
             ' already hold "1" or "2".
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             sqlConnection1.Close()

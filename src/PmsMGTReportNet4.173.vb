@@ -136,6 +136,7 @@ Partial Public Class PmsMGTReportNet4
 
         Call IncomeReportMsr(Form11, constring, cdt1, cdt2, fromDateText, toDateText, msrList, LoginOperator)
         ' Key "1" carries the new stack depth and key "2" carries the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

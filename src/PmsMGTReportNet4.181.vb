@@ -345,6 +345,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' retval11 must already exist. ListDictionary.Add rejects a key that is already
         ' present, and with errors skipped such an entry stays unchanged.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         cn1.Close()

@@ -392,6 +392,7 @@ Partial Public Class PmsMGTReportNet4
         Call SK_MSRWiseSalevsTarget_100210(Form11, constring, cdt1, cdt2, udate, TDayUseReportDate, GrCode, tDate1, TDate2, F_cdt2, Sk_Y_x2, CategoryWise, msrwisetarget, msrurbantarget, msrtargetflatrate, msrtargetper, msrtargetsalesofficerate, msrtargetslabwise, msrtargetratewise, msrInvFlag, Logic, actrate, msrNot, CountCheckLevel, LoginOperator)
 
         ' The caller reads key "1" for the new stack depth and key "2" for the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         cn.Close()

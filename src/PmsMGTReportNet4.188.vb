@@ -178,6 +178,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 8) = asmrsmdsm
             DispRecord(DispStack, 9) = CStr(prttype2)
             SK_SaleReportAreaProductWise(myform, constring, sdt1, sdt2, cdt1, cdt2, invtype1, asmrsmdsm, prttype2, LoginOperator, RptMenuPath, RptLegend, letterformat)
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

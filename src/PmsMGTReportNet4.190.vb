@@ -92,6 +92,7 @@ On Error Resume Next
         If localcon.State <> ADODB.ObjectStateEnum.adStateClosed Then localcon.Close()
         ' Key "1" carries the stack depth and key "2" the stack records.
         retval11.Clear()
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         listing_Main = retval11

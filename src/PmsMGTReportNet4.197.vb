@@ -117,6 +117,7 @@ Partial Public Class PmsMGTReportNet4
         Call Sk_MSRGiftDetails_100210Sub(myform, constring, ckdt1, ckdt2, cdt1, cdt2, btch, strmsrpcode, strpsrreport, strMsrcname4, LoginOperator, RptMenuPath, RptLegend, letterformat, rptsp1, rptsp2, rptsp3, rptsp4)
         ''now normal report
         retval11.Clear()
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         ConnMgt.Close()

@@ -187,6 +187,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' retval11 must already exist. Key "1" holds the stack depth and key "2" holds the
             ' record array.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -129,6 +129,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 7) = CStr(CustDist)
             DispRecord(DispStack, 8) = saddr
             Call MsrReport(myform, constring, str_cusparty11, str_msr11, cdt1, cdt2, CustDist, saddr, LoginOperator, RptMenuPath, RptLegend, letterformat)
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -125,6 +125,7 @@ Partial Public Class PmsMGTReportNet4
 
             AsmReport(myform, constring, FrmFromDate, FrmToDate, cdt1, cdt2, ASMname, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

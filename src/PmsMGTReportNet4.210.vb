@@ -237,6 +237,7 @@ Partial Public Class PmsMGTReportNet4
         Call SK_HeadQtrStockHolding(myform, constring, dtstring1, dtstring2, cdt1, cdt2, COPon_NCOPon, AllParty, AllHQR, LoginOperator, RptMenuPath, RptLegend, 0)
 
         ' The caller reads the new depth from key "1" and the array from key "2".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

@@ -150,6 +150,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 11) = CStr(cnt)
         SK_AreawiseSaleVsSampleReport(myform, constring, Mdate1, Mdate2, cdt1, cdt2, CustPartys, TempDate, CustPartysForQuery, Datearray, cnt, LoginOperator, RptMenuPath, RptLegend, 0)
         ' Key "1" holds the stack depth and key "2" holds the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -203,6 +203,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' ListDictionary.Add does not replace existing keys "1" and "2". The caller reads the
         ' raised stack depth from key "1" because DispStack is passed ByVal.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return (retval11)

@@ -253,6 +253,7 @@ Partial Public Class PmsMGTReportNet4
             Sk_Con1.Close()
             ' The caller gets the new stack depth under key "1" and the stack records under key
             ' "2".
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

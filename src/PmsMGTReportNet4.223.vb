@@ -139,6 +139,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = CStr(phWise)
         ProductLedgerByInvoiceArea(myform, constring, first_date, last_date, CDT1, CDT2, AreaList, phWise, LoginOperator, RptMenuPath, RptLegend, 0)
         'two return values..one is object other is answer flag for respective handler of global variable declarations.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         ProductLedgerByInvoiceArea_MAIN = retval11

@@ -299,6 +299,7 @@ Partial Public Class PmsMGTReportNet4
         Sk_PROJECTIONREPORT_100210(Form11, constring, cdt1, cdt2, ashishes2, op, ASHISHES137, rateColumn, ashishes98, ashishes124, LoginOperator)
         ' Key "1" holds the new stack depth and key "2" the updated array. The caller must read
         ' both, since DispStack is passed by value.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -175,6 +175,7 @@ Partial Public Class PmsMGTReportNet4
             CompProductWiseSaleReportArea_G270218(Form11, constring, cdt1, cdt2, cStartDate, cEndDate, ReportOption, areanames, LoginOperator)
             ' DispStack and DispRecord are passed by value, so the new stack depth and records
             ' reach the caller only through this dictionary.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             dbconn.Close()

@@ -167,6 +167,7 @@ Partial Public Class PmsMGTReportNet4
 
                 ' Both values go back through retval11 because DispStack and DispRecord are passed
                 ' ByVal.
+                retval11 = New System.Collections.Specialized.ListDictionary
                 retval11.Add("1", DispStack)
                 retval11.Add("2", DispRecord)
                 co.Close()
@@ -310,6 +311,7 @@ Partial Public Class PmsMGTReportNet4
 
             Call MsrSaleReportNew_kam(myform, constring, dt1, dt2, cdt1, cdt2, choice, tmpstring, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

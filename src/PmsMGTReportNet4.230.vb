@@ -294,6 +294,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' ListDictionary.Add raises an error on a duplicate key. Under Resume Next, a second call
         ' on the same retval11 keeps the earlier entries.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -143,6 +143,7 @@ Partial Public Class PmsMGTReportNet4
 
                 nk_CompSecondarySaleReport(Form11, constring, strdate1, strdate2, cdt1, cdt2, taxchoice, selectparty, monthfrom, oldfrom, LoginOperator)
                 ' Key "1" holds the new stack depth and key "2" the record array.
+                retval11 = New System.Collections.Specialized.ListDictionary
                 retval11.Add("1", DispStack)
                 retval11.Add("2", DispRecord)
                 Return retval11

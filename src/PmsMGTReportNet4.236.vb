@@ -137,6 +137,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = seldetail
         Call Sk_ProductDetailDescriptionSub(myform, constring, cdtd1, cdtd2, cdt1, cdt2, seldetail, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' retval11 must already exist and must not yet hold the keys "1" and "2".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -189,6 +189,7 @@ Partial Public Class PmsMGTReportNet4
             SalesExeSalesExpenseDetailsub(myform, constring, fromdt, todt, cdt1, cdt2, optCarForwarding, optDeliveryBoy, xtPList, custcode, msrcode, msrname, LoginOperator, RptMenuPath, RptLegend, letterformat)
             ' Clear drops the previous call's entries before the new ones are added.
             retval11.Clear()
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             rsconst.Close()

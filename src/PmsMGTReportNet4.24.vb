@@ -165,6 +165,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = cnArea
         TerritoryPerArea(myform, constring, DateFrom2, DateTo2, cdt1, cdt2, cuspart, cnArea, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

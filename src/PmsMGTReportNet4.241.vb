@@ -113,6 +113,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(stdt2)
         Call AgeOutMsrMgt(myform, constring, sdt1, sdt2, cdt1, stdt2, LoginOperator, RptMenuPath, RptLegend)
         ' DispStack is passed ByVal, so the new depth reaches the caller only through key "1".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         ConnPMS.Close()

@@ -138,6 +138,7 @@ Partial Public Class PmsMGTReportNet4
 
         CheckListMgt(myform, constring, cdt3, cdt4, cdt1, cdt2, useinvparty, mnth, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Keys "1" and "2" return the stack depth and the record array to the caller.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

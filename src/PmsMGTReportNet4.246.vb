@@ -262,6 +262,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' Add rejects a key that is already present, so retval11 must be an empty
             ' ListDictionary on entry.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

@@ -338,6 +338,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' retval11 must already be assigned before this call.
         retval11.Clear()
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

@@ -162,6 +162,7 @@ Partial Public Class PmsMGTReportNet4
 		DispRecord(DispStack, 9) = lblhqtr
 		DispRecord(DispStack, 10) = chkletter1
 		Call PartyProdCompReport(myform, constring, fromdt, todt, cdt1, cdt2, ReportTypeCode, Districts, lblhqtr, chkletter1, LoginOperator, RptMenuPath, RptLegend, letterformat)
+		retval11 = New System.Collections.Specialized.ListDictionary
 		retval11.Add("1", DispStack)
 		retval11.Add("2", DispRecord)
 		Return retval11
@@ -331,6 +332,7 @@ Partial Public Class PmsMGTReportNet4
 		DispRecord(DispStack, 11) = CStr(itemclosebal)
 		DispRecord(DispStack, 12) = CStr(lblhqtr)
 		Call DistrictProdCompReport(myform, constring, fromdt, todt, cdt1, cdt2, ReportTypeCode, Areas, chkpacktrans, letterformat1, itemclosebal, lblhqtr, LoginOperator, RptMenuPath, RptLegend, letterformat)
+		retval11 = New System.Collections.Specialized.ListDictionary
 		retval11.Add("1", DispStack)
 		retval11.Add("2", DispRecord)
 		Return retval11

@@ -173,6 +173,7 @@ Partial Public Class PmsMGTReportNet4
         Call AreaProdCompReport(myform, constring, d1, d2, cdt1, cdt2, cusstr, fcust, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
         ' Key "1" is the stack depth and key "2" is the shared DispRecord array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11
@@ -313,6 +314,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = cdt2
         Call StateProdCompReport(myform, statestr, constring, d1, d2, cdt1, cdt2, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

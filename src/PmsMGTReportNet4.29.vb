@@ -235,6 +235,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 11) = varFrmtArray
         Call SK_InvPartyReport(myform, constring, varxdt1, varxdt2, cdt1, cdt2, varHDistrictCode, CInt(varInvType), varSgTr, varPattern, varFrmtArray, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Key "1" holds the new stack depth and key "2" holds the updated record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return (retval11)

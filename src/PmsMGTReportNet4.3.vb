@@ -158,6 +158,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 7) = CStr(TRANSFER)
             DispRecord(DispStack, 8) = temp1
             PastBudgetingArea(myform, constring, fromdate, todate, cdt1, cdt2, TRANSFER, temp1, LoginOperator, RptMenuPath, RptLegend, 0)
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -103,6 +103,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = chk
             Call SalesAnalysisAllArea(myform, constring, fromdate, todate, cdt1, cdt2, chk, LoginOperator, RptMenuPath, RptLegend, letterformat)
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
 
             retval11.Add("2", DispRecord)

@@ -149,6 +149,7 @@ Partial Public Class PmsMGTReportNet4
 
         SalesAnalysisAllParty(myform, constring, CStr(cnstart), CStr(cnto1), cdt1, cdt2, lessfigure, createcurr, sJewellerycode, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Key "1" holds the stack depth and key "2" the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -170,6 +170,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = shopstring
         SalesAnalysisHead(myform, constring, cDateFrom, cDateTo, cdt1, cdt2, shopstring, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Key "1" holds the stack depth and key "2" holds the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         SalesAnalysisHead_mAIN = retval11

@@ -106,6 +106,7 @@ Partial Public Class PmsMGTReportNet4
 
 		' ListDictionary.Add rejects an existing key, so keys "1" and "2" must not already be in
 		' retval11.
+		retval11 = New System.Collections.Specialized.ListDictionary
 		retval11.Add("1", DispStack)
 		retval11.Add("2", DispRecord)
 		SalesAnalysisAllHeadQtr_mAIN = retval11

@@ -208,6 +208,7 @@ Partial Public Class PmsMGTReportNet4
 
             SK_InvHQRPartyReport(myform, constring, format1, format2, Module1.cdt1, Module1.cdt2, typecode, sk_groupcode, sk_groupcode2, LoginOperator, RptMenuPath, RptLegend, 0)
 
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

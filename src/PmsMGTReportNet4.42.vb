@@ -127,6 +127,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = cusparty
         Call SalesAnalysisParty(myform, constring, fdt1, fdt2, cdt1, cdt2, cusparty, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Key "1" holds the new depth and key "2" holds the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -183,6 +183,7 @@ Partial Public Class PmsMGTReportNet4
 		SK_InvHQRReport(myform, constring, datefrom, dateto, cdt1, cdt2, Grid1Row, myReportGroup, Grid3Row, GridArr, GridArr1, LoginOperator, RptMenuPath, RptLegend, 0)
 		
 		' Key "1" holds the new stack depth and key "2" holds the record array.
+		retval11 = New System.Collections.Specialized.ListDictionary
 		retval11.Add("1", DispStack)
 		retval11.Add("2", DispRecord)
 		Return retval11

@@ -130,6 +130,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = CStr(checkinactive)
         DispRecord(DispStack, 9) = hqtrstring
         Call SK_CommonReport(myform, constring, cDate1, cDate2, cdt1, cdt2, checkinactive, party, LoginOperator, RptMenuPath, RptLegend, 0)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

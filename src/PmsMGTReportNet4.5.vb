@@ -121,6 +121,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = inp2
         Call ContributionOverallVsProduct(myform, constring, temp_d1, temp_d2, cdt1, cdt2, tmpref, inp2, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Key "1" holds the stack depth and key "2" holds the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

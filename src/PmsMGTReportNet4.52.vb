@@ -170,6 +170,7 @@ Partial Public Class PmsMGTReportNet4
                 SK_SaleVsSampleReport(myform, constring, fdate, tdate, cdt1, cdt2, sql, LoginOperator, RptMenuPath, RptLegend, 0)
 
                 ' Key "1" holds the new stack depth and key "2" holds the updated array.
+                retval11 = New System.Collections.Specialized.ListDictionary
                 retval11.Add("1", DispStack)
                 retval11.Add("2", DispRecord)
                 Return retval11

@@ -152,6 +152,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 11) = CStr(MonthCount)
         ' The parentheses pass UseConversion by value.
         Call SK_StatewiseSaleVsSampleReport(myform, constring, FromDateText, ToDateText, cdt1, cdt2, State, SMM_Mmyy, (UseConversion), sm, MonthCount, LoginOperator, RptMenuPath, RptLegend, 0)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

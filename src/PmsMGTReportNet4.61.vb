@@ -166,6 +166,7 @@ Partial Public Class PmsMGTReportNet4
             K_Disp_ReportSAMPLEP(myform, constring, useDate1, useDate2, CDT1, CDT2, RecordList, LoginOperator, RptMenuPath, RptLegend, 0)
 
             ' Key "1" carries the new stack depth and key "2" the record table.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 

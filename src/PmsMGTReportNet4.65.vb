@@ -153,6 +153,7 @@ Call SK_StatewiseSampReport(myform, constring, strcdt1, strcdt2, cdt1, cdt2, Hea
 
 
 ' Key "1" holds the stack depth and key "2" holds the record array.
+retval11 = New System.Collections.Specialized.ListDictionary
 retval11.Add("1", DispStack)
 retval11.Add("2", DispRecord)
 

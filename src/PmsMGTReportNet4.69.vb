@@ -189,6 +189,7 @@ Partial Public Class PmsMGTReportNet4
         SK_SampleReportHqrWise(myform, constring, cdate1, cdate2, cdt1, cdt2, chrono, cpartys, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' DispStack and DispRecord are passed ByVal, so the new stack depth goes back under key
         ' "1" and the record array under key "2" for the caller to keep.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return (retval11)

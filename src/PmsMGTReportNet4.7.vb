@@ -175,6 +175,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 8) = aquery
             Call ContributionOverallVsParty(myform, constring, pdatestrlocal, pdateendlocal, cdt1, cdt2, flag, aquery, chkoption, LoginOperator, RptMenuPath, RptLegend, letterformat)
             ' Key "1" carries the new stack depth and key "2" carries the stack itself.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -144,6 +144,7 @@ Partial Public Class PmsMGTReportNet4
 
             ProfitHeadQtrWise(myform, constring, Rsdatefrom, Rsdateto, cdt1, cdt2, wwhere, LoginOperator, RptMenuPath, RptLegend, "", 0)
 
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

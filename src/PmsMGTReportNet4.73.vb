@@ -139,6 +139,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 6) = CStr(Module1.cdt2)
             DispRecord(DispStack, 7) = TmpMkt
             HeadQtrSalesExpense(myform, constring, Sk_cdt1, Sk_cdt2, Module1.cdt1, Module1.cdt2, TmpMkt, LoginOperator, RptMenuPath, RptLegend)
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -118,6 +118,7 @@ Partial Public Class PmsMGTReportNet4
         InventoryHeadQtrReport(myform, constring, strfromdate, strtodate, cdt1, cdt2, CusAccCode, LoginOperator, RptMenuPath, RptLegend, 0)
 
         ' DispStack is passed by value, so the caller gets the new depth only from key "1".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

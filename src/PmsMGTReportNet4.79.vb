@@ -289,6 +289,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' Keys 1 and 2 carry back the stack depth and the record array the caller keeps for
             ' redisplay.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             SK_NOSechavingInvtReport_mAIN = retval11

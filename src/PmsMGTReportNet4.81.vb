@@ -230,6 +230,7 @@ Partial Public Class PmsMGTReportNet4
         SK_AreaWiseStockHolding(myform, constring, strNew, Sk1, cdt1, cdt2, rptstockdeltype, tempDeltype, tempAreaCode, LoginOperator, RptMenuPath, RptLegend, 0)
         ' ListDictionary.Add rejects a key already present, so retval11 must exist and must not
         ' yet hold "1" or "2".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -152,6 +152,7 @@ Partial Public Class PmsMGTReportNet4
         CompProductWiseSaleReportDistrict(myform, constring, d1, d2, cdt1, cdt2, cacode, Mypcodestring, h_cdt1, LoginOperator, RptMenuPath, RptLegend, 0)
         ' DispStack is passed by value, so the caller gets the new depth only through this
         ' dictionary.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

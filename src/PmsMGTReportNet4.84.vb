@@ -173,6 +173,7 @@ Partial Public Class PmsMGTReportNet4
         Call TargetMsrReport(myform, constring, DateIn1, DateIn2, cdt1, cdt2, CDbl(0), selprodno, selcustnos, LoginOperator, RptMenuPath, RptLegend, 0)
         ' DispStack is passed ByVal, so the new stack depth reaches the caller only through
         ' key "1".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

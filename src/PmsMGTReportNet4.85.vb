@@ -102,6 +102,7 @@ ReportDate:
         DispRecord(DispStack, 1) = myform : DispRecord(DispStack, 2) = constring : DispRecord(DispStack, 3) = a : DispRecord(DispStack, 4) = b
         DispRecord(DispStack, 5) = CStr(cdt1) : DispRecord(DispStack, 6) = CStr(cdt2) : DispRecord(DispStack, 7) = CStr(TotAmt) : DispRecord(DispStack, 8) = lstAsm : DispRecord(DispStack, 9) = lstMsr
         TargetAsmReport(myform, constring, a, b, cdt1, cdt2, TotAmt, lstAsm, lstMsr, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

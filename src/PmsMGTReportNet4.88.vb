@@ -109,6 +109,7 @@ Partial Public Class PmsMGTReportNet4
         Call SK_MSRShareReport(myform, constring, rddt1, rddt2, cdt1, cdt2, reporttype, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' DispStack is passed ByVal, so the caller gets the new stack depth only from key "1" of
         ' this dictionary, and the array from key "2".
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -118,6 +118,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(strcaption)
         AsmSaleReportProd(myform, constring, sdate, edate, cdt1, cdt2, strcaption, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -121,6 +121,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = pcodes
         DispRecord(DispStack, 8) = CStr(ptype)
         ContributionOverallVsParty_g190318(myform, constring, fdt1, ldt2, cdt1, cdt2, ptype, pcodes, whereFlg, LoginOperator, RptMenuPath, RptLegend, 0)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

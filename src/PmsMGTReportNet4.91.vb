@@ -147,6 +147,7 @@ Partial Public Class PmsMGTReportNet4
         RsmSaleReportProd(myform, constring, cdtfrom1, cdtto2, cdt1, cdt2, rstot1009, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' retval11 has to exist and must not already hold keys "1" or "2", because
         ' ListDictionary.Add rejects a duplicate key.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11
@@ -282,6 +283,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = CStr(rstot1009)
 
         DsmSaleReportProd(myform, constring, cdtfrom1, cdtto2, cdt1, cdt2, rstot1009, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11
@@ -423,6 +425,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = rstot1009
 
         RsmSaleReportNew(myform, constring, cdtfrom1, cdtto2, cdt1, cdt2, rstot1009, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -156,6 +156,7 @@ Partial Public Class PmsMGTReportNet4
 
         DsmSaleReportNew(myform, constring, pp1, pp2, cdt1, cdt2, dsmno, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -131,6 +131,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 8) = tmpstr2
 
         MsrSaleReportMonthly(myform, constring, ReprtHdr4, ReprtHdr5, cdt1, cdt2, Str1Qty, tmpstr2, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11
@@ -229,6 +230,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 7) = tmpstr1
 
         AsmSaleReportMonthly(myform, constring, ReprtHdr4, ReprtHdr5, cdt1, cdt2, tmpstr1, LoginOperator, RptMenuPath, RptLegend, letterformat)
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
         Return retval11

@@ -207,6 +207,7 @@ Partial Public Class PmsMGTReportNet4
 
         SalesAnalysisMsr(myform, constring, cdt1Format, cdt2Format, cdt1, cdt2, selection, crmt, grosssaletypeselection, topage, LoginOperator, RptMenuPath, RptLegend, letterformat)
 
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack) 'dispstack
         retval11.Add("2", DispRecord) 'disprecord
         Return retval11

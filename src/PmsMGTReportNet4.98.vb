@@ -192,6 +192,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' retval11 is not created here, so it must exist before this call. Key "1" holds the
             ' new stack depth and key "2" the record array.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

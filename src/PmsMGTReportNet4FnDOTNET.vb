@@ -191,6 +191,7 @@ Partial Public Class PmsMGTReportNet4
         SK_HQRPerformanceReport(myform, constring, CStr(fdate), CStr(tdate), cdt1, cdt2, cgrradio, cparty, retrive, LoginOperator, RptMenuPath, RptLegend, 0)
 
         ' Key "1" holds the new stack depth and key "2" the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add("1", DispStack)
         retval11.Add("2", DispRecord)
 

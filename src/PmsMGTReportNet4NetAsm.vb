@@ -173,6 +173,7 @@ cdt2 = "12:00:00 AM" Then
             Call AsmSaleReportNew(Form11, constring, cdt1, cdt2, savecdt1, savecdt2, ag1, ctr, LoginOperator)
 
 
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
             Return retval11

@@ -333,6 +333,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' retval11 must already exist. ListDictionary.Add rejects a key that is already
             ' present, so the dictionary has to be empty before each run.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)
 
