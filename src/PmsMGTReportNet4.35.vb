@@ -130,7 +130,7 @@ Partial Public Class PmsMGTReportNet4
                         Call myform.MSHFlexGrid1.set_TextMatrix(SNo, 2, Format(MD, "########0.00"))
                     End If
                     MB = 0
-                    Local_str_data = "select sum(amount) as m3 from inventory where ((dateofinventory between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode =" & LTrim(RTrim(Str(I_PCODE))) & ")AND Val(Format(dateofinventory, 'yyMM'))=Format('" & Trim(dtm) & "', 'yyMM')"
+                    Local_str_data = "select sum(amount) as m3 from inventory where ((dateofinventory between # " & p_Dt1 & "# and # " & p_Dt2 & "# ) and pcode =" & LTrim(RTrim(Str(I_PCODE))) & ")AND Val(Format(dateofinventory, 'yyMM'))=Val(Format('" & Trim(dtm) & "', 'yyMM'))"
                     Local_sec_rs = Nothing
                     Local_sec_rs = New ADODB.Recordset
                     Local_sec_rs.Open(Local_str_data, PmsCon, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic)
