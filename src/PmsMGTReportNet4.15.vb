@@ -82,8 +82,7 @@ Partial Public Class PmsMGTReportNet4
             AcDataConn.Close()
 
 
-            ' DispRecord is an array, so this row reaches the caller. DispStack is passed by
-            ' value, so the caller's count stays unchanged.
+            ' The raised depth and the record go back to the caller in keys "1" and "2".
             DispStack = DispStack + 1
             DispRecord(DispStack, 0) = "Contribution Analysis Overall Vs. Head Qtr."
             DispRecord(DispStack, 1) = myform
@@ -94,7 +93,10 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 6) = CStr(cdt2)
             DispRecord(DispStack, 7) = CStr(partysel)
             ContributionOverallVsTarSaleColl_g190318(myform, constring, scdt1, scdt2, cdt1, cdt2, partysel, LoginOperator, RptMenuPath, RptLegend, letterformat)
-            Exit Function
+            retval11 = New System.Collections.Specialized.ListDictionary
+            retval11.Add("1", DispStack)
+            retval11.Add("2", DispRecord)
+            Return retval11
             MsgBox(Err.Description & " " & Err.Number)
             Resume Next
 

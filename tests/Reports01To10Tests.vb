@@ -140,6 +140,7 @@ Public Class Reports01To10Tests
     Public Sub R5_g190318_ShowsEachPartysShare()
         Dim w As ReportWindow = Run("ContributionOverallVsParty_mAIN_g190318", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE"))
         Assert.Equal("DELTA AGENCY|SURAT|0.00|0.00|80.00|24.24", Row(w, "DELTA AGENCY"))
+        Assert.Equal(1, CType(LastResult, Collections.Specialized.ListDictionary)("1"))
     End Sub
 
     <Fact>
@@ -189,6 +190,7 @@ Public Class Reports01To10Tests
     Public Sub R7_g190318_ShowsEachHQsRatios()
         Dim w As ReportWindow = Run("ContributionOverallVsTarSaleColl_mAIN_g190318", TradeDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE"))
         Assert.Equal("PUNE|WEST MH|200.00|100.00|60.00|50.00|30.00|60.00", Row(w, "PUNE"))
+        Assert.Equal(1, CType(LastResult, Collections.Specialized.ListDictionary)("1"))
         Dim cs As String = TradeDb()
         Exec(cs, "UPDATE transferoutdetail SET quantity = 10")
         w = Run("ContributionOverallVsTarSaleColl_mAIN_g190318", cs, Dates("01/04/2019", "31/05/2019"), Pick("1:*"))
