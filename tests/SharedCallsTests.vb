@@ -222,6 +222,20 @@ Public Class SharedCallsTests
     End Sub
 
     <Fact>
+    Public Sub U12_AdjustmentAccountTakesDebitNotesAndPurchaseAdjustmentsBoth()
+        Dim cs As String = NewSeededDb()
+        Exec(cs,
+             "INSERT INTO party (pcode, pname, accounttype, dropening, cropening) VALUES (6, 'ADJUSTMENTS', 6, 0, 0)",
+             "INSERT INTO debit (pcode, creditdate, amount, lessdiscount, postinginaccount) VALUES (11, #04/10/2019#, 100, 0, true)",
+             "INSERT INTO purchase (pcode, sdate, otheradj) VALUES (12, #04/12/2019#, -50)")
+        Dim con As New ADODB.Connection
+        con.Open(cs)
+        Assert.Equal(-150.0, CDbl(SK_ModGlobal.ReturnBalance(6, #5/1/2019#, con)))
+        Assert.Equal(-150.0, CDbl(New PmsMGTReportNet4.PmsMGTReportNet4().ReturnBalance(6, #5/1/2019#, con)))
+        con.Close()
+    End Sub
+
+    <Fact>
     Public Sub U13_RatioRowAndTotalRow()
         Dim g As New AxMSHierarchicalFlexGridLib.AxMSHFlexGrid With {.Rows = 3, .Cols = 16}
         Dim reports As New PmsMGTReportNet4.PmsMGTReportNet4
