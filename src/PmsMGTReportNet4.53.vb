@@ -18,7 +18,7 @@ Partial Public Class PmsMGTReportNet4
         Dim p_Fdt1 As String = ""
         Dim p_Fdt2 As String = ""
         Dim prdno1 As String = ""
-        Dim mcheck As String = "", mcheck1 As String = ""
+        Dim mcheck As String = "", mcheck1 As Double = 0
         Dim mtotal_sale As Double = 0, mtotal_sample As Double = 0
         Dim stop_sample As Integer = 0
         Dim sampno As String
@@ -107,7 +107,7 @@ Partial Public Class PmsMGTReportNet4
                 myform.MSHFlexGrid1.Rows = myform.MSHFlexGrid1.Rows + 1
                 sno = sno + 1
                 f = rsreport.Fields("districtno").Value
-                p_Fdt1 = "Select Distinct Product.Pname As Product , Product.Pno1 As Prdno , Product.saleableno As Sampno,Product.sampleconvfactor As Conv From (((Product RIGHT JOIN saledetail ON saledetail.pno1=product.pno1)RIGHT JOIN sale ON SALE.invno=saledetail.invno)RIGHT JOIN party ON party.pcode=SALE.pcode)WHERE party.partydistrict IN(" & f & ") And Val(Product.saleableno) > '" & mcheck1 & "' And Product.saleable = true AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
+                p_Fdt1 = "Select Distinct Product.Pname As Product , Product.Pno1 As Prdno , Product.saleableno As Sampno,Product.sampleconvfactor As Conv From (((Product RIGHT JOIN saledetail ON saledetail.pno1=product.pno1)RIGHT JOIN sale ON SALE.invno=saledetail.invno)RIGHT JOIN party ON party.pcode=SALE.pcode)WHERE party.partydistrict IN(" & f & ") And Val(Product.saleableno) > " & mcheck1 & " And Product.saleable = true AND SALE.INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  "
                 p_Fdt2 = "Select Distinct Product.Pname As Product , Product.Pno1 As Prdno,Product.saleableno As Sampno,Product.sampleconvfactor As Conv From ((Product RIGHT JOIN sampledetail ON Sampledetail.Pno1 = Product.saleableno)RIGHT JOIN [sample] ON [sample].invno=sampledetail.invno) WHERE [sample].headqtr IN(" & CStr(f) & ") AND [sample].INVDATE between # " & p_Dt1 & "# and # " & p_Dt2 & "#  And Product.saleable = true "
                 sql = p_Fdt1 & " UNION " & p_Fdt2 & " ORDER BY product"
                 rsTable = Nothing
