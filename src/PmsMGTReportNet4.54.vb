@@ -63,9 +63,9 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColAlignmentFixed(s1 + 2, flexAlignLeftCenter)
         '****************************
         '*-----------Dimension for GT---------*
-        Dim gtrasale(0 To 30) As Double
-        Dim gtrsample(0 To 30) As Double
-        Dim rowtotal(0 To 30) As Double
+        Dim gtrasale(0 To s1 + 3) As Double
+        Dim gtrsample(0 To s1 + 3) As Double
+        Dim rowtotal(0 To s1 + 3) As Double
         '****************************************
         Dim rssq As New ADODB.Recordset
         Dim rssq1 As New ADODB.Recordset
