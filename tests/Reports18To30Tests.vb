@@ -206,6 +206,14 @@ Public Class Reports18To30Tests
     End Sub
 
     <Fact>
+    Public Sub R24_FifteenMonths_TotalRowsShowEveryMonthsSums()
+        Dim w As ReportWindow = Run("SK_SaleVsSampleReport_mAIN", Db(), Dates("01/04/2019", "30/06/2020"), Pick())
+        ' PUNE sells 10 PARACIP and 4 COUGHEX; samples are 6 in PUNE, 4 in NASHIK and 2 in SURAT, all in April or May.
+        Assert.Equal({"14.00", "6.00"}, RowOf(w, "HQtr TOTAL :").Skip(32).Take(2))
+        Assert.Equal({"15.00", "12.00"}, RowOf(w, "G TOTAL :").Skip(32).Take(2))
+    End Sub
+
+    <Fact>
     Public Sub R25_SaleVsSampleStateWise_ShowsEachMonthsOwnFigures()
         Dim w As ReportWindow = Run("SK_StatewiseSaleVsSampleReport_mAIN", Db(), April(), Pick("1:MAHARASHTRA"))
         Dim grid As String = GridText(w)
