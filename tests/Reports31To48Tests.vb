@@ -199,6 +199,12 @@ Public Class Reports31To48Tests
     End Sub
 
     <Fact>
+    Public Sub R34_AStartDayUpToTwelve_IsNotReadAsTheMonth()
+        Dim w As ReportWindow = Run("SK_NOSechavingInvtReport_mAIN", NoSecDb(), Dates("05/04/2019", "31/05/2019"), Pick("1:SALE"), Pick("1:PUNE", "2:PARACIP"))
+        Assert.Equal("PUNE|5|50.00|25|250.00|0|0.00|0|0.00", Row(w, "PUNE"))
+    End Sub
+
+    <Fact>
     Public Sub R36_MonthlyComparisonForHQtr_ShowsEachHQtrsProductsByMonth()
         Dim w As ReportWindow = Run("CompProductWiseSaleReportDistrict_mAIN", SalesDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:PUNE", "2:SURAT"))
         Assert.Equal("Monthly Past Budget Analysis Of HQtr From : 01/04/19 To 31/05/19", w.Label3.Text)
