@@ -109,6 +109,7 @@ Partial Public Class PmsMGTReportNet4
                     progcnt = pmsSetProcess("Please Wait !!! Preparing Report.....", hd)
                 Else
                     If pmsProcessStatus(progcnt, "") = True Then
+                        cn.Close()
                         Exit Sub
                     End If
                 End If
