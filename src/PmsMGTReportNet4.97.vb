@@ -124,7 +124,11 @@ Partial Public Class PmsMGTReportNet4
                 If Val(lrecno) = 1 Then
                     m = pmsSetProcess("Please Wait !!! Preparing Report.....", ttl)
                 Else
-                    If pmsProcessStatus(m, "") Then Exit Sub
+                    If pmsProcessStatus(m, "") Then
+                        adoMaster.Close()
+                        p_CN.Close()
+                        Exit Sub
+                    End If
                 End If
                 n1 = "Gathering Information....."
             End If
@@ -470,6 +474,7 @@ Partial Public Class PmsMGTReportNet4
             g2 = g2 + dblgr1
             myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 3, Format(dblPrimarysaleAmt, "########0.00"))
             G3 = G3 + dblPrimarysaleAmt
+            If dblgr1 > 0 Then dblSaleAmt = (dblPrimarysaleAmt / dblgr1) * 100 Else dblSaleAmt = 0
             myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 4, Format(dblSaleAmt, "########0.00"))
             G4 = G4 + dblSaleAmt
             myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 5, Format(dblCollAmt, "########0.00"))
@@ -544,6 +549,7 @@ Partial Public Class PmsMGTReportNet4
 
         myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 3, Format(G3, "########0.00"))
 
+        If g2 > 0 Then G4 = (G3 / g2) * 100 Else G4 = 0
         myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 4, Format(G4, "########0.00"))
 
         myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 5, Format(G5, "########0.00"))
