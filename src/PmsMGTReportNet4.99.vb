@@ -48,7 +48,7 @@ Partial Public Class PmsMGTReportNet4
 
         Dim dDate As DateTime = Now()
 
-        curDate = Format((dDate.Date), "dd/MM/yyyy")
+        curDate = dDate.Date
 
         ReDim pkgname(12)
 
@@ -172,7 +172,11 @@ Partial Public Class PmsMGTReportNet4
                 If Val(B3) = 1 Then
                     pProcessId = pmsSetProcess("Please Wait !!! Preparing Report.....", tstitle)
                 Else
-                    If pmsProcessStatus(pProcessId, "") Then Exit Sub
+                    If pmsProcessStatus(pProcessId, "") Then
+                        rs_rsm.Close()
+                        CN.Close()
+                        Exit Sub
+                    End If
                 End If
 
                 pStringMsg = "Gathering Information....."
@@ -364,7 +368,7 @@ Partial Public Class PmsMGTReportNet4
                         myform.MSHFlexGrid1.set_TextMatrix(LineNo, 3, Format(NewColpack, "########0.00"))
                     End If
                     If IsDBNull(rs_target.Fields("gr1").Value) = False Then
-                        If ((mt1pl / rs_target.Fields("gr1").Value) * 100 > 0) And (mt1pl > 0) Then
+                        If rs_target.Fields("gr1").Value > 0 AndAlso ((mt1pl / rs_target.Fields("gr1").Value) * 100 > 0) And (mt1pl > 0) Then
                             myform.MSHFlexGrid1.set_TextMatrix(LineNo, 4, Format(((mt1pl / rs_target.Fields("gr1").Value) * 100), "########0.00"))
                             mtlt1 = mtlt1 + ((mt1pl / rs_target.Fields("gr1").Value) * 100)
                         Else
@@ -425,7 +429,7 @@ Partial Public Class PmsMGTReportNet4
                     End If
 
                     If IsDBNull(rs_target.Fields("gr1").Value) = False Then
-                        If ((((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100 > 0) And (mt1pl > 0) And (mt1sv > 0)) Then
+                        If rs_target.Fields("gr1").Value > 0 AndAlso ((((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100 > 0) And (mt1pl > 0) And (mt1sv > 0)) Then
                             myform.MSHFlexGrid1.set_TextMatrix(LineNo, 6, Format(((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100, "########0.00"))
                             mtfc1 = mtfc1 + (((mt1pl - mt1sv) / rs_target.Fields("gr1").Value) * 100)
                         Else
