@@ -82,6 +82,14 @@ Public Class Reports49To61Tests
     End Sub
 
     <Fact>
+    Public Sub R49_ZeroTarget_ShowsNoPercentage()
+        Dim cs As String = ShareDb()
+        Exec(cs, "UPDATE [target] SET amount = 0 WHERE msrno = 2")
+        Dim w As ReportWindow = Run("SalesAnalysisAsm_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick())
+        Assert.StartsWith("2|MSR TWO|0.00|205.00|0.00|", Row(w, "MSR TWO"))
+    End Sub
+
+    <Fact>
     Public Sub R50_OverallAnalysisByDsm_ShowsEachMsrUnderItsDsmAndRsm()
         Dim w As ReportWindow = Run("SalesAnalysisRsm_Main", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("MSR, ASM && RSM Wise Overall Analysis By DSM From 01/04/19 To 31/05/19", w.Label3.Text)
