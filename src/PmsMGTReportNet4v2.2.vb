@@ -130,6 +130,7 @@ Partial Public Class PmsMGTReportNet4
                         ' A true result cancels the run. The grid keeps the rows filled so far and
                         ' gets no total row.
                         If pmsProcessStatus(Salesman, "") Then
+                            cn1.Close()
                             Exit Sub
                         End If
                     End If
@@ -279,6 +280,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' The progress window is closed only on a run that reaches the total row.
             pmsCloseProcess(Salesman)
+            cn1.Close()
             Exit Sub
 MyErrorHandler:
             MsgBox(Err.Description & " " & Err.Number)
