@@ -55,11 +55,13 @@ Partial Public Class PmsMGTReportNet4
             ysrs.Close()
             ' A dialog result of 5 ends the function without producing a report.
             If Sk_CallDateDialog(constring, 0) = 5 Then
+                dbLocal.Close()
                 Exit Function
             End If
         Else
             If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then
+                    dbLocal.Close()
                     Exit Function
                 End If
             End If
@@ -115,9 +117,11 @@ Partial Public Class PmsMGTReportNet4
 
         ' A ticked reject box skips everything, and the function returns nothing.
         If SK_FrmCusparty.cbCheckReject.Checked = True Then
+            dbLocal.Close()
         Else
             ' A grid with one row holds only its header, so no selection was loaded.
             If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then
+                dbLocal.Close()
                 Exit Function
             End If
 
@@ -219,17 +223,18 @@ Partial Public Class PmsMGTReportNet4
                 sMatch2 = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname::2=1"
                 sDispCaption2 = "CATEGORY-LEVEL2,NO,Level1no"
                 sFilterCondition2 = "3000,1,1"
-                sRelateFields1 = "1,1,1"
+                sRelateFields2 = "1,1,1"
                 sMatch3 = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname::2=1"
                 sDispCaption3 = "CATEGORY-LEVEL3,NO,Level2no"
                 sFilterCondition3 = "3000,1,1"
                 sRelateFields3 = "1,1,1"
                 sMatch4 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname::2=1"
-                sDispCaption4 = "CATEGORY-LEVEL1,NO,Level3no"
+                sDispCaption4 = "CATEGORY-LEVEL4,NO,Level3no"
                 sFilterCondition4 = "3000,1,1"
                 sRelateFields4 = "1,1,1"
 
                 Call Sk_LoadCusparty(sMatch1, 0, sDispCaption1, sFilterCondition1, sRelateFields1, 1, dbLocal, 0, "", "GROUP BY PRODUCT CATEGORY", sMatch2, 0, sDispCaption2, sFilterCondition2, sRelateFields2, 1, dbLocal, sMatch3, 0, sDispCaption3, sFilterCondition3, sRelateFields3, 1, dbLocal, sMatch4, 0, sDispCaption4, sFilterCondition4, sRelateFields4, 1, dbLocal, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)
+                dbLocal.Close()
 
                 If SK_FrmCusparty.cbCheckReject.Checked = True Then
                     Exit Function
@@ -276,6 +281,8 @@ Partial Public Class PmsMGTReportNet4
                 Else
                     nstate2 = 0
                 End If
+            Else
+                dbLocal.Close()
             End If
 
             ' The form closes only after every grid has been read, because all the selections come
