@@ -479,6 +479,7 @@ Partial Public Class PmsMGTReportNet4
             G4 = G4 + dblSaleAmt
             myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 5, Format(dblCollAmt, "########0.00"))
             G5 = G5 + dblCollAmt
+            If dblgr1 > 0 Then dblDtAmtPer = (dblCollAmt / dblgr1) * 100 Else dblDtAmtPer = 0
             myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 6, Format(dblDtAmtPer, "########0.00"))
             G6 = G6 + dblDtAmtPer
             myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 7, Format(dblCollAmtPer, "########0.00"))
@@ -554,6 +555,7 @@ Partial Public Class PmsMGTReportNet4
 
         myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 5, Format(G5, "########0.00"))
 
+        If g2 > 0 Then G6 = (G5 / g2) * 100 Else G6 = 0
         myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 6, Format(G6, "########0.00"))
 
         myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 7, Format(G7, "########0.00"))

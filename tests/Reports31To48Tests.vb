@@ -328,7 +328,7 @@ Public Class Reports31To48Tests
         Assert.Equal("MSR Wise Overall Analysis By MSR From : 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Equal("1|MSR ONE|1000.00|108.00|10.80|90.00|9.00|30.00|18.00|60.00|0.00", Row(w, "MSR ONE"))
         Assert.Equal("2|MSR TWO||117.00||105.00||20.00|12.00|40.00|0.00", Row(w, "MSR TWO"))
-        Assert.Equal("|G TOTAL :2|1000.00|225.00|22.50|195.00|9.00|50.00|30.00|100.00|0.00", Row(w, "G TOTAL :2"))
+        Assert.Equal("|G TOTAL :2|1000.00|225.00|22.50|195.00|19.50|50.00|30.00|100.00|0.00", Row(w, "G TOTAL :2"))
         Assert.NotNull(LastResult)
     End Sub
 
