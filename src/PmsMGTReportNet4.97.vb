@@ -332,7 +332,7 @@ Partial Public Class PmsMGTReportNet4
                     myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 5, Format(dblStkHold, "########0.00"))
                 End If
                 If Not IsDBNull(adoBookTbl.Fields("gr1").Value) Then
-                    If adoBookTbl.Fields("gr1").Value > 0 AndAlso (((dblSAMTPer - dblDtAmt) / adoBookTbl.Fields("gr1").Value) * 100 > 0 And dblSAMTPer > 0) Then
+                    If adoBookTbl.Fields("gr1").Value > 0 AndAlso (((dblSAMTPer - dblDtAmt) / adoBookTbl.Fields("gr1").Value) * 100 > 0 And dblSAMTPer > 0 And dblDtAmt > 0) Then
                         myform.MSHFlexGrid1.set_TextMatrix(intTopMargin, 6, Format(((dblSAMTPer - dblDtAmt) / adoBookTbl.Fields("gr1").Value) * 100, "########0.00"))
                         dblDtAmtPer = dblDtAmtPer + (((dblSAMTPer - dblDtAmt) / adoBookTbl.Fields("gr1").Value) * 100)
                     Else
