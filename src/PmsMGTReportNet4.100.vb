@@ -324,7 +324,7 @@ Partial Public Class PmsMGTReportNet4
                     ' Achievement is sales over target times 100, so a target of 2000 with
                     ' sales of 1500 gives 75.00. The cell shows zero unless both the ratio and
                     ' the sales are positive.
-                    If (((totaldpvalue / rs1.Fields("gr1").Value) * 100) > 0 And (totaldpvalue > 0)) Then
+                    If rs1.Fields("gr1").Value > 0 AndAlso (((totaldpvalue / rs1.Fields("gr1").Value) * 100) > 0 And (totaldpvalue > 0)) Then
 
                         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 4, Format(((totaldpvalue / rs1.Fields("gr1").Value) * 100), "########0.00"))
                         c = c + ((totaldpvalue / rs1.Fields("gr1").Value) * 100)
@@ -369,7 +369,7 @@ Partial Public Class PmsMGTReportNet4
 
                     End If
 
-                    If (((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100) > 0 And (totaldpvalue > 0) And (totalpdvalue > 0) Then
+                    If rs1.Fields("gr1").Value > 0 AndAlso (((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100) > 0 And (totaldpvalue > 0) And (totalpdvalue > 0) Then
 
                         myform.MSHFlexGrid1.set_TextMatrix(MyRow, 6, Format(((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100, "########0.00"))
                         e = e + (((totaldpvalue - totalpdvalue) / rs1.Fields("gr1").Value) * 100)

@@ -434,7 +434,7 @@ Partial Public Class PmsMGTReportNet4
                             myform.MSHFlexGrid1.set_TextMatrix(ist, 5, Format(T7, "########0.00"))
                         End If
                         If IsDBNull(temptar.Fields("gr1").Value) <> True Then
-                            If (((QtyRate / temptar.Fields("gr1").Value) * 100) > 0) And QtyRate > 0 Then
+                            If temptar.Fields("gr1").Value > 0 AndAlso (((QtyRate / temptar.Fields("gr1").Value) * 100) > 0) And QtyRate > 0 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(ist, 6, Format(((QtyRate / temptar.Fields("gr1").Value) * 100), "########0.00"))
                                 T4 = T4 + ((QtyRate / temptar.Fields("gr1").Value) * 100)
                             Else
@@ -477,7 +477,7 @@ Partial Public Class PmsMGTReportNet4
                         End If
 
                         If IsDBNull(temptar.Fields("gr1").Value) <> True Then
-                            If ((((QtyRate - t11) / temptar.Fields("gr1").Value) * 100) > 0) And QtyRate > 0 And t11 > 0 Then
+                            If temptar.Fields("gr1").Value > 0 AndAlso ((((QtyRate - t11) / temptar.Fields("gr1").Value) * 100) > 0) And QtyRate > 0 And t11 > 0 Then
                                 myform.MSHFlexGrid1.set_TextMatrix(ist, 8, Format(((QtyRate - t11) / temptar.Fields("gr1").Value) * 100, "########0.00"))
                                 T8 = T8 + ((QtyRate - t11) / temptar.Fields("gr1").Value) * 100
                             Else
