@@ -138,7 +138,7 @@ Partial Public Class PmsMGTReportNet4
                 CtrlName = "3000,1,1"
                 Labelstr = "1,1,1"
                 fields = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname 2=1"
-                dsumm = "CATEGORY-LEVEL1,NO,Level3no"
+                dsumm = "CATEGORY-LEVEL4,NO,Level3no"
                 Col3 = "3000,1,1"
                 Width3 = "1,1,1"
                 Sk_LoadCusparty(tempsql, 0, colHead, Col2, Width1, 1, cn_Acc, 0, "", "GROUP BY PRODUCT CATEGORY", labels, 0, valarea, Col1, Width2, 1, cn_Acc, ValAsmRep, 0, dummy, CtrlName, Labelstr, 1, cn_Acc, fields, 0, dsumm, Col3, Width3, 1, cn_Acc, "", 0, 0, 0, 0, 0, 0, 0, False, "Select The Range", "", "", False)

@@ -166,7 +166,7 @@ Partial Public Class PmsMGTReportNet4
                 StateStr = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname 2=1"
                 StateCap = "CATEGORY-LEVEL2,NO,Level1no"
                 StateTyp = "3000,1,1"
-                OnRate = "1,1,1"
+                Arate = "1,1,1"
 
                 aex_frm = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname 2=1"
                 SProdTyp = "CATEGORY-LEVEL3,NO,Level2no"
@@ -174,7 +174,7 @@ Partial Public Class PmsMGTReportNet4
                 Rate = "1,1,1"
 
                 Lev4Str = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname 2=1"
-                Lev4Cap = "CATEGORY-LEVEL1,NO,Level3no"
+                Lev4Cap = "CATEGORY-LEVEL4,NO,Level3no"
                 Lev4Typ = "3000,1,1"
                 Lev4Rate = "1,1,1"
 

@@ -237,7 +237,7 @@ Partial Public Class PmsMGTReportNet4
 
             str3 = "CATEGORY-LEVEL2,NO,Level1no"
             qry7 = "3000,1,1"
-            str2 = "1,1,1"
+            qry10 = "1,1,1"
 
             qry9 = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname::2=1"
 
@@ -247,7 +247,7 @@ Partial Public Class PmsMGTReportNet4
 
             qry18 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname::2=1"
 
-            qry21 = "CATEGORY-LEVEL1,NO,Level3no"
+            qry21 = "CATEGORY-LEVEL4,NO,Level3no"
             qry16 = "3000,1,1"
             qry17 = "1,1,1"
 

@@ -286,7 +286,7 @@ Partial Public Class PmsMGTReportNet4
             Sql1 = "Select Sname,Sno,Level1no From ProdLevel2 Order By Sname::2=1"
             Sql2 = "CATEGORY-LEVEL2,NO,Level1no"
             OrderqueLabel = "3000,1,1"
-            DescTX = "1,1,1"
+            DescTXLabel = "1,1,1"
 
             DescCD = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname::2=1"
             Table_Name_ases1 = "CATEGORY-LEVEL3,NO,Level2no"
@@ -294,7 +294,7 @@ Partial Public Class PmsMGTReportNet4
             condValue = "1,1,1"
 
             DescCD1 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname::2=1"
-            tableFields1 = "CATEGORY-LEVEL1,NO,Level3no"
+            tableFields1 = "CATEGORY-LEVEL4,NO,Level3no"
             ConHeading1 = "3000,1,1"
             Whereclause1 = "1,1,1"
 

@@ -221,7 +221,7 @@ Partial Public Class PmsMGTReportNet4
             ASHISHES121 = "Select Sname,Sno,Level2no From ProdLevel3 Order By Sname::2=1" : ASHISHES133 = "CATEGORY-LEVEL3,NO,Level2no" : ASHISHES134 = "3000,1,1" : ASHISHES135 = "1,1,1"
 
             'FOURTH LEVEL
-            ASHISHES136 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname::2=1" : ASHISHES136A = "CATEGORY-LEVEL1,NO,Level3no" : ASHISHES136B = "3000,1,1" : ASHISHES136C = "1,1,1"
+            ASHISHES136 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname::2=1" : ASHISHES136A = "CATEGORY-LEVEL4,NO,Level3no" : ASHISHES136B = "3000,1,1" : ASHISHES136C = "1,1,1"
 
             'LOAD THE COMMON PORTION Of THE CUSPARTY FORM
             Sk_LoadCusparty(ashishes40, 0, ashishes41, ashishes42, ASHISHES43, 1, dbcon, 0, "", "GROUP BY PRODUCT CATEGORY", ashishes60, 0, ASHISHES61, ASHISHES62, ASHISHES63, 1, dbcon, ASHISHES121, 0, ASHISHES133, ASHISHES134, ASHISHES135, 1, dbcon, ASHISHES136, 0, ASHISHES136A, ASHISHES136B, ASHISHES136C, 1, dbcon)

@@ -223,7 +223,7 @@ Partial Public Class PmsMGTReportNet4
             cuspwhich1 = "1,1,1"
 
             cusptables4 = "Select Sname,Sno,Level3no From ProdLevel4 Order By Sname::2=1"
-            cuspflds5 = "CATEGORY-LEVEL1,NO,Level3no"
+            cuspflds5 = "CATEGORY-LEVEL4,NO,Level3no"
             cusptxts4 = "3000,1,1"
             cuspsel4 = "1,1,1"
             Sk_LoadCusparty(cusptables, 0, cuspflds, cusptxts, cuspflds1, 1, myadoconn _
