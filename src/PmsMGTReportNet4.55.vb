@@ -129,6 +129,7 @@ Partial Public Class PmsMGTReportNet4
         'this if is added to check if later record has been filled
         If State = "" Then
             'Parameters chosen are invalid, so close these connections
+            cn.Close()
             Exit Function
         End If
         cn.Close()       'we pass the connection as a string

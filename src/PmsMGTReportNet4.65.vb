@@ -36,11 +36,13 @@ If UseReportDateUniv = False Then
 
     ' A dialog result of 5 means the user cancelled, so no report is built.
     If Sk_CallDateDialog(constring, 0) = 5 Then
+        cn.Close()
         Exit Function
     End If
 Else
     If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
         If Sk_CallDateDialog(constring, 0) = 5 Then
+            cn.Close()
             Exit Function
         End If
     End If

@@ -169,7 +169,7 @@ Partial Public Class PmsMGTReportNet4
         End If
         ' No headquarters list means no report.
         If chrono = "" Then
-            Exit Function
+            GoTo REPORTOK
         End If
         ' The selection form and connection are closed only after both grids have been read.
         SK_FrmCusparty.Close()

@@ -128,7 +128,7 @@ Partial Public Class PmsMGTReportNet4
                         If Val(cproductno) = 1 Then
                             cprocess = pmsSetProcess("Please Wait !!! Preparing Report.....", ssdt1)
                         Else
-                            If pmsProcessStatus(cprocess, "") Then Exit Sub
+                            If pmsProcessStatus(cprocess, "") Then CN.Close() : Exit Sub
                         End If
                         Dim ssdt2 As String = "Gathering Information....."
                     End If

@@ -37,10 +37,10 @@ ReportDate:
             End If
             ' The date dialog is shown even when dates were given. A result of 5 ends the function
             ' without a report.
-            rsSet.Close() : If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+            rsSet.Close() : If SK_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
         Else
             If Not IsDate(cdt1) Or cdt1 = "12:00:00 AM" Or Not IsDate(cdt2) Or cdt2 = "12:00:00 AM" Then
-                If SK_CallDateDialog(constring, 0) = 5 Then Exit Function
+                If SK_CallDateDialog(constring, 0) = 5 Then cn.Close() : Exit Function
             End If
         End If
         ' The queries put these into #...# date literals, which are read month first, so the
@@ -52,9 +52,9 @@ ReportDate:
         SK_LoadCusparty(strsql2, 0, fld, wdth, colformat, 1, cn, 0, "", "", wherecls, 0, Title1, Title2, Title3, 1, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0, False, gridtitle, "", "", False)
         Dim k As Object
         ' Ticking reject skips straight to the end, so no report is recorded.
-        If SK_FrmCusparty.cbCheckReject.Checked Then GoTo altreport
+        If SK_FrmCusparty.cbCheckReject.Checked Then cn.Close() : GoTo altreport
         flag = 0
-        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid1.Rows = 1 Then cn.Close() : Exit Function
         For k = 1 To SK_FrmCusparty.MSHFlexGrid1.Rows - 1
             ' Column 1 holds the tick (1 means chosen). Column 3 holds the manager number.
             If CDbl(SK_FrmCusparty.MSHFlexGrid1.TextMatrix(CInt(k), 1)) = 1 Then
@@ -72,7 +72,7 @@ ReportDate:
             Next
         End If
         flag = 0
-        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then Exit Function
+        If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then cn.Close() : Exit Function
         For k = 1 To SK_FrmCusparty.MSHFlexGrid2.Rows - 1
             If CDbl(SK_FrmCusparty.MSHFlexGrid2.TextMatrix(CInt(k), 1)) = 1 Then
                 ' Representative numbers are single-quoted and comma-separated. Manager numbers
@@ -90,6 +90,7 @@ ReportDate:
             Next
         End If
         If lstAsm = "" Then
+            cn.Close()
             Exit Function
         End If
         cn.Close()
