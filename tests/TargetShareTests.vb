@@ -115,7 +115,7 @@ Public Class TargetShareTests
 
     <Fact>
     Public Sub MsrTargetAchievementFillsAPlainGridThroughTheLaterHelper()
-        ' Closing stock 5 and nothing else: .186 would divide by the zero balance, _210318 shows 0.
+        ' Closing stock 5 and nothing else: Sk_FillGridForSaleVsTarget would divide by the zero balance, Sk_FillGridForSaleVsTarget_210318 shows 0.
         Dim con As String = Db()
         Harness.Exec(con, "delete from inventorydetail", "insert into inventorydetail (inventoryno, pno, quantity, rate) values (3, 1, 5, 10)")
         Dim w As New PlainGridWindow
