@@ -137,7 +137,6 @@ Partial Public Class PmsMGTReportNet4
 
             End If
 
-            '***Issue No = Apr16_3
             chkbr = 0
             ' A grid with only its header row has no headquarters to pick.
             If SK_FrmCusparty.MSHFlexGrid2.Rows = 1 Then
@@ -184,7 +183,6 @@ Partial Public Class PmsMGTReportNet4
                     End If
                 End If
             End If
-            '***Issue No = Apr16_3 Comments
             If sk_groupcode = "" Then
                 rsReport.Close()
                 Exit Function
