@@ -47,15 +47,15 @@ Partial Public Class PmsMGTReportNet4
         For i = 2 To y - 1 Step 2
             Form11.MSHFlexGrid1.set_TextMatrix(0, i, UCase(Format(mth1, "MMM yyyy")))
             Form11.MSHFlexGrid1.set_TextMatrix(0, i + 1, "Amount")
-            Form11.MSHFlexGrid1.set_ColAlignment(i, 7)
-            Form11.MSHFlexGrid1.set_ColAlignment(i + 1, 7)
+            Form11.MSHFlexGrid1.set_ColAlignment(i, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+            Form11.MSHFlexGrid1.set_ColAlignment(i + 1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
             Form11.MSHFlexGrid1.set_ColWidth(i, 1200)
             Form11.MSHFlexGrid1.set_ColWidth(i + 1, 1200)
             mth1 = mth1.AddMonths(1)
         Next i
-        Form11.MSHFlexGrid1.set_ColAlignment(0, 1)
+        Form11.MSHFlexGrid1.set_ColAlignment(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
         Form11.MSHFlexGrid1.set_ColWidth(0, 1200)
-        Form11.MSHFlexGrid1.set_ColAlignment(1, 1)
+        Form11.MSHFlexGrid1.set_ColAlignment(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
         Form11.MSHFlexGrid1.set_ColWidth(1, 3000)
         j = 2
         While date1 <= date2

@@ -75,16 +75,16 @@ Partial Public Class PmsMGTReportNet4
             rsCol.MoveNext()
         Loop
         For i = 0 To nc * w + 1
-            If i > 1 Then myform.MSHFlexGrid1.set_ColAlignment(i, 7)
-            myform.MSHFlexGrid1.set_ColAlignmentFixed(i, 7)
+            If i > 1 Then myform.MSHFlexGrid1.set_ColAlignment(i, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+            myform.MSHFlexGrid1.set_ColAlignmentFixed(i, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
             myform.MSHFlexGrid1.set_ColWidth(i, 1500)
         Next
         myform.MSHFlexGrid1.set_ColWidth(0, 800)
-        myform.MSHFlexGrid1.set_ColAlignment(0, 1)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
+        myform.MSHFlexGrid1.set_ColAlignment(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+        myform.MSHFlexGrid1.set_ColAlignmentFixed(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
         myform.MSHFlexGrid1.set_ColWidth(1, 3000)
-        myform.MSHFlexGrid1.set_ColAlignment(1, 1)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(1, 1)
+        myform.MSHFlexGrid1.set_ColAlignment(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+        myform.MSHFlexGrid1.set_ColAlignmentFixed(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
 
         qx = IIf(P_FREE = 1, "quantity+freequantity", "quantity")
         q2 = 1

@@ -79,12 +79,12 @@ Partial Public Class PmsMGTReportNet4
             .set_TextMatrix(0, nCols - 1, "T AMT")
             .set_ColWidth(0, 1000)
             .set_ColWidth(1, 3000)
-            .set_ColAlignment(0, 1)
-            .set_ColAlignment(1, 1)
+            .set_ColAlignment(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+            .set_ColAlignment(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
             For i = 2 To nCols - 1
                 .set_ColWidth(i, 1200)
-                .set_ColAlignment(i, 7)
-                .set_ColAlignmentFixed(i, 7)
+                .set_ColAlignment(i, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+                .set_ColAlignmentFixed(i, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
             Next
         End With
 

@@ -56,12 +56,12 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.set_ColWidth(2, 1200)
         myform.MSHFlexGrid1.set_ColWidth(3, 1500)
 
-        myform.MSHFlexGrid1.set_ColAlignment(0, 1)
-        myform.MSHFlexGrid1.set_ColAlignment(1, 1)
-        myform.MSHFlexGrid1.set_ColAlignment(2, 7)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(2, 7)
-        myform.MSHFlexGrid1.set_ColAlignment(3, 7)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(3, 7)
+        myform.MSHFlexGrid1.set_ColAlignment(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+        myform.MSHFlexGrid1.set_ColAlignment(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+        myform.MSHFlexGrid1.set_ColAlignment(2, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+        myform.MSHFlexGrid1.set_ColAlignmentFixed(2, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+        myform.MSHFlexGrid1.set_ColAlignment(3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+        myform.MSHFlexGrid1.set_ColAlignmentFixed(3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
 
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, FontStyle.Bold)
         myform.Text = title

@@ -54,23 +54,23 @@ Partial Public Class PmsMGTReportNet4
 
             .MSHFlexGrid1.set_TextMatrix(0, 0, "AREA NAME")
             .MSHFlexGrid1.set_ColWidth(0, 2000)
-            .MSHFlexGrid1.set_ColAlignment(0, 1)
-            .MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
+            .MSHFlexGrid1.set_ColAlignment(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+            .MSHFlexGrid1.set_ColAlignmentFixed(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
 
             .MSHFlexGrid1.set_TextMatrix(0, 1, "AVG PRY(Q)")
             .MSHFlexGrid1.set_ColWidth(1, 1500)
-            .MSHFlexGrid1.set_ColAlignment(1, 7)
-            .MSHFlexGrid1.set_ColAlignmentFixed(1, 7)
+            .MSHFlexGrid1.set_ColAlignment(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+            .MSHFlexGrid1.set_ColAlignmentFixed(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
 
             .MSHFlexGrid1.set_TextMatrix(0, 2, "CURR INV(Q)")
             .MSHFlexGrid1.set_ColWidth(2, 1500)
-            .MSHFlexGrid1.set_ColAlignment(2, 7)
-            .MSHFlexGrid1.set_ColAlignmentFixed(2, 7)
+            .MSHFlexGrid1.set_ColAlignment(2, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+            .MSHFlexGrid1.set_ColAlignmentFixed(2, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
 
             .MSHFlexGrid1.set_TextMatrix(0, 3, "NOD(Q)")
             .MSHFlexGrid1.set_ColWidth(3, 1500)
-            .MSHFlexGrid1.set_ColAlignment(3, 7)
-            .MSHFlexGrid1.set_ColAlignmentFixed(3, 7)
+            .MSHFlexGrid1.set_ColAlignment(3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+            .MSHFlexGrid1.set_ColAlignmentFixed(3, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
 
             rs = AsmOpenStaticRecordset(cn, lquery, values)
 

@@ -103,8 +103,8 @@ Partial Public Class PmsMGTReportNet4
         myform.MSHFlexGrid1.FixedRows = 1
         myform.MSHFlexGrid1.set_TextMatrix(0, 0, FirstHead)
         myform.MSHFlexGrid1.set_ColWidth(0, 3000)
-        myform.MSHFlexGrid1.set_ColAlignment(0, 1)
-        myform.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
+        myform.MSHFlexGrid1.set_ColAlignment(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+        myform.MSHFlexGrid1.set_ColAlignmentFixed(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
         Do While CDate11 <= cdt2
             mnths.Add(CDate11)
             Cols = myform.MSHFlexGrid1.get_Cols
@@ -117,8 +117,8 @@ Partial Public Class PmsMGTReportNet4
                     myform.MSHFlexGrid1.set_TextMatrix(0, Cols + k, heads(k))
                     myform.MSHFlexGrid1.set_ColWidth(Cols + k, 1500)
                 End If
-                myform.MSHFlexGrid1.set_ColAlignment(Cols + k, 7)
-                myform.MSHFlexGrid1.set_ColAlignmentFixed(Cols + k, 7)
+                myform.MSHFlexGrid1.set_ColAlignment(Cols + k, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+                myform.MSHFlexGrid1.set_ColAlignmentFixed(Cols + k, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
             Next k
             CDate11 = DateAdd("m", 1, CDate11)
         Loop

@@ -33,12 +33,12 @@ Partial Public Class PmsMGTReportNet4
         Form11.MSHFlexGrid1.set_Cols(2 * nMonth + 4)
         Form11.MSHFlexGrid1.set_TextMatrix(0, 0, "GROUP / PRODUCT")
         Form11.MSHFlexGrid1.set_ColWidth(0, 3000)
-        Form11.MSHFlexGrid1.set_ColAlignment(0, 1)
-        Form11.MSHFlexGrid1.set_ColAlignmentFixed(0, 1)
+        Form11.MSHFlexGrid1.set_ColAlignment(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
+        Form11.MSHFlexGrid1.set_ColAlignmentFixed(0, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignLeftCenter)
         Form11.MSHFlexGrid1.set_TextMatrix(0, 1, "RATE")
         Form11.MSHFlexGrid1.set_ColWidth(1, 1200)
-        Form11.MSHFlexGrid1.set_ColAlignment(1, 7)
-        Form11.MSHFlexGrid1.set_ColAlignmentFixed(1, 7)
+        Form11.MSHFlexGrid1.set_ColAlignment(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+        Form11.MSHFlexGrid1.set_ColAlignmentFixed(1, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
         For m = 0 To nMonth
             col = 2 + 2 * m
             If m < nMonth Then months(m) = UCase(Format(DateAdd("m", m, cdt1), "MMM yy"))
@@ -46,8 +46,8 @@ Partial Public Class PmsMGTReportNet4
             Form11.MSHFlexGrid1.set_TextMatrix(0, col + 1, "AMT")
             For c As Integer = col To col + 1
                 Form11.MSHFlexGrid1.set_ColWidth(c, 1500)
-                Form11.MSHFlexGrid1.set_ColAlignment(c, 7)
-                Form11.MSHFlexGrid1.set_ColAlignmentFixed(c, 7)
+                Form11.MSHFlexGrid1.set_ColAlignment(c, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
+                Form11.MSHFlexGrid1.set_ColAlignmentFixed(c, MSHierarchicalFlexGridLib.AlignmentSettings.flexAlignRightCenter)
             Next
         Next
 
