@@ -17,8 +17,8 @@ Partial Public Class PmsMGTReportNet4
 
         County.Open(constring)
 
-        CType(myform, Object).Label3.Text = ""
-        CType(myform, Object).Text = ""
+        myform.Label3.Text = ""
+        myform.Text = ""
 
         cdt1 = cddt1
         cdt2 = cddt2

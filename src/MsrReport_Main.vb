@@ -26,7 +26,7 @@ Partial Public Class PmsMGTReportNet4
             recco.Open(msql, con, CursorTypeEnum.adOpenStatic)
             ' A value that is not a date, or is only midnight, counts as no date given. The
             ' company year limits are then loaded as defaults before the date dialog opens.
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or (IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM") Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 cdt1 = recco.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
                 cdt2 = recco.Fields("yearto").Value
@@ -41,7 +41,7 @@ Partial Public Class PmsMGTReportNet4
             ' A dialog result of 5 ends the routine without producing a report or a history entry.
             If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
         Else
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or (IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM") Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or (IsDate(cdt2) = False Or cdt2 = "12:00:00 AM") Then
                 If Sk_CallDateDialog(constring, 0) = 5 Then con.Close() : Exit Function
             End If
         End If

@@ -103,7 +103,7 @@ Partial Public Class PmsMGTReportNet4
                 Dim pBstr
                 Dim plg As Long
                 plg = pBverp
-                pBstr = "Bill Wise MSR Wise Sale Report" & CDate(cdt1) & " To " & CDate(cdt2)
+                pBstr = "Bill Wise MSR Wise Sale Report" & cdt1 & " To " & cdt2
                 If Val(plg) = 1 Then
                     pID = pmsSetProcess("Please Wait !!! Preparing Report.....", pBstr)
                 Else

@@ -36,7 +36,7 @@ Partial Public Class PmsMGTReportNet4
             rs1.Open(sqlstring, cnt, ADODB.CursorTypeEnum.adOpenStatic)
             ' An unset Date converts to "12:00:00 AM" because it has no day part, so this test
             ' treats such a date as missing, just as a non-date is.
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 cdt1 = rs1.Fields("yearfrom").Value
                 ''CHANGE 12-12-2012
                 cdt1.AddDays(-1)
@@ -58,7 +58,7 @@ Partial Public Class PmsMGTReportNet4
                 Exit Function
             End If
         Else
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
                     cnt.Close()
                     Exit Function
@@ -183,7 +183,7 @@ Partial Public Class PmsMGTReportNet4
             rs1 = New ADODB.Recordset
             sqlstring = "SELECT yearfrom, yearto,prefix From company"
             rs1.Open(sqlstring, cnt, ADODB.CursorTypeEnum.adOpenStatic)
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 cdt1 = rs1.Fields("yearfrom").Value
                 ''CHANGE 12-12-2012
                 cdt1.AddDays(-1)
@@ -203,7 +203,7 @@ Partial Public Class PmsMGTReportNet4
                 Exit Function
             End If
         Else
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
                     cnt.Close()
                     Exit Function
@@ -325,7 +325,7 @@ Partial Public Class PmsMGTReportNet4
             rs1 = New ADODB.Recordset
             sqlstring = "SELECT yearfrom, yearto,prefix From company"
             rs1.Open(sqlstring, cnt, ADODB.CursorTypeEnum.adOpenStatic)
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 cdt1 = rs1.Fields("yearfrom").Value
                 ''CHANGE 12-12-2012
                 cdt1.AddDays(-1)
@@ -344,7 +344,7 @@ Partial Public Class PmsMGTReportNet4
                 Exit Function
             End If
         Else
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_ModGlobal.Sk_CallDateDialog(constring, 0) = 5 Then
                     Exit Function
                 End If

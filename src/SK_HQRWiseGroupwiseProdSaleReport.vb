@@ -114,7 +114,7 @@ Partial Public Class PmsMGTReportNet4
             myform.Hide()
         End If
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)
-        myform.Label3.Text = "HQtr Wise Product Sale Report From : " & Format(CDate(cdt1), "dd/MM/yy") & " To " & Format(CDate(cdt2), "dd/MM/yy")
+        myform.Label3.Text = "HQtr Wise Product Sale Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         myform.Text = "HQtr Wise Product Sale Report"
         With myform
 
@@ -138,7 +138,7 @@ Partial Public Class PmsMGTReportNet4
                     ' district polls it. The run ends early when pmsProcessStatus returns True.
                     i1 = RcHK.AbsolutePosition
                     districtdet = i1
-                    statusstr = "HQtr Wise Product Sale Report From : " & Format(CDate(cdt1), "dd/MM/yy") & " To " & Format(CDate(cdt2), "dd/MM/yy")
+                    statusstr = "HQtr Wise Product Sale Report From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
                     If Val(districtdet) = 1 Then
                         Processid = pmsSetProcess("Please Wait !!! Preparing Report.....", statusstr)
                     Else

@@ -27,8 +27,8 @@ Partial Public Class PmsMGTReportNet4
         myform.Label3.Text = ""
         myform.Text = ""
 
-        cdt1 = CDate(cddt1)
-        cdt2 = CDate(cddt2)
+        cdt1 = cddt1
+        cdt2 = cddt2
 
         Dim cd1 As String
         Dim cdtxt1, cdtxt2 As String
@@ -44,7 +44,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' A date equal to the default Date value, shown as midnight, is treated as unset,
             ' and the company's yearfrom/yearto range is used instead.
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 cdt1 = CDate(rsdunetdate.Fields("yearfrom").Value)
                 DateAdd("d", -1, cdt1)
                 cdt2 = CDate(rsdunetdate.Fields("yearto").Value)
@@ -52,8 +52,8 @@ Partial Public Class PmsMGTReportNet4
                 cdtxt1 = rsdunetdate.Fields("yearfrom").Value
                 DateAdd("d", -1, cdt1)
             Else
-                cdt1 = CDate(cddt1)
-                cdt2 = CDate(cddt2)
+                cdt1 = cddt1
+                cdt2 = cddt2
             End If
             rsdunetdate.Close()
 
@@ -65,7 +65,7 @@ Partial Public Class PmsMGTReportNet4
 
 
         Else
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If Sk_ModGlobal.Sk_CallDateDialog(constring, letterformat) = 5 Then
 
                     outCon.Close()

@@ -45,8 +45,8 @@ Partial Public Class PmsMGTReportNet4
                 fromdate = rs("yearfrom").Value
                 cdt1.AddDays(-1)
             Else
-                cdt1 = CDate(cddt1)
-                cdt2 = CDate(cddt2)
+                cdt1 = cddt1
+                cdt2 = cddt2
             End If
             rs.Close()
             ' A dialog return of 5 ends the function without running the report.

@@ -38,7 +38,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' A date that is missing or only midnight counts as not set, and the company's
             ' financial year is used instead.
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 cdt1 = CDate(rsLed("yearfrom").Value)
                 cdt1.AddDays(-1)
                 cdt2 = CDate(rsLed("yearto").Value)
@@ -63,7 +63,7 @@ Partial Public Class PmsMGTReportNet4
             '..............end new codes 290801
         Else
             ' '''''Used for universal report datebox.
-            If IsDate(cdt1) = False Or CDate(cdt1) = "12:00:00 AM" Or IsDate(cdt2) = False Or CDate(cdt2) = "12:00:00 AM" Then
+            If IsDate(cdt1) = False Or cdt1 = "12:00:00 AM" Or IsDate(cdt2) = False Or cdt2 = "12:00:00 AM" Then
                 If SK_CallDateDialog(constring, 0) = 5 Then
                     mconn.Close()
                     Exit Function

@@ -90,8 +90,8 @@ Partial Public Class PmsMGTReportNet4
                 kk = CDate(rsTmp.Fields("yearfrom").Value)
                 Module1.cdt1.AddDays(-1)
             Else
-                Module1.cdt1 = CDate(cddt1)
-                Module1.cdt2 = CDate(cddt2)
+                Module1.cdt1 = cddt1
+                Module1.cdt2 = cddt2
             End If
             rsTmp.Close()
 

@@ -207,7 +207,7 @@ Partial Public Class PmsMGTReportNet4
             DispRecord(DispStack, 6) = "" & cdt2 & ""
             DispRecord(DispStack, 7) = "" & chk4 & ""
             DispRecord(DispStack, 8) = "" & selectedcustomer & ""
-            SK_StateSaleWithoutLrno(CObj(myform), constring, From_Date, To_Date, cdt1, cdt2, CObj(chk4), selectedcustomer, LoginOperator, RptMenuPath, RptLegend, 0)
+            SK_StateSaleWithoutLrno(myform, constring, From_Date, To_Date, cdt1, cdt2, chk4, selectedcustomer, LoginOperator, RptMenuPath, RptLegend, 0)
             retval11 = New System.Collections.Specialized.ListDictionary
             retval11.Add("1", DispStack)
             retval11.Add("2", DispRecord)

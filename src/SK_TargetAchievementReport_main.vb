@@ -306,7 +306,7 @@ Partial Public Class PmsMGTReportNet4
                 DispRecord(DispStack, 10) = sm1
                 DispRecord(DispStack, 11) = CStr(noaslist)
                 DispRecord(DispStack, 12) = intflag
-                SK_TargetAchievementReport(CObj(myform), constring, datestring1, datestring2, cdt1, cdt2, letterformfield, str1, str3, CObj(sm1), noaslist, intflag, LoginOperator, RptMenuPath, RptLegend, 0)
+                SK_TargetAchievementReport(myform, constring, datestring1, datestring2, cdt1, cdt2, letterformfield, str1, str3, sm1, noaslist, intflag, LoginOperator, RptMenuPath, RptLegend, 0)
                 ' retval11 is not created here, so it must already hold a ListDictionary when this
                 ' runs. Key "1" carries the stack position and key "2" the history array.
                 retval11 = New System.Collections.Specialized.ListDictionary

@@ -58,7 +58,7 @@ Partial Public Class PmsMGTReportNet4
         myform.Text = "||Sales Analysis For All HQtr||"
         myform.Label3.Text = "Sales Analysis For All HQtr From : " & Format$(cdt1, "dd/MM/yy") & " To " & Format$(cdt2, "dd/MM/yy")
 
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             .Rows = 3 : .set_Cols(7) : .fixedrows = 1
 
             ColHead(1) = "HQtr" : ColHead(2) = "AREA NAME" : ColHead(3) = "PRY SALE" : ColHead(4) = "NET SALE" : ColHead(5) = "CREDIT NOTE" : ColHead(6) = "COLLECTION" : ColHead(7) = "OUTSTANDING"
@@ -129,11 +129,11 @@ Partial Public Class PmsMGTReportNet4
                 ProgressMsg = "Gathering Information....."
             End If
             vdcode = rs2.Fields("districtno").Value
-            With CType(myform.MSHFlexGrid1, Object)
+            With myform.MSHFlexGrid1
                 .set_TextMatrix(curRow, 0, rs2.Fields("districtname").Value)
             End With
 
-            With CType(myform.MSHFlexGrid1, Object)
+            With myform.MSHFlexGrid1
                 .set_TextMatrix(curRow, 1, rs2.Fields("areaname").Value)
             End With
 
@@ -162,13 +162,13 @@ Partial Public Class PmsMGTReportNet4
 
             ' A Null or non-positive gross sum is shown as 0.00 and is not added to TotalAmt.
             If Rowcnt > 0 Then
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 2, Format$(Rowcnt, "########0.00"))
                 End With
 
                 TotalAmt += Rowcnt
             Else
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     ' SumHQtrAmt is set to 0 and never changed, so this writes "0.00".
                     .set_TextMatrix(curRow, 2, Format$(SumHQtrAmt, "########0.00"))
                 End With
@@ -179,13 +179,13 @@ Partial Public Class PmsMGTReportNet4
                 Rowcnt = Val(rs.Fields("m7dis").Value)
             End If
             If Rowcnt > 0 Then
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 3, Format$(Rowcnt, "########0.00"))
                 End With
 
                 SumDistAmt += Rowcnt
             Else
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 3, Format$(SumHQtrAmt, "########0.00"))
                 End With
             End If
@@ -208,13 +208,13 @@ Partial Public Class PmsMGTReportNet4
             ' sum is shown and added to the total. Elsewhere a negative sum shows as 0.00 and is
             ' left out of the total.
             If Rowcnt <> 0 Then
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 4, Format$(Rowcnt, "########0.00"))
                 End With
 
                 crnoteamt += Rowcnt
             Else
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 4, Format$(SumHQtrAmt, "########0.00"))
                 End With
             End If
@@ -232,13 +232,13 @@ Partial Public Class PmsMGTReportNet4
                 Rowcnt = CDbl(rs.Fields("m7").Value)
             End If
             If Rowcnt > 0 Then
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 5, Format$(Rowcnt, "########0.00"))
                 End With
 
                 collamt += Rowcnt
             Else
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 5, Format$(SumHQtrAmt, "########0.00"))
                 End With
             End If
@@ -277,19 +277,19 @@ Partial Public Class PmsMGTReportNet4
             End If
 
             If Rowcnt > 0 Then
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 6, Format$(Rowcnt, "########0.00"))
                 End With
 
                 OutStanAmt += Rowcnt
             Else
-                With CType(myform.MSHFlexGrid1, Object)
+                With myform.MSHFlexGrid1
                     .set_TextMatrix(curRow, 6, "0.00")
                 End With
             End If
 
 
-            With CType(myform.MSHFlexGrid1, Object)
+            With myform.MSHFlexGrid1
                 ' The grid starts with 3 rows and gains one per district, so one blank row always
                 ' follows the last filled row.
                 .Rows = .Rows + 1
@@ -305,14 +305,14 @@ Partial Public Class PmsMGTReportNet4
 
         TotDistAmt = curRow - 1
 
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             .Rows = .Rows + 1
         End With
         ' This leaves one blank separator row before the total. With 5 districts, rows 1 to 5 hold
         ' data, row 6 is blank, row 7 is the total reading "Total : 5", and row 8 is spare.
         curRow = curRow + 1
         'TOT
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             ' CellBackColor colours the currently selected cell, so Row and Col must be set before
             ' it.
             .Row = curRow
@@ -322,31 +322,31 @@ Partial Public Class PmsMGTReportNet4
         End With
 
 
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             .Row = curRow
             .Col = 2
             .CellBackColor = System.Drawing.Color.Yellow
             .set_TextMatrix(curRow, 2, Format$(TotalAmt, "########0.00"))
         End With
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             .Row = curRow
             .Col = 3
             .CellBackColor = System.Drawing.Color.Yellow
             .set_TextMatrix(curRow, 3, Format$(SumDistAmt, "########0.00"))
         End With
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             .Row = curRow
             .Col = 4
             .CellBackColor = System.Drawing.Color.Yellow
             .set_TextMatrix(curRow, 4, Format$(crnoteamt, "########0.00"))
         End With
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             .Row = curRow
             .Col = 5
             .CellBackColor = System.Drawing.Color.Yellow
             .set_TextMatrix(curRow, 5, Format$(collamt, "########0.00"))
         End With
-        With CType(myform.MSHFlexGrid1, Object)
+        With myform.MSHFlexGrid1
             .Row = curRow
             .Col = 6
             .CellBackColor = System.Drawing.Color.Yellow

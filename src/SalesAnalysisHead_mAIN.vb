@@ -44,7 +44,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' A date whose time is midnight with no day set counts as unset. Then the company's
             ' financial year is used.
-            If (Not IsDate(cdt1) Or CDate(cdt1) = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or CDate(cdt2) = CDate("12:00:00 AM")) Then
+            If (Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
                 cdt1 = rsprpData1.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
                 cdt2 = rsprpData1.Fields("yearto").Value
@@ -64,7 +64,7 @@ Partial Public Class PmsMGTReportNet4
                 Exit Function
             End If
         Else
-            If (Not IsDate(cdt1) Or CDate(cdt1) = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or CDate(cdt2) = CDate("12:00:00 AM")) Then
+            If (Not IsDate(cdt1) Or cdt1 = CDate("12:00:00 AM")) Or (Not IsDate(cdt2) Or cdt2 = CDate("12:00:00 AM")) Then
             
             If Sk_CallDateDialog(constring, 0) = 5 Then
                     connection.Close()

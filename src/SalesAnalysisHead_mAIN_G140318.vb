@@ -31,7 +31,7 @@ Partial Public Class PmsMGTReportNet4
 
             ' A date equal to the zero time value counts as unset; unset dates fall back to the
             ' company's financial year.
-            If IsDate(cdt1) = False Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
+            If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 cdt1 = A_Rst2.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
                 cdt2 = A_Rst2.Fields("yearto").Value
@@ -50,7 +50,7 @@ Partial Public Class PmsMGTReportNet4
             End If
         Else
 
-            If IsDate(cdt1) = False Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
+            If IsDate(cdt1) = False Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
                     T_CN2.Close()

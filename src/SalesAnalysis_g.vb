@@ -44,7 +44,7 @@ Partial Public Class PmsMGTReportNet4
         myform.Text = "Overall Analysis Of Party"
 
         myform.Label3.Text = "Overall Analysis Of Party, " & _
-        "From " & Format(CDate(cdt1), "dd/MM/yy") & " To " & Format(CDate(cdt2), "dd/MM/yy")
+        "From " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
         colwidth(1) = "P. CODE"
         colwidth(2) = "P. NAME"
         colwidth(3) = "CITY"

@@ -111,7 +111,7 @@ Partial Public Class PmsMGTReportNet4
         End If
         P_Tgt.set_TextMatrix(n, 12, Format(Val(x), "########0.00"))
         '=============================================
-        If Val(Val(P_Tgt.get_TextMatrix(n, 3))) <> 0 Then
+        If Val(P_Tgt.get_TextMatrix(n, 3)) <> 0 Then
             If Val(P_Tgt.get_TextMatrix(n, 3)) <> 0 Then
                 ' Example: secured 1000 gives 500.
                 AvgArHold = Val(P_Tgt.get_TextMatrix(n, 3)) / 2

@@ -35,7 +35,7 @@ Partial Public Class PmsMGTReportNet4
 
         myform.Label3.Font = New System.Drawing.Font(myform.Label3.Font.name.ToString, myform.Label3.Font.size, System.Drawing.FontStyle.Bold)
         myform.Text = "Monthly Territory Performance Analysis Of Area"
-        myform.Label3.Text = "Monthly Territory Performance Analysis Of Area From : " & Format(CDate(cdt1), "dd/MM/yy") & " To " & Format(CDate(cdt2), "dd/MM/yy")
+        myform.Label3.Text = "Monthly Territory Performance Analysis Of Area From : " & Format(cdt1, "dd/MM/yy") & " To " & Format(cdt2, "dd/MM/yy")
 
         rowno = 0
         month1 = 0

@@ -39,7 +39,7 @@ Partial Public Class CallaZa
 			rsty.Open(Strsql, cnt1, ADODB.CursorTypeEnum.adOpenStatic)
             ' A date equal to the empty Date value counts as unset. Then the company fiscal year
             ' gives the range.
-            If Not IsDate(cdt1) = True Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
+            If Not IsDate(cdt1) = True Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
                 cdt1 = rsty.Fields("yearfrom").Value
                 cdt1.AddDays(-1)
 				cdt2 = rsty.Fields("yearto").Value
@@ -58,7 +58,7 @@ Partial Public Class CallaZa
             End If
 		Else
             ' Here the dialog appears only when either date is unset.
-            If Not IsDate(cdt1) = True Or CDate(cdt1) = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or CDate(cdt2) = CDate("12:00:00 AM") Then
+            If Not IsDate(cdt1) = True Or cdt1 = CDate("12:00:00 AM") Or IsDate(cdt2) = False Or cdt2 = CDate("12:00:00 AM") Then
 
                 If Sk_CallDateDialog(constring, 0) = 5 Then
                     GoTo ExitFast11
