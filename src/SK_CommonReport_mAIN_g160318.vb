@@ -166,7 +166,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 5) = CStr(cdt1)
         DispRecord(DispStack, 6) = CStr(cdt2)
         DispRecord(DispStack, 7) = CStr(tempdistrict)
-        DispRecord(DispStack, 8) = CStr(selectStyle) : DispRecord(DispStack, 9) = CStr(LoginOperator)
+        DispRecord(DispStack, 8) = CStr(selectStyle) : DispRecord(DispStack, 9) = LoginOperator
 
 
         SK_CommonReport_g160318(myform, constring, sD1, sD2, cdt1, cdt2, selectStyle, tempdistrict, LoginOperator, RptMenuPath, RptLegend, 0)
