@@ -2,7 +2,7 @@ Imports PmsMGTReportNet4.SK_ModGlobal
 Imports PmsMGTReportNet4.Sk_ModCusparty
 
 Partial Public Class PmsMGTReportNet4
-    Public Sub K_Disp_ReportSAMPLEB_mAIN_G270218(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Public Sub K_Disp_ReportSAMPLEB_mAIN_G270218(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         ' Any failing statement is skipped and execution carries on with the next one, so later
         ' values may be left unset.
         On Error Resume Next

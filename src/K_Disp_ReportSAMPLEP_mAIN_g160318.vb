@@ -15,7 +15,7 @@ Partial Public Class PmsMGTReportNet4
     ''' Asks for the date range and customers, records the choice on the report history stack, then
     ''' opens the state-wise sale vs sample report.
     ''' </summary>
-    Public Sub K_Disp_ReportSAMPLEP_mAIN_g160318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Public Sub K_Disp_ReportSAMPLEP_mAIN_g160318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 
         ' With this in force, a failing query, dialog or grid call does not stop the routine; the
         ' remaining steps run with whatever values are already set.

@@ -7,7 +7,7 @@ Partial Public Class PmsMGTReportNet4
     ''' Asks for the report period and the districts, records the request on the report history
     ''' stack, then runs the HQ/party-wise inventory report for the chosen districts.
     ''' </summary>
-    Public Sub SK_CommonReport_mAIN_g160318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Public Sub SK_CommonReport_mAIN_g160318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         On Error Resume Next
         Dim ErrorTable As Object
         Dim j As Object

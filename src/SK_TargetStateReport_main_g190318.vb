@@ -1,6 +1,6 @@
 Partial Public Class PmsMGTReportNet4
 
-    Public Sub SK_TargetStateReport_main_g190318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Public Sub SK_TargetStateReport_main_g190318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Integer, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         Dim sall, dtfrom, dtto, st, sta, stano, cntr, ccntr, jal, cstate, ContID, RepDate, ths, v, vv, i, k, cItem, SK_j As Object
         Dim rsm As ADODB.Recordset
         On Error Resume Next

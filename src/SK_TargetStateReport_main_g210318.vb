@@ -5,7 +5,7 @@ Imports ADODB
 Imports Microsoft.VisualBasic.Compatibility
 Partial Public Class PmsMGTReportNet4
     
-    Public Sub SK_TargetStateReport_main_g210318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Public Sub SK_TargetStateReport_main_g210318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Integer, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 'UPGRADE_WARNING: Entire body of SK_TargetStateReport_main_g210318 is wrapped in On Error Resume Next. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="E9E157F7-EF0E-4A34-A90B-2A787AE8AB95"'
 On Error Resume Next
         Dim i As Object

@@ -180,6 +180,8 @@ Public Class Reports18To30Tests
         Dim grid As String = GridText(w)
         Assert.Contains("GAMMA STORES|0.00|50.00|0.00|50.00|0.00|50.00|0.00|0.00|0.00|", grid)
         Assert.Contains("GRAND TOTAL|0.00|150.00|30.00|120.00|0.00|120.00|0.00|30.00|240.00|0.00|270.00|10.00|260.00|60.00|", grid)
+        ' The row it pushed is kept: the host's back-navigation stack grows.
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
         ' Both types: GAMMA's May transfer counts, and BETA's April, with neither, stays at nought.
         grid = GridText(Run("SK_CommonReport_mAIN_g160318", Db(), April(), Pick("1:*")))
         Assert.Contains("GAMMA STORES|0.00|50.00|0.00|50.00|0.00|50.00|0.00|0.00|70.00|0.00|70.00|0.00|70.00|0.00|", grid)
@@ -223,6 +225,7 @@ Public Class Reports18To30Tests
         Assert.Contains("COUGHEX|COUGHEX SMP|1|0|0|4|1|4|400.00|", grid)
         Assert.Contains("GRAND TOTAL||11|6|4|4|15|10|66.67|", grid)
         Assert.NotNull(LastResult)
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
@@ -237,6 +240,7 @@ Public Class Reports18To30Tests
         Dim w As ReportWindow = Run("SK_StatewiseSaleVsSampleReport_mAIN_g160318", Db(), April(), Pick())
         Assert.Contains("AREA TOTAL||11|6|4|4|15|10|66.67|", GridText(w))
         Assert.Contains("GRAND TOTAL||11|6|4|6|15|12|80.00|", GridText(w))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
@@ -256,6 +260,7 @@ Public Class Reports18To30Tests
         Dim w As ReportWindow = Run("K_Disp_ReportSAMPLEB_mAIN_G270218", Db(), April(), Pick())
         Assert.Contains("3|16/05/19|DR PATEL|SURAT|2.00|2|", GridText(w))
         Assert.Contains("||Total: 3||16.00|", GridText(w))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
@@ -281,6 +286,7 @@ Public Class Reports18To30Tests
         Dim w As ReportWindow = Run("K_Disp_ReportSAMPLEP_mAIN_g160318", Db(), April(), Pick())
         Assert.Contains("PARACIP SMP|6|1+0|6.00|0.00|6.00|", GridText(w))
         Assert.Contains("G Total|12|1+0|16.00|1.00|15.00|", GridText(w))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>

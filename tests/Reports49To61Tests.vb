@@ -193,6 +193,7 @@ Public Class Reports49To61Tests
         Assert.DoesNotContain("ALPHA", grid)
         Assert.Equal("GRAND TOTAL :||||||0||||330.00", Row(w, "GRAND TOTAL :"))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>

@@ -126,6 +126,7 @@ Public Class Reports62To74Tests
         Dim w As ReportWindow = Run(entry, Db(), Dates("01/04/2019", "30/06/2019"), Pick())
         Assert.Equal("PARACIP|5.00|50.00|20.00|200.00|25.00|250.00", Row(w, "PARACIP"))
         Assert.Equal("GRAND TOTAL||170.00||600.00||770.00", Row(w, "GRAND TOTAL"))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>

@@ -35,6 +35,9 @@ Public Module Program
         Dim result As Object = entry.Invoke(Activator.CreateInstance(entry.DeclaringType), args)
         If TypeOf result Is Collections.Specialized.ListDictionary Then
             PmsMGTReportNet4.SK_ModGlobal.DispStack = CType(result, Collections.Specialized.ListDictionary)("1")
+        Else
+            ' An entry that returns no stack takes the depth by reference, as a variable passed to it.
+            PmsMGTReportNet4.SK_ModGlobal.DispStack = args(5)
         End If
         Return result
     End Function
