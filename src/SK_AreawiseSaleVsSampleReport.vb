@@ -85,6 +85,7 @@ Partial Public Class PmsMGTReportNet4
 
             Ar_Prevsal = 5
             Ar_Prevret = 0
+            F1 = 0
             F7 = 0
             F2 = 0
 
@@ -104,7 +105,6 @@ Partial Public Class PmsMGTReportNet4
             Rsdist.Open("Select * From District Where Val(Areano) = '" & p_Area & "'", cn, 3)
 
             While Rsdist.EOF = False
-                F1 = 0
                 F7 = 0
                 F2 = 0
 

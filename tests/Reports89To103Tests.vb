@@ -136,6 +136,7 @@ Public Class Reports89To103Tests
         Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN", Db(), Dates("01/04/2019", "31/05/2019"), Pick("1:WEST MH"))
         Assert.Equal("PARACIP|PARACIP|10|5|0|0|10|5|50.00", Row(w, "PARACIP"))
         Assert.Equal("COUGHEX|COUGHEX|0|0|5|0|5|0|0.00", Row(w, "COUGHEX"))
+        Assert.Equal("AREA TOTAL||10|5|5|0|15|5|33.33", Row(w, "AREA TOTAL"))
         Assert.DoesNotContain("SURAT", GridText(w))
     End Sub
 
