@@ -208,6 +208,7 @@ Partial Public Class PmsMGTReportNet4
             Sk_Cdt2, cdt1, cdt2, SK_Status, Sk_Area, Sk_Iv_Type, Sk_Rep_AreaNo, _
             Sk_Ctr, LoginOperator, RptMenuPath, RptLegend, 0)
             ' Key "1" holds the new stack depth and key "2" the record array.
+            retval11 = New System.Collections.Specialized.ListDictionary
             retval11.add("1", DispStack)
             retval11.add("2", DispRecord)
             Return retval11

@@ -242,6 +242,7 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 11) = arrhead
         Call SK_TgtSaleInvCollHQRWise(myform, constring, frmdate, todate, cdt1, cdt2, docsrno, selclmn, ofsetvoucher, salcode, arrhead, LoginOperator, RptMenuPath, RptLegend, letterformat)
         ' Key "1" returns the stack depth and key "2" the record array.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add(("1"), DispStack)
         retval11.Add(("2"), DispRecord)
 

@@ -246,6 +246,7 @@ Partial Public Class PmsMGTReportNet4
 
         ' retval11 must be empty here, because ListDictionary.Add rejects a key that is already
         ' present.
+        retval11 = New System.Collections.Specialized.ListDictionary
         retval11.Add(key:="1", value:=DispStack)
         retval11.Add(key:="2", value:=DispRecord)
 
