@@ -337,8 +337,9 @@ Partial Public Class PmsMGTReportNet4
         DispRecord(DispStack, 9) = SELPCD
         DispRecord(DispStack, 10) = CStr(strcheck1)
         DispRecord(DispStack, 11) = CStr(strinvnorem)
-        DispRecord(DispStack, 12) = CStr(stpasm)
-        DispRecord(DispStack, 13) = CStr(stphqr)
+        DispRecord(DispStack, 12) = CStr(stramtfig)
+        DispRecord(DispStack, 13) = CStr(stpasm)
+        DispRecord(DispStack, 14) = CStr(stphqr)
 
 
         Call Sk_MSRWiseSaleCredit_100210(myform, constring, strmonthlist, cdt1, cdt2, strcons1, strcons2, SELPRODNAME, SELPCD, strcheck1, strinvnorem, stramtfig, stpasm, stphqr, LoginOperator)

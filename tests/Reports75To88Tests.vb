@@ -267,6 +267,8 @@ Public Class Reports75To88Tests
              "INSERT INTO msrtomsrdetail (sno, pno1, saleamt, creditamt) VALUES (1, 2, 20, 0)")
         Dim w As ReportWindow = Run(entry, cs, Dates("01/04/2019", "31/05/2019"), Pick("3:USE MSR-TO-MSR CONVERSION"))
         Assert.Equal("May 19|30.00|0.00|0.00|0.00|0.00", Row(w, "May 19"))
+        ' The entry keeps the four options in the call's order for redisplay; the variant pushes none.
+        If entry = "Sk_MSRWiseSaleCredit_100210_Main" Then Assert.Equal({"0", "0", "0", "1"}, {Pushed(11), Pushed(12), Pushed(13), Pushed(14)})
     End Sub
 
     <Fact>
