@@ -360,7 +360,7 @@ Partial Public Class PmsMGTReportNet4
                             frm1.MSHFlexGrid1.Rows = GrpCtVal + 1
                             Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, 0, "GROUP TOTAL")
                             For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                                If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                     Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Format(Val(SumAmtPM(i)), "########0.00"))
                                 End If
                             Next i
@@ -370,7 +370,7 @@ Partial Public Class PmsMGTReportNet4
 
                             If Val(BnQt) > 0 Then
                                 For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                                    If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         ' Math.Round with no mode rounds halves to even. So 2.5
                                         ' becomes 2 and 3.5 becomes 4.
                                         Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(GrpCtVal, i))))
@@ -391,7 +391,7 @@ Partial Public Class PmsMGTReportNet4
 
 
                             For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                                If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                     Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Format(Val(arr(i)), "########0.00"))
                                 End If
                             Next i
@@ -400,7 +400,7 @@ Partial Public Class PmsMGTReportNet4
                             Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, TCol, Format(Val(arr(TCol)), "########0.00"))
                             If Val(BnQt) > 0 Then
                                 For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                                    If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(GrpCtVal, i))))
                                     End If
                                 Next i
@@ -453,7 +453,7 @@ Partial Public Class PmsMGTReportNet4
                                 Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, 0, "GROUP TOTAL")
 
                                 For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                                    If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                    If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                         Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Format(Val(SumAmtPM(i)), "########0.00"))
                                     End If
                                 Next i
@@ -463,7 +463,7 @@ Partial Public Class PmsMGTReportNet4
 
                                 If Val(BnQt) > 0 Then
                                     For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                             Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(GrpCtVal, i))))
                                         End If
                                     Next i
@@ -504,7 +504,7 @@ Partial Public Class PmsMGTReportNet4
 
                         If Val(BnQt) > 0 And Val(rowindx) > 0 Then
                             For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                                If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                                If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                     Call frm1.MSHFlexGrid1.set_TextMatrix(rowindx, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(rowindx, i))))
                                 End If
                             Next i
@@ -515,7 +515,7 @@ Partial Public Class PmsMGTReportNet4
                         Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, 0, PrdNameChk)
 
                         For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, "0.00")
                             Else
                                 Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, 0)
@@ -654,7 +654,7 @@ Partial Public Class PmsMGTReportNet4
                 ' The last product row never meets a following product, so it is rounded here.
                 If Val(BnQt) > 0 And Val(rowindx) > 0 Then
                     For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                             Call frm1.MSHFlexGrid1.set_TextMatrix(rowindx, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(rowindx, i))))
                         End If
                     Next i
@@ -669,7 +669,7 @@ Partial Public Class PmsMGTReportNet4
                     Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, 0, "GROUP TOTAL")
 
                     For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                             Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Format(Val(SumAmtPM(i)), "########0.00"))
                         End If
                     Next i
@@ -677,7 +677,7 @@ Partial Public Class PmsMGTReportNet4
                     Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, TCol, Format(Val(SumAmtPM(TCol)), "########0.00"))
                     If Val(BnQt) > 0 Then
                         For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(GrpCtVal, i))))
                             End If
                         Next i
@@ -697,7 +697,7 @@ Partial Public Class PmsMGTReportNet4
                     Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, 0, "MSR TOTAL")
 
                     For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                             Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Format(Val(arr(i)), "########0.00"))
                         End If
                     Next i
@@ -706,7 +706,7 @@ Partial Public Class PmsMGTReportNet4
 
                     If Val(BnQt) > 0 Then
                         For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(GrpCtVal, i))))
                             End If
                         Next i
@@ -722,7 +722,7 @@ Partial Public Class PmsMGTReportNet4
                     frm1.MSHFlexGrid1.Rows = GrpCtVal + 1
                     Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, 0, "GRAND TOTAL")
                     For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                        If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                             Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Format(Val(arrrstcomp(i)), "########0.00"))
                         End If
                     Next i
@@ -731,7 +731,7 @@ Partial Public Class PmsMGTReportNet4
 
                     If Val(BnQt) > 0 Then
                         For i = 1 To frm1.MSHFlexGrid1.get_Cols - 1
-                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i = "AMT") Then
+                            If frm1.MSHFlexGrid1.get_TextMatrix(0, i) = "AMT" Then
                                 Call frm1.MSHFlexGrid1.set_TextMatrix(GrpCtVal, i, Math.Round(Val(frm1.MSHFlexGrid1.get_TextMatrix(GrpCtVal, i))))
                             End If
                         Next i

@@ -347,7 +347,7 @@ Partial Public Class PmsMGTReportNet4
                             .MSHFlexGrid1.Rows = Rcnt + 1
                             .MSHFlexGrid1.set_TextMatrix(Rcnt, 0, "GROUP TOTAL")
                             For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                                If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                                If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                     .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Format(Val(AmtSumValue(kl)), "########0.00"))
                                 End If
                             Next kl
@@ -355,7 +355,7 @@ Partial Public Class PmsMGTReportNet4
                             .MSHFlexGrid1.set_TextMatrix(Rcnt, Tcnt, Format(Val(AmtSumValue(Tcnt)), "########0.00"))
                             If Val(ttt) > 0 Then
                                 For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                                    If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                                    If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                         .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(Rcnt, kl))))
                                     End If
                                 Next kl
@@ -368,7 +368,7 @@ Partial Public Class PmsMGTReportNet4
                             .MSHFlexGrid1.Rows = Rcnt + 1
                             .MSHFlexGrid1.set_TextMatrix(Rcnt, 0, "RSM TOTAL")
                             For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                                If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                                If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                     .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Format(Val(QtySumValue(kl)), "########0.00"))
                                 End If
                             Next kl
@@ -376,7 +376,7 @@ Partial Public Class PmsMGTReportNet4
                             .MSHFlexGrid1.set_TextMatrix(Rcnt, Tcnt, Format(Val(QtySumValue(Tcnt)), "########0.00"))
                             If Val(ttt) > 0 Then
                                 For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                                    If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                                    If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                         .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(Rcnt, kl))))
                                     End If
                                 Next kl
@@ -435,7 +435,7 @@ Partial Public Class PmsMGTReportNet4
                                 .MSHFlexGrid1.Rows = Rcnt + 1
                                 .MSHFlexGrid1.set_TextMatrix(Rcnt, 0, "GROUP TOTAL")
                                 For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                                    If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                                    If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                         .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Format(Val(AmtSumValue(kl)), "########0.00"))
                                     End If
                                 Next kl
@@ -444,7 +444,7 @@ Partial Public Class PmsMGTReportNet4
 
                                 If Val(ttt) > 0 Then
                                     For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                                        If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                                        If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                             .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(Rcnt, kl))))
                                         End If
                                     Next kl
@@ -482,7 +482,7 @@ Partial Public Class PmsMGTReportNet4
                         ' 14.
                         If Val(ttt) > 0 And Val(PrdRow) > 0 Then
                             For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                                If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                                If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                     .MSHFlexGrid1.set_TextMatrix(PrdRow, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(PrdRow, kl))))
                                 End If
                             Next kl
@@ -628,7 +628,7 @@ Partial Public Class PmsMGTReportNet4
 
                 If Val(ttt) > 0 And Val(PrdRow) > 0 Then
                     For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                        If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                        If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                             .MSHFlexGrid1.set_TextMatrix(PrdRow, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(PrdRow, kl))))
                         End If
                     Next kl
@@ -639,7 +639,7 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.Rows = Rcnt + 1
                     .MSHFlexGrid1.set_TextMatrix(Rcnt, 0, "GROUP TOTAL")
                     For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                        If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                        If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                             .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Format(Val(AmtSumValue(kl)), "########0.00"))
                         End If
                     Next kl
@@ -647,7 +647,7 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.set_TextMatrix(Rcnt, Tcnt, Format(Val(AmtSumValue(Tcnt)), "########0.00"))
                     If Val(ttt) > 0 Then
                         For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                            If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                            If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                 .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(Rcnt, kl))))
                             End If
                         Next kl
@@ -665,7 +665,7 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.Rows = Rcnt + 1
                     .MSHFlexGrid1.set_TextMatrix(Rcnt, 0, "RSM TOTAL")
                     For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                        If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                        If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                             .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Format(Val(QtySumValue(kl)), "########0.00"))
                         End If
                     Next kl
@@ -673,7 +673,7 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.set_TextMatrix(Rcnt, Tcnt, Format(Val(QtySumValue(Tcnt)), "########0.00"))
                     If Val(ttt) > 0 Then
                         For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                            If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                            If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                 .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(Rcnt, kl))))
                             End If
                         Next kl
@@ -689,7 +689,7 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.Rows = Rcnt + 1
                     .MSHFlexGrid1.set_TextMatrix(Rcnt, 0, "GRAND TOTAL")
                     For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                        If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                        If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                             .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Format(Val(TotAmtSumValue(kl)), "########0.00"))
                         End If
                     Next kl
@@ -697,7 +697,7 @@ Partial Public Class PmsMGTReportNet4
                     .MSHFlexGrid1.set_TextMatrix(Rcnt, Tcnt, Format(Val(TotAmtSumValue(Tcnt)), "########0.00"))
                     If Val(ttt) > 0 Then
                         For kl = 1 To .MSHFlexGrid1.get_Cols() - 1
-                            If .MSHFlexGrid1.get_TextMatrix(0, kl = "AMT") Then
+                            If .MSHFlexGrid1.get_TextMatrix(0, kl) = "AMT" Then
                                 .MSHFlexGrid1.set_TextMatrix(Rcnt, kl, Math.Round(Val(.MSHFlexGrid1.get_TextMatrix(Rcnt, kl))))
                             End If
                         Next kl

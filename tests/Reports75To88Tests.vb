@@ -87,16 +87,16 @@ Public Class Reports75To88Tests
         Dim w As ReportWindow = Run("TargetListing_Main", TargetDb(), Pick(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("MSR HQtr TARGET DETAIL FROM : Apr 19 To May 19", w.Label3.Text)
         Assert.Equal("PARACIP|20|200.00|10|100.00|30|300.00", Row(w, "PARACIP"))
-        Assert.Equal("COUGHEX|3|140.00|0.00|0.00|3|140.00", Row(w, "COUGHEX"))
+        Assert.Equal("COUGHEX|3|140.00|0|0.00|3|140.00", Row(w, "COUGHEX"))
         Assert.Contains("HEAD QT NASHIK", GridText(w))
-        Assert.Equal("GRAND TOTAL|28.00|440.00|10.00|100.00|38.00|540.00", Row(w, "GRAND TOTAL"))
+        Assert.Equal("GRAND TOTAL||440.00||100.00||540.00", Row(w, "GRAND TOTAL"))
         Assert.Equal("Monthly Comparison For All HQtr|PMS|3", Pushed(0))
     End Sub
 
     <Theory>
     <InlineData("MSR-ASM WISE", "MSR ONE|340|100|440", "GRAND TOTAL|440.00|100.00|540.00")>
     <InlineData("ASM", "PARACIP|40|400.00|0|0.00|40|400.00", "GRAND TOTAL||400.00||300.00||700.00")>
-    <InlineData("RSM", "VITAMAX|7|140.00|0|0.00|7|140.00", "RSM TOTAL|67.00|740.00|0.00|0.00|67.00|740.00")>
+    <InlineData("RSM", "VITAMAX|7|140.00|0|0.00|7|140.00", "RSM TOTAL||740.00||0.00||740.00")>
     Public Sub R75_OtherLevels_ShowTheirOwnTargets(ByVal level As String, ByVal row1 As String, ByVal total As String)
         Dim w As ReportWindow = Run("TargetListing_Main", TargetDb(), Reports01To10Tests.Untick("1:" & level), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal(row1, Row(w, row1.Split("|"c)(0)))
@@ -107,7 +107,7 @@ Public Class Reports75To88Tests
     <InlineData("MSR", "PARACIP|20|200.00|10|100.00|30|300.00")>
     <InlineData("MSR-ASM WISE", "MSR ONE|340|100|440")>
     <InlineData("ASM", "GRAND TOTAL||400.00||300.00||700.00")>
-    <InlineData("RSM", "RSM TOTAL|67.00|740.00|0.00|0.00|67.00|740.00")>
+    <InlineData("RSM", "RSM TOTAL||740.00||0.00||740.00")>
     Public Sub R75_RangeEndingOnAnEarlierDayOfItsMonth_KeepsThatMonth(ByVal level As String, ByVal row1 As String)
         Dim w As ReportWindow = Run("TargetListing_Main", TargetDb(), Reports01To10Tests.Untick("1:" & level), Dates("15/04/2019", "10/05/2019"), Pick())
         Assert.Equal(row1, Row(w, row1.Split("|"c)(0)))
@@ -116,7 +116,7 @@ Public Class Reports75To88Tests
     <Fact>
     Public Sub R75_TickedHQAndAmountByRate_ShowOnlyThatHQAtQuantityTimesRate()
         Dim w As ReportWindow = Run("TargetListing_Main", TargetDb(), Pick(), Dates("01/04/2019", "31/05/2019"), Pick("2:PUNE", "3:TARGET AMT BY RATE"))
-        Assert.Equal("COUGHEX|3|150.00|0.00|0.00|3|150.00", Row(w, "COUGHEX"))
+        Assert.Equal("COUGHEX|3|150.00|0|0.00|3|150.00", Row(w, "COUGHEX"))
         Assert.DoesNotContain("NASHIK", GridText(w))
         Assert.DoesNotContain("GRAND TOTAL", GridText(w))
     End Sub
