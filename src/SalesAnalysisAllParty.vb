@@ -171,8 +171,8 @@ Partial Public Class PmsMGTReportNet4
                 rsvc1 = rsvc1 + 1
             End If
 
-            Call ReturnDate(cdt1, Date.MinValue, Date.MinValue)
-            Call ReturnDate(PRptStartDate.AddDays(-1), Date.MinValue, Date.MinValue)
+            Call ReturnDate(cdt1, PRptStartDate, Date.MinValue)
+            Call ReturnDate(PRptStartDate.AddDays(-1), PRptStartDate, endmth)
 
             varstdate = PRptStartDate
             tmpdate = endmth
@@ -221,9 +221,10 @@ Partial Public Class PmsMGTReportNet4
 
                     If rsp.State = 1 Then rsp.Close()
                     inpop1 = 0
-                    s = "select sum(amount) as m7 from inventory where ((dateofinventory between # " & p_Dt1 & "# and # " & p_Dt2 & "#  ) and pcode =" & LTrim(RTrim(Str(pccode))) & " AND PCODE IN(" & P_TPROD1 & ")) "
+                    ' Opening stock is the inventory counted in the month before cdt1's month.
+                    s = "select sum(amount) as m7 from inventory where ((dateofinventory between ? and ?  ) and pcode =" & LTrim(RTrim(Str(pccode))) & " AND PCODE IN(" & P_TPROD1 & ")) "
 
-                    rsp.Open(s, Mainstrcnn, 3)
+                    rsp = OpenDateRangeRecordset(Mainstrcnn, s, varstdate, tmpdate, 1)
 
                     stkpcs = 0
                     stkwsp = 0

@@ -66,4 +66,14 @@ Public Class Reports11To17Tests
         Dim rec As Object(,) = CType(LastResult, Collections.Specialized.ListDictionary)("2")
         Assert.Equal("0|1", rec(1, 7) & "|" & rec(1, 8))
     End Sub
+
+    <Fact>
+    Public Sub R17_OpeningStock_IsTheMonthBeforesCountAndFeedsTheSecondarySale()
+        Dim cs As String = TradeDb()
+        Exec(cs, "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (1, 11, #03/31/2019#, 25)",
+             "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (2, 11, #04/30/2019#, 20)")
+        Dim w As ReportWindow = Run("SalesAnalysisAllParty_mAIN", cs, Dates("01/04/2019", "31/05/2019"), Pick())
+        ' 25 counted in March, 100 sold, 20 counted in April: 105 sold on.
+        Assert.Equal("ALPHA MEDICALS, PUNE|0.00|25.00|100.00|100.00|100.00|20.00|105.00|0.00|60.00|40.00", Row(w, "ALPHA MEDICALS, PUNE"))
+    End Sub
 End Class
