@@ -112,7 +112,8 @@ Partial Public Class PmsMGTReportNet4
 			
 			' This first pass only counts the periods in the range, so that the per-period arrays
 			' can be sized before any data is read. When fyeardetail has a row for the month, the
-			' cursor jumps to that row's todate, so a period spanning many days counts once.
+			' cursor jumps forward to that row's todate, so a period spanning many days counts once.
+			' Days of the month after that todate keep the cursor where it is and walk on.
 			p_SpFdate = cdt1
 			p_SpTodate = cdt2
 			Do Until p_SpFdate > p_SpTodate
@@ -123,7 +124,7 @@ Partial Public Class PmsMGTReportNet4
 				p_Rcd1 = rs_Ichk.RecordCount
 				If p_Rcd1 > 0 Then
 					FMonth2 = Format(rs_Ichk.Fields("month").Value, "MMM yy")
-					p_SpFdate = rs_Ichk.Fields("todate").Value
+					If rs_Ichk.Fields("todate").Value > p_SpFdate Then p_SpFdate = rs_Ichk.Fields("todate").Value
 				Else
 					FMonth2 = Format(p_SpFdate, "MMM yy")
 				End If
@@ -189,7 +190,7 @@ Partial Public Class PmsMGTReportNet4
 				p_Rcd1 = rs_Ichk.RecordCount
 				If p_Rcd1 > 0 Then
 					FMonth2 = Format(rs_Ichk.Fields("month").Value, "MMM yy")
-					p_SpFdate = rs_Ichk.Fields("todate").Value
+					If rs_Ichk.Fields("todate").Value > p_SpFdate Then p_SpFdate = rs_Ichk.Fields("todate").Value
 				Else
 					FMonth2 = Format(p_SpFdate, "MMM yy")
 				End If

@@ -39,9 +39,10 @@ Partial Public Class PmsMGTReportNet4
             Dim foc As Object = rsRes.RecordCount
             If foc > 0 Then
                 arrtype = Format(rsRes.Fields("month").Value, "MMM yy")
-                ' Jumping to the period's todate skips the rest of that period. The day added at
-                ' the bottom then lands on the first day after it.
-                gsdate = rsRes.Fields("todate").Value
+                ' Jumping forward to the period's todate skips the rest of that period. The day
+                ' added at the bottom then lands on the first day after it. A day of the month
+                ' after that todate stays, so the walk goes on.
+                If rsRes.Fields("todate").Value > gsdate Then gsdate = rsRes.Fields("todate").Value
             Else
                 arrtype = Format(gsdate, "MMM yy")
             End If
@@ -89,7 +90,7 @@ Partial Public Class PmsMGTReportNet4
             Dim foc As Object = rsRes.RecordCount
             If foc > 0 Then
                 arrtype = Format(rsRes.Fields("month").Value, "MMM yy")
-                gsdate = rsRes.Fields("todate").Value
+                If rsRes.Fields("todate").Value > gsdate Then gsdate = rsRes.Fields("todate").Value
             Else
                 arrtype = Format(gsdate, "MMM yy")
             End If

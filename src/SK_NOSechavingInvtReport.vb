@@ -77,7 +77,7 @@ Partial Public Class PmsMGTReportNet4
             Cr = cr_sdt.RecordCount
             If Cr > 0 Then
                 p_month1 = Format(cr_sdt.Fields("month").Value, "MMM yy")
-                dt = cr_sdt.Fields("todate").Value
+                If cr_sdt.Fields("todate").Value > dt Then dt = cr_sdt.Fields("todate").Value
             Else
                 p_month1 = Format(dt, "MMM yy")
             End If
@@ -129,7 +129,7 @@ Partial Public Class PmsMGTReportNet4
             Cr = cr_sdt.RecordCount
             If Cr > 0 Then
                 p_month1 = Format(cr_sdt.Fields("month").Value, "MMM yy")
-                dt = cr_sdt.Fields("todate").Value
+                If cr_sdt.Fields("todate").Value > dt Then dt = cr_sdt.Fields("todate").Value
             Else
                 p_month1 = Format(dt, "MMM yy")
             End If

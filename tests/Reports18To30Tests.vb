@@ -188,6 +188,36 @@ Public Class Reports18To30Tests
         Assert.Contains("BETA PHARMA|0.00|0.00|0.00|0.00|0.00|0.00|0.00|0.00|200.00|", grid)
     End Sub
 
+    ''' <summary>
+    ''' Runs a report body on a thread of its own, in a window of its own, and gives back the grid's
+    ''' text; fails if the body has not ended within a minute.
+    ''' </summary>
+    Friend Shared Function GridWithinAMinute(ByVal body As Action(Of ReportWindow)) As String
+        Dim grid As String = Nothing
+        Dim worker As New Threading.Thread(Sub()
+                                               Using w As New ReportWindow
+                                                   w.Show()
+                                                   body(w)
+                                                   grid = GridText(w)
+                                               End Using
+                                           End Sub) With {.IsBackground = True}
+        worker.Start()
+        Assert.True(worker.Join(60000), "the report never ended")
+        Return grid
+    End Function
+
+    <Fact>
+    Public Sub R23_PeriodsEndingBeforeTheMonthEnds_EndTheReport()
+        ' Each period runs from the 26th to the 25th; the range ends on the 31st, after May's period.
+        Dim cs As String = Db()
+        Exec(cs, "INSERT INTO fyeardetail (fdate, month, todate) VALUES (#03/26/2019#, #04/01/2019#, #04/25/2019#)",
+             "INSERT INTO fyeardetail (fdate, month, todate) VALUES (#04/26/2019#, #05/01/2019#, #05/25/2019#)")
+        ' The stock counted on 30/04 falls in May's period.
+        Const alpha As String = "ALPHA MEDICALS|0.00|100.00|0.00|100.00|0.00|100.00|0.00|0.00|40.00|30.00|10.00|10.00|0.00|60.00|"
+        Assert.Contains(alpha, GridWithinAMinute(Sub(w) Call New PmsMGTReportNet4.PmsMGTReportNet4().SK_CommonReport(w, cs, "04/01/2019", "05/31/2019", #4/1/2019#, #5/31/2019#, 1, "PUNE", "ADMIN")))
+        Assert.Contains(alpha, GridWithinAMinute(Sub(w) Call New PmsMGTReportNet4.PmsMGTReportNet4().SK_CommonReport_g160318(w, cs, "04/01/2019", "05/31/2019", #4/1/2019#, #5/31/2019#, 1, "PUNE", "ADMIN")))
+    End Sub
+
     <Fact>
     Public Sub R24_SaleVsSampleHQtrWise_ShowsSaleBesideSample()
         Dim w As ReportWindow = Run("SK_SaleVsSampleReport_mAIN", Db(), April(), Pick("1:PUNE"))

@@ -205,6 +205,16 @@ Public Class Reports31To48Tests
     End Sub
 
     <Fact>
+    Public Sub R34_PeriodsEndingBeforeTheMonthEnds_EndTheReport()
+        ' Each period runs from the 26th to the 25th; the range ends on the 31st, after May's period.
+        Dim cs As String = NoSecDb()
+        Exec(cs, "INSERT INTO fyeardetail (fdate, month, todate) VALUES (#03/26/2019#, #04/01/2019#, #04/25/2019#)",
+             "INSERT INTO fyeardetail (fdate, month, todate) VALUES (#04/26/2019#, #05/01/2019#, #05/25/2019#)")
+        Dim grid As String = Reports18To30Tests.GridWithinAMinute(Sub(w) Call New PmsMGTReportNet4.PmsMGTReportNet4().SK_NOSechavingInvtReport(w, cs, "04/01/2019", "05/31/2019", #4/1/2019#, #5/31/2019#, 1, "", "", "1", New Object() {1, Nothing}, 100, "ADMIN"))
+        Assert.Contains("PRODUCT / HQtr|Apr 19(SEC)|AMT|Apr 19(INVT)|AMT|May 19(SEC)|AMT|May 19(INVT)|AMT|", grid)
+    End Sub
+
+    <Fact>
     Public Sub R36_MonthlyComparisonForHQtr_ShowsEachHQtrsProductsByMonth()
         Dim w As ReportWindow = Run("CompProductWiseSaleReportDistrict_mAIN", SalesDb(), Dates("01/04/2019", "31/05/2019"), Pick("1:SALE", "2:PUNE", "2:SURAT"))
         Assert.Equal("Monthly Past Budget Analysis Of HQtr From : 01/04/19 To 31/05/19", w.Label3.Text)
