@@ -379,6 +379,17 @@ Partial Public Class PmsMGTReportNet4
 
                         .MSHFlexGrid1.Rows = .MSHFlexGrid1.Rows + 1
                         str3 = str3 + 1
+                    Else
+                        ' A lone party gets no TOTAL row, but still counts in the grand total.
+                        I = I + Val((myTransRs1.RecordCount))
+                        TotRed = TotRed + GrossTotal
+                        Qty15MTotal = Qty15MTotal + M10Total
+                        QtyTotal = QtyTotal + M5Total
+                        CCRate = CCRate + M6Total
+                        TotSDVAL = TotSDVAL + M8Total
+                        TotSDQTY = TotSDQTY + M9Total
+                        NetCCQty = NetCCQty + M11Total
+                        GTotSDVAL = GTotSDVAL + TotMrgnVal
                     End If
 
                 End If

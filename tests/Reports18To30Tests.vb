@@ -372,4 +372,11 @@ Public Class Reports18To30Tests
         Assert.Contains("TOTAL|2|340.00|340.00|196.00|144.00|42.35|0.00|340.00|73.47|144.00|", grid)
         Assert.NotNull(LastResult)
     End Sub
+
+    <Fact>
+    Public Sub R30_AHeadQtrWithOneParty_CountsInTheGrandTotal()
+        ' NASHIK's lone party, GAMMA, has no TOTAL row of its own but adds to PUNE's two.
+        Dim w As ReportWindow = Run("ProfitHeadQtrWise_mAIN", Db(), April(), Pick())
+        Assert.Contains("GRAND TOTAL|3|460.00|460.00|282.00|178.00|38.70|0.00|460.00|63.12|178.00|", GridText(w))
+    End Sub
 End Class
