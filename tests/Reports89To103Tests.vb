@@ -291,4 +291,14 @@ Public Class Reports89To103Tests
         Assert.Equal("HQtr|Apr 19|May 19|1st Qtr|TOTAL", Row(w, "HQtr"))
         Assert.Equal("PUNE|100.00|0.00|100.00|100.00", Row(w, "PUNE"))
     End Sub
+
+    <Fact>
+    Public Sub R103_Collection_AsksForTheHQtrs()
+        ' A type with no dialog of its own still asks for the HQtrs; ALPHA of PUNE paid 60 in April.
+        Dim cs As String = Db()
+        Exec(cs, "UPDATE moneydetail SET dramount = 0")
+        Dim w As ReportWindow = Run("SK_QuarterlySaleReport", cs, Untick("1:COLLECTION"), Dates("01/04/2019", "31/05/2019"), Pick("1:PUNE"))
+        Assert.Equal("MONTH|PUNE|TOTAL", Row(w, "MONTH"))
+        Assert.Equal("Apr 19|60.00|60.00", Row(w, "Apr 19"))
+    End Sub
 End Class
