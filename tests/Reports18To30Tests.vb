@@ -370,13 +370,8 @@ Public Class Reports18To30Tests
         ' Sale 50 and transfer 70; cost 1 x 30 + 7 x 8 = 86.
         Assert.Contains("GAMMA STORES|NASHIK|120.00|120.00|86.00|34.00|28.33|0.00|120.00|39.53|34.00|", grid)
         Assert.Contains("TOTAL|2|340.00|340.00|196.00|144.00|42.35|0.00|340.00|73.47|144.00|", grid)
-        Assert.NotNull(LastResult)
-    End Sub
-
-    <Fact>
-    Public Sub R30_AHeadQtrWithOneParty_CountsInTheGrandTotal()
         ' NASHIK's lone party, GAMMA, has no TOTAL row of its own but adds to PUNE's two.
-        Dim w As ReportWindow = Run("ProfitHeadQtrWise_mAIN", Db(), April(), Pick())
-        Assert.Contains("GRAND TOTAL|3|460.00|460.00|282.00|178.00|38.70|0.00|460.00|63.12|178.00|", GridText(w))
+        Assert.Contains("GRAND TOTAL|3|460.00|460.00|282.00|178.00|38.70|0.00|460.00|63.12|178.00|", grid)
+        Assert.NotNull(LastResult)
     End Sub
 End Class
