@@ -69,6 +69,7 @@ Partial Public Class PmsMGTReportNet4
             Dim Strscheme As Object
 
             If LTrim(RTrim(P_TLblno)) <> "" Then
+                Rtype = 1
 
                 StrMsrSummary5 = ("SELECT '2' As Type1,'1' As Type,msr.msrname As MSR,asm.asmname As ASM,rsm.rsmname As RSM,dsm.dsmname As DSM,Sale.Invdate As Invdate,Format(Sale.Invdate,'MMM yy') As Smonth" & _
                                  ",Sum(Saledetail.quantity*Saledetail.Rate-Saledetail.discount) AS Amt,partysharedetail.msrper As Per,'0' As Status,ProdLevel4.Sname As PCategory" & _

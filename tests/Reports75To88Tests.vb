@@ -248,6 +248,19 @@ Public Class Reports75To88Tests
         Assert.Equal("GRAND TOTAL|430.00|0.00|20.00|0.00|20.00", Row(w, "GRAND TOTAL"))
     End Sub
 
+    <Fact>
+    Public Sub R82_g190318_CategoriesPicked_HeadEachCategory()
+        Dim cs As String = SaleCreditDb()
+        Exec(cs,
+             "INSERT INTO prodlevel1 (sno, sname) VALUES (1, 'PHARMA')",
+             "INSERT INTO prodlevel2 (sno, sname, level1no) VALUES (1, 'TABLETS', 1)",
+             "INSERT INTO prodlevel3 (sno, sname, level2no) VALUES (1, 'GENERAL', 1)",
+             "INSERT INTO prodlevel4 (sno, sname, level3no) VALUES (1, 'PAIN', 1)",
+             "INSERT INTO levelproducts (levelno, pno1) VALUES (1, 1)")
+        Dim w As ReportWindow = Run("Sk_MSRWiseSaleCredit_100210_Main_g190318", cs, Dates("01/04/2019", "31/05/2019"), Pick("check1"), Pick("4:PAIN"))
+        Assert.Contains("MSR ONE||||||" & vbLf & "PAIN||||||" & vbLf & "Apr 19|60.00|0.00|12.00|0.00|12.00|", GridText(w))
+    End Sub
+
     <Theory>
     <InlineData("Sk_MSRWiseSaleCredit_100210_Main")>
     <InlineData("Sk_MSRWiseSaleCredit_100210_Main_g190318")>
