@@ -353,6 +353,20 @@ Partial Public Class PmsMGTReportNet4
                                 mRs1 = Nothing
                             End If
 
+                            ' Opening stock is the count dated in the month before, closing stock the count dated in this month.
+                            Dim invSql As String = "Select Sum(Inventorydetail.Quantity) As Qty, Sum(Inventorydetail.Quantity * Inventorydetail.Rate) As Amount " & _
+                            "From Inventory,Inventorydetail,Party " & _
+                            "Where Inventory.Inventoryno = Inventorydetail.Inventoryno And Inventory.Pcode = Party.Pcode And Val(Party.Partydistrict) = ? And " & _
+                            "Val(Inventorydetail.Pno) = ? And "
+                            mRs1 = AsmOpenStaticRecordset(cn, invSql & "Format(DateAdd('m', 1, Inventory.dateofinventory),'MMM yy') = ?", New List(Of Object) From {CDbl(curDist), Val(pCode), P_GMonth(s) & ""})
+                            nSale4 = Val(mRs1.Fields("Qty").Value & "")
+                            sVal4 = Format(Val(mRs1.Fields("Amount").Value & ""), "########0.00")
+                            mRs1.Close()
+                            mRs1 = AsmOpenStaticRecordset(cn, invSql & "Format(Inventory.dateofinventory,'MMM yy') = ?", New List(Of Object) From {CDbl(curDist), Val(pCode), P_GMonth(s) & ""})
+                            nSale5 = Val(mRs1.Fields("Qty").Value & "")
+                            sVal5 = Format(Val(mRs1.Fields("Amount").Value & ""), "########0.00")
+                            mRs1.Close()
+
                             Dim Secval, netval As Double
                             netval = Val(nSales) - Val(nSale3)
                             Secval = Val(sval) - Val(sVal3)

@@ -274,7 +274,7 @@ Public Class Reports49To61Tests
         Dim w As ReportWindow = Run("SK_PrimarySecSaleHQRWise_MAIN", ShareDb(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("HQtr WISE PRY/SEC SALE FROM : 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.StartsWith("HQtr / PRODUCT NAME|PRIMARY(APR 19)|NET SALE|SEC SALE|PRIMARY(MAY 19)|", Row(w, "HQtr / PRODUCT NAME"))
-        Assert.StartsWith("PARACIP|10|10|10|0|0|0|", Row(w, "PARACIP"))
+        Assert.StartsWith("PARACIP|10|10|6|0|0|4|", Row(w, "PARACIP"))
         Assert.EndsWith("|10|10|10|100.00", Row(w, "PARACIP"))
         Assert.StartsWith("COUGHEX|0|0|0|5|5|5|", Row(w, "COUGHEX"))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
