@@ -259,6 +259,7 @@ Public Class Reports49To61Tests
         Assert.Equal("MAHARASHTRA|40.00|150.00|190.00", Row(w, "MAHARASHTRA"))
         Assert.Equal("GRAND TOTAL :|40.00|230.00|270.00", Row(w, "GRAND TOTAL :"))
         Assert.Equal(2, CType(LastResult, Collections.Specialized.ListDictionary).Count)
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
