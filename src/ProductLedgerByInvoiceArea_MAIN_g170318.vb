@@ -3,7 +3,7 @@ Partial Public Class PmsMGTReportNet4
     ''' Sets the report period, lets the user pick sales areas, records the request on DispStack for
     ''' redisplay, then opens the ledger.
     ''' </summary>
-    Sub ProductLedgerByInvoiceArea_MAIN_g170318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Sub ProductLedgerByInvoiceArea_MAIN_g170318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         On Error Resume Next
         Dim cn As New ADODB.Connection : ADOStrcnn = constring : cn.Open(constring)
         cdt1 = cddt1 : cdt2 = cddt2

@@ -7,7 +7,7 @@ Imports System.Drawing.Printing
 Partial Public Class PmsMGTReportNet4
 
     Public Sub SK_AreawiseSaleVsSampleReport_mAIN_g160318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, _
-    ByVal DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    ByRef DispStack As Object, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         ' Any failing statement is skipped and execution continues with the next one, so a failed
         ' query or grid read does not stop the routine.
         On Error Resume Next

@@ -4,7 +4,7 @@ Partial Public Class PmsMGTReportNet4
     ''' Settles the period, lets the user pick states and a summary or detail layout, records the
     ''' choice in the report history and opens the sale-type collection report.
     ''' </summary>
-    Sub SK_SaletypeCollection_MAIN_g210318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Sub SK_SaletypeCollection_MAIN_g210318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Object, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Object, ByVal DispRecord As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         On Error Resume Next
         Dim dfrom, dto, qstring, adc1, adt2, i, temp, opt, si, dclaim As Object
         Dim SelstateINV, Groupstate, standard, width, criteria, options As Object

@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 Partial Public Class PmsMGTReportNet4
     Public Sub SK_StatewiseSampReport_mAIN_g170318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, _
                           ByVal cddt1 As Date, ByVal cddt2 As Date, _
-                          ByVal DispStack As Object, ByVal DispRecord(,) As Object, _
+                          ByRef DispStack As Object, ByVal DispRecord(,) As Object, _
                           ByVal LoginOperator As String, _
                           Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", _
                           Optional ByVal letterformat As Integer = 0)

@@ -298,7 +298,7 @@ Partial Public Class PmsMGTReportNet4
     ''' Opens a connection, settles the date range, shows the filter dialog, records the request
     ''' in DispRecord and runs the report.
     ''' </summary>
-    Sub SalesAnalysisAllHeadQtr_mAIN_G140318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByVal DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
+    Sub SalesAnalysisAllHeadQtr_mAIN_G140318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, ByVal cddt1 As Date, ByVal cddt2 As Date, ByRef DispStack As Integer, ByVal DispRecord(,) As Object, ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
         On Error Resume Next
         Dim cmd As Object, K
 
@@ -380,8 +380,8 @@ Partial Public Class PmsMGTReportNet4
             ' The report call below takes the connection string, not Con.
             Con.Close()
 
-            ' DispStack is passed by value, so the caller does not see this increment. The
-            ' DispRecord entries are still written into the caller's array.
+            ' DispStack is passed by reference, so the caller sees this increment, and the
+            ' DispRecord entries are written into the caller's array.
             DispStack = DispStack + 1
             ' Slot layout: 0 title, 1 form, 2 connection string, 3 and 4 formatted dates, 5
             ' and 6 dates as text, 7 selection K.

@@ -2,7 +2,7 @@ Partial Public Class PmsMGTReportNet4
 
     Public Sub SalesAnalysisHead_mAIN_G140318(ByVal myform As Object, ByVal constring As String, ByVal UseReportDateUniv As Boolean, _
                                        ByVal cddt1 As Date, ByVal cddt2 As Date, _
-                                       ByVal DispStack As Integer, ByVal DispRecord As Object(,), _
+                                       ByRef DispStack As Integer, ByVal DispRecord As Object(,), _
                                             ByVal LoginOperator As String, Optional ByVal RptMenuPath As String = "", _
                                             Optional ByVal RptLegend As String = "", Optional ByVal letterformat As Integer = 0)
 

@@ -76,6 +76,7 @@ Public Class Reports18To30Tests
         Assert.Equal("Sales Analysis Monthly For H. Qtr From Apr. 2019 To May. 2019", w.Label3.Text)
         Assert.Contains("|NASHIK    2|", grid)
         Assert.Contains("G Total|7.00|390.00|30.00|360.00|10.00|60.00|390.00|", grid)
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
@@ -110,6 +111,7 @@ Public Class Reports18To30Tests
         Dim w As ReportWindow = Run("SalesAnalysisAllHeadQtr_mAIN_G140318", Db(), April(), Pick("1:TRANSEROUT"))
         Assert.Equal("Sales Analysis For All H. Qtr. From 01/04/2019 To 31/05/2019", w.Label3.Text)
         Assert.Contains("Total-3||460.00|460.00|10.00|60.00|390.00|", GridText(w))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
@@ -342,6 +344,7 @@ Public Class Reports18To30Tests
         Dim w As ReportWindow = Run("SK_StatewiseSampReport_mAIN_g170318", Db(), April(), Pick("1:GUJARAT"))
         Assert.Contains("PARACIP SMP|0|2|2|", GridText(w))
         Assert.DoesNotContain("MAHARASHTRA", GridText(w))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>

@@ -250,6 +250,7 @@ Public Class Reports49To61Tests
         Assert.Equal("Sale Type Collection From 01/04/19 To 31/05/19", w.Label3.Text)
         Assert.Equal("ALPHA MEDICALS|60.00|0.00|60.00", Row(w, "ALPHA MEDICALS"))
         Assert.Equal("AREA TOTAL|60.00|100.00|160.00", Row(w, "AREA TOTAL"))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>

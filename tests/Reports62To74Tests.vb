@@ -317,6 +317,7 @@ Public Class Reports62To74Tests
         Dim w As ReportWindow = Run("ProductLedgerByInvoiceHead_MAIN_g170318", Db(), Dates("01/04/2019", "30/06/2019"), Pick())
         Assert.Equal("2|15/05/19|GAMMA STORES|250.00||5|", Row(w, "GAMMA STORES"))
         Assert.Equal("|Total|3|430.00|12|5|4", Row(w, "Total"))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>

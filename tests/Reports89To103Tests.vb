@@ -159,6 +159,7 @@ Public Class Reports89To103Tests
         Dim w As ReportWindow = Run("SK_AreawiseSaleVsSampleReport_mAIN_g160318", Db(), Dates("01/04/2019", "31/05/2019"), Pick())
         Assert.Equal("AREA TOTAL||10|5|5|0|15|5|33.33", Row(w, "AREA TOTAL"))
         Assert.Equal("GRAND TOTAL||10|5|9|0|19|5|26.32", Row(w, "GRAND TOTAL"))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
@@ -214,6 +215,7 @@ Public Class Reports89To103Tests
         Dim w As ReportWindow = Run("ProductLedgerByInvoiceArea_MAIN_g170318", Db(), Dates("01/04/2019", "31/05/2019"), Pick("1:WEST MH", "2:BATCH WISE DETAIL"))
         Assert.Equal("|Total|2|350.00|10|5", Row(w, "Total"))
         Assert.Equal("2|COUGHEX|B1|5||", Row(w, "COUGHEX"))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
