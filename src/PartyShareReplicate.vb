@@ -130,8 +130,12 @@ Partial Public Class PmsMGTReportNet4
         rsItax.Open("select partyshare.* from partyshare", con_tran, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
         rsSalesitax.Open("select partysharedetail.* from partysharedetail", con_tran, ADODB.CursorTypeEnum.adOpenDynamic, ADODB.LockTypeEnum.adLockOptimistic)
 
-        ' Each header is copied under a new sno counted from 1. IncVal rises twice per header, so
-        ' the copies get 1, 3, 5 and so on, whatever the source numbers were.
+        ' Each header is copied under a new sno counted on from the highest sno in partyshare, as
+        ' details are found by sno alone. IncVal rises twice per header, so with 9 the highest the
+        ' copies get 10, 12, 14 and so on, whatever the source numbers were.
+        rstmp1.Open("select max(sno) as maxsno from partyshare", con_tran, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockUnspecified)
+        IncVal = Val(rstmp1.Fields("maxsno").Value & "")
+        rstmp1.Close()
         Do While Not rsMain.EOF()
             IncVal = IncVal + 1
             rsItax.AddNew()

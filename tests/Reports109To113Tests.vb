@@ -63,9 +63,13 @@ Public Class Reports109To113Tests
     <Fact>
     Public Sub R109_PartyShareReplicate_CopiesTheMonthsSharesIntoTheTargetMonth()
         Dim cs As String = MasterDb()
+        Exec(cs, "INSERT INTO partyshare (sno, pcode, sdate, noitem, totalper) VALUES (1, 12, #03/15/2019#, 1, 100)",
+             "INSERT INTO partysharedetail (sno, sdate, partycode, msrno, msrper) VALUES (1, #03/15/2019#, 12, 1, 100)")
         Run("PartyShareReplicate", cs, Dates("01/04/2019", "01/05/2019"))
-        Assert.Equal("1|11|2|100" & vbLf & "3|13|1|100" & vbLf, Rows(cs, "select sno, pcode, noitem, totalper from partyshare where sdate = #05/01/2019# order by sno"))
-        Assert.Equal("1|11|1|60" & vbLf & "1|11|2|40" & vbLf & "3|13|2|100" & vbLf, Rows(cs, "select sno, partycode, msrno, msrper from partysharedetail where sdate = #05/01/2019# order by sno, msrno"))
+        Assert.Equal("10|11|2|100" & vbLf & "12|13|1|100" & vbLf, Rows(cs, "select sno, pcode, noitem, totalper from partyshare where sdate = #05/01/2019# order by sno"))
+        Assert.Equal("10|11|1|60" & vbLf & "10|11|2|40" & vbLf & "12|13|2|100" & vbLf, Rows(cs, "select sno, partycode, msrno, msrper from partysharedetail where sdate = #05/01/2019# order by sno, msrno"))
+        ' The reports find a month's details by the sno of its headers: March's share is not among May's.
+        Assert.Equal("3" & vbLf, Rows(cs, "select count(*) from partysharedetail where sno in (select sno from partyshare where sdate = #05/01/2019#)"))
         Assert.Equal(2, Messages.Count)
     End Sub
 
