@@ -457,10 +457,11 @@ Partial Public Class PmsMGTReportNet4
 
         Next k
 
-        If qrytype = 1 Then
+        ' With months in rows, column 1 holds the first district, whose name the amount loop reads.
+        If qrytype = 1 And Val(hqflg) > 0 Then
             myform.MSHFlexGrid1.set_TextMatrix(0, 1, "TOTAL")
         End If
-        If qrytype = 6 Then
+        If qrytype = 6 And Val(hqflg) > 0 Then
             myform.MSHFlexGrid1.set_TextMatrix(0, 1, "TOTAL")
         End If
 

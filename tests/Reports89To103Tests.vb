@@ -288,6 +288,13 @@ Public Class Reports89To103Tests
     End Sub
 
     <Fact>
+    Public Sub R103_TargetWithMonthsInRows_KeepsTheFirstHQtrsColumn()
+        Dim w As ReportWindow = Run("SK_QuarterlySaleReport", Db(), Pick(), Dates("01/04/2019", "31/05/2019"), Pick("text=2"))
+        Assert.Equal("MONTH|PUNE|TOTAL", Row(w, "MONTH"))
+        Assert.Equal("Apr 19|400.00|400.00", Row(w, "Apr 19"))
+    End Sub
+
+    <Fact>
     Public Sub R103_HQtrInRow_PutsTheMonthsInColumns()
         Dim w As ReportWindow = Run("SK_QuarterlySaleReport", Db(), Untick("1:SALE"), Dates("01/04/2019", "31/05/2019"), Pick("text=2", "check1"))
         Assert.Equal("HQtr|Apr 19|May 19|1st Qtr|TOTAL", Row(w, "HQtr"))
