@@ -422,7 +422,12 @@ Partial Public Class PmsMGTReportNet4
                         frm1.MSHFlexGrid1.Col = 0
                         frm1.MSHFlexGrid1.CellBackColor = Color.Yellow
 
+                        ' The new MSR's first category and product start their own rows, even
+                        ' when their names equal the previous MSR's last ones.
                         CUMTotalR = 0
+                        CUMTotal = 0
+                        tmpstrlevpro = ""
+                        tmpPchk = ""
                         GrandTotr = GrandTotr + 1
 
                         ' arr (MSR totals) and SumAmtPM (group totals) are cleared here.

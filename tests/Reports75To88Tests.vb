@@ -93,6 +93,17 @@ Public Class Reports75To88Tests
         Assert.Equal("Monthly Comparison For All HQtr|PMS|3", Pushed(0))
     End Sub
 
+    <Fact>
+    Public Sub R75_NextMsrsFirstProductNamedAsTheLastOne_GetsItsOwnRow()
+        Dim cs As String = CategoryDb()
+        Exec(cs, "INSERT INTO targetdetail (targetno, pno, quantity, rate, amount) VALUES (3, 1, 5, 10, 50)")
+        Dim w As ReportWindow = Run("TargetListing_Main", cs, Pick(), Dates("01/04/2019", "31/05/2019"), Pick())
+        Assert.Contains("HEAD QT NASHIK|||||||" & vbLf & "PARACIP|5|50.00|0|0.00|5|50.00|", GridText(w))
+        ' By category, the next MSR's first category gets its heading too.
+        w = Run("TargetListing_Main", cs, Pick(), Dates("01/04/2019", "31/05/2019"), Pick("check1"), Pick("4:PAIN"))
+        Assert.Contains("HEAD QT NASHIK|||||||" & vbLf & "PAIN|||||||" & vbLf & "PARACIP|5|50.00|0|0.00|5|50.00|", GridText(w))
+    End Sub
+
     <Theory>
     <InlineData("MSR-ASM WISE", "MSR ONE|340|100|440", "GRAND TOTAL|440.00|100.00|540.00")>
     <InlineData("ASM", "PARACIP|40|400.00|0|0.00|40|400.00", "GRAND TOTAL||400.00||300.00||700.00")>
