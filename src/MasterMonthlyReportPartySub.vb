@@ -258,7 +258,9 @@ Partial Public Class PmsMGTReportNet4
                     sMonth = .Fields("sMonth").Value
 
                     'GET COLNO
+                    ' Each month takes the stock carried in d as its opening stock.
                     If sMonth <> lastsMonth Then
+                        d2 = 0
 
 
                         For i = 1 To myform.MSHFlexGrid1.get_Cols() - 1
@@ -284,9 +286,11 @@ Partial Public Class PmsMGTReportNet4
                     If d1 > 0 Then
                         'GET AMT CODE STARTS
 
+                        ' The first secondary-sale row of a month takes in the opening stock
+                        ' carried in d, which is added: taken off a row that is subtracted.
                         If .Fields("Type1").Value = 5 Then
                             If d2 = 0 Then
-                                If .Fields("Type2").Value = "D" Then amt = Val(amt) - Val(d) Else amt = Val(amt) + Val(d)
+                                If .Fields("Type2").Value = "A" Then amt = Val(amt) + Val(d) Else amt = Val(amt) - Val(d)
                             End If
 
                             d2 = 5
@@ -340,31 +344,32 @@ Partial Public Class PmsMGTReportNet4
                         ElseIf .Fields("Type2").Value = "C" Then
 
                             ' "C" amounts are not shown. They only build up d until the party's
-                            ' first Type1 = 5 row.
+                            ' first Type1 = 5 row of a month column.
                             d = Val(d) + Val(amt)
 
 
-                        ' "D" rows are added like "A", and are also carried in d.
+                        ' "D" rows, the closing stock, are subtracted like "B", and are also
+                        ' carried in d as counted.
                         ElseIf .Fields("Type2").Value = "D" Then
 
-                            myform.MSHFlexGrid1.set_TextMatrix(rowno, d1, Val(myform.MSHFlexGrid1.get_TextMatrix(rowno, d1)) + Val(amt))
+                            myform.MSHFlexGrid1.set_TextMatrix(rowno, d1, Val(myform.MSHFlexGrid1.get_TextMatrix(rowno, d1)) - Val(amt))
                             myform.MSHFlexGrid1.set_TextMatrix(rowno, d1, Format(Val(myform.MSHFlexGrid1.get_TextMatrix(rowno, d1)), "########0.00"))
 
                             'LvLTotalcol
-                            LvL1Totalcol(d1 - 1) = Val(LvL1Totalcol(d1 - 1)) + Val(amt)
+                            LvL1Totalcol(d1 - 1) = Val(LvL1Totalcol(d1 - 1)) - Val(amt)
                             'LvLTotalqty
-                            LvL1Totalqty(d1 - 1) = Val(LvL1Totalqty(d1 - 1)) + Val(amt)
+                            LvL1Totalqty(d1 - 1) = Val(LvL1Totalqty(d1 - 1)) - Val(amt)
 
-                            d = Val(d) + Val(amt)
+                            d = Val(d) + Val(.Fields("Amount").Value & "")
                             totcol = myform.MSHFlexGrid1.get_Cols() - 1
 
-                            myform.MSHFlexGrid1.set_TextMatrix(rowno, totcol, Val(myform.MSHFlexGrid1.get_TextMatrix(rowno, totcol)) + Val(amt))
+                            myform.MSHFlexGrid1.set_TextMatrix(rowno, totcol, Val(myform.MSHFlexGrid1.get_TextMatrix(rowno, totcol)) - Val(amt))
                             myform.MSHFlexGrid1.set_TextMatrix(rowno, totcol, Format(Val(myform.MSHFlexGrid1.get_TextMatrix(rowno, totcol)), "########0.00"))
 
                             'LvLTotalcol
-                            LvL1Totalcol(totcol - 1) = Val(LvL1Totalcol(totcol - 1)) + Val(amt)
+                            LvL1Totalcol(totcol - 1) = Val(LvL1Totalcol(totcol - 1)) - Val(amt)
                             'LvLTotalqty
-                            LvL1Totalqty(totcol - 1) = Val(LvL1Totalqty(totcol - 1)) + Val(amt)
+                            LvL1Totalqty(totcol - 1) = Val(LvL1Totalqty(totcol - 1)) - Val(amt)
 
                         End If
 

@@ -360,15 +360,15 @@ Partial Public Class PmsMGTReportNet4
                 End If
             End If
 
-            ' In the secondary section, sales, transfers and credits are all Type2 'B' and are
-            ' subtracted. Current-month inventory (sSQL8, 'D') is added, and the previous month's
-            ' inventory (sql, 'C') is carried in through pMAmt.
-            sSQL3 = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM YY') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCr & vbCrLf & _
+            ' In the secondary section, sales and transfers are Type2 'A' and added, and credits
+            ' 'B' and subtracted. Current-month inventory (sSQL8, 'D') is the closing stock and is
+            ' subtracted, and the previous month's inventory (sql, 'C') is carried in through pMAmt.
+            sSQL3 = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM YY') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCr & vbCrLf & _
                     "As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail ON " & vbCr & vbCrLf & _
                     "Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On " & vbCr & vbCrLf & _
                     "Area.Stateno = State.Stateno) ON Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM YY') In (" & strMonth & ") And Area.Areaname In (" & A1 & ") GROUP BY Sale.Invdate, State.Statename, Area.Areaname"
 
-            sSQL2 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM YY') As sMonth,Format" & vbCr & vbCrLf & _
+            sSQL2 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM YY') As sMonth,Format" & vbCr & vbCrLf & _
                     "(Transferout.Invdate,'yyyyMM') As Sdate, State.Statename As Area, Area.Areaname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCr & vbCrLf & _
                     "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCr & vbCrLf & _
                     "Transferout.Pcode = Party.Pcode) LEFT JOIN ((district LEFT JOIN area ON district.areano = area.areano) LEFT JOIN State On Area.Stateno = State.Stateno) ON " & vbCr & vbCrLf & _
@@ -739,7 +739,9 @@ Partial Public Class PmsMGTReportNet4
                     ' The column is looked up only when the month changes. The header match
                     ' ignores case and surrounding spaces. A month with no matching header leaves
                     ' ColTot1 as it was.
+                    ' Each month takes the stock carried in pMAmt as its opening stock.
                     If smon <> stmpMonth Then
+                        TotCol1 = 0
                         For k = 1 To .MSHFlexGrid1.get_Cols() - 1
                             str1 = .MSHFlexGrid1.get_TextMatrix(0, k)
                             If LTrim(RTrim(UCase(smon))) = LTrim(RTrim(UCase(str1))) Then
@@ -760,13 +762,12 @@ Partial Public Class PmsMGTReportNet4
                     If ColTot1 > 0 Then
 
                         ' Secondary sale is the only section with a carried amount. The first
-                        ' in-range row of each area for section 5 takes the opening amount held in
-                        ' pMAmt into dblamt so that it is always taken off: added to a B row, which
-                        ' is subtracted, and taken from a D row, which is added. TotCol1 is reset
-                        ' only when a new area row starts, so this folding happens once per area.
+                        ' row of each month of an area for section 5 takes the opening stock held
+                        ' in pMAmt into dblamt so that it is always added: added to an A row, and
+                        ' taken from a B or D row, which is subtracted.
                         If rst.Fields("Type1").Value = 5 Then
                             If TotCol1 = 0 Then
-                                If rst.Fields("Type2").Value = "D" Then dblamt = Val(dblamt) - Val(pMAmt) Else dblamt = Val(dblamt) + Val(pMAmt)
+                                If rst.Fields("Type2").Value = "A" Then dblamt = Val(dblamt) + Val(pMAmt) Else dblamt = Val(dblamt) - Val(pMAmt)
                                 TotCol1 = 5
                                 pMAmt = 0
                             End If
@@ -819,23 +820,23 @@ Partial Public Class PmsMGTReportNet4
 
                                 Else
                                     If rst.Fields("Type2").Value = "D" Then
-                                        .MSHFlexGrid1.set_TextMatrix(Xrow, ColTot1, Val(.MSHFlexGrid1.get_TextMatrix(Xrow, ColTot1)) + Val(dblamt))
+                                        .MSHFlexGrid1.set_TextMatrix(Xrow, ColTot1, Val(.MSHFlexGrid1.get_TextMatrix(Xrow, ColTot1)) - Val(dblamt))
                                         .MSHFlexGrid1.set_TextMatrix(Xrow, ColTot1, Format(Val(.MSHFlexGrid1.get_TextMatrix(Xrow, ColTot1)), "########0.00"))
 
-                                        dtot(ColTot1 - 1) = Val(dtot(ColTot1 - 1)) + Val(dblamt)
-                                        maintot(ColTot1 - 1) = Val(maintot(ColTot1 - 1)) + Val(dblamt)
+                                        dtot(ColTot1 - 1) = Val(dtot(ColTot1 - 1)) - Val(dblamt)
+                                        maintot(ColTot1 - 1) = Val(maintot(ColTot1 - 1)) - Val(dblamt)
 
-                                        ' Current-month inventory is shown in the column and also
-                                        ' added to pMAmt.
-                                        pMAmt = Val(pMAmt) + Val(dblamt)
+                                        ' Current-month inventory is taken off the column and, as
+                                        ' counted, added to pMAmt for the next month.
+                                        pMAmt = Val(pMAmt) + Val(rst.Fields("Amount").Value & "")
 
                                         colstk = .MSHFlexGrid1.get_Cols() - 1
 
-                                        .MSHFlexGrid1.set_TextMatrix(Xrow, colstk, Val(.MSHFlexGrid1.get_TextMatrix(Xrow, colstk)) + Val(dblamt))
+                                        .MSHFlexGrid1.set_TextMatrix(Xrow, colstk, Val(.MSHFlexGrid1.get_TextMatrix(Xrow, colstk)) - Val(dblamt))
                                         .MSHFlexGrid1.set_TextMatrix(Xrow, colstk, Format(Val(.MSHFlexGrid1.get_TextMatrix(Xrow, colstk)), "########0.00"))
 
-                                        dtot(colstk - 1) = Val(dtot(colstk - 1)) + Val(dblamt)
-                                        maintot(colstk - 1) = Val(maintot(colstk - 1)) + Val(dblamt)
+                                        dtot(colstk - 1) = Val(dtot(colstk - 1)) - Val(dblamt)
+                                        maintot(colstk - 1) = Val(maintot(colstk - 1)) - Val(dblamt)
 
                                     End If
                                 End If

@@ -294,13 +294,13 @@ Partial Public Class PmsMGTReportNet4
             ' month's sale and transfer-out amounts.
             If CheckAreaHQTR = 1 Then NetSaleString2 = NetSaleString & " UNION ALL " & NetSaleCrString Else If CheckAreaHQTR = 2 Then NetSaleString2 = NetSaleString1 & " UNION ALL " & NetSaleCrString Else If CheckAreaHQTR = 3 Then NetSaleString2 = NetSaleString & " UNION ALL " & NetSaleString1 & " UNION ALL " & NetSaleCrString
 
-            SecondaryString = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCr & vbCrLf & _
+            SecondaryString = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth,Format(Sale.Invdate,'yyyyMM') " & vbCr & vbCrLf & _
                               "As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount FROM ((Sale LEFT JOIN Saledetail " & vbCr & vbCrLf & _
                               "ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON " & vbCr & vbCrLf & _
                               "Party.Partydistrict = district.districtno Where Format(Sale.Invdate,'MMM yy') In (" & PrMonth & ") And district.districtname In (" & SupplierName & ") GROUP BY " & vbCr & vbCrLf & _
                               "Sale.Invdate, area.areaname, district.districtname"
 
-            SecondaryString1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format" & vbCr & vbCrLf & _
+            SecondaryString1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth,Format" & vbCr & vbCrLf & _
                                "(Transferout.Invdate,'yyyyMM') As Sdate, area.areaname As Area, district.districtname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-" & vbCr & vbCrLf & _
                                "Transferoutdetail.discount) AS Amount FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On " & vbCr & vbCrLf & _
                                "Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno Where Format" & vbCr & vbCrLf & _
@@ -576,7 +576,9 @@ Partial Public Class PmsMGTReportNet4
                     ' The column search runs only when the month changes. ClDebit is set only on a
                     ' match, so after an HQ reset it stays 0 until a row's month is one of the
                     ' grid columns.
+                    ' Each month takes the stock carried in ClCredit as its opening stock.
                     If sMonth <> EMonth Then
+                        CrCols = 0
                         For J = 1 To .MSHFlexGrid1.get_Cols - 1
                             CrThis = .MSHFlexGrid1.get_TextMatrix(0, J)
                             If LTrim(RTrim(UCase(sMonth))) = LTrim(RTrim(UCase(CrThis))) Then
@@ -594,24 +596,25 @@ Partial Public Class PmsMGTReportNet4
                     End If
 
                     ' Type1 5 is the SEC SALE section. The first row of this section for an HQ
-                    ' that lands on a month column adds the carried ClCredit into I1 (or takes it
-                    ' from a D row, which is added) and then follows its own Type2 rule, so the
-                    ' opening stock is always taken off. Setting CrCols to 5 stops a second fold
-                    ' for that HQ. For example, a carried 500 followed by a B row of 200 subtracts
-                    ' 700 from that month's cell.
+                    ' in each month column adds the carried ClCredit into I1 of an A row (or takes
+                    ' it from a B or D row, which is subtracted) and then follows its own Type2
+                    ' rule, so the opening stock is always added. Setting CrCols to 5 stops a
+                    ' second fold in that month. For example, a carried 500 followed by an A row
+                    ' of 200 adds 700 to that month's cell.
                     If ClDebit > 0 Then
                         If RSTemp.Fields("Type1").Value = 5 Then
                             If CrCols = 0 Then
-                                If RSTemp.Fields("Type2").Value = "D" Then I1 = Val(I1) - Val(ClCredit) Else I1 = Val(I1) + Val(ClCredit)
+                                If RSTemp.Fields("Type2").Value = "A" Then I1 = Val(I1) + Val(ClCredit) Else I1 = Val(I1) - Val(ClCredit)
                                 CrCols = 5
                                 ClCredit = 0
                             End If
                         End If
 
                         ' A adds the amount to the month cell and to the TOTAL column. B subtracts
-                        ' from both. C only accumulates into ClCredit and shows in no cell. D adds
-                        ' like A and also adds to ClCredit. RowMonthTotal and ColMonthTotal use
-                        ' index column minus 1 and take the same change as the cells.
+                        ' from both. C only accumulates into ClCredit and shows in no cell. D
+                        ' subtracts like B and also adds its counted amount to ClCredit.
+                        ' RowMonthTotal and ColMonthTotal use index column minus 1 and take the
+                        ' same change as the cells.
                         If RSTemp.Fields("Type2").Value = "A" Then
                             ' The queries group by invoice or entry date, not by month, so several
                             ' rows can hit one cell. The cell is therefore read back with Val and
@@ -643,16 +646,16 @@ Partial Public Class PmsMGTReportNet4
                                     ClCredit = Val(ClCredit) + Val(I1)
                                 Else
                                     If RSTemp.Fields("Type2").Value = "D" Then
-                                        .MSHFlexGrid1.set_TextMatrix(CountRow, ClDebit, Val(.MSHFlexGrid1.get_TextMatrix(CountRow, ClDebit)) + Val(I1))
+                                        .MSHFlexGrid1.set_TextMatrix(CountRow, ClDebit, Val(.MSHFlexGrid1.get_TextMatrix(CountRow, ClDebit)) - Val(I1))
                                         .MSHFlexGrid1.set_TextMatrix(CountRow, ClDebit, Format(Val(.MSHFlexGrid1.get_TextMatrix(CountRow, ClDebit)), "########0.00"))
-                                        RowMonthTotal(ClDebit - 1) = Val(RowMonthTotal(ClDebit - 1)) + Val(I1)
-                                        ColMonthTotal(ClDebit - 1) = Val(ColMonthTotal(ClDebit - 1)) + Val(I1)
-                                        ClCredit = CInt(Val(ClCredit) + Val(I1))
+                                        RowMonthTotal(ClDebit - 1) = Val(RowMonthTotal(ClDebit - 1)) - Val(I1)
+                                        ColMonthTotal(ClDebit - 1) = Val(ColMonthTotal(ClDebit - 1)) - Val(I1)
+                                        ClCredit = CInt(Val(ClCredit) + Val(RSTemp.Fields("Amount").Value & ""))
                                         ClDebit1 = .MSHFlexGrid1.get_Cols - 1
-                                        .MSHFlexGrid1.set_TextMatrix(CountRow, ClDebit1, Val(.MSHFlexGrid1.get_TextMatrix(CountRow, ClDebit1)) + Val(I1))
+                                        .MSHFlexGrid1.set_TextMatrix(CountRow, ClDebit1, Val(.MSHFlexGrid1.get_TextMatrix(CountRow, ClDebit1)) - Val(I1))
                                         .MSHFlexGrid1.set_TextMatrix(CountRow, ClDebit1, Format(Val(.MSHFlexGrid1.get_TextMatrix(CountRow, ClDebit1)), "########0.00"))
-                                        RowMonthTotal(ClDebit1 - 1) = Val(RowMonthTotal(ClDebit1 - 1)) + Val(I1)
-                                        ColMonthTotal(ClDebit1 - 1) = Val(ColMonthTotal(ClDebit1 - 1)) + Val(I1)
+                                        RowMonthTotal(ClDebit1 - 1) = Val(RowMonthTotal(ClDebit1 - 1)) - Val(I1)
+                                        ColMonthTotal(ClDebit1 - 1) = Val(ColMonthTotal(ClDebit1 - 1)) - Val(I1)
                                     End If
                                 End If
                             End If

@@ -323,15 +323,16 @@ Partial Public Class PmsMGTReportNet4
             End If
 
 
-            ' In the secondary-sale block, sales, transfers and credits are all Type2 'B'
-            ' (subtracted), and inventory in the listed months is Type2 'D' (added).
-            request_string2 = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth," & _
+            ' In the secondary-sale block, sales and transfers are Type2 'A' (added), credits
+            ' 'B' (subtracted), and inventory in the listed months, the closing stock, is Type2
+            ' 'D' (subtracted).
+            request_string2 = "SELECT '8' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Sale.Invdate,'MMM yy') As sMonth," & _
                              "Format(Sale.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Saledetail.quantity*Saledetail.rate-Saledetail.discount) AS Amount " & _
                              "FROM ((Sale LEFT JOIN Saledetail ON Sale.Invno = Saledetail.Invno) Left Join Party On Sale.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                              "Where Format(Sale.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
                              " GROUP BY Format(Sale.Invdate,'MMM yy'), Format(Sale.Invdate,'yyyyMM'), district.districtname, Party.Pname"
 
-            tempRequest_String1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'B' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
+            tempRequest_String1 = "SELECT '9' As Type3,'5' As Type1,'REPORT FOR SEC SALE' As Type,'A' As Type2,Format(Transferout.Invdate,'MMM yy') As sMonth," & _
                              "Format(Transferout.Invdate,'yyyyMM') As Sdate, district.districtname As Area, Party.Pname As Hqr, Sum(Transferoutdetail.quantity*Transferoutdetail.rate-Transferoutdetail.discount) AS Amount " & _
                              "FROM ((Transferout LEFT JOIN Transferoutdetail ON Transferout.Invno = Transferoutdetail.Invno) Left Join Party On Transferout.Pcode = Party.Pcode) LEFT JOIN (district LEFT JOIN area ON district.areano = area.areano) ON Party.Partydistrict = district.districtno " & _
                              "Where Format(Transferout.Invdate,'MMM yy') In (" & SCheckArr & ") " & _
@@ -716,7 +717,9 @@ Partial Public Class PmsMGTReportNet4
                     sLineBreaKCmnt1 = rs.Fields("sMonth").Value
                     ' The header search runs only when the month changes from the previous row.
                     ' Rows of the same month reuse Matdate, which is 0 when no header matched.
+                    ' Each month takes the stock carried in as its opening stock.
                     If sLineBreaKCmnt1 <> sLineBreaKCmnt2 Then
+                        TypeCheck = 0.0
                         For i = 1 To .MSHFlexGrid1.get_Cols() - 1
                             text1 = .MSHFlexGrid1.get_TextMatrix(0, i)
                             ' Headers are compared to sMonth after trimming and upper-casing. The
@@ -736,20 +739,19 @@ Partial Public Class PmsMGTReportNet4
                     End If
 
                     If Matdate > 0 Then
-                        ' Type1 5 is the secondary-sale block. The first such row that reaches a
-                        ' month column for a party (TypeCheck still 0) absorbs SecTotal, the
-                        ' opening-inventory amount collected from its type C rows. TypeCheck and
-                        ' SecTotal are reset only when a new party row starts, so the carry-in
-                        ' happens once per party.
+                        ' Type1 5 is the secondary-sale block. The first such row of a month
+                        ' column for a party (TypeCheck still 0) absorbs SecTotal, the opening
+                        ' stock: the type C rows before the first month, then the D row of the
+                        ' month before. It is added, so it is taken off a row that is subtracted.
                         If rs.Fields("Type1").Value = 5 Then
                             If TypeCheck = 0 Then
-                                If rs.Fields("Type2").Value = "D" Then cur_amount = Val(cur_amount) - Val(SecTotal) Else cur_amount = Val(cur_amount) + Val(SecTotal)
+                                If rs.Fields("Type2").Value = "A" Then cur_amount = Val(cur_amount) + Val(SecTotal) Else cur_amount = Val(cur_amount) - Val(SecTotal)
                             End If
                             TypeCheck = 5
                             SecTotal = 0.0
                         End If
                         ' Type2 decides the sign. A adds to the month cell and to the TOTAL
-                        ' column, B subtracts, C only accumulates into SecTotal, and D adds and
+                        ' column, B subtracts, C only accumulates into SecTotal, and D subtracts and
                         ' also accumulates. Each change is mirrored into TTot (the HQtr subtotal)
                         ' and TCTot (the report-kind total).
                         If rs.Fields("Type2").Value = "A" Then
@@ -780,16 +782,17 @@ Partial Public Class PmsMGTReportNet4
                         ElseIf rs.Fields("Type2").Value = "C" Then
                             SecTotal = Val(SecTotal) + Val(cur_amount)
                         ElseIf rs.Fields("Type2").Value = "D" Then
-                            .MSHFlexGrid1.set_TextMatrix(cCol, Matdate, Val(.MSHFlexGrid1.get_TextMatrix(cCol, Matdate)) + Val(cur_amount))
+                            .MSHFlexGrid1.set_TextMatrix(cCol, Matdate, Val(.MSHFlexGrid1.get_TextMatrix(cCol, Matdate)) - Val(cur_amount))
                             .MSHFlexGrid1.set_TextMatrix(cCol, Matdate, Format(Val(.MSHFlexGrid1.get_TextMatrix(cCol, Matdate)), "########0.00"))
-                            TTot(CInt(Matdate - 1)) = Val(TTot(CInt(Matdate - 1))) + Val(cur_amount)
-                            TCTot(CInt(Matdate - 1)) = Val(TCTot(CInt(Matdate - 1))) + Val(cur_amount)
-                            SecTotal = Val(SecTotal) + Val(cur_amount)
+                            TTot(CInt(Matdate - 1)) = Val(TTot(CInt(Matdate - 1))) - Val(cur_amount)
+                            TCTot(CInt(Matdate - 1)) = Val(TCTot(CInt(Matdate - 1))) - Val(cur_amount)
+                            ' The month's closing stock, as counted, opens the next month.
+                            SecTotal = Val(SecTotal) + Val(rs.Fields("Amount").Value & "")
                             cellCol = .MSHFlexGrid1.get_Cols() - 1
-                            .MSHFlexGrid1.set_TextMatrix(cCol, cellCol, Val(.MSHFlexGrid1.get_TextMatrix(cCol, cellCol)) + Val(cur_amount))
+                            .MSHFlexGrid1.set_TextMatrix(cCol, cellCol, Val(.MSHFlexGrid1.get_TextMatrix(cCol, cellCol)) - Val(cur_amount))
                             .MSHFlexGrid1.set_TextMatrix(cCol, cellCol, Format(Val(.MSHFlexGrid1.get_TextMatrix(cCol, cellCol)), "########0.00"))
-                            TTot(cellCol - 1) = Val(TTot(cellCol - 1)) + Val(cur_amount)
-                            TCTot(cellCol - 1) = Val(TCTot(cellCol - 1)) + Val(cur_amount)
+                            TTot(cellCol - 1) = Val(TTot(cellCol - 1)) - Val(cur_amount)
+                            TCTot(cellCol - 1) = Val(TCTot(cellCol - 1)) - Val(cur_amount)
                         End If
                     Else
                         If rs.Fields("Type2").Value = "C" Then

@@ -217,16 +217,20 @@ Public Class Reports109To113Tests
     End Sub
 
     <Fact>
-    Public Sub R111To113_SecSale_TakesTheOpeningStockOffBeforeAStockRowToo()
+    Public Sub R111To113_SecSale_IsOpeningStockAndSalesLessCreditsAndClosingStock()
+        ' DELTA: 30 in stock from March, 10 counted in April, which opens May with its sale of 40.
         Dim cs As String = MasterDb()
         Exec(cs, "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (2, 14, #03/31/2019#, 30)",
              "INSERT INTO inventorydetail (inventoryno, pno, quantity, rate) VALUES (2, 3, 3, 10)",
              "INSERT INTO inventory (inventoryno, pcode, dateofinventory, amount) VALUES (3, 14, #04/30/2019#, 10)",
              "INSERT INTO inventorydetail (inventoryno, pno, quantity, rate) VALUES (3, 3, 1, 10)")
-        Assert.Contains("DELTA AGENCY|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportParty", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
-        Assert.Contains("DELTA AGENCY|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportParty_g13022019", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
-        Assert.Contains("SOUTH GJ|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportAREA_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
-        Assert.Contains("SURAT|-20.00|-40.00|-60.00|", GridText(Run("SK_MasterMonthlyReportHQR_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
+        Dim grid As String = GridText(Run("SK_MasterMonthlyReportParty", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC")))
+        Assert.Contains("DELTA AGENCY|20.00|50.00|70.00|", grid)
+        ' ALPHA: April's sale of 100 less the credit note of 20 and the 20 left in stock.
+        Assert.Contains("ALPHA MEDICALS|60.00|0.00|60.00|", grid)
+        Assert.Contains("DELTA AGENCY|20.00|50.00|70.00|", GridText(Run("SK_MasterMonthlyReportParty_g13022019", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
+        Assert.Contains("SOUTH GJ|20.00|50.00|70.00|", GridText(Run("SK_MasterMonthlyReportAREA_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
+        Assert.Contains("SURAT|20.00|50.00|70.00|", GridText(Run("SK_MasterMonthlyReportHQR_Main", cs, Dates("01/04/2019", "31/05/2019"), Pick("4:SEC"))))
     End Sub
 
     <Fact>
