@@ -107,7 +107,7 @@ Public Module Harness
     End Function
 
     ''' <summary>
-    ''' Does the work while answering the project's dialogs it shows, in order; any other modal
+    ''' Does the work while answering the project's dialogs and InputBoxes it shows, in order; any other modal
     ''' window (a message box) is noted in Messages and closed.
     ''' </summary>
     Public Sub Answering(ByVal work As Action, ByVal ParamArray answers() As Action(Of Form))
@@ -125,7 +125,7 @@ Public Module Harness
                     RemoveHandler f.VisibleChanged, hidden
                     AddHandler f.VisibleChanged, hidden
                     Try
-                        If nextAnswer < answers.Length AndAlso f.GetType().Name.StartsWith("SK_Frm", StringComparison.OrdinalIgnoreCase) Then
+                        If nextAnswer < answers.Length AndAlso (f.GetType().Name.StartsWith("SK_Frm", StringComparison.OrdinalIgnoreCase) OrElse f.GetType() Is GetType(Form)) Then
                             nextAnswer += 1
                             answers(nextAnswer - 1)(f)
                             Continue For

@@ -35,25 +35,13 @@ Public Class Reports62To74Tests
         Return cs
     End Function
 
-    ''' <summary>
-    ''' Runs a quarterly entry, answering its InputBox (the months in a quarter) on a timer that ticks
-    ''' before the harness's own, which would close it.
-    ''' </summary>
+    ''' <summary>Runs a quarterly entry, answering its InputBox (the months in a quarter) after the dates.</summary>
     Private Function RunQuarterly(ByVal entry As String, ByVal months As String) As ReportWindow
-        Dim timer As New Timer With {.Interval = 1}
-        AddHandler timer.Tick,
-            Sub()
-                For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible AndAlso x.Text = "Quarterly Target").ToList()
-                    f.Controls.OfType(Of TextBox).First().Text = months
-                    f.Controls.OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick()
-                Next
-            End Sub
-        timer.Start()
-        Try
-            Return Run(entry, Db(), Dates("01/04/2019", "30/06/2019"))
-        Finally
-            timer.Stop()
-        End Try
+        Return Run(entry, Db(), Dates("01/04/2019", "30/06/2019"),
+                   Sub(f As Form)
+                       f.Controls.OfType(Of TextBox).First().Text = months
+                       f.Controls.OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick()
+                   End Sub)
     End Function
 
     <Fact>
