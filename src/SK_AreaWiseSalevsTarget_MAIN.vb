@@ -251,8 +251,7 @@ Partial Public Class PmsMGTReportNet4
                 myadoconn.Close()
                 Exit Function
             End If
-            ' zone is reused here. After this block, it reflects the level-4 category ticks rather
-            ' than the areas, and that value is what gets stored and passed on.
+            ' zone is reused here for the level-4 category ticks. The area list is already built.
             zone = 0
             For i = 1 To SK_FrmCusparty.MSHFlexGrid4.Rows - 1
                 If SK_FrmCusparty.MSHFlexGrid4.TextMatrix(i, 1) = 1 Then

@@ -12,7 +12,7 @@ Partial Public Class PmsMGTReportNet4
     ''' the request onto the display history and runs the head quarter sales analysis.
     ''' </summary>
     Public Sub SalesAnalysisParty_mAIN_G140318(myform As Object, constring As String, UseReportDateUniv As Boolean, cddt1 As Date, cddt2 As Date,
-                                     DispStack As Integer, DispRecord(,) As Object, LoginOperator As String, Optional RptMenuPath As String = "",
+                                     ByRef DispStack As Integer, DispRecord(,) As Object, LoginOperator As String, Optional RptMenuPath As String = "",
                                      Optional RptLegend As String = "", Optional letterformat As Integer = 0)
 #Enable Warning IDE1006 ' Naming Styles
         On Error Resume Next

@@ -154,6 +154,7 @@ Public Class Reports18To30Tests
         Dim w As ReportWindow = Run("SalesAnalysisParty_mAIN_G140318", Db(), April(), Pick())
         Assert.Contains("13|GAMMA STORES|50.00|0.00|50.00|0.00|0.00|50.00|", GridText(w))
         Assert.Contains("G Total|7.00|390.00|30.00|360.00|10.00|60.00|390.00|", GridText(w))
+        Assert.Equal(1, PmsMGTReportNet4.SK_ModGlobal.DispStack)
     End Sub
 
     <Fact>
